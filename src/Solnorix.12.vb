@@ -206,7 +206,7 @@ Partial Public Class Solnorix
         Else
             uiFont = New System.Drawing.Font(gridFontName, gridFontSize - 1, FontStyle.Regular)
         End If
-        uiSmallFont = New System.Drawing.Font(uiFont.Name, uiFont.Size * 0.85, FontStyle.Regular)
+        uiSmallFont = New System.Drawing.Font(uiFont.Name, uiFont.Size * 0.85!, FontStyle.Regular)
         uiRatio = uiFont.Size / 10
         ' Example: grid 10 gives ui 9 and ratio 0.9, which is reset to 1. Grid 14 gives ui 11 and
         ' ratio 1.1.
@@ -310,7 +310,7 @@ Partial Public Class Solnorix
                     ' The glyph is raised 1.1 px per point above 10. Example: size 12 lifts it 2
                     ' px after rounding, and sizes under 10 move it down.
                     searchReplaceIcon.Top = findNextIcon.Top - ((gridFontSize - 10) * 1.1)
-                    searchReplaceIcon.Font = New System.Drawing.Font(gridFontName, gridFontSize * 1.1, FontStyle.Regular)
+                    searchReplaceIcon.Font = New System.Drawing.Font(gridFontName, gridFontSize * 1.1!, FontStyle.Regular)
                 End If
             Else
                 ' Off Windows an image replaces the glyph. The light themes (0, 2) use the dark

@@ -423,7 +423,7 @@ Partial Public Class Solnorix
             iconMin.BackColor = idleTabBackColor
             iconMax.BackColor = idleTabBackColor
             iconClose.BackColor = idleTabBackColor
-            iconMin.Font = New Font(gridFontName, 12.5 * uiRatio, FontStyle.Regular)
+            iconMin.Font = New Font(gridFontName, 12.5! * uiRatio, FontStyle.Regular)
             iconMin.ForeColor = UItextColor
             iconMax.Font = New Font(gridFontName, 11.0F * uiRatio, FontStyle.Regular)
             iconMax.ForeColor = UItextColor
