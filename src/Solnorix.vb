@@ -44,7 +44,7 @@ Partial Public Class Solnorix
     Friend WithEvents Column42 As DataGridViewTextBoxColumn
     Friend WithEvents SaveFileDialog1 As SaveFileDialog
     Friend WithEvents tabSeps As Label
-    Friend WithEvents ProgressBar1 As ProgressBar
+    Friend WithEvents ProgressBar1 As System.Windows.Forms.ProgressBar
     Friend WithEvents myScrollDown As Label
     Friend WithEvents myScrollUp As Label
     Friend WithEvents gridEditBox As TextBox

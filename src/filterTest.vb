@@ -1139,7 +1139,7 @@ Public Class filterTest
             Case "glossary"
                 ' On Windows, Ctrl+V or Alt+V in either of the first two boxes replaces all of
                 ' TextBox1 with the clipboard text.
-                If osType = Solnorix.OSType.winOS And e.KeyCode = Keys.V And (e.Control Or e.Alt) Then
+                If osType = OStypes.Windows And e.KeyCode = Keys.V And (e.Control Or e.Alt) Then
                     TextBox1.Text = Clipboard.GetText
                 End If
         End Select

@@ -1,7 +1,7 @@
 Partial Public Module g
 
 
-    Public Sub openBinaryFile(ByVal createIfMissing As Boolean)
+    Public Sub openBinaryFile(Optional ByVal createIfMissing As Boolean = False)
 
         ' note that for the BOMless UTF-8 there is no way to identify this format
         ' for this reason a "bomless UTF-8 file" with lines beginning with bytes below 128

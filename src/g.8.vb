@@ -245,6 +245,7 @@ Partial Public Module g
     '*****
     '*****
     'replaces sFind with sReplace in sText if found. Returns true if there was a successful replacement
+    <System.Runtime.CompilerServices.Extension()>
     Public Function ReplaceIfFound(ByRef sText As String, sFind As String, sReplace As String, Optional isCase As CompareMethod = vbBinaryCompare) As Boolean
         If sText Is Nothing Then sText = "" : Return False
         If sFind Is Nothing Then sFind = "" : Return False

@@ -1,0 +1,133 @@
+Option Explicit On
+
+Partial Public Class Solnorix
+    Inherits System.Windows.Forms.Form
+
+    ''' <summary>
+    ''' Shows the active filter in the status bar. A field filter (type 0 or 1) takes its
+    ''' description from the expression set up in the filter dialog, findFilter(ch, 0).
+    ''' </summary>
+    Public Sub explainFilter()
+        Dim filterNote As String
+        If typeOfFilter(fileChannel) <= 1 And Len(findFilter(fileChannel, 0)) > 0 Then
+            findFilter(fileChannel, 2) = findFilter(fileChannel, 0)
+            filterNote = "FILTER:  " & findFilter(fileChannel, 2)
+        Else
+            filterNote = getFilterNote()
+        End If
+        If Len(filterNote) > 0 Then flashMessage(filterNote)
+    End Sub
+
+    ''' <summary>
+    ''' Runs, once the event that started Timer1 is over, the follow-up chosen by
+    ''' timerFunctionNumber. Code 0 is the translation timer: it handles the keys queued in
+    ''' timedKeyCode and the pending refreshes, and keeps ticking while a segment is open.
+    ''' </summary>
+    Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
+        Dim functionNumber As Integer = timerFunctionNumber
+        Dim theKey As Integer
+
+        Timer1.Stop()
+        timerIsStarted = False
+        timerFunctionNumber = 0
+        If applicationIsClosing Then Exit Sub
+
+        Select Case functionNumber
+            Case 91
+                ' Mouse-up or key in the source: its selection is kept for the tools (new
+                ' glossary entry, concordance); with none, the cursor goes back to the target.
+                catClipText = myInvokeScript("getSelSrc", True, "")
+                If Len(catClipText) < 1 Then
+                    whichBrowser = "Target"
+                    setActiveControl(True)
+                End If
+            Case 88
+                ' After the non-breaking space, the auto-complete list is checked again.
+                whichBrowser = "Target"
+                processAutoComplete()
+            Case -16
+                ' Ctrl+G: tag assistance.
+                fixTags()
+            Case -17
+                ' Welcome text "click here to align two documents".
+                showFilterTest("align")
+            Case -20
+                ' Click right of the text: the caret goes to the end of that line.
+                mySendKeys("{END}", True)
+            Case -22
+                ' Click below the text: the caret goes to the end of the segment.
+                mySendKeys("^{END}", True)
+            Case -21
+                ' After a special key, status bar and focus follow the new position.
+                updateStatusBar()
+                setActiveControl(True)
+            Case -23
+                ' Delete or Backspace hit a tag, or the segment was repaired: the caret is put
+                ' back where it was.
+                whichBrowser = "Target"
+                myInvokeScript("setCaret", False, CStr(sCaret))
+                setActiveControl(True)
+            Case -27
+                ' Create TM / glossary, asked for in the settings dialog.
+                createNewFile()
+            Case -37
+                ' A segment was closed: progress bar and focus go back to the grid.
+                If repaintProgressBar1 And catProgress Then refreshTranslationProgress()
+                repaintProgressBar1 = False
+                setActiveControl(False)
+            Case -43
+                ' Only holds setActiveControl off while set; clearing it is the follow-up.
+            Case -121
+                ' A file was dropped on the window (zh(0)).
+                processDragDrop()
+            Case -313
+                ' The command chosen in DataGridView2.
+                processDGVcellMouseUp()
+            Case Else
+                If Not WebBrowserTarget.Visible Then Exit Sub
+                theKey = timedKeyCode
+                timedKeyCode = 0
+                If theKey > 1000 Then
+                    ' Keys for the suggestion list, queued with 1000 added.
+                    processMutedKeys(theKey - 1000)
+                ElseIf theKey = Keys.Escape Then
+                    ' Escape closes the segment; timedKeyCode 27 drops the changes.
+                    timedKeyCode = 27
+                    catTool.endTranslation()
+                    timedKeyCode = 0
+                    Exit Sub
+                ElseIf theKey = Keys.Up Or theKey = Keys.Down Then
+                    ' Alt+Up / Alt+Down, queued by previewTargetKeys.
+                    processSpecialKeys(theKey, eAlt, eControl, eShift)
+                End If
+                If Not WebBrowserTarget.Visible Then Exit Sub
+                If repaintProgressBar1 Then
+                    repaintProgressBar1 = False
+                    If catProgress Then refreshTranslationProgress()
+                End If
+                If needToTestAutoSuggest Then
+                    needToTestAutoSuggest = False
+                    processAutoComplete()
+                End If
+                ' QA in the tape runs when the target changed, at most every 2 seconds.
+                If (qaFullInTape Or (catMinimalSetup And catMinimalQAinTape)) And Now.TimeOfDay.TotalSeconds > qaTimerInSeconds + 2 Then
+                    webBrowserTargetSegmentHTML = catTool.getBrowserSegmentInnerHTML(WebBrowserTarget)
+                    targetAsSeenInBrowser = convertHtmlTagsToVisibleTags(webBrowserTargetSegmentHTML)
+                    If targetAsSeenInBrowser <> oldQAtarget Then
+                        oldQAtarget = targetAsSeenInBrowser
+                        qaTimerInSeconds = Now.TimeOfDay.TotalSeconds
+                        catTool.runAllQA(False)
+                        QAformRefresh()
+                    End If
+                End If
+                If needsFocusToTarget Then
+                    needsFocusToTarget = False
+                    setActiveControl(True)
+                End If
+                Timer1.Interval = 150
+                Timer1.Start()
+                timerIsStarted = True
+        End Select
+    End Sub
+
+End Class
