@@ -122,7 +122,7 @@ Partial Public Module M1
     Public sourcePlaceables(299, 2) As String
     Public srcRawWords() As String
     Public srcWords() As String
-    Public tagList(100, 1) As String
+    Public tagList(299, 1) As String
     Public thisTMindex(1) As String
     Public timeNow As System.Diagnostics.Stopwatch = System.Diagnostics.Stopwatch.StartNew()
     Public tmTUs(50) As String
@@ -131,9 +131,9 @@ Partial Public Module M1
     Public userEducation(50) As Integer
     Public writeBuilder(22) As Boolean
     Public xCol(22, 21) As Integer
-    Public xmlChunks(9, 1) As String
+    Public xmlChunks(,) As String = {{"<w:document", "document"}, {"<w:hdr", "header1"}, {"<w:hdr", "header2"}, {"<w:hdr", "header3"}, {"<w:ftr", "footer1"}, {"<w:ftr", "footer2"}, {"<w:ftr", "footer3"}, {"<w:footnotes", "footnotes"}, {"<w:endnotes", "endnotes"}, {"<w:comments", "comments"}}
     Public zg() As String
-    Public zh() As String
+    Public zh(10) As String
     Public flObject(22) As flObjectType
     Public mtProperties(22) As mtPropertiesType
     Public agentDef(98) As agentDefType
@@ -212,9 +212,46 @@ Partial Public Module M1
     Public freeMTname As String
     Public gloArrow As String
     Public gridFontName As String
-    Public headRep As String
-    Public homeDocUrl As String
-    Public htmlHeader As String
+    Public headRep As String = "\r:\n,\n\n:\n"
+    Public homeDocUrl As String = "https://docs.example/PlusTools/view.html"
+    Public htmlHeader As String = "<html><head><meta http-equiv=""X-UA-Compatible"" content=""IE=edge""><style></style><script type=""text/javascript"">" &
+        "var ac = 0, skipKey = 0, undoList = [], undoPos = -1;" &
+        "function seg() {return document.getElementById('segment');}" &
+        "function up(n, t) {while (n && n != t && n.nodeName != t) n = n.parentNode; return n;}" &
+        "function rng() {var s = window.getSelection(); return s.rangeCount > 0 ? s.getRangeAt(0) : null;}" &
+        "function put(r) {var s = window.getSelection(); s.removeAllRanges(); s.addRange(r);}" &
+        "function inSeg() {var r = rng(); return r && seg() && up(r.commonAncestorContainer, seg()) ? r : null;}" &
+        "function leftRange() {var r = inSeg(); if (!r) return null; var l = document.createRange(); l.setStart(seg(), 0); l.setEnd(r.startContainer, r.startOffset); return l;}" &
+        "function getSelSrc() {return window.getSelection().toString();}" &
+        "function getSelTrg() {var r = inSeg(); return r ? r.toString() : '';}" &
+        "function isSelUndefined() {var r = rng(), c; if (!r) return 'X'; c = r.startContainer; if (up(c, 'BUTTON')) return 'X'; if (c.nodeType == 1 && c == r.endContainer && r.endOffset - r.startOffset == 1 && c.childNodes[r.startOffset].nodeName == 'BUTTON') return 'X'; return '';}" &
+        "function getCaret() {var l = leftRange(); if (!l) return ''; var f = l.cloneContents(), b = f.querySelectorAll('button'); for (var i = 0; i < b.length; i++) b[i].parentNode.removeChild(b[i]); return '' + f.textContent.length;}" &
+        "function setCaret(n) {var s = seg(); if (!s) return; n = parseInt(n, 10) || 0; var w = document.createTreeWalker(s, 4, null, false), t, c = 0, r = document.createRange(); r.selectNodeContents(s); r.collapse(false); while (t = w.nextNode()) {if (up(t, 'BUTTON')) continue; if (c + t.length >= n) {r.setStart(t, n - c); r.collapse(true); break;} c += t.length;} s.focus(); put(r);}" &
+        "function getCaretXY() {var r = inSeg(); if (!r) return ''; r = r.cloneRange(); r.collapse(false); var c = r.getClientRects(); if (c.length < 1) return ''; return Math.round(c[0].left) + ' ' + Math.round(c[0].bottom);}" &
+        "function textLeftOfCaret() {var l = leftRange(); return l ? l.toString() : '';}" &
+        "function getSegmentText() {var s = seg(); return s ? s.textContent : '';}" &
+        "function getLastTwoChars() {return textLeftOfCaret().slice(-2);}" &
+        "function prevChar() {return textLeftOfCaret().slice(-1);}" &
+        "function thisChar() {var r = inSeg(), s = seg(); if (!r) return ''; var l = document.createRange(); l.setStart(r.endContainer, r.endOffset); l.setEnd(s, s.childNodes.length); return l.toString().charAt(0);}" &
+        "function updateSegmentDivInnerHTML(h) {var s = seg(); if (s) s.innerHTML = h == 'emptYString' ? '' : h;}" &
+        "function selAll() {var s = seg(); if (!s) return; var r = document.createRange(); r.selectNodeContents(s); put(r);}" &
+        "function sFocus2() {var s = seg(); if (!s) return; s.focus(); if (!inSeg()) {var r = document.createRange(); r.selectNodeContents(s); r.collapse(false); put(r);}}" &
+        "function delSel() {var r = inSeg(); if (r && !r.collapsed) r.deleteContents();}" &
+        "function setCase(k) {var r = inSeg(); if (!r || r.collapsed || r.cloneContents().querySelector('button')) return ''; var t = r.toString().toLowerCase(); if (k == 0) t = t.toUpperCase(); if (k == 2) t = t.replace(/(^|\s)(\S)/g, function (a, b, c) {return b + c.toUpperCase();}); r.deleteContents(); var n = document.createTextNode(t); r.insertNode(n); r.setStartAfter(n); r.collapse(true); put(r); return t;}" &
+        "function nextTo(back) {var r = inSeg(); if (!r || !r.collapsed) return null; var c = r.startContainer, o = r.startOffset; if (c.nodeType == 3) {if (back ? o > 0 : o < c.length) return null; return back ? c.previousSibling : c.nextSibling;} return c.childNodes[back ? o - 1 : o] || null;}" &
+        "function dropTag(back, key) {var n = nextTo(back); if (!n || n.nodeName != 'BUTTON') return ''; n.parentNode.removeChild(n); skipKey = key; return 'TAG';}" &
+        "function deleteKey() {return dropTag(false, 46);}" &
+        "function backspaceKey() {return dropTag(true, 8);}" &
+        "function turnOnAC() {ac = 1;}" &
+        "function turnOnACwide() {ac = 2;}" &
+        "function turnOffAC() {ac = 0;}" &
+        "function primeUndo() {var s = seg(); if (s) {undoList = [s.innerHTML]; undoPos = 0;}}" &
+        "function saveEdit() {var s = seg(); if (s && undoPos > -1 && undoList[undoPos] != s.innerHTML) {undoList.length = undoPos + 1; undoList.push(s.innerHTML); undoPos++;}}" &
+        "function showUndo() {var s = seg(); s.innerHTML = undoList[undoPos]; var r = document.createRange(); r.selectNodeContents(s); r.collapse(false); s.focus(); put(r);}" &
+        "function undoEdit() {saveEdit(); if (undoPos > 0) {undoPos--; showUndo();}}" &
+        "function redoEdit() {if (undoPos > -1 && undoPos < undoList.length - 1) {undoPos++; showUndo();}}" &
+        "function collapseSrc() {var t = document.getElementById('docTable'); if (!t || t.rows.length < 1) return; var c = t.rows[0].cells; for (var i = 1; i < c.length; i++) c[i].style.display = 'none'; c[0].style.width = '100%';}" &
+        "document.onkeydown = function (e) {e = e || window.event; var k = e.keyCode, skip = k == skipKey; skipKey = 0; if (skip || (ac > 0 && (k == 9 || k == 13 || k == 38 || k == 40)) || (ac > 1 && (k == 37 || k == 39))) {if (e.preventDefault) e.preventDefault(); return false;}};</script>"
     Public httpTimer As String
     Public iniAllStopWords As String
     Public iniPathFile As String
@@ -250,7 +287,7 @@ Partial Public Module M1
     Public msgBoxTitle As String
     Public mtSourcePreppedForMT As String
     Public newTargetAsSeenInBrowser As String
-    Public noButton As String
+    Public noButton As String = ""
     Public nonBreakingSpace As String
     Public noRet1 As String
     Public nowTime As String
@@ -299,7 +336,7 @@ Partial Public Module M1
     Public targetDocAfterMT As String
     Public termLightHighlight1 As String
     Public termLightHighlight2 As String
-    Public textBlankLine As String
+    Public textBlankLine As String = vbCrLf & ChrW(160)
     Public textLeftOfCaret As String = ""
     Public theContext As String
     Public theDGV2key As String
@@ -313,14 +350,14 @@ Partial Public Module M1
     Public thisEntryXlfIdx As String
     Public thisPrompt As String
     Public thisRawCellText As String
-    Public timeStpProgress As String
+    Public timeStpProgress As String = ""
     Public tmFileUserInitials As String
-    Public TMP As String
+    Public TMP As String = " "
     Public tmSourceRaw As String
     Public tmTargetRaw As String
     Public urlCache As String
     Public userInitialsCommaName As String
-    Public userSegmentBreak As String
+    Public userSegmentBreak As String = ChrW(&H2029)
     Public userSourceLang As String
     Public userTargetLang As String
     Public utf8Search As String
@@ -336,7 +373,7 @@ Partial Public Module M1
     Public whichBrowser As String
     Public winGridFontName As String
     Public xmlOutsideUnitElements As String
-    Public yesButton As String
+    Public yesButton As String = ""
     Public alignIsParallel As Boolean
     Public alignWrap As Boolean
     Public allowGoToLastLine As Boolean
@@ -412,7 +449,7 @@ Partial Public Module M1
     Public keepInlineHTMLinHTTPreply As Boolean
     Public lastFilterFound As Boolean
     Public lastPageDisplayed As Boolean
-    Public makeMTsynchronous As Boolean
+    Public makeMTsynchronous As Boolean = False
     Public manualMTquery As Boolean
     Public mtIgnore100 As Boolean
     Public mtIsActive As Boolean
@@ -510,7 +547,7 @@ Partial Public Module M1
     Public catTranslatedChars As Integer
     Public catWidestModel As Integer
     Public charsPerLineInPopup As Integer
-    Public concOccurs As Integer
+    Public concOccurs As Integer = 0
     Public currentFont As Integer = -1
     Public currentPlaceable As Integer
     Public currentTheme As Integer

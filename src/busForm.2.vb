@@ -389,7 +389,7 @@ Partial Public Class busForm
         qaFullPopupWarnings = (ComboBox1.SelectedIndex = 3)
         qaFullOnlyReports = (ComboBox1.SelectedIndex = 4)
     End Sub
-    Private Sub busForm_Shown(sender As Object, e As EventArgs)
+    Private Sub busForm_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         If applicationIsClosing Then Exit Sub
         ' Runs once per showing; busFormShown is cleared again in Load.
         If busFormShown Then Exit Sub
@@ -401,7 +401,7 @@ Partial Public Class busForm
         blockEvents = False
         busFormShown = True
     End Sub
-    Private Sub busForm_Load(sender As Object, e As EventArgs)
+    Private Sub busForm_Load(sender As Object, e As EventArgs) Handles Me.Load
         ToolTip1.AutoPopDelay = 10000
         thisListLine = -1
         ' Cleared on every load, so no create sub-dialog's file channel survives from an earlier
@@ -434,7 +434,7 @@ Partial Public Class busForm
         busFormShown = False
         Label1.Text = ""
     End Sub
-    Private Sub busForm_MouseMove(sender As Object, e As MouseEventArgs)
+    Private Sub busForm_MouseMove(sender As Object, e As MouseEventArgs) Handles Me.MouseMove
         If (isFormMouseDown) Then
             ' Dragging works only while the pointer stays in the top 30 pixels.
             If e.Y > 30 Then
@@ -444,7 +444,7 @@ Partial Public Class busForm
             Me.Top = (Windows.Forms.Cursor.Position.Y - mouseOffset.Y)
         End If
     End Sub
-    Private Sub busForm_MouseDown(sender As Object, e As MouseEventArgs)
+    Private Sub busForm_MouseDown(sender As Object, e As MouseEventArgs) Handles Me.MouseDown
         If e.Y > 30 Then
             Exit Sub
         End If

@@ -246,7 +246,7 @@ Partial Public Class busForm
                 msg = "This option MTs the entire document, for TM matches < 99%.~"
                 msg &= "If you opt out, MT can still be queried one segment a time ""the old way"", as you translate. But in the absence of context, quality may not be optimal, and a delay may occur between segments."
                 ' The extra note appears only while CheckBox1 is disabled.
-                If CheckBox1.Enabled = False Then msg &= "~(this becomes available if you check the ""Pretranslate"" option above.)"
+                If CheckBox3.Enabled = False Then msg &= "~(this becomes available if you check the ""Pretranslate"" option above.)"
                 WfMessageBox(msg, MsgBoxStyle.OkOnly, "+Tools")
         End Select
     End Sub
@@ -624,7 +624,7 @@ Partial Public Class busForm
     End Sub
 
     ' these events are used to keep track of the active form when boosting produvtivity tools buttons
-    Private Sub busForm_GotFocus(sender As Object, e As EventArgs)
+    Private Sub busForm_GotFocus(sender As Object, e As EventArgs) Handles Me.GotFocus
         currentFormFocus = "gloCompanion"
     End Sub
 
