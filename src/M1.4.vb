@@ -56,11 +56,19 @@ Partial Public Module M1
 
         ' Tabs: File#1.. as long as a path is stored.
         If firstStart Then
+            For n = 0 To 22
+                For i = 0 To 6
+                    fileName(n, i) = ""
+                Next i
+            Next n
             n = 0
             Do While n < 8 AndAlso cfgHas(ini, "File#" & (n + 1) & "PathName=")
-                cfgReadTab(ini, n)
                 n += 1
             Loop
+            ' Every channel gets its saved tab, or blank values.
+            For i = 0 To 22
+                cfgReadTab(ini, i)
+            Next i
             nbrTabs = Math.Max(n, 1)
             If fileChannel < 0 Or fileChannel >= nbrTabs Then fileChannel = 0
         End If
@@ -223,6 +231,10 @@ Partial Public Module M1
             formHeight = safeIntVal(f(3))
             windowIsMaximized = cfgFlag(f(4))
         End If
+        ' No saved size (first start) gets its default, and any size is kept on the screens.
+        Solnorix.sanityMainWidthHeight()
+        Solnorix.Left = formLeft
+        Solnorix.Top = formTop
         If cfgHas(ini, "MainDialogLeft,Top=") Then
             f = cfgFields(cfgValue(ini, "MainDialogLeft,Top="), 2)
             busFormX = safeIntVal(f(0))
