@@ -19,6 +19,14 @@ Partial Public Class Solnorix
     End Sub
 
     ''' <summary>
+    ''' Every way out (quit keys, the close icon) flushes the files and saves the configuration
+    ''' once; closeAll skips the saving on a second call.
+    ''' </summary>
+    Private Sub Solnorix_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+        closeAll()
+    End Sub
+
+    ''' <summary>
     ''' Runs, once the event that started Timer1 is over, the follow-up chosen by
     ''' timerFunctionNumber. Code 0 is the translation timer: it handles the keys queued in
     ''' timedKeyCode and the pending refreshes, and keeps ticking while a segment is open.
