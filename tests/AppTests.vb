@@ -15,6 +15,7 @@ Public Class AppTests
         Assert.True(f.IsDisposed)
         Assert.True(File.Exists(Path.Combine(dir, "PlusTools.ini")))
         Assert.True(File.Exists(Path.Combine(dir, "PlusTools.cfg")))
+        Directory.Delete(dir, True)
     End Sub
 
     <Fact>
@@ -52,6 +53,7 @@ Public Class AppTests
             Assert.Equal(Path.Combine(dir, "tm.txt"), M1.recentFiles(0))
         Finally
             QuitApp(f)
+            Directory.Delete(dir, True)
         End Try
     End Sub
 End Class

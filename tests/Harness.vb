@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Linq
 Imports System.Windows.Forms
 Imports Xunit
 
@@ -10,6 +11,29 @@ Imports Xunit
 ''' shown (Load reads the configuration, Shown opens the files), in a data folder of the test.
 ''' </summary>
 Public Module Harness
+    ''' <summary>The text of every message box the program showed since the last start.</summary>
+    Public Messages As New List(Of String)
+    ''' <summary>
+    ''' Answers the modal dialogs the program opens, as a user would: gets the dialog, acts on it
+    ''' and returns True. Without it (or when it returns False) a message box gets OK and any other
+    ''' dialog is closed, so no test waits on a dialog.
+    ''' </summary>
+    Public OnDialog As Func(Of Form, Boolean)
+    Private WithEvents answerer As New Timer With {.Interval = 100}
+
+    Private Sub answerer_Tick(sender As Object, e As EventArgs) Handles answerer.Tick
+        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+            If Not f.Visible Or Not f.Modal Then Continue For
+            If TypeOf f Is PlusTools.WfDialog Then Messages.Add(PlusTools.M1.msgBoxText)
+            If OnDialog IsNot Nothing AndAlso OnDialog(f) Then Continue For
+            If TypeOf f Is PlusTools.WfDialog Then
+                CType(f, PlusTools.WfDialog).ButtonOK.PerformClick()
+            Else
+                f.Close()
+            End If
+        Next
+    End Sub
+
     Public Function NewDataDir() As String
         Dim d As String = Path.Combine(Path.GetTempPath(), "PlusToolsTest_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(d)
@@ -17,6 +41,9 @@ Public Module Harness
     End Function
 
     Public Function StartApp(ByVal dataDir As String) As PlusTools.Solnorix
+        Messages.Clear()
+        OnDialog = Nothing
+        answerer.Start()
         ' A new process starts with these cleared; getAppDirs keeps a data folder already known.
         PlusTools.M1.applicationIsClosing = False
         PlusTools.M1.isQuit = False
