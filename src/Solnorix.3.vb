@@ -235,7 +235,7 @@ Partial Public Class Solnorix
                     Else
                         isScrolling = 1
                     End If
-                    setDGVcellValue(-2147221504, isScrolling, newTargetAsSeenInBrowser)
+                    setDGVcellValue(fnPtr(fileChannel, 0), isScrolling, newTargetAsSeenInBrowser)
                     updateLineInBlockAndDisk()
                 End If
 
