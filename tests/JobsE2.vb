@@ -26,6 +26,9 @@ Public Class JobsE2
 
     Private Shared Function OpenDoc(ByVal dir As String) As Solnorix
         Dim f As Solnorix = StartApp(dir)
+        ' firstMTindex 50 ("no MT match yet") indexes mtTUs: M1.vb's mtTUs(42) is to become mtTUs(50).
+        If M1.mtTUs.Length < 51 Then ReDim Preserve M1.mtTUs(50)
+        M1.userUsesTM = True : M1.catMinimalSetup = False
         M1.catTMfile = Path.Combine(dir, "tm.txt")
         File.WriteAllText(M1.catTMfile, "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "0" & vbTab & "The house is red." & vbTab & vbTab & "La maison est rouge." & vbCrLf, New UTF8Encoding(False))
         M1.catGlossaryFile(0) = Path.Combine(dir, "glo.txt")
@@ -47,31 +50,66 @@ Public Class JobsE2
         Return f
     End Function
 
+    ' A key in the target editor, as the page's PreviewKeyDown gives it; the timer runs what it queues.
+    Private Shared Sub EditorKey(ByVal f As Solnorix, ByVal k As Keys)
+        f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(k))
+        Pump(400)
+    End Sub
+
+    Private Shared Sub OpenRow(ByVal f As Solnorix, ByVal row As Integer)
+        f.DGV.CurrentCell = f.DGV.Rows(row).Cells(1)
+        f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Down Or Keys.Alt))
+        Pump(300)
+    End Sub
+
+    ' Quits and forgets the document, TM and glossary, so the next start opens none of them.
+    Private Shared Sub CloseDoc(ByVal f As Solnorix, ByVal dir As String)
+        QuitApp(f)
+        For i As Integer = 0 To M1.fileName.GetUpperBound(0)
+            M1.fileName(i, 0) = "" : M1.fnPtr(i, 3) = 0 : M1.flObject(i).bStatus = 0
+        Next
+        M1.dgvRowCount = 0 : M1.fileChannel = 0
+        For i As Integer = 0 To M1.recentFiles.Length - 1
+            M1.recentFiles(i) = ""
+        Next
+        M1.catTMfile = "" : M1.catGlossaryFile(0) = ""
+        Directory.Delete(dir, True)
+    End Sub
+
     <Fact>
-    Public Sub E1_OpenSegment()
+    Public Sub E1_E2_OpenCommitAndClose()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
+        Dim doc As String = M1.fileName(M1.fileChannel, 0)
         Try
-            Console.WriteLine("type=" & M1.fnPtr(M1.fileChannel, 3) & " file=" & M1.fileName(M1.fileChannel, 0))
-            Console.WriteLine(String.Join("|", Messages))
-            For Each fl In Directory.GetFiles(dir) : Console.WriteLine(fl) : Next
-            Console.WriteLine(File.ReadAllText(M1.fileName(M1.fileChannel, 0)))
-            Console.WriteLine("rows=" & f.DGV.RowCount)
-            For Each r As DataGridViewRow In f.DGV.Rows
-                Dim t = "" : For Each c As DataGridViewCell In r.Cells : t &= "[" & CStr(c.Value) & "]" : Next
-                Console.WriteLine(t)
-            Next
-            Console.WriteLine("rc=" & M1.dgvRowCount & " busy=" & M1.vbBusy & M1.blockEvents & M1.isPcom & " auto=" & M1.autoMode & " cur=" & (f.DGV.CurrentCell IsNot Nothing))
-            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(1)
-            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Down Or Keys.Alt))
-            Pump(300)
-            Console.WriteLine("src=" & M1.webBrowserSourceHTML)
-            Console.WriteLine("trg=" & M1.webBrowserTargetHTML)
-            Console.WriteLine("tm0=" & M1.tmTUs(0) & " vis=" & f.WebBrowserTarget.Visible)
-            Console.WriteLine(String.Join("|", Messages))
+            Assert.Equal(5, M1.fnPtr(M1.fileChannel, 3))
+            OpenRow(f, 0)
+            Assert.True(f.WebBrowserTarget.Visible)
+            Assert.Equal("The house is red.", M1.docSourceXLIFF)
+            Assert.Contains("<div id=""segment"" contenteditable=""false""", M1.webBrowserSourceHTML)
+            Assert.Contains(">The house is red.</div>", M1.webBrowserSourceHTML)
+            Assert.Contains("<div id=""segment"" contenteditable=""true""", M1.webBrowserTargetHTML)
+            Assert.Contains("Type your translation in the target segment", String.Join("|", Messages))
+            ' the page returns the typed target: commit it as afterEditEntry does after reading the page
+            M1.newTargetAsSeenInBrowser = M1.untagHTMLtoXLIFF("La maison est rouge.", 0)
+            M1.insertTargetIntoThisEntry()
+            M1.thisLinePtr = M1.thisPointerBeforeEdit
+            M1.updateLineInBlockAndDisk()
+            Assert.Contains("<target>La maison est rouge.</target>", File.ReadAllText(doc))
+            ' Escape closes without a commit: the target stays as written
+            EditorKey(f, Keys.Escape)
+            Assert.False(f.WebBrowserTarget.Visible)
+            Assert.Contains("<target>La maison est rouge.</target>", File.ReadAllText(doc))
+            ' Alt+Down in the editor commits what the page gives ("" here) and reopens the editor
+            OpenRow(f, 1)
+            Assert.Equal("The cat is big.", M1.docSourceXLIFF)
+            EditorKey(f, Keys.Down Or Keys.Alt)
+            Assert.True(f.WebBrowserTarget.Visible)
+            ' Alt+End closes
+            EditorKey(f, Keys.End Or Keys.Alt)
+            Assert.False(f.WebBrowserTarget.Visible)
         Finally
-            QuitApp(f)
-            Directory.Delete(dir, True)
+            CloseDoc(f, dir)
         End Try
     End Sub
 End Class
