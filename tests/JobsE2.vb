@@ -1,0 +1,115 @@
+Imports System.IO
+Imports System.IO.Compression
+Imports System.Text
+Imports System.Windows.Forms
+Imports Xunit
+Imports PlusTools
+
+Public Class JobsE2
+    Private Shared Sub MakeDocx(ByVal file As String, ByVal paras As String())
+        Using z As ZipArchive = ZipFile.Open(file, ZipArchiveMode.Create)
+            Dim put = Sub(n As String, t As String)
+                          Using w As New StreamWriter(z.CreateEntry(n).Open(), New UTF8Encoding(False))
+                              w.Write(t)
+                          End Using
+                      End Sub
+            put("[Content_Types].xml", "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""rels"" ContentType=""application/vnd.openxmlformats-package.relationships+xml""/><Default Extension=""xml"" ContentType=""application/xml""/><Override PartName=""/word/document.xml"" ContentType=""application/vnd.openxmlformats-officedocument.wordprocessingml.document.main+xml""/></Types>")
+            put("_rels/.rels", "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/officeDocument"" Target=""word/document.xml""/></Relationships>")
+            Dim b As New StringBuilder("<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body>")
+            For Each p As String In paras
+                b.Append("<w:p><w:r><w:t>" & p & "</w:t></w:r></w:p>")
+            Next
+            b.Append("</w:body></w:document>")
+            put("word/document.xml", b.ToString())
+        End Using
+    End Sub
+
+    Private Shared Function OpenDoc(ByVal dir As String) As Solnorix
+        Dim f As Solnorix = StartApp(dir)
+        ' firstMTindex 50 ("no MT match yet") indexes mtTUs: M1.vb's mtTUs(42) is to become mtTUs(50).
+        If M1.mtTUs.Length < 51 Then ReDim Preserve M1.mtTUs(50)
+        M1.userUsesTM = True : M1.catMinimalSetup = False
+        M1.catTMfile = Path.Combine(dir, "tm.txt")
+        File.WriteAllText(M1.catTMfile, "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "0" & vbTab & "The house is red." & vbTab & vbTab & "La maison est rouge." & vbCrLf, New UTF8Encoding(False))
+        M1.catGlossaryFile(0) = Path.Combine(dir, "glo.txt")
+        File.WriteAllText(M1.catGlossaryFile(0), "house" & vbTab & "maison" & vbCrLf & "dog" & vbTab & "chien" & vbCrLf, New UTF8Encoding(False))
+        Dim docx As String = Path.Combine(dir, "doc.docx")
+        MakeDocx(docx, {"The house is red.", "The cat is big. The dog is small."})
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is busForm Then
+                           Dim b As busForm = CType(d, busForm)
+                           b.ComboBox1.Text = "en-US" : b.ComboBox2.Text = "fr-FR"
+                           b.Button1.PerformClick()
+                           Return True
+                       End If
+                       Return False
+                   End Function
+        M1.zh = {docx}
+        f.processDragDrop()
+        Pump(500)
+        Return f
+    End Function
+
+    ' A key in the target editor, as the page's PreviewKeyDown gives it; the timer runs what it queues.
+    Private Shared Sub EditorKey(ByVal f As Solnorix, ByVal k As Keys)
+        f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(k))
+        Pump(400)
+    End Sub
+
+    Private Shared Sub OpenRow(ByVal f As Solnorix, ByVal row As Integer)
+        f.DGV.CurrentCell = f.DGV.Rows(row).Cells(1)
+        f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Down Or Keys.Alt))
+        Pump(300)
+    End Sub
+
+    ' Quits and forgets the document, TM and glossary, so the next start opens none of them.
+    Private Shared Sub CloseDoc(ByVal f As Solnorix, ByVal dir As String)
+        QuitApp(f)
+        For i As Integer = 0 To M1.fileName.GetUpperBound(0)
+            M1.fileName(i, 0) = "" : M1.fnPtr(i, 3) = 0 : M1.flObject(i).bStatus = 0
+        Next
+        M1.dgvRowCount = 0 : M1.fileChannel = 0
+        For i As Integer = 0 To M1.recentFiles.Length - 1
+            M1.recentFiles(i) = ""
+        Next
+        M1.catTMfile = "" : M1.catGlossaryFile(0) = ""
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub E1_E2_OpenCommitAndClose()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Dim doc As String = M1.fileName(M1.fileChannel, 0)
+        Try
+            Assert.Equal(5, M1.fnPtr(M1.fileChannel, 3))
+            OpenRow(f, 0)
+            Assert.True(f.WebBrowserTarget.Visible)
+            Assert.Equal("The house is red.", M1.docSourceXLIFF)
+            Assert.Contains("<div id=""segment"" contenteditable=""false""", M1.webBrowserSourceHTML)
+            Assert.Contains(">The house is red.</div>", M1.webBrowserSourceHTML)
+            Assert.Contains("<div id=""segment"" contenteditable=""true""", M1.webBrowserTargetHTML)
+            Assert.Contains("Type your translation in the target segment", String.Join("|", Messages))
+            ' the page returns the typed target: commit it as afterEditEntry does after reading the page
+            M1.newTargetAsSeenInBrowser = M1.untagHTMLtoXLIFF("La maison est rouge.", 0)
+            M1.insertTargetIntoThisEntry()
+            M1.thisLinePtr = M1.thisPointerBeforeEdit
+            M1.updateLineInBlockAndDisk()
+            Assert.Contains("<target>La maison est rouge.</target>", File.ReadAllText(doc))
+            ' Escape closes without a commit: the target stays as written
+            EditorKey(f, Keys.Escape)
+            Assert.False(f.WebBrowserTarget.Visible)
+            Assert.Contains("<target>La maison est rouge.</target>", File.ReadAllText(doc))
+            ' Alt+Down in the editor commits what the page gives ("" here) and reopens the editor
+            OpenRow(f, 1)
+            Assert.Equal("The cat is big.", M1.docSourceXLIFF)
+            EditorKey(f, Keys.Down Or Keys.Alt)
+            Assert.True(f.WebBrowserTarget.Visible)
+            ' Alt+End closes
+            EditorKey(f, Keys.End Or Keys.Alt)
+            Assert.False(f.WebBrowserTarget.Visible)
+        Finally
+            CloseDoc(f, dir)
+        End Try
+    End Sub
+End Class
