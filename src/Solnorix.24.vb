@@ -1,4 +1,4 @@
-Partial Public Class Solnorix
+﻿Partial Public Class Solnorix
     Inherits System.Windows.Forms.Form
 
 
@@ -664,6 +664,11 @@ Partial Public Class Solnorix
             DGV.Visible = True
             setActiveControl(False)
             e.SuppressKeyPress = True
+        ElseIf e.KeyCode = Keys.Enter Then
+            ' Enter opens the connection or file typed; on the address shown it reopens the tab's file.
+            If InStr(addressBox.Text, "://") > 0 And InStr(addressBox.Text, "*****") = 0 Then closeBinaryFile() : fileName(fileChannel, 0) = addressBox.Text.Trim
+            userOpensFile(fileName(fileChannel, 0))
+            reallyOpenFile()
         End If
     End Sub
     Function saveFileAs(defaultFile As String, theFilter As String) As String

@@ -137,13 +137,13 @@ exitConnect:
     Public Sub DisconnectWFR()
         Dim savedQuit As Boolean, savedEscape As Boolean
         savedQuit = isQuit : savedEscape = isEscape
-        If Not catRemoteTMactive Then Exit Sub
+        If fnPtr(fileChannel, 3) = 5 And Not catRemoteTMactive Then Exit Sub
         ' postCommandWFR exits at once while isQuit or isEscape is set, so both are cleared for
         ' the logout and restored afterwards.
         isQuit = False : isEscape = False
         mtChannel = getFileNumberToDisk()
         If Not flObject(mtChannel).bHttpClient Is Nothing Then
-            If flObject(mtChannel).bStatus <> -1 Then postCommandWFR(25, "")
+            If flObject(mtChannel).bStatus = -1 Then postCommandWFR(25, "")
             httpClientDispose(mtChannel)
             flObject(mtChannel).bStatus = 0
         End If

@@ -1,4 +1,4 @@
-' Stands in for the remote TM and glossary server ("WFS") that file names with :// reach
+﻿' Stands in for the remote TM and glossary server ("WFS") that file names with :// reach
 ' (wf://account:password@host:port/name; postCommandWFR, connectWFR, readBinaryText,
 ' getRemoteTMmatches, writeTUsIntoWFS ...). It serves and changes the TXT TM and glossary files of
 ' a folder. Every command is a GET "/name/?now=..&cmd=N&para=..." with the session id in the From
@@ -113,10 +113,12 @@ Module WfsStub
                 End If
 
             Case 26, 77
-                ' "blockSize,start": the text from start (0-based, in characters).
+                ' "blockSize,start": the text from start (0-based, in characters), then a CR and
+                ' the position after it (readBinaryText takes the block's start from it).
                 Dim a() As String = Split(para, ",")
                 reply = Mid(text, CInt(a(1)) + 1, CInt(a(0)))
                 s.status = "[0.26.] " & reply.Length & " characters from " & a(1)
+                If reply.Length > 0 Then reply &= vbCr & (CInt(a(1)) + reply.Length)
 
             Case 10, 52
                 ' Entries come one a line. 10 adds TM entries, leaving out header lines and entries
