@@ -113,9 +113,7 @@ Partial Public Module g
             Case 19 : statusStr = "WFS is busy reorganizing. Retry in 1 or 2 minutes."
             Case 26 : statusStr = "The password is not valid."
             Case 27
-                i = InStr(fileURL, "//")
-                accountStr = "" : If i > 0 Then accountStr = Mid(fileURL, i + 2)
-                truncateStr(accountStr, "@", CompareMethod.Binary, 0)
+                truncateStr(accountStr, ":", CompareMethod.Binary, 0)
                 statusStr = "Account " & accountStr & " does not exist."
             Case 23 : statusStr = "Too many users connected."
             Case 7 : statusStr = "Solnorix Server not found."

@@ -97,7 +97,7 @@ Module WfsStub
                 s.status = "[0.1.] " & s.file
 
             Case 11
-                ' Delete an entry (deleteWFSEntry, updateInWFS): the line equal to the text, else the
+                ' Delete an entry (deleteWFSEntry, updateInWFS): blanks the line equal to the text, else the
                 ' first one starting with it (the text may come cut short).
                 Dim ws() As Char = {" "c, ChrW(9), ChrW(13), ChrW(10), ChrW(160)}
                 lines = splitLines(text)
@@ -106,7 +106,9 @@ Module WfsStub
                 If i < 0 And e.Length > 0 Then i = Array.FindIndex(lines, Function(l) l.StartsWith(e))
                 If i >= 0 Then
                     Dim eol As String = eolOf(text)
-                    writeFile(s.file, String.Join(eol, lines.Where(Function(l, k) k <> i)), enc)
+                    ' Blanked in place, as the client blanks local lines, so the positions it holds stay right.
+                    lines(i) = Space(lines(i).Length)
+                    writeFile(s.file, String.Join(eol, lines), enc)
                     s.status = "[0.11.] 1 entry deleted"
                 Else
                     s.status = "[0.11.] 000 not found"

@@ -1,0 +1,172 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports Xunit
+Imports PlusTools
+
+' Group H: remote files through the WFS stand-in (stubs/wfs), started on a free local port with a
+' TM, a glossary and an accounts file of the test's own.
+Public Class JobsH
+    Private srv As Process, port As Integer, dir As String, srvDir As String
+
+    Private Sub StartServer()
+        dir = NewDataDir()
+        srvDir = Path.Combine(dir, "srv")
+        Directory.CreateDirectory(srvDir)
+        Dim stub As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "wfs", "bin", "Debug", "net48", "WfsStub.exe"))
+        File.Copy(stub, Path.Combine(srvDir, "WfsStub.exe"))
+        File.WriteAllText(Path.Combine(srvDir, "accounts.txt"), "me" & vbTab & "pw" & vbTab & "my.txt" & vbTab & "my-glo.txt" & vbTab & "2" & vbLf & "mine" & vbTab & "pw2" & vbTab & "other.txt" & vbTab & "" & vbTab & "2" & vbLf)
+        File.WriteAllText(Path.Combine(srvDir, "my.txt"),
+            "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000003" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf &
+            "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "The red house" & vbTab & "FR-FR" & vbTab & "La maison rouge" & vbCrLf &
+            "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "A blue car" & vbTab & "FR-FR" & vbTab & "Une voiture bleue" & vbCrLf &
+            "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "The green tree" & vbTab & "FR-FR" & vbTab & "L'arbre vert" & vbCrLf)
+        File.WriteAllText(Path.Combine(srvDir, "my-glo.txt"), "house" & vbTab & "maison" & vbCrLf & "car" & vbTab & "voiture" & vbCrLf)
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start() : port = CType(l.LocalEndpoint, Net.IPEndPoint).Port : l.Stop()
+        srv = Process.Start(New ProcessStartInfo("mono", Path.Combine(srvDir, "WfsStub.exe") & " " & port & " " & srvDir) With {.UseShellExecute = False})
+        Threading.Thread.Sleep(700)
+    End Sub
+
+    Private Sub StopServer()
+        If Not srv.HasExited Then srv.Kill()
+        srv.WaitForExit()
+        Directory.Delete(dir, True)
+    End Sub
+
+    Private Shared Sub Key(f As Solnorix, handler As String, sender As Object, k As Keys)
+        GetType(Solnorix).GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(f, {sender, New KeyEventArgs(k)})
+    End Sub
+
+    ' Types the address and presses Enter; the password dialog is answered as a remote TM.
+    Private Sub Connect(f As Solnorix, address As String)
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is busForm AndAlso M1.busFormDialogName = "password" Then
+                           CType(d, busForm).Button1.PerformClick() : Return True
+                       End If
+                       Return False
+                   End Function
+        f.addressBox.Text = address
+        Key(f, "addressBox_KeyUp", f.addressBox, Keys.Enter)
+        Pump(500)
+    End Sub
+
+    Private Function ServerFile() As String
+        Return File.ReadAllText(Path.Combine(srvDir, "my.txt"))
+    End Function
+
+    ' The server's status for this client's session, as the client reads it.
+    Private Function ServerStatus() As String
+        Dim wc As New Net.WebClient
+        wc.Headers.Add("From", M1.fileSessionId)
+        Return wc.DownloadString("http://127.0.0.1:" & port & "/my.txt/?getstatus")
+    End Function
+
+    <Fact>
+    Public Sub H1_H5_TypedAddressConnectsBrowsesAndLogsOutAtClose()
+        StartServer()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Connect(f, "wf://me:pw@127.0.0.1:" & port & "/my.txt")
+            Assert.Empty(Messages)
+            Assert.Equal(6, M1.fnPtr(M1.fileChannel, 3))
+            Assert.StartsWith("wf://me:*****@127.0.0.1:" & port & "/my.txt", f.addressBox.Text)
+            Assert.Equal(3, f.DGV.Rows.Count)
+            Assert.Equal("A blue car", f.DGV.Rows(1).Cells(4).Value)
+            Assert.Equal("L'arbre vert", f.DGV.Rows(2).Cells(6).Value)
+            Assert.StartsWith("[0.", ServerStatus())
+            ' Closing the tab logs out (cmd 25): the server no longer knows the session.
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.W Or Keys.Control)) : Pump(300)
+            Assert.Equal("not connected", ServerStatus())
+
+            ' Mistakes the server reports: a wrong password, an account it does not have.
+            Connect(f, "wf://me:bad@127.0.0.1:" & port & "/my.txt")
+            Assert.Contains(Messages, Function(m) m.StartsWith("The password is not valid."))
+            Messages.Clear()
+            Connect(f, "wf://nobody:pw@127.0.0.1:" & port & "/my.txt")
+            Assert.Contains(Messages, Function(m) m.StartsWith("Account nobody does not exist."))
+        Finally
+            QuitApp(f)
+            StopServer()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub H2_EditAndDeleteAreWrittenOnTheServer()
+        StartServer()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Connect(f, "wf://me:pw@127.0.0.1:" & port & "/my.txt")
+            OnDialog = Nothing
+            f.DGV.CurrentCell = f.DGV.Rows(1).Cells(6)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Enter)) : Pump(200)
+            Key(f, "gridEditBox_KeyUp", f.gridEditBox, Keys.Enter) : Pump(200)
+            Assert.Equal("Une voiture bleue", f.gridEditBox.Text)
+            f.gridEditBox.Text = "Une auto bleue"
+            Key(f, "gridEditBox_KeyUp", f.gridEditBox, Keys.Enter) : Pump(300)
+            ' The old entry is deleted (cmd 11) and the new one appended (cmd 10).
+            Assert.DoesNotContain("Une voiture bleue", ServerFile())
+            Assert.EndsWith("A blue car" & vbTab & "FR-FR" & vbTab & "Une auto bleue" & vbCrLf, ServerFile())
+
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(4)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Delete)) : Pump(300)
+            Assert.DoesNotContain("The red house", ServerFile())
+            Assert.Equal(2, f.DGV.Rows.Count)
+        Finally
+            QuitApp(f)
+            StopServer()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub H2_ConcordanceAsksTheServer()
+        StartServer()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Connect(f, "wf://me:pw@127.0.0.1:" & port & "/my.txt")
+            OnDialog = Function(d As Form)
+                           If TypeOf d Is busForm AndAlso M1.busFormDialogName = "concordance" Then
+                               CType(d, busForm).TextBox1.Text = "tree"
+                               CType(d, busForm).Button1.PerformClick() : Return True
+                           End If
+                           Return False
+                       End Function
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.C Or Keys.Control Or Keys.Alt)) : Pump(500)
+            ' The server's entries holding the word (cmd 15) are shown as a filter.
+            Assert.Equal(1, f.DGV.Rows.Count)
+            Assert.Equal("The green tree", f.DGV.Rows(0).Cells(4).Value)
+            Assert.Contains(Messages, Function(m) m.StartsWith("The blue background on selected lines means that a filter is currently applied."))
+        Finally
+            QuitApp(f)
+            StopServer()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub H3_H4_ServerDialogAndReorganize()
+        StartServer()
+        File.AppendAllText(Path.Combine(srvDir, "my.txt"), "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "A blue car" & vbTab & "FR-FR" & vbTab & "Une voiture bleue" & vbCrLf)
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Connect(f, "wf://me:pw@127.0.0.1:" & port & "/my.txt")
+            Dim shown As String = ""
+            OnDialog = Function(d As Form)
+                           If TypeOf d Is busForm Then shown = M1.busFormDialogName & ":" & d.Text
+                           Return False
+                       End Function
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.T Or Keys.Control Or Keys.Alt)) : Pump(500)
+            Assert.StartsWith("wfserver", shown)
+
+            f.WFSreorganize() : Pump(300)
+            Assert.Contains(Messages, Function(m) m.StartsWith("This command reorganizes the file on the server."))
+            ' One entry per source and target, sorted by source.
+            Dim lines() As String = Split(ServerFile().TrimEnd(), vbCrLf)
+            Assert.Equal(4, lines.Length)
+            Assert.Contains("A blue car", lines(1))
+            Assert.Contains("The red house", lines(3))
+        Finally
+            QuitApp(f)
+            StopServer()
+        End Try
+    End Sub
+End Class
