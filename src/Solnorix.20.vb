@@ -130,7 +130,7 @@ Partial Public Class Solnorix
             fnPtr(fileChannel, 3) = 0
             ' The Tag "!" makes the message box appear once per failure; a later update with rows
             ' clears the Tag and re-arms it.
-            If ToolStripStatusLabel1.Tag.ToString <> "!" Then
+            If CStr(ToolStripStatusLabel1.Tag) <> "!" Then
                 newline = Replace(newline, ". ", ".~~")
                 WfMessageBox(newline, MsgBoxStyle.OkOnly, "+Tools")
                 ToolStripStatusLabel1.Tag() = "!"

@@ -113,9 +113,7 @@ Partial Public Module g
             Case 19 : statusStr = "WFS is busy reorganizing. Retry in 1 or 2 minutes."
             Case 26 : statusStr = "The password is not valid."
             Case 27
-                i = InStr(fileURL, "//")
-                accountStr = "" : If i > 0 Then accountStr = Mid(fileURL, i + 2)
-                truncateStr(accountStr, "@", CompareMethod.Binary, 0)
+                truncateStr(accountStr, ":", CompareMethod.Binary, 0)
                 statusStr = "Account " & accountStr & " does not exist."
             Case 23 : statusStr = "Too many users connected."
             Case 7 : statusStr = "Solnorix Server not found."
@@ -137,13 +135,13 @@ exitConnect:
     Public Sub DisconnectWFR()
         Dim savedQuit As Boolean, savedEscape As Boolean
         savedQuit = isQuit : savedEscape = isEscape
-        If Not catRemoteTMactive Then Exit Sub
+        If fnPtr(fileChannel, 3) = 5 And Not catRemoteTMactive Then Exit Sub
         ' postCommandWFR exits at once while isQuit or isEscape is set, so both are cleared for
         ' the logout and restored afterwards.
         isQuit = False : isEscape = False
         mtChannel = getFileNumberToDisk()
         If Not flObject(mtChannel).bHttpClient Is Nothing Then
-            If flObject(mtChannel).bStatus <> -1 Then postCommandWFR(25, "")
+            If flObject(mtChannel).bStatus = -1 Then postCommandWFR(25, "")
             httpClientDispose(mtChannel)
             flObject(mtChannel).bStatus = 0
         End If

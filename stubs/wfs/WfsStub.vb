@@ -1,4 +1,4 @@
-' Stands in for the remote TM and glossary server ("WFS") that file names with :// reach
+﻿' Stands in for the remote TM and glossary server ("WFS") that file names with :// reach
 ' (wf://account:password@host:port/name; postCommandWFR, connectWFR, readBinaryText,
 ' getRemoteTMmatches, writeTUsIntoWFS ...). It serves and changes the TXT TM and glossary files of
 ' a folder. Every command is a GET "/name/?now=..&cmd=N&para=..." with the session id in the From
@@ -97,7 +97,7 @@ Module WfsStub
                 s.status = "[0.1.] " & s.file
 
             Case 11
-                ' Delete an entry (deleteWFSEntry, updateInWFS): the line equal to the text, else the
+                ' Delete an entry (deleteWFSEntry, updateInWFS): blanks the line equal to the text, else the
                 ' first one starting with it (the text may come cut short).
                 Dim ws() As Char = {" "c, ChrW(9), ChrW(13), ChrW(10), ChrW(160)}
                 lines = splitLines(text)
@@ -106,17 +106,21 @@ Module WfsStub
                 If i < 0 And e.Length > 0 Then i = Array.FindIndex(lines, Function(l) l.StartsWith(e))
                 If i >= 0 Then
                     Dim eol As String = eolOf(text)
-                    writeFile(s.file, String.Join(eol, lines.Where(Function(l, k) k <> i)), enc)
+                    ' Blanked in place, as the client blanks local lines, so the positions it holds stay right.
+                    lines(i) = Space(lines(i).Length)
+                    writeFile(s.file, String.Join(eol, lines), enc)
                     s.status = "[0.11.] 1 entry deleted"
                 Else
                     s.status = "[0.11.] 000 not found"
                 End If
 
             Case 26, 77
-                ' "blockSize,start": the text from start (0-based, in characters).
+                ' "blockSize,start": the text from start (0-based, in characters), then a CR and
+                ' the position after it (readBinaryText takes the block's start from it).
                 Dim a() As String = Split(para, ",")
                 reply = Mid(text, CInt(a(1)) + 1, CInt(a(0)))
                 s.status = "[0.26.] " & reply.Length & " characters from " & a(1)
+                If reply.Length > 0 Then reply &= vbCr & (CInt(a(1)) + reply.Length)
 
             Case 10, 52
                 ' Entries come one a line. 10 adds TM entries, leaving out header lines and entries
