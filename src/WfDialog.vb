@@ -154,8 +154,9 @@ Public Class WfDialog
         Else
             busformReturn = vbOK
         End If
-        ' Only input boxes copy the typed text back. Cancel clears inputBoxDefault instead.
-        If isInputBox Then
+        ' Only input boxes copy the typed text back. Cancel clears inputBoxDefault instead. The
+        ' box is tested, as the button's DialogResult may have run Closing (isInputBox cleared).
+        If TextBox1.Visible Then
             inputBoxDefault = TextBox1.Text
             isInputBox = False
         End If
@@ -173,7 +174,7 @@ Public Class WfDialog
 
     Private Sub ButtonCancel_Click(sender As Object, e As EventArgs) Handles ButtonCancel.Click
         busformReturn = vbCancel
-        If isInputBox Then
+        If TextBox1.Visible Then
             inputBoxDefault = ""
             isInputBox = False
         End If

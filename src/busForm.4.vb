@@ -395,6 +395,8 @@ Partial Public Class busForm
                     If InStr(agentDef(i).agDef, "[id=") = 0 Then Exit For
                     ListView1.Items.Add(findIniParam(agentDef(i).agDef, "[id=", "]")).Checked = InStr(agentDef(i).agDef, "[active=yes") > 0
                 Next
+                ' a last line sets up a new agent
+                If i < 99 Then ListView1.Items.Add("(new agent)")
                 iTop += ListView1.Height + reZoom(8)
                 setCtrl(Button5, iTop, L, -110, -28, "&Edit agent...", "Sets up the selected agent", -1)
                 iTop += reZoom(36)
@@ -1078,7 +1080,7 @@ Partial Public Class busForm
             Case "catAgents"
                 buildCATagents()
                 thisListLine = ListView1.SelectedItems(0).Index
-                showFilterTest("setupAgent")
+                showFilterTest("setupAgents")
                 reDrawBusForm()
         End Select
     End Sub

@@ -34,11 +34,11 @@ Public Class filterTest
                 convertTextToGlossary()
             Case "setupMT"
                 If WfMessageBox("Reset this MT setup to default?", MsgBoxStyle.OkCancel, "+Tools") = MsgBoxResult.Ok Then
-                    ' The id is cut at its colon by truncateStr before resetMT gets it.
+                    ' resetMT gets the engine's name, after the colon of its id.
                     ' redrawFilter then refills every field from mtProperties(mtChannel).mtDef,
                     ' and Exit Sub keeps the dialog open.
                     Dim mtPfx = findIniParam(mtProperties(mtChannel).mtDef, "[id=", "]")
-                    truncateStr(mtPfx, ":")
+                    truncateStr(mtPfx, ":", , -1)
                     resetMT(mtPfx)
                     redrawFilter()
                     Exit Sub

@@ -24,6 +24,25 @@ Public Class JobsFG
                    End Function
     End Sub
 
+    Private Shared Function Act(a As Action(Of Form)) As Action(Of Form)
+        Return a
+    End Function
+
+    ' Opens the settings dialog (F4) and answers it with the steps.
+    Private Shared Sub Settings(f As Solnorix, ParamArray steps() As Object)
+        Answer(steps)
+        f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F4))
+        Pump(300)
+    End Sub
+
+    Private Shared Function StandIn(exe As String) As String
+        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
+        Do Until Directory.Exists(Path.Combine(d, "stubs"))
+            d = Path.GetDirectoryName(d.TrimEnd("/"c))
+        Loop
+        Return Path.Combine(d, "stubs", exe)
+    End Function
+
     ' A mouse click on a control (the settings tabs are labels).
     Private Shared Sub Click(c As Control)
         GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
@@ -46,6 +65,7 @@ Public Class JobsFG
             Dim b As busForm = Nothing
             Answer(GetType(busForm), New Action(Of Form)(Sub(d)
                                                              b = CType(d, busForm)
+                                                             GoToTab(b, "General")
                                                              b.TextBox1.Text = "JD, Jane Doe"
                                                              b.TextBox4.Text = "no address"   ' refused: no "@"
                                                              b.CheckBox2.Checked = True
@@ -64,6 +84,248 @@ Public Class JobsFG
             Assert.Equal("JD, Jane Doe", M1.userInitialsCommaName)
             Assert.Equal("jane@example.org", M1.fileUserEmail)
             Assert.Equal(6, M1.languageTolerance)
+        Finally
+            QuitApp(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+    <Fact>
+    Public Sub F2_ViewSettingsThemeIconsAndGridFont()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Settings(f, GetType(busForm), Act(Sub(d)
+                                                  Dim b = CType(d, busForm)
+                                                  GoToTab(b, "View")
+                                                  b.ComboBox2.SelectedIndex = 1
+                                                  b.CheckBox1.Checked = True
+                                                  b.Button1.PerformClick()
+                                              End Sub))
+            Assert.Equal(1, M1.currentTheme)
+            Dim font As String = ""
+            Settings(f, GetType(busForm), Act(Sub(d) Click(CType(d, busForm).Label3)),
+                     GetType(filterTest), Act(Sub(d)
+                                                  Dim t = CType(d, filterTest)
+                                                  t.TextBox1.Text = "16"
+                                                  t.ListViewGlo.Items(t.ListViewGlo.Items.Count - 1).Selected = True
+                                                  font = t.ListViewGlo.SelectedItems(0).Text
+                                                  t.Button1.PerformClick()
+                                              End Sub))
+            f = Restart(f, dir)
+            Assert.Equal(1, M1.currentTheme)
+            Assert.True(M1.noIconsOnTabs)
+            Assert.Equal(font, M1.winGridFontName)
+            Assert.Equal(16, M1.winGridFontSize)
+        Finally
+            QuitApp(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub F3_MtEngineEditedTestedAgainstTheStandInAndReset()
+        Dim dir As String = NewDataDir()
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Dim port As Integer = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+        l.Stop()
+        Dim stub As Process = Process.Start(New ProcessStartInfo("mono", StandIn("mt/bin/Debug/net48/MtStub.exe") & " " & port) With {.UseShellExecute = False, .WorkingDirectory = Path.GetTempPath()})
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            M1.userSourceLang = "en" : M1.userTargetLang = "fr"
+            Dim url As String = "http://127.0.0.1:" & port & "/language/translate/v2?key={apiKey}"
+            Settings(f, GetType(busForm), Act(Sub(d)
+                                                  Dim b = CType(d, busForm)
+                                                  GoToTab(b, "MT")
+                                                  b.ListView1.Items(0).Selected = True
+                                                  b.Button5.PerformClick()
+                                              End Sub),
+                     GetType(filterTest), Act(Sub(d)
+                                                  Dim t = CType(d, filterTest)
+                                                  t.TextBox3.Text = url
+                                                  t.TextBox7.Text = "none"
+                                                  t.CheckBox1.Checked = True
+                                                  t.Button3.PerformClick()     ' Test
+                                                  t.Button1.PerformClick()
+                                              End Sub),
+                     GetType(busForm), Act(Sub(d) CType(d, busForm).Button1.PerformClick()))
+            Assert.Contains("Translation: <b>", M1.thisEntry)
+            Assert.Contains("[url=" & url & "]", M1.mtProperties(0).mtDef)
+            f = Restart(f, dir)
+            Assert.Contains("[url=" & url & "]", M1.mtProperties(0).mtDef)
+            Assert.Contains("[active=yes]", M1.mtProperties(0).mtDef)
+            ' Reset to default: the engine's own URL comes back, the key stays.
+            Settings(f, GetType(busForm), Act(Sub(d)
+                                                  Dim b = CType(d, busForm)
+                                                  GoToTab(b, "MT")
+                                                  b.ListView1.Items(0).Selected = True
+                                                  b.Button5.PerformClick()
+                                              End Sub),
+                     GetType(filterTest), Act(Sub(d) CType(d, filterTest).Button4.PerformClick()),
+                     GetType(WfDialog), Nothing,
+                     GetType(filterTest), Act(Sub(d) CType(d, filterTest).Button1.PerformClick()),
+                     GetType(busForm), Act(Sub(d) CType(d, busForm).Button1.PerformClick()))
+            Assert.Contains("Reset this MT setup to default?", Messages)
+            Assert.Contains("[url=https://www.googleapis.com/", M1.mtProperties(0).mtDef)
+            Assert.Contains("[key=none]", M1.mtProperties(0).mtDef)
+        Finally
+            QuitApp(f)
+            If Not stub.HasExited Then stub.Kill()
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub F4_AgentDefinedAndKeptAfterARestart()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Dim agent = Act(Sub(d)
+                            Dim b = CType(d, busForm)
+                            GoToTab(b, "AI agents")
+                            b.ListView1.Items(b.ListView1.Items.Count - 1).Selected = True
+                            b.Button5.PerformClick()
+                        End Sub)
+        Try
+            Settings(f, GetType(busForm), agent,
+                     GetType(filterTest), Act(Sub(d)
+                                                  Dim t = CType(d, filterTest)
+                                                  t.TextBox1.Text = "Sample agent"   ' refused: no "XX:" code
+                                                  t.Button1.PerformClick()
+                                                  t.TextBox1.Text = "SA:Sample agent"
+                                                  t.TextBox2.Text = "Checks the terms"
+                                                  t.CheckBox1.Checked = True
+                                                  t.ComboBox2.SelectedIndex = 1
+                                                  t.Button1.PerformClick()
+                                              End Sub),
+                     GetType(busForm), Act(Sub(d) CType(d, busForm).Button1.PerformClick()))
+            Assert.Contains(Messages, Function(m) m.StartsWith("Use a two-letter code"))
+            f = Restart(f, dir)
+            Assert.Contains("[id=SA:Sample agent]", M1.agentDef(0).agDef)
+            Assert.Contains("[desc=Checks the terms]", M1.agentDef(0).agDef)
+            Assert.Contains("[trigger=Opening a segment]", M1.agentDef(0).agDef)
+            Assert.Contains("[active=yes]", M1.agentDef(0).agDef)
+        Finally
+            QuitApp(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub F5_TmSetupLocalAndRemote()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Settings(f, GetType(busForm), Act(Sub(d)
+                                                  Dim b = CType(d, busForm)
+                                                  GoToTab(b, "TM")
+                                                  b.CheckBox1.Checked = True
+                                                  b.CheckBox2.Checked = True
+                                                  b.TextBox1.Text = "wf://tm1:pw@127.0.0.1:8089"
+                                                  b.Button3.PerformClick()           ' Create a TM page, then Cancel goes back
+                                                  b.Button2.PerformClick()
+                                                  b.Button1.PerformClick()
+                                              End Sub))
+            f = Restart(f, dir)
+            Assert.True(M1.userUsesTM)
+            Assert.True(M1.catRemoteTMactive)
+            Assert.Equal("wf://tm1:pw@127.0.0.1:8089", M1.catRemoteTM)
+            ' the unedited placeholder counts as no remote TM
+            Settings(f, GetType(busForm), Act(Sub(d)
+                                                  Dim b = CType(d, busForm)
+                                                  GoToTab(b, "TM")
+                                                  b.TextBox1.Text = "tmName:passWord@URL:PORT"
+                                                  b.Button1.PerformClick()
+                                              End Sub))
+            Assert.Equal("", M1.catRemoteTM)
+        Finally
+            QuitApp(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub F7_QaOptionsKeptAfterARestart()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Settings(f, GetType(busForm), Act(Sub(d)
+                                                  Dim b = CType(d, busForm)
+                                                  GoToTab(b, "QA")
+                                                  b.ListView1.Items(1).Checked = False
+                                                  b.ListView1.Items(7).Checked = True
+                                                  b.ComboBox1.SelectedIndex = 3
+                                                  b.Button1.PerformClick()
+                                              End Sub))
+            f = Restart(f, dir)
+            Assert.False(M1.qaVerifyTags)
+            Assert.True(M1.qaVerifyTerminology)
+            Assert.True(M1.qaFullPopupWarnings)
+            Assert.False(M1.qaFullInTape)
+        Finally
+            QuitApp(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub F8_DictationCallWordEditedAndKept()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            M1.allCommands = "Prompt=computer|next=go on|previous=go back|"
+            Settings(f, GetType(busForm), Act(Sub(d)
+                                                  Dim b = CType(d, busForm)
+                                                  GoToTab(b, "Dictation")
+                                                  b.CheckBox1.Checked = True
+                                                  b.ListView1.Items(1).Selected = True
+                                                  GetType(busForm).GetMethod("ListView1_KeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(b, {b.ListView1, New KeyEventArgs(Keys.Enter)})
+                                                  b.Button1.PerformClick()
+                                              End Sub),
+                     GetType(WfDialog), Act(Sub(d)
+                                                Dim w = CType(d, WfDialog)
+                                                Assert.Equal("go back", w.TextBox1.Text)
+                                                w.TextBox1.Text = "step back"
+                                                w.ButtonOK.PerformClick()
+                                            End Sub))
+            f = Restart(f, dir)
+            Assert.True(M1.dictationMode)
+            Assert.Equal("Prompt=computer|next=go on|previous=step back|", M1.allCommands)
+        Finally
+            QuitApp(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub F9_MessagesQuestionsInputAndSkippedTips()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Answer(GetType(WfDialog), Act(Sub(d) CType(d, WfDialog).ButtonNO.PerformClick()),
+                   GetType(WfDialog), Act(Sub(d)
+                                              Dim w = CType(d, WfDialog)
+                                              w.TextBox1.Text = "typed"
+                                              w.ButtonOK.PerformClick()
+                                          End Sub),
+                   GetType(WfDialog), Act(Sub(d) CType(d, WfDialog).ButtonCancel.PerformClick()),
+                   GetType(WfDialog), Act(Sub(d)
+                                              Dim w = CType(d, WfDialog)
+                                              w.CheckBox1.Checked = True
+                                              w.ButtonOK.PerformClick()
+                                          End Sub))
+            Assert.Equal(MsgBoxResult.No, M1.WfMessageBox("Go on?", MsgBoxStyle.YesNo))
+            M1.inputBoxDefault = "default"
+            Assert.Equal(MsgBoxResult.Ok, M1.WfMessageBox("Name:", MsgBoxStyle.OkCancel, "INPUTName"))
+            Assert.Equal("typed", M1.inputBoxDefault)
+            M1.inputBoxDefault = "default"
+            Assert.Equal(MsgBoxResult.Cancel, M1.WfMessageBox("Name:", MsgBoxStyle.OkCancel, "INPUTName"))
+            Assert.Equal("", M1.inputBoxDefault)
+            Assert.Equal(MsgBoxResult.Yes, M1.showHelp(12, "Tip", "A tip", MsgBoxStyle.YesNo))
+            Assert.Equal(4, Messages.Count)
+            f = Restart(f, dir)
+            Assert.Equal(1, M1.userEducation(12))
+            Assert.Equal(MsgBoxResult.Ok, M1.showHelp(12, "Tip", "A tip"))
+            Assert.Empty(Messages)
         Finally
             QuitApp(f)
             Directory.Delete(dir, True)
