@@ -580,6 +580,9 @@ Partial Public Module M1
         Loop
         If p <= xmlText.Length Then sb.Append("<!--WFX" & Mid(xmlText, p) & "XFW-->" & vbCrLf)
         xmlText = sb.ToString
+        ' The first part opens the XLIFF: its header gives the type and languages that guessFileType
+        ' reads, and <!--WFN...NFW--> the original document's path.
+        If chunkIndex = 0 Then xmlText = "<?xml version=""1.0"" encoding=""UTF-8""?><xliff version=""1.2""><file original=""" & IO.Path.GetFileName(docPath) & """ source-language=""" & flObject(fileChannel).bSourceLang & """ target-language=""" & flObject(fileChannel).bTargetLang & """ datatype=""x-docx""><!--WFN" & docPath & "NFW--><body>" & vbCrLf & xmlText
     End Sub
 
     ' Back from XLIFF: each trans-unit gives way to its target (its source while untranslated), the
