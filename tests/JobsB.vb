@@ -1,0 +1,128 @@
+Imports System.IO
+Imports System.IO.Compression
+Imports System.Windows.Forms
+Imports Xunit
+Imports PlusTools
+
+Public Class JobsB
+    ' What iconBrowse_Click runs once the open dialog returned a path.
+    Private Shared Sub BrowseOpen(ByVal f As Solnorix, ByVal p As String)
+        g.closeBinaryFile()
+        M1.fileName(M1.fileChannel, 0) = p
+        f.userOpensFile(p)
+        f.reallyOpenFile()
+        Pump(300)
+    End Sub
+
+    ' A small DOCX: one paragraph of a plain and a bold run.
+    Private Shared Sub MakeDocx(ByVal p As String)
+        Using z As New ZipArchive(File.Create(p), ZipArchiveMode.Create)
+            Dim put = Sub(n As String, t As String)
+                          Using w As New StreamWriter(z.CreateEntry(n).Open())
+                              w.Write(t)
+                          End Using
+                      End Sub
+            put("[Content_Types].xml", "<?xml version=""1.0"" encoding=""UTF-8""?><Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""rels"" ContentType=""application/vnd.openxmlformats-package.relationships+xml""/><Default Extension=""xml"" ContentType=""application/xml""/><Override PartName=""/word/document.xml"" ContentType=""application/vnd.openxmlformats-officedocument.wordprocessingml.document.main+xml""/></Types>")
+            put("_rels/.rels", "<?xml version=""1.0"" encoding=""UTF-8""?><Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/officeDocument"" Target=""word/document.xml""/></Relationships>")
+            put("word/document.xml", "<?xml version=""1.0"" encoding=""UTF-8""?><w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body><w:p><w:r><w:t xml:space=""preserve"">Press the </w:t></w:r><w:r><w:rPr><w:b/></w:rPr><w:t>red button</w:t></w:r><w:r><w:t xml:space=""preserve""> now.</w:t></w:r></w:p><w:p><w:r><w:t>Second paragraph.</w:t></w:r></w:p></w:body></w:document>")
+        End Using
+    End Sub
+
+    Private Shared Function TxtTm(ByVal dir As String) As String
+        Dim p As String = Path.Combine(dir, "tm.txt")
+        File.WriteAllText(p, "%20240101~101010" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%en" & vbTab & "%L=0000000002" & vbTab & "%fr" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf &
+            "20240101~101010" & vbTab & "TU" & vbTab & "0" & vbTab & "en" & vbTab & "Hello world" & vbTab & "fr" & vbTab & "Bonjour le monde" & vbTab & "note1" & vbTab & vbTab & vbTab & vbCrLf &
+            "20240102~101010" & vbTab & "AB" & vbTab & "3" & vbTab & "en" & vbTab & "Good night" & vbTab & "fr" & vbTab & "Bonne nuit" & vbTab & vbTab & vbTab & vbTab & vbCrLf)
+        Return p
+    End Function
+
+    Private Shared Function TxtGlo(ByVal dir As String) As String
+        Dim p As String = Path.Combine(dir, "glo.txt")
+        File.WriteAllText(p, "!20240101~101010" & vbTab & "!TU" & vbTab & "!S=0000000000" & vbTab & "!en" & vbTab & "!L=0000000002" & vbTab & "!fr" & vbTab & "!M=0000000000" & vbTab & "Solnorix Glossary" & vbCrLf &
+            "printer" & vbTab & "imprimante" & vbTab & "noun" & vbTab & vbTab & vbTab & vbCrLf & "screen" & vbTab & "écran" & vbTab & vbTab & vbTab & vbTab & vbCrLf)
+        Return p
+    End Function
+
+    ' Cells of a row by column header (visible columns only).
+    Private Shared Function Row(ByVal f As Solnorix, ByVal r As Integer) As Dictionary(Of String, String)
+        Dim d As New Dictionary(Of String, String)
+        For Each c As DataGridViewCell In f.DGV.Rows(r).Cells
+            If c.OwningColumn.Visible Then d(c.OwningColumn.HeaderText) = CStr(c.Value)
+        Next
+        Return d
+    End Function
+
+    ' Answers the languages dialog of a TMX/TBX as a user: picks the codes and ticks the types found.
+    Private Shared Function PickLanguages(ByVal src As String, ByVal trg As String) As Func(Of Form, Boolean)
+        Return Function(d As Form)
+                   Dim b As busForm = TryCast(d, busForm)
+                   If b Is Nothing OrElse b.Text <> "File languages and columns" Then Return False
+                   b.ComboBox1.Text = src
+                   b.ComboBox2.Text = trg
+                   For Each it As ListViewItem In b.ListView1.Items
+                       it.Checked = True
+                   Next
+                   b.Button1.PerformClick()
+                   Return True
+               End Function
+    End Function
+
+    <Fact>
+    Public Sub B1_BrowsedTxtTmGlossaryTmxTbxOpenWithTheirFields()
+        Dim dir As String = NewDataDir()
+        Dim tmx As String = Path.Combine(dir, "mem.tmx")
+        File.WriteAllText(tmx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<tmx version=""1.4""><header srclang=""en-US"" adminlang=""en"" datatype=""plaintext"" segtype=""sentence"" o-tmf=""x"" creationtool=""t"" creationtoolversion=""1""/>" & vbCrLf & "<body>" & vbCrLf &
+            "<tu creationdate=""20240101T101010Z"" creationid=""TU"" usagecount=""2""><prop type=""x-note"">n1</prop><tuv xml:lang=""en-US""><seg>Open the file</seg></tuv><tuv xml:lang=""fr-FR""><seg>Ouvrez le fichier</seg></tuv></tu>" & vbCrLf &
+            "<tu creationdate=""20240102T101010Z"" creationid=""AB""><tuv xml:lang=""en-US""><seg>Close it</seg></tuv><tuv xml:lang=""fr-FR""><seg>Fermez-le</seg></tuv></tu>" & vbCrLf & "</body>" & vbCrLf & "</tmx>" & vbCrLf)
+        Dim tbx As String = Path.Combine(dir, "terms.tbx")
+        File.WriteAllText(tbx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<martif type=""TBX"" xml:lang=""en""><martifHeader><fileDesc><sourceDesc><p>x</p></sourceDesc></fileDesc></martifHeader>" & vbCrLf & "<text>" & vbCrLf & "<body>" & vbCrLf &
+            "<termEntry id=""1""><descrip type=""definition"">a device</descrip><langSet xml:lang=""en""><tig><term>mouse</term></tig></langSet><langSet xml:lang=""de""><tig><term>Maus</term></tig></langSet></termEntry>" & vbCrLf &
+            "<termEntry id=""2""><langSet xml:lang=""en""><tig><term>keyboard</term></tig></langSet><langSet xml:lang=""de""><tig><term>Tastatur</term></tig></langSet></termEntry>" & vbCrLf & "</body>" & vbCrLf & "</text>" & vbCrLf & "</martif>" & vbCrLf)
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            BrowseOpen(f, TxtTm(dir))
+            Assert.Equal(1, M1.fnPtr(0, 3))
+            Assert.Equal(2, f.DGV.Rows.Count)
+            Dim r As Dictionary(Of String, String) = Row(f, 0)
+            Assert.Equal("20240101~101010|TU|0|en|Hello world|fr|Bonjour le monde|note1", String.Join("|", r("Date"), r("User"), r("Cnt"), r("SL"), r("Source"), r("TL"), r("Target"), r("A2")))
+            Assert.Equal("Bonne nuit", Row(f, 1)("Target"))
+            Assert.EndsWith("en > fr", f.addressBox.Text)
+
+            BrowseOpen(f, TxtGlo(dir))
+            Assert.Equal(2, M1.fnPtr(0, 3))
+            r = Row(f, 0)
+            Assert.Equal("printer|imprimante|noun", String.Join("|", r("Source term"), r("Target term"), r("Note")))
+            Assert.Equal("écran", Row(f, 1)("Target term"))
+
+            OnDialog = PickLanguages("en-US", "fr-FR")
+            BrowseOpen(f, tmx)
+            Assert.Equal(3, M1.fnPtr(0, 3))
+            Assert.Equal("en-US", M1.flObject(0).bSourceLang)
+            r = Row(f, 0)
+            Assert.Equal("20240101~101010|TU|2|en-US|Open the file|fr-FR|Ouvrez le fichier", String.Join("|", r("Date"), r("User"), r("Cnt"), r("SL"), r("Source"), r("TL"), r("Target")))
+            Assert.Contains("n1", r.Values)
+            Assert.Equal("Fermez-le", Row(f, 1)("Target"))
+
+            OnDialog = PickLanguages("en", "de")
+            BrowseOpen(f, tbx)
+            Assert.Equal(4, M1.fnPtr(0, 3))
+            r = Row(f, 0)
+            Assert.Equal("mouse|Maus", r("Source term") & "|" & r("Target term"))
+            Assert.Contains("a device", r.Values)
+            Assert.Equal("Tastatur", Row(f, 1)("Target term"))
+
+            ' Mistakes: a type the program does not read, a name without an extension.
+            Messages.Clear()
+            File.WriteAllText(Path.Combine(dir, "doc.pdf"), "x")
+            BrowseOpen(f, Path.Combine(dir, "doc.pdf"))
+            Assert.StartsWith("Supported file types are:", Messages(0))
+            Messages.Clear()
+            f.userOpensFile(Path.Combine(dir, "README"))
+            Pump(200)
+            Assert.StartsWith("This file's extension is not recognized!", Messages(0))
+        Finally
+            QuitApp(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+End Class
