@@ -156,7 +156,7 @@ Partial Public Class Solnorix
 						' Check no more than FIVE tabs are created
 						If nbrTabs < 5 Then
 							nbrTabs = nbrTabs + 1
-							fileChannel = nbrTabs
+							fileChannel = nbrTabs - 1
 							drawTabs()
 							redrawEditor()
 						Else

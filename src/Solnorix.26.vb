@@ -421,6 +421,8 @@ Partial Public Class Solnorix
                 nbrTabs = 1
             End If
             BringToFront()
+            ' The dropped name goes to the tab, as the browse icon does.
+            fileName(fileChannel, 0) = projFile
             userOpensFile(projFile)
             reallyOpenFile()
             Exit For

@@ -125,4 +125,102 @@ Public Class JobsB
             Directory.Delete(dir, True)
         End Try
     End Sub
+
+    Private Shared Sub Drop(ByVal f As Solnorix, ByVal p As String)
+        Dim e As New DragEventArgs(New DataObject(DataFormats.FileDrop, New String() {p}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy)
+        GetType(Solnorix).GetMethod("File_DragDrop", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, New Object() {f, e})
+        Pump(800)
+    End Sub
+
+    Private Shared Sub TabMouseUp(ByVal f As Solnorix, ByVal i As Integer, ByVal b As MouseButtons)
+        GetType(Solnorix).GetMethod("tabLabel_MouseUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, New Object() {f.Controls("tabLabel" & i), New MouseEventArgs(b, 1, 2, 2, 0)})
+        Pump(300)
+    End Sub
+
+    ' The system's opener as the Windows branch of openProcess calls it ("explorer.exe" "file"),
+    ' replaced by a script of the test that writes down what it was given.
+    Private Shared Function Opened(ByVal dir As String, ByVal act As Action) As String
+        Dim bin As String = Path.Combine(dir, "bin")
+        Dim log As String = Path.Combine(dir, "opened.txt")
+        Directory.CreateDirectory(bin)
+        File.WriteAllText(Path.Combine(bin, "explorer.exe"), "#!/bin/sh" & vbLf & "echo ""$@"" > '" & log & "'" & vbLf)
+        Process.Start(New ProcessStartInfo("chmod", "+x """ & Path.Combine(bin, "explorer.exe") & """") With {.UseShellExecute = False}).WaitForExit()
+        Dim oldPath As String = Environment.GetEnvironmentVariable("PATH")
+        Dim oldOs As Integer = M1.osType
+        Environment.SetEnvironmentVariable("PATH", bin & ":" & oldPath)
+        M1.osType = 0
+        Try
+            act()
+        Finally
+            M1.osType = oldOs
+            Environment.SetEnvironmentVariable("PATH", oldPath)
+        End Try
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        Do While Not File.Exists(log) And sw.ElapsedMilliseconds < 1500
+            Pump(50)
+        Loop
+        Pump(100)
+        If Not File.Exists(log) Then Return ""
+        Dim s As String = File.ReadAllText(log).Trim()
+        File.Delete(log)
+        Return s
+    End Function
+
+    <Fact>
+    Public Sub B2_B5_B6_DroppedFilesOpenInTabsThatSwitchCloseAndOpenOutside()
+        Dim dir As String = NewDataDir()
+        Dim tm As String = TxtTm(dir), glo As String = TxtGlo(dir)
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Drop(f, tm)
+            Assert.Equal(1, M1.nbrTabs)
+            Assert.Equal(1, M1.fnPtr(0, 3))
+            Drop(f, glo)
+            Assert.Equal(2, M1.nbrTabs)
+            Assert.Equal(1, M1.fileChannel)
+            Assert.Equal(glo, M1.fileName(1, 0))
+            Assert.Equal("printer", Row(f, 0)("Source term"))
+
+            ' B5: a click on the first tab goes back to the TM, Ctrl+T adds an empty tab next to
+            ' the last one, and closing it goes back to the tab on its left.
+            TabMouseUp(f, 0, MouseButtons.Left)
+            Assert.Equal(0, M1.fileChannel)
+            Assert.Equal("Hello world", Row(f, 0)("Source"))
+            TabMouseUp(f, 1, MouseButtons.Left)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Control Or Keys.T))
+            Pump(300)
+            Assert.Equal(3, M1.nbrTabs)
+            Assert.Equal(2, M1.fileChannel)
+            f.closeTab(2, "")
+            Pump(300)
+            Assert.Equal(1, M1.fileChannel)
+            Assert.Equal("", M1.fileName(2, 0))
+
+            ' A right click opens the tab's file with the system's opener; Ctrl+E asks first.
+            Assert.Equal(glo, Opened(dir, Sub() TabMouseUp(f, 1, MouseButtons.Right)))
+            Messages.Clear()
+            Assert.Equal(glo, Opened(dir, Sub() f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Control Or Keys.E))))
+            Assert.StartsWith("Open this file in the OS' default text editor?", Messages(0))
+            ' Cancel at that question opens nothing.
+            OnDialog = Function(d As Form)
+                           If TypeOf d IsNot WfDialog Then Return False
+                           CType(d, WfDialog).ButtonCancel.PerformClick()
+                           Return True
+                       End Function
+            Assert.Equal("", Opened(dir, Sub() f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Control Or Keys.E))))
+            OnDialog = Nothing
+
+            ' Five tabs at most: a sixth drop gets the code's message.
+            For i As Integer = 3 To 6
+                Messages.Clear()
+                File.Copy(tm, Path.Combine(dir, "tm" & i & ".txt"))
+                Drop(f, Path.Combine(dir, "tm" & i & ".txt"))
+            Next
+            Assert.Equal(5, M1.nbrTabs)
+            Assert.StartsWith("All 5 tabs are used.", Messages(0))
+        Finally
+            QuitApp(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
 End Class
