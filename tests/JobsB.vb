@@ -14,6 +14,28 @@ Public Class JobsB
         Pump(300)
     End Sub
 
+    ' A new process starts with no tabs and no languages: the globals the tests leave are cleared.
+    Private Shared Function Start(ByVal dir As String) As Solnorix
+        Clear()
+        Return StartApp(dir)
+    End Function
+
+    Private Shared Sub Quit(ByVal f As Solnorix, ByVal dir As String)
+        QuitApp(f)
+        Clear()
+        Directory.Delete(dir, True)
+    End Sub
+
+    Private Shared Sub Clear()
+        For i As Integer = 0 To UBound(M1.fileName, 1)
+            M1.fileName(i, 0) = ""
+            M1.fnPtr(i, 3) = 0
+        Next
+        M1.fileChannel = 0
+        M1.userSourceLang = ""
+        M1.userTargetLang = ""
+    End Sub
+
     ' A small DOCX: one paragraph of a plain and a bold run.
     Private Shared Sub MakeDocx(ByVal p As String)
         Using z As New ZipArchive(File.Create(p), ZipArchiveMode.Create)
@@ -78,7 +100,7 @@ Public Class JobsB
         File.WriteAllText(tbx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<martif type=""TBX"" xml:lang=""en""><martifHeader><fileDesc><sourceDesc><p>x</p></sourceDesc></fileDesc></martifHeader>" & vbCrLf & "<text>" & vbCrLf & "<body>" & vbCrLf &
             "<termEntry id=""1""><descrip type=""definition"">a device</descrip><langSet xml:lang=""en""><tig><term>mouse</term></tig></langSet><langSet xml:lang=""de""><tig><term>Maus</term></tig></langSet></termEntry>" & vbCrLf &
             "<termEntry id=""2""><langSet xml:lang=""en""><tig><term>keyboard</term></tig></langSet><langSet xml:lang=""de""><tig><term>Tastatur</term></tig></langSet></termEntry>" & vbCrLf & "</body>" & vbCrLf & "</text>" & vbCrLf & "</martif>" & vbCrLf)
-        Dim f As Solnorix = StartApp(dir)
+        Dim f As Solnorix = Start(dir)
         Try
             BrowseOpen(f, TxtTm(dir))
             Assert.Equal(1, M1.fnPtr(0, 3))
@@ -121,8 +143,7 @@ Public Class JobsB
             Pump(200)
             Assert.StartsWith("This file's extension is not recognized!", Messages(0))
         Finally
-            QuitApp(f)
-            Directory.Delete(dir, True)
+            Quit(f, dir)
         End Try
     End Sub
 
@@ -170,7 +191,7 @@ Public Class JobsB
     Public Sub B2_B5_B6_DroppedFilesOpenInTabsThatSwitchCloseAndOpenOutside()
         Dim dir As String = NewDataDir()
         Dim tm As String = TxtTm(dir), glo As String = TxtGlo(dir)
-        Dim f As Solnorix = StartApp(dir)
+        Dim f As Solnorix = Start(dir)
         Try
             Drop(f, tm)
             Assert.Equal(1, M1.nbrTabs)
@@ -219,8 +240,81 @@ Public Class JobsB
             Assert.Equal(5, M1.nbrTabs)
             Assert.StartsWith("All 5 tabs are used.", Messages(0))
         Finally
-            QuitApp(f)
-            Directory.Delete(dir, True)
+            Quit(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub B3_B4_B8_DocxBecomesAPtxlfInCatModeAndXliffOpensWithItsLanguages()
+        Dim dir As String = NewDataDir()
+        Dim docx As String = Path.Combine(dir, "a.docx")
+        MakeDocx(docx)
+        Dim xlf As String = Path.Combine(dir, "b.sdlxliff")
+        File.WriteAllText(xlf, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbLf & "<xliff version=""1.2""><file original=""b.txt"" source-language=""en-US"" target-language=""de-DE"" datatype=""plaintext""><body>" & vbLf &
+            "<trans-unit id=""1""><source>Hello</source><target>Hallo</target></trans-unit>" & vbLf & "<trans-unit id=""2""><source>World</source></trans-unit>" & vbLf & "</body></file></xliff>" & vbLf)
+        Dim f As Solnorix = Start(dir)
+        Try
+            ' B8 on a TM first: the panel shows the file's details, a second click closes it.
+            BrowseOpen(f, TxtTm(dir))
+            f.showHideFileProperties(True)
+            Dim props As New Dictionary(Of String, String)
+            For Each r As DataGridViewRow In f.DataGridView2.Rows
+                props(CStr(r.Cells(1).Value).Trim()) = CStr(r.Cells(2).Value)
+            Next
+            Assert.Equal("en|fr|WFC TM|TU", props("Source lang.") & "|" & props("Target lang.") & "|" & props("Format") & "|" & props("Created by"))
+            Assert.True(f.DataGridView2.Visible)
+            f.showHideFileProperties(False)
+            Assert.False(f.DataGridView2.Visible)
+
+            ' B4: a third-party XLIFF opens in the CAT grid with the languages of its <file>.
+            BrowseOpen(f, xlf)
+            Assert.Equal(5, M1.fnPtr(0, 3))
+            Assert.Equal("en-US de-DE", M1.flObject(0).bSourceLang & " " & M1.flObject(0).bTargetLang)
+            Assert.Equal("Hello|Hallo", Row(f, 0)("Source segment") & "|" & Row(f, 0)("Target segment"))
+            Assert.Equal("World", Row(f, 1)("Source segment"))
+
+            ' B3: the pretranslate dialog comes first.
+            Dim asked As Integer = 0
+            OnDialog = Function(d As Form)
+                           Dim b As busForm = TryCast(d, busForm)
+                           If b Is Nothing OrElse b.Text <> "Open a document" Then Return False
+                           asked += 1
+                           b.ComboBox1.Text = "en"
+                           b.ComboBox2.Text = "fr"
+                           b.CheckBox2.Checked = False
+                           b.Button1.PerformClick()
+                           Return True
+                       End Function
+            Messages.Clear()
+            BrowseOpen(f, docx)
+            Pump(500)
+            Assert.Equal(1, asked)
+            Dim ptxlf As String = Path.Combine(dir, "a.docx.ptxlf")
+            Assert.Equal(ptxlf, M1.fileName(0, 0))
+            Dim x As String = File.ReadAllText(ptxlf)
+            Assert.Contains("source-language=""en"" target-language=""fr""", x)
+            Assert.Contains("<!--WFN" & docx & "NFW-->", x)
+            Assert.Contains("&lt;w:b/&gt;", x)
+            Assert.Contains("<source>Second paragraph.</source>", x)
+            Assert.Equal(5, M1.fnPtr(0, 3))
+            Assert.Equal(2, f.DGV.Rows.Count)
+            Assert.Equal("‹1›Press the ‹2›red button‹3› now.‹4›", Row(f, 0)("Source segment"))
+
+            ' Opening the DOCX again offers to resume: the same .ptxlf opens, not rebuilt.
+            File.AppendAllText(ptxlf, "<!--resumed-->")
+            Messages.Clear()
+            OnDialog = Function(d As Form)
+                           If TypeOf d Is busForm Then CType(d, busForm).Button1.PerformClick() : Return True
+                           If TypeOf d Is WfDialog AndAlso InStr(M1.msgBoxText, "already exists") > 0 Then CType(d, WfDialog).ButtonNO.PerformClick() : Return True
+                           Return False
+                       End Function
+            BrowseOpen(f, docx)
+            Assert.Contains("A .ptxlf (XLIFF) file already exists", String.Join("|", Messages))
+            Assert.EndsWith("<!--resumed-->", File.ReadAllText(ptxlf))
+            Assert.Equal(ptxlf, M1.fileName(0, 0))
+            Assert.Equal(5, M1.fnPtr(0, 3))
+        Finally
+            Quit(f, dir)
         End Try
     End Sub
 End Class
