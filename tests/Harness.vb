@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Linq
+Imports System.Reflection
 Imports System.Windows.Forms
 Imports Xunit
 
@@ -34,13 +35,42 @@ Public Module Harness
         Next
     End Sub
 
+    ' The program's globals as a new process has them, taken before the first start.
+    Private fresh As List(Of KeyValuePair(Of FieldInfo, Object))
+
+    Private Sub TakeFreshGlobals()
+        If fresh IsNot Nothing Then Exit Sub
+        fresh = New List(Of KeyValuePair(Of FieldInfo, Object))
+        For Each t As Type In {GetType(PlusTools.M1), GetType(PlusTools.g), GetType(PlusTools.catTool)}
+            For Each fi As FieldInfo In t.GetFields(BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic)
+                If fi.IsLiteral Or fi.IsInitOnly Then Continue For
+                Dim v As Object = fi.GetValue(Nothing)
+                If TypeOf v Is Array Then v = CType(v, Array).Clone()
+                fresh.Add(New KeyValuePair(Of FieldInfo, Object)(fi, v))
+            Next
+        Next
+    End Sub
+
+    ''' <summary>Puts the globals back as a new process has them, so no test inherits another's files.</summary>
+    Private Sub ResetGlobals()
+        For Each kv As KeyValuePair(Of FieldInfo, Object) In fresh
+            Dim v As Object = kv.Value
+            If TypeOf v Is Array Then v = CType(v, Array).Clone()
+            If TypeOf v Is Text.StringBuilder Then v = New Text.StringBuilder()
+            If TypeOf v Is Stopwatch Then Continue For
+            kv.Key.SetValue(Nothing, v)
+        Next
+    End Sub
+
     Public Function NewDataDir() As String
+        TakeFreshGlobals()
         Dim d As String = Path.Combine(Path.GetTempPath(), "PlusToolsTest_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(d)
         Return d
     End Function
 
     Public Function StartApp(ByVal dataDir As String) As PlusTools.Solnorix
+        TakeFreshGlobals()
         Messages.Clear()
         OnDialog = Nothing
         answerer.Start()
@@ -60,6 +90,7 @@ Public Module Harness
     Public Sub QuitApp(ByVal f As PlusTools.Solnorix)
         f.Close()
         Pump(200)
+        ResetGlobals()
     End Sub
 
     Public Sub Pump(ByVal ms As Integer)
