@@ -132,7 +132,7 @@ Partial Public Module M1
     Public writeBuilder(22) As Boolean
     Public xCol(22, 21) As Integer
     Public xmlChunks(,) As String = {{"<w:document", "document"}, {"<w:hdr", "header1"}, {"<w:hdr", "header2"}, {"<w:hdr", "header3"}, {"<w:ftr", "footer1"}, {"<w:ftr", "footer2"}, {"<w:ftr", "footer3"}, {"<w:footnotes", "footnotes"}, {"<w:endnotes", "endnotes"}, {"<w:comments", "comments"}}
-    Public zg() As String
+    Public zg(10) As String
     Public zh(10) As String
     Public flObject(22) As flObjectType
     Public mtProperties(22) As mtPropertiesType
