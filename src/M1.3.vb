@@ -564,10 +564,18 @@ Partial Public Module M1
         Next
     End Sub
 
-    ''' <summary>Passes a TM index hit on to WeHaveAHit and records where it is in the TM file.</summary>
+    ''' <summary>
+    ''' Passes a TM index hit on to WeHaveAHit, records where it is in the TM file and adds a unit
+    ''' that scored to catListOfTMmatches: 111 - score on three digits (best first once sorted),
+    ''' the target, vbEtx, the unit line, vbEot.
+    ''' </summary>
     Sub wrapWeHaveAHit(ByVal tmUnit As String, ByVal filePos As Long)
         findPosInFile = filePos
         catTool.WeHaveAHit(tmUnit)
+        If catScore < 1 Or Len(catProposedTarget) < 1 Then Exit Sub
+        catListOfTMmatches &= Format(111 - catScore, "000") & catProposedTarget & vbEtx & tmUnit & vbEot
+        catFoundTUs += 1
+        If catScore > catTopRatedTU Then catTopRatedTU = catScore
     End Sub
 
 #End Region

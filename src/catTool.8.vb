@@ -140,7 +140,7 @@ Partial Public Module catTool
                         'vbEtx specifies the translation and the source is vbNullChar
                         If InStr(zh(i), ChrW(160)) > 0 Then zh(i) = Replace(zh(i), ChrW(160), "⚬")
                         docSig = Mid(zh(i), 4, b - 4)
-                        ' The first three characters hold the score offset by 111, so "206" gives
+                        ' The first three characters hold the 111 minus the score, so "016" gives
                         ' 95.
                         score = CInt(Val(Mid(zh(i), 1, 3)) - 111)
                         j = InStr(zh(i), vbStx)

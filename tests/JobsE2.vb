@@ -5,7 +5,7 @@ Imports System.Windows.Forms
 Imports Xunit
 Imports PlusTools
 
-Public Class JobsE2
+Partial Public Class JobsE2
     Private Shared Sub MakeDocx(ByVal file As String, ByVal paras As String())
         Using z As ZipArchive = ZipFile.Open(file, ZipArchiveMode.Create)
             Dim put = Sub(n As String, t As String)
@@ -28,9 +28,13 @@ Public Class JobsE2
         Dim f As Solnorix = StartApp(dir)
         ' firstMTindex 50 ("no MT match yet") indexes mtTUs: M1.vb's mtTUs(42) is to become mtTUs(50).
         If M1.mtTUs.Length < 51 Then ReDim Preserve M1.mtTUs(50)
-        M1.userUsesTM = True : M1.catMinimalSetup = False
+        ' findWordInGlossary reads zg.Length before any Split fills it: M1.vb's zg() is to become zg(10), as zh(10).
+        If M1.zg Is Nothing Then ReDim M1.zg(10)
+        ' a TM as the program writes it: its header line first (a unit at offset 0 would get no index pointer)
+        M1.userUsesTM = True : M1.catMinimalSetup = False : M1.userUsesGlo1 = True
         M1.catTMfile = Path.Combine(dir, "tm.txt")
-        File.WriteAllText(M1.catTMfile, "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "0" & vbTab & "The house is red." & vbTab & vbTab & "La maison est rouge." & vbCrLf, New UTF8Encoding(False))
+        File.WriteAllText(M1.catTMfile, "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000001" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf &
+            "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "The house is red." & vbTab & "FR-FR" & vbTab & "La maison est rouge." & vbCrLf, New UTF8Encoding(False))
         M1.catGlossaryFile(0) = Path.Combine(dir, "glo.txt")
         File.WriteAllText(M1.catGlossaryFile(0), "house" & vbTab & "maison" & vbCrLf & "dog" & vbTab & "chien" & vbCrLf, New UTF8Encoding(False))
         Dim docx As String = Path.Combine(dir, "doc.docx")
@@ -87,9 +91,12 @@ Public Class JobsE2
             Assert.True(f.WebBrowserTarget.Visible)
             Assert.Equal("The house is red.", M1.docSourceXLIFF)
             Assert.Contains("<div id=""segment"" contenteditable=""false""", M1.webBrowserSourceHTML)
-            Assert.Contains(">The house is red.</div>", M1.webBrowserSourceHTML)
+            Assert.Contains(">house</span> is red.</div>", M1.webBrowserSourceHTML)
             Assert.Contains("<div id=""segment"" contenteditable=""true""", M1.webBrowserTargetHTML)
-            Assert.Contains("Type your translation in the target segment", String.Join("|", Messages))
+            ' the TM's unit comes back at 100 and the glossary's "house" is highlighted in the source
+            Assert.StartsWith("TM 100La maison est rouge." & vbEtx, M1.tmTUs(0))
+            Assert.Contains("title=""maison""", M1.sourceInBrowserHighlighted)
+            Assert.Equal("100", f.DataGridView2.Rows(0).Cells(0).Value)
             ' the page returns the typed target: commit it as afterEditEntry does after reading the page
             M1.newTargetAsSeenInBrowser = M1.untagHTMLtoXLIFF("La maison est rouge.", 0)
             M1.insertTargetIntoThisEntry()
@@ -100,11 +107,14 @@ Public Class JobsE2
             EditorKey(f, Keys.Escape)
             Assert.False(f.WebBrowserTarget.Visible)
             Assert.Contains("<target>La maison est rouge.</target>", File.ReadAllText(doc))
-            ' Alt+Down in the editor commits what the page gives ("" here) and reopens the editor
+            ' Alt+Down in the editor commits what the page gives ("" here) and opens the next segment, Alt+Up the one before
             OpenRow(f, 1)
             Assert.Equal("The cat is big.", M1.docSourceXLIFF)
             EditorKey(f, Keys.Down Or Keys.Alt)
             Assert.True(f.WebBrowserTarget.Visible)
+            Assert.Equal("The dog is small.", M1.docSourceXLIFF)
+            EditorKey(f, Keys.Up Or Keys.Alt)
+            Assert.Equal("The cat is big.", M1.docSourceXLIFF)
             ' Alt+End closes
             EditorKey(f, Keys.End Or Keys.Alt)
             Assert.False(f.WebBrowserTarget.Visible)
