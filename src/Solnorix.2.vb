@@ -313,7 +313,7 @@ Partial Public Class Solnorix
                 End If
 
 
-            ElseIf (eAlt And eControl) AndAlso (InStr(" 65 67 80 84 88 ", " " & eKeyboardCode & " ") > 0) Then
+            ElseIf (eAlt And eControl) AndAlso (InStr(" 65 67 80 81 84 88 ", " " & eKeyboardCode & " ") > 0) Then
                 processSpecialKeys(eKeyboardCode, eAlt, eControl, eShift)
             End If
 

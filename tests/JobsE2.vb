@@ -122,4 +122,112 @@ Partial Public Class JobsE2
             CloseDoc(f, dir)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub E6_PrefillWithBestTMMatch()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Try
+            ' the TM's 100% unit fills the target, coloured as a TM match
+            OpenRow(f, 0)
+            Assert.True(M1.catWasPrefilled)
+            Assert.Contains(">La maison est rouge.</div>", M1.webBrowserTargetSegmentHTML)
+            EditorKey(f, Keys.Escape)
+            ' with prefill off the target stays empty
+            M1.catPrefill = False
+            OpenRow(f, 0)
+            Assert.False(M1.catWasPrefilled)
+            Assert.DoesNotContain("La maison", M1.webBrowserTargetHTML)
+        Finally
+            M1.catPrefill = True
+            CloseDoc(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub E7_AltSCopiesTheSource()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Try
+            OpenRow(f, 1)
+            Assert.Equal("", M1.targetAsSeenInBrowser)
+            EditorKey(f, Keys.S Or Keys.Alt)
+            Assert.Equal("The cat is big.", M1.targetAsSeenInBrowser)
+            Assert.True(M1.catWasPrefilled)
+            ' Ctrl+Alt+X with an empty page (no engine) leaves the target as it was
+            EditorKey(f, Keys.X Or Keys.Alt Or Keys.Control)
+            Assert.True(f.WebBrowserTarget.Visible)
+        Finally
+            CloseDoc(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub E18_CtrlAltTAddsATerm()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Dim target As String = "chat"
+        Try
+            OpenRow(f, 1)
+            OnDialog = Function(d As Form)
+                           If TypeOf d Is filterTest Then
+                               Dim t As filterTest = CType(d, filterTest)
+                               t.TextBox1.Text = "cat" : t.TextBox2.Text = target : t.CheckBox1.Checked = True
+                               t.Button1.PerformClick()
+                               Return True
+                           End If
+                           Return False
+                       End Function
+            EditorKey(f, Keys.T Or Keys.Alt Or Keys.Control)
+            Assert.Contains("cat" & vbTab & "chat", File.ReadAllText(M1.catGlossaryFile(0)))
+            Assert.Contains("title=""chat""", M1.sourceInBrowserHighlighted)
+            ' no target term: nothing is added
+            target = ""
+            File.WriteAllText(M1.catGlossaryFile(0), "")
+            EditorKey(f, Keys.T Or Keys.Alt Or Keys.Control)
+            Assert.Equal("", File.ReadAllText(M1.catGlossaryFile(0)))
+        Finally
+            CloseDoc(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub E22_LiveQAInTheTape()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Try
+            OpenRow(f, 1)
+            M1.qaFullInTape = False
+            EditorKey(f, Keys.Q Or Keys.Alt Or Keys.Control)
+            Assert.True(M1.qaFullInTape)
+            Assert.Contains("has been turned on", f.ToolStripStatusLabel1.Text)
+            ' the target as the page gives it, without the final period
+            M1.targetAsSeenInBrowser = "Le chat est grand"
+            catTool.runAllQA(False)
+            catTool.QAformRefresh()
+            Assert.True(f.LabelQAtape.Visible)
+            Assert.NotEqual("", f.LabelQAtape.Text)
+            EditorKey(f, Keys.Q Or Keys.Alt Or Keys.Control)
+            Assert.False(M1.qaFullInTape)
+        Finally
+            CloseDoc(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub E25_SpellCheckSettingIsSaved()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        M1.catSpellcheck = False
+        QuitApp(f)
+        M1.catSpellcheck = True
+        f = StartApp(dir)
+        Try
+            Assert.False(M1.catSpellcheck)
+        Finally
+            M1.catSpellcheck = True
+            QuitApp(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
 End Class
