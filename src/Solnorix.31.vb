@@ -117,6 +117,8 @@ Partial Public Class Solnorix
                     needToTestAutoSuggest = False
                     processAutoComplete()
                 End If
+                ' Dictation: commands spoken into the target are looked for at each tick.
+                If dictationMode Then catTool.dictationProcess()
                 ' QA in the tape runs when the target changed, at most every 2 seconds.
                 If (qaFullInTape Or (catMinimalSetup And catMinimalQAinTape)) And Now.TimeOfDay.TotalSeconds > qaTimerInSeconds + 2 Then
                     webBrowserTargetSegmentHTML = catTool.getBrowserSegmentInnerHTML(WebBrowserTarget)

@@ -230,4 +230,28 @@ Partial Public Class JobsE2
             Directory.Delete(dir, True)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub E24_DictationCommands()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Try
+            ' the command table as the settings write it; the timer reads the target for the trigger
+            M1.allCommands = "Prompt=computer|next=next segment|back=previous segment|"
+            M1.dicCommands(0, 0) = ""
+            M1.dictationMode = True
+            OpenRow(f, 0)
+            Pump(400)
+            Assert.Equal("computer", M1.dicCommands(0, 1))
+            Assert.Equal("next segment", M1.dicCommands(1, 1))
+            ' the page holds no "computer next segment" here (no engine): the segment stays
+            Assert.Equal("The house is red.", M1.docSourceXLIFF)
+            ' command 1 (next) as dictationProcess runs it once found in the target
+            catTool.dictateRunCommand(1)
+            Assert.Equal("The cat is big.", M1.docSourceXLIFF)
+        Finally
+            M1.dictationMode = False
+            CloseDoc(f, dir)
+        End Try
+    End Sub
 End Class
