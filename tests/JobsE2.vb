@@ -254,4 +254,35 @@ Partial Public Class JobsE2
             CloseDoc(f, dir)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub E4_RemoteTMAndGlossary()
+        Dim dir As String = NewDataDir()
+        Dim srvDir As String = Path.Combine(dir, "srv")
+        Directory.CreateDirectory(srvDir)
+        Dim stub As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "wfs", "bin", "Debug", "net48", "WfsStub.exe"))
+        File.Copy(stub, Path.Combine(srvDir, "WfsStub.exe"))
+        File.WriteAllText(Path.Combine(srvDir, "accounts.txt"), "me" & vbTab & "pw" & vbTab & "my.txt" & vbTab & "my-glo.txt" & vbTab & "2" & vbLf)
+        File.WriteAllText(Path.Combine(srvDir, "my.txt"), "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000001" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf &
+            "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "The cat is big." & vbTab & "FR-FR" & vbTab & "Le chat est grand." & vbCrLf)
+        File.WriteAllText(Path.Combine(srvDir, "my-glo.txt"), "cat" & vbTab & "matou" & vbCrLf)
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start() : Dim port As Integer = CType(l.LocalEndpoint, Net.IPEndPoint).Port : l.Stop()
+        Dim srv As Process = Process.Start(New ProcessStartInfo("mono", Path.Combine(srvDir, "WfsStub.exe") & " " & port & " " & srvDir) With {.UseShellExecute = False})
+        Threading.Thread.Sleep(700)
+        Dim f As Solnorix = OpenDoc(dir)
+        Try
+            M1.catRemoteTMactive = True
+            M1.catRemoteTM = "wf://me:pw@127.0.0.1:" & port
+            OpenRow(f, 1)
+            ' the server's unit comes back as "RT 100" and its glossary term is highlighted in the source
+            Assert.Contains(M1.tmTUs, Function(t) t IsNot Nothing AndAlso t.StartsWith("RT 100Le chat est grand." & vbEtx))
+            Assert.Contains(">cat</span> is big.", M1.sourceInBrowserHighlighted)
+        Finally
+            M1.catRemoteTMactive = False : M1.catRemoteTM = ""
+            If Not srv.HasExited Then srv.Kill()
+            srv.WaitForExit()
+            CloseDoc(f, dir)
+        End Try
+    End Sub
 End Class
