@@ -5,7 +5,7 @@ Imports System.Windows.Forms
 Imports Xunit
 Imports PlusTools
 
-Public Class JobsE2
+Partial Public Class JobsE2
     Private Shared Sub MakeDocx(ByVal file As String, ByVal paras As String())
         Using z As ZipArchive = ZipFile.Open(file, ZipArchiveMode.Create)
             Dim put = Sub(n As String, t As String)
@@ -28,9 +28,13 @@ Public Class JobsE2
         Dim f As Solnorix = StartApp(dir)
         ' firstMTindex 50 ("no MT match yet") indexes mtTUs: M1.vb's mtTUs(42) is to become mtTUs(50).
         If M1.mtTUs.Length < 51 Then ReDim Preserve M1.mtTUs(50)
-        M1.userUsesTM = True : M1.catMinimalSetup = False
+        ' findWordInGlossary reads zg.Length before any Split fills it: M1.vb's zg() is to become zg(10), as zh(10).
+        If M1.zg Is Nothing Then ReDim M1.zg(10)
+        ' a TM as the program writes it: its header line first (a unit at offset 0 would get no index pointer)
+        M1.userUsesTM = True : M1.catMinimalSetup = False : M1.userUsesGlo1 = True
         M1.catTMfile = Path.Combine(dir, "tm.txt")
-        File.WriteAllText(M1.catTMfile, "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "0" & vbTab & "The house is red." & vbTab & vbTab & "La maison est rouge." & vbCrLf, New UTF8Encoding(False))
+        File.WriteAllText(M1.catTMfile, "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000001" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf &
+            "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "The house is red." & vbTab & "FR-FR" & vbTab & "La maison est rouge." & vbCrLf, New UTF8Encoding(False))
         M1.catGlossaryFile(0) = Path.Combine(dir, "glo.txt")
         File.WriteAllText(M1.catGlossaryFile(0), "house" & vbTab & "maison" & vbCrLf & "dog" & vbTab & "chien" & vbCrLf, New UTF8Encoding(False))
         Dim docx As String = Path.Combine(dir, "doc.docx")
@@ -87,9 +91,12 @@ Public Class JobsE2
             Assert.True(f.WebBrowserTarget.Visible)
             Assert.Equal("The house is red.", M1.docSourceXLIFF)
             Assert.Contains("<div id=""segment"" contenteditable=""false""", M1.webBrowserSourceHTML)
-            Assert.Contains(">The house is red.</div>", M1.webBrowserSourceHTML)
+            Assert.Contains(">house</span> is red.</div>", M1.webBrowserSourceHTML)
             Assert.Contains("<div id=""segment"" contenteditable=""true""", M1.webBrowserTargetHTML)
-            Assert.Contains("Type your translation in the target segment", String.Join("|", Messages))
+            ' the TM's unit comes back at 100 and the glossary's "house" is highlighted in the source
+            Assert.StartsWith("TM 100La maison est rouge." & vbEtx, M1.tmTUs(0))
+            Assert.Contains("title=""maison""", M1.sourceInBrowserHighlighted)
+            Assert.Equal("100", f.DataGridView2.Rows(0).Cells(0).Value)
             ' the page returns the typed target: commit it as afterEditEntry does after reading the page
             M1.newTargetAsSeenInBrowser = M1.untagHTMLtoXLIFF("La maison est rouge.", 0)
             M1.insertTargetIntoThisEntry()
@@ -100,15 +107,181 @@ Public Class JobsE2
             EditorKey(f, Keys.Escape)
             Assert.False(f.WebBrowserTarget.Visible)
             Assert.Contains("<target>La maison est rouge.</target>", File.ReadAllText(doc))
-            ' Alt+Down in the editor commits what the page gives ("" here) and reopens the editor
+            ' Alt+Down in the editor commits what the page gives ("" here) and opens the next segment, Alt+Up the one before
             OpenRow(f, 1)
             Assert.Equal("The cat is big.", M1.docSourceXLIFF)
             EditorKey(f, Keys.Down Or Keys.Alt)
             Assert.True(f.WebBrowserTarget.Visible)
+            Assert.Equal("The dog is small.", M1.docSourceXLIFF)
+            EditorKey(f, Keys.Up Or Keys.Alt)
+            Assert.Equal("The cat is big.", M1.docSourceXLIFF)
             ' Alt+End closes
             EditorKey(f, Keys.End Or Keys.Alt)
             Assert.False(f.WebBrowserTarget.Visible)
         Finally
+            CloseDoc(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub E6_PrefillWithBestTMMatch()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Try
+            ' the TM's 100% unit fills the target, coloured as a TM match
+            OpenRow(f, 0)
+            Assert.True(M1.catWasPrefilled)
+            Assert.Contains(">La maison est rouge.</div>", M1.webBrowserTargetSegmentHTML)
+            EditorKey(f, Keys.Escape)
+            ' with prefill off the target stays empty
+            M1.catPrefill = False
+            OpenRow(f, 0)
+            Assert.False(M1.catWasPrefilled)
+            Assert.DoesNotContain("La maison", M1.webBrowserTargetHTML)
+        Finally
+            M1.catPrefill = True
+            CloseDoc(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub E7_AltSCopiesTheSource()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Try
+            OpenRow(f, 1)
+            Assert.Equal("", M1.targetAsSeenInBrowser)
+            EditorKey(f, Keys.S Or Keys.Alt)
+            Assert.Equal("The cat is big.", M1.targetAsSeenInBrowser)
+            Assert.True(M1.catWasPrefilled)
+            ' Ctrl+Alt+X with an empty page (no engine) leaves the target as it was
+            EditorKey(f, Keys.X Or Keys.Alt Or Keys.Control)
+            Assert.True(f.WebBrowserTarget.Visible)
+        Finally
+            CloseDoc(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub E18_CtrlAltTAddsATerm()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Dim target As String = "chat"
+        Try
+            OpenRow(f, 1)
+            OnDialog = Function(d As Form)
+                           If TypeOf d Is filterTest Then
+                               Dim t As filterTest = CType(d, filterTest)
+                               t.TextBox1.Text = "cat" : t.TextBox2.Text = target : t.CheckBox1.Checked = True
+                               t.Button1.PerformClick()
+                               Return True
+                           End If
+                           Return False
+                       End Function
+            EditorKey(f, Keys.T Or Keys.Alt Or Keys.Control)
+            Assert.Contains("cat" & vbTab & "chat", File.ReadAllText(M1.catGlossaryFile(0)))
+            Assert.Contains("title=""chat""", M1.sourceInBrowserHighlighted)
+            ' no target term: nothing is added
+            target = ""
+            File.WriteAllText(M1.catGlossaryFile(0), "")
+            EditorKey(f, Keys.T Or Keys.Alt Or Keys.Control)
+            Assert.Equal("", File.ReadAllText(M1.catGlossaryFile(0)))
+        Finally
+            CloseDoc(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub E22_LiveQAInTheTape()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Try
+            OpenRow(f, 1)
+            M1.qaFullInTape = False
+            EditorKey(f, Keys.Q Or Keys.Alt Or Keys.Control)
+            Assert.True(M1.qaFullInTape)
+            Assert.Contains("has been turned on", f.ToolStripStatusLabel1.Text)
+            ' the target as the page gives it, without the final period
+            M1.targetAsSeenInBrowser = "Le chat est grand"
+            catTool.runAllQA(False)
+            catTool.QAformRefresh()
+            Assert.True(f.LabelQAtape.Visible)
+            Assert.NotEqual("", f.LabelQAtape.Text)
+            EditorKey(f, Keys.Q Or Keys.Alt Or Keys.Control)
+            Assert.False(M1.qaFullInTape)
+        Finally
+            CloseDoc(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub E25_SpellCheckSettingIsSaved()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        M1.catSpellcheck = False
+        QuitApp(f)
+        M1.catSpellcheck = True
+        f = StartApp(dir)
+        Try
+            Assert.False(M1.catSpellcheck)
+        Finally
+            M1.catSpellcheck = True
+            QuitApp(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub E24_DictationCommands()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Try
+            ' the command table as the settings write it; the timer reads the target for the trigger
+            M1.allCommands = "Prompt=computer|next=next segment|back=previous segment|"
+            M1.dicCommands(0, 0) = ""
+            M1.dictationMode = True
+            OpenRow(f, 0)
+            Pump(400)
+            Assert.Equal("computer", M1.dicCommands(0, 1))
+            Assert.Equal("next segment", M1.dicCommands(1, 1))
+            ' the page holds no "computer next segment" here (no engine): the segment stays
+            Assert.Equal("The house is red.", M1.docSourceXLIFF)
+            ' command 1 (next) as dictationProcess runs it once found in the target
+            catTool.dictateRunCommand(1)
+            Assert.Equal("The cat is big.", M1.docSourceXLIFF)
+        Finally
+            M1.dictationMode = False
+            CloseDoc(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub E4_RemoteTMAndGlossary()
+        Dim dir As String = NewDataDir()
+        Dim srvDir As String = Path.Combine(dir, "srv")
+        Directory.CreateDirectory(srvDir)
+        Dim stub As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "wfs", "bin", "Debug", "net48", "WfsStub.exe"))
+        File.Copy(stub, Path.Combine(srvDir, "WfsStub.exe"))
+        File.WriteAllText(Path.Combine(srvDir, "accounts.txt"), "me" & vbTab & "pw" & vbTab & "my.txt" & vbTab & "my-glo.txt" & vbTab & "2" & vbLf)
+        File.WriteAllText(Path.Combine(srvDir, "my.txt"), "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000001" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf &
+            "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "The cat is big." & vbTab & "FR-FR" & vbTab & "Le chat est grand." & vbCrLf)
+        File.WriteAllText(Path.Combine(srvDir, "my-glo.txt"), "cat" & vbTab & "matou" & vbCrLf)
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start() : Dim port As Integer = CType(l.LocalEndpoint, Net.IPEndPoint).Port : l.Stop()
+        Dim srv As Process = Process.Start(New ProcessStartInfo("mono", Path.Combine(srvDir, "WfsStub.exe") & " " & port & " " & srvDir) With {.UseShellExecute = False})
+        Threading.Thread.Sleep(700)
+        Dim f As Solnorix = OpenDoc(dir)
+        Try
+            M1.catRemoteTMactive = True
+            M1.catRemoteTM = "wf://me:pw@127.0.0.1:" & port
+            OpenRow(f, 1)
+            ' the server's unit comes back as "RT 100" and its glossary term is highlighted in the source
+            Assert.Contains(M1.tmTUs, Function(t) t IsNot Nothing AndAlso t.StartsWith("RT 100Le chat est grand." & vbEtx))
+            Assert.Contains(">cat</span> is big.", M1.sourceInBrowserHighlighted)
+        Finally
+            M1.catRemoteTMactive = False : M1.catRemoteTM = ""
+            If Not srv.HasExited Then srv.Kill()
+            srv.WaitForExit()
             CloseDoc(f, dir)
         End Try
     End Sub
