@@ -522,9 +522,10 @@ Partial Public Class Solnorix
         Dim loopCounter As Integer
 
         Dim ctScreens As Integer = System.Windows.Forms.Screen.AllScreens.Count
+        screenMaxWidth = 0 : screenMaxHeight = 0
         For loopCounter = 0 To ctScreens - 1
-            ' This adds the working areas of every screen to the current values, whether the
-            ' screens are side by side or stacked.
+            ' This adds up the working areas of every screen, whether the screens are side by
+            ' side or stacked.
             screenMaxWidth += System.Windows.Forms.Screen.AllScreens(loopCounter).WorkingArea.Width
             screenMaxHeight += System.Windows.Forms.Screen.AllScreens(loopCounter).WorkingArea.Height
         Next
