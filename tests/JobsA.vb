@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Linq
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports Xunit
@@ -88,7 +89,6 @@ Public Class JobsA
         Do While M1.flObject(21).bStatus <> -2 And sw.ElapsedMilliseconds < 20000
             Pump(100)
         Loop
-        Console.WriteLine("request failed after " & sw.ElapsedMilliseconds)
         Assert.Equal(-2, M1.flObject(21).bStatus)
         Assert.Empty(Messages)
 
@@ -124,7 +124,6 @@ Public Class JobsA
         ' OK quits and saves.
         OnDialog = Nothing
         Key(f, quitKey)
-        Console.WriteLine("cq=" & M1.cancelQuit & " vis=" & f.Visible & " msgs=" & String.Join("|", Messages) & " closing=" & M1.applicationIsClosing)
         Assert.True(f.IsDisposed)
         Assert.False(M1.cancelQuit)
         Assert.True(File.Exists(Path.Combine(dir, "PlusTools.ini")), M1.iniPathFile & " " & M1.applicationDir & " " & dir)
@@ -193,6 +192,118 @@ Public Class JobsA
         Assert.Equal(11.0F, M1.gridFontSize)
         QuitApp(f)
         Assert.Contains("Content_FontName,Size=" & M1.winGridFontName & ",11", File.ReadAllText(Path.Combine(dir, "PlusTools.ini")))
+        Directory.Delete(dir, True)
+    End Sub
+
+    Private Function VisibleColumns(ByVal f As Solnorix) As Integer
+        Return f.DGV.Columns.Cast(Of DataGridViewColumn)().Count(Function(c) c.Visible)
+    End Function
+
+    <Fact>
+    Public Sub A6_F2AndHeaderClicksToggleColumnsAndResetWidths()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        OpenFile(f, NewTM(dir, "one.txt"))
+        Dim all As Integer = VisibleColumns(f)
+        Key(f, Keys.F2)
+        Dim two As Integer = VisibleColumns(f)
+        Assert.True(two < all, two & " of " & all)
+        Assert.Equal(6, f.DGV.Rows.Count)
+        ' A left click on a header tells what it does, then toggles back.
+        Dim hdr As New DataGridViewCellMouseEventArgs(0, -1, 5, 5, New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+        Handler(f, "DGV_ColumnHeaderMouseClick", hdr)
+        Assert.StartsWith("Toggles All-column", Messages.Last())
+        Assert.Equal(all, VisibleColumns(f))
+        ' Right click: widths back to default on OK; Cancel keeps a dragged width.
+        Dim right As New DataGridViewCellMouseEventArgs(4, -1, 5, 5, New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))
+        Dim def As Integer = f.DGV.Columns(4).Width
+        f.DGV.Columns(4).Width = def + 77
+        Pump(100)
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is WfDialog Then CType(d, WfDialog).ButtonCancel.PerformClick() : Return True
+                       Return False
+                   End Function
+        Handler(f, "DGV_ColumnHeaderMouseClick", right)
+        Assert.Equal("Reset all column widths to default?", Messages.Last())
+        Assert.Equal(def + 77, f.DGV.Columns(4).Width)
+        OnDialog = Nothing
+        Handler(f, "DGV_ColumnHeaderMouseClick", right)
+        Assert.Equal(def, f.DGV.Columns(4).Width)
+        QuitApp(f)
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub A7_AboutShowsTheLicenceAndTheHelpLink()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Dim title As String = "", product As String = "", link As String = "", done As Boolean = False
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is filterTest AndAlso Not done Then
+                           done = True
+                           Dim t As filterTest = CType(d, filterTest)
+                           title = t.Text : product = t.Label4.Text : link = t.Label3.Text
+                           ' Out of the answerer's tick, so that the licence box gets answered.
+                           ' The link goes to the system's opener (none here: it fails quietly).
+                           t.BeginInvoke(New MethodInvoker(Sub()
+                                                               t.Button3.PerformClick()
+                                                               GetType(filterTest).GetMethod("Label3_Click", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(t, New Object() {t.Label3, EventArgs.Empty})
+                                                               t.Close()
+                                                           End Sub))
+                           Return True
+                       End If
+                       Return False
+                   End Function
+        Key(f, Keys.F1)
+        Assert.Equal("About +Tools", title)
+        Assert.Equal("Solnorix +Tools", product)
+        Assert.Equal("+Tools Documentation", link)
+        Assert.Single(Messages)
+        Assert.StartsWith("All Rights Reserved", Messages(0))
+        Assert.Contains("provided ""as is""", Messages(0))
+        Assert.False(f.IsDisposed)
+        QuitApp(f)
+        Directory.Delete(dir, True)
+    End Sub
+
+    ' Issue 5: a busForm dialog (Settings, F4) and a long job with the progress bar (F5 count).
+    <Fact>
+    Public Sub SettingsDialogAndCountWithTheProgressBar()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        OpenFile(f, NewTM(dir, "one.txt"))
+        Dim shown As String = "", bar As Boolean = False, clicks As Integer = 0
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is busForm AndAlso Application.OpenForms.OfType(Of WfDialog)().Any() Then Return True
+                       If TypeOf d Is busForm AndAlso clicks < 2 Then
+                           shown = M1.busFormDialogName
+                           ' OK with no e-mail and no initials is refused; filled in, it closes.
+                           If clicks = 1 Then CType(d, busForm).TextBox4.Text = "tu@test.example" : CType(d, busForm).TextBox1.Text = "TU, Test User"
+                           clicks += 1
+                           d.BeginInvoke(New MethodInvoker(Sub() CType(d, busForm).Button1.PerformClick()))
+                           Return True
+                       End If
+                       ' The bar closes itself when the job is done.
+                       If TypeOf d Is progressBar Then bar = True : Return True
+                       Return False
+                   End Function
+        File.Delete(Path.Combine(dir, "PlusTools.ini"))
+        Key(f, Keys.F4)
+        Assert.Equal("settings", shown)
+        Assert.Equal(2, Messages.Count)
+        Assert.StartsWith("Please enter an email address.", Messages(0))
+        Assert.StartsWith("Please enter initials", Messages(1))
+        Assert.False(Global.PlusTools.My.MyProject.Forms.busForm.Visible)
+        Assert.Equal(MsgBoxResult.Ok, M1.busformReturn)
+        Assert.Contains("UserInit=TU, Test User", File.ReadAllText(Path.Combine(dir, "PlusTools.ini")))
+
+        Messages.Clear()
+        Key(f, Keys.F5)
+        Assert.True(bar)
+        Assert.False(M1.progressBarShown)
+        Assert.Equal(0, M1.theJob)
+        Assert.StartsWith("Approximately 6 lines found.", Messages.Last())
+        QuitApp(f)
         Directory.Delete(dir, True)
     End Sub
 End Class
