@@ -1,0 +1,304 @@
+Imports System.IO
+Imports System.Linq
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports Xunit
+Imports PlusTools
+
+' Jobs A: start, configuration, quit, window, zoom, columns, About, hamburger menu.
+Public Class JobsA
+    ' A small WFC TXT TM: a "%" header line, then tab-separated entries
+    ' (date, user, usage, source language, source, target language, target).
+    Private Function NewTM(ByVal dir As String, ByVal name As String) As String
+        Dim p As String = Path.Combine(dir, name)
+        Dim t As String = "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000000" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "%Solnorix Classic TM" & vbCrLf
+        For i As Integer = 1 To 6
+            t &= "20240101~12000" & i & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "Hello number " & i & vbTab & "FR-FR" & vbTab & "Bonjour numero " & i & vbCrLf
+        Next
+        File.WriteAllText(p, t, New Text.UTF8Encoding(True))
+        Return p
+    End Function
+
+    ' As the browse icon does once its dialog returns the file.
+    Private Sub OpenFile(ByVal f As Solnorix, ByVal p As String)
+        M1.fileName(M1.fileChannel, 0) = p
+        f.userOpensFile(p)
+        f.reallyOpenFile()
+        Pump(200)
+    End Sub
+
+    ' A new process starts with the grid empty (the harness keeps the globals of the last run).
+    Private Function Restart(ByVal dir As String) As Solnorix
+        M1.dgvRowCount = 0
+        Return StartApp(dir)
+    End Function
+
+    ' The form's own private handlers (icon clicks, mouse events).
+    Private Sub Handler(ByVal f As Solnorix, ByVal name As String, ByVal e As EventArgs)
+        GetType(Solnorix).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(f, New Object() {f, e})
+        Pump(100)
+    End Sub
+
+    Private Sub Key(ByVal f As Solnorix, ByVal k As Keys)
+        f.DGV_KeyDown(f.DGV, New KeyEventArgs(k))
+        Pump(100)
+    End Sub
+
+    <Fact>
+    Public Sub A1_NextStartRestoresTheTabAndItsFile()
+        Dim dir As String = NewDataDir()
+        Dim tm As String = NewTM(dir, "one.txt")
+        Dim f As Solnorix = Restart(dir)
+        OpenFile(f, tm)
+        Assert.Equal(6, f.DGV.Rows.Count)
+        Assert.Equal("Hello number 1", f.DGV.Rows(0).Cells(4).Value)
+        QuitApp(f)
+        Assert.Contains("File#1PathName=" & tm, File.ReadAllText(Path.Combine(dir, "PlusTools.ini")))
+
+        f = Restart(dir)
+        Assert.Equal(1, M1.nbrTabs)
+        Assert.Equal(tm, M1.fileName(0, 0))
+        Assert.True(f.DGV.Visible)
+        Assert.Equal(6, f.DGV.Rows.Count)
+        Assert.Equal("Bonjour numero 6", f.DGV.Rows(5).Cells(6).Value)
+        Assert.Contains("EN-US > FR-FR", f.addressBox.Text)
+        QuitApp(f)
+
+        ' The file of the last session is gone: the next start shows the welcome screen.
+        File.Delete(tm)
+        f = Restart(dir)
+        Assert.True(f.gridLabelTestSize.Visible)
+        Assert.False(f.DGV.Visible)
+        QuitApp(f)
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub A2_MonthlyRequestToAnUnreachableHostFailsQuietly()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = Restart(dir)
+        M1.iniMonth = 0
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        QuitApp(f)
+        Assert.True(sw.ElapsedMilliseconds < 3000, "quit waited " & sw.ElapsedMilliseconds & " ms")
+        Assert.True(f.IsDisposed)
+        Assert.Contains("UserID=µ" & Date.Now.Month, File.ReadAllText(Path.Combine(dir, "PlusTools.ini")))
+        Assert.StartsWith("CurrentSetup=" & Path.Combine(dir, "PlusTools.ini"), File.ReadAllText(Path.Combine(dir, "PlusTools.cfg")))
+        ' The request ends in an error on channel 21, with no message.
+        sw.Restart()
+        Do While M1.flObject(21).bStatus <> -2 And sw.ElapsedMilliseconds < 20000
+            Pump(100)
+        Loop
+        Assert.Equal(-2, M1.flObject(21).bStatus)
+        Assert.Empty(Messages)
+
+        ' Same month: no request at quit.
+        M1.flObject(21).bStatus = 0
+        f = Restart(dir)
+        Assert.Equal(Date.Now.Month, M1.iniMonth)
+        QuitApp(f)
+        Pump(1000)
+        Assert.Equal(0, M1.flObject(21).bStatus)
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub A3_QuitAsksAndTheCloseIconDoesNot()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = Restart(dir)
+        OpenFile(f, NewTM(dir, "one.txt"))
+        Dim quitKey As Keys = If(M1.osType = 1, Keys.Q, Keys.F4) Or Keys.Alt
+        ' Cancel keeps the program open.
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is WfDialog Then CType(d, WfDialog).ButtonCancel.PerformClick() : Return True
+                       Return False
+                   End Function
+        Key(f, quitKey)
+        Assert.Equal("Quit +Tools?", Messages.Last())
+        Assert.True(M1.cancelQuit)
+        Assert.False(f.IsDisposed)
+        ' The other quit key of the other system does nothing.
+        Messages.Clear()
+        Key(f, If(M1.osType = 1, Keys.F4, Keys.Q) Or Keys.Alt)
+        Assert.Empty(Messages)
+        ' OK quits and saves.
+        OnDialog = Nothing
+        Key(f, quitKey)
+        Assert.True(f.IsDisposed)
+        Assert.False(M1.cancelQuit)
+        Assert.True(File.Exists(Path.Combine(dir, "PlusTools.ini")), M1.iniPathFile & " " & M1.applicationDir & " " & dir)
+
+        ' The close icon closes without a question.
+        f = Restart(dir)
+        Handler(f, "iconCloseClick", EventArgs.Empty)
+        Assert.True(f.IsDisposed)
+        Assert.DoesNotContain("Quit +Tools?", Messages)
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub A4_MaximiseRestoreMinimiseAndDragTheWindow()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = Restart(dir)
+        Dim w As Integer = f.Width
+        Handler(f, "iconMax_Click", EventArgs.Empty)
+        ' Without a window manager (Xvfb) the state stays Normal; the program's own record
+        ' and the size kept for the restore are what it saves.
+        Assert.True(M1.windowIsMaximized, "job " & M1.theJob & " edit " & f.gridEditBox.Visible & " tgt " & f.WebBrowserTarget.Visible & " ws " & f.WindowState.ToString())
+        Assert.Equal(w, M1.formWidth)
+        If f.WindowState = FormWindowState.Maximized Then
+            Handler(f, "iconMax_Click", EventArgs.Empty)
+            Assert.Equal(w, f.Width)
+        End If
+        M1.windowIsMaximized = False
+        ' Drag on the tab strip.
+        Cursor.Position = New Drawing.Point(f.Left + 100, f.Top + 10)
+        Pump(50)
+        Dim x0 As Integer = f.Left
+        Handler(f, "tab_MouseDown", New MouseEventArgs(MouseButtons.Left, 1, 100, 10, 0))
+        Cursor.Position = New Drawing.Point(Cursor.Position.X + 40, Cursor.Position.Y + 30)
+        Pump(50)
+        Handler(f, "tab_MouseMove", New MouseEventArgs(MouseButtons.Left, 1, 140, 40, 0))
+        Assert.Equal(x0 + 40, f.Left)
+        GetType(Solnorix).GetMethod("tabBack_MouseUp", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, New Object() {f.tabBack, New MouseEventArgs(MouseButtons.Left, 1, 140, 40, 0)})
+        ' Minimise: as with maximise, no window manager here to apply it.
+        Handler(f, "iconMin_Click", EventArgs.Empty)
+        f.WindowState = FormWindowState.Normal
+        QuitApp(f)
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub A5_TrackBarZoomsTheGridFont()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = Restart(dir)
+        OpenFile(f, NewTM(dir, "one.txt"))
+        f.TrackBar1.Value = 4
+        Handler(f, "TrackBar1_MouseUp", New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+        Assert.Equal(4, M1.ptFontSize)
+        Assert.Equal(15.0F, M1.gridFontSize)
+        Assert.Equal(15.0F, f.DGV.DefaultCellStyle.Font.Size, 1)
+        Assert.Contains("Settings > View", Messages.Last())
+        ' The same value again redraws nothing and asks nothing.
+        Messages.Clear()
+        Handler(f, "TrackBar1_MouseUp", New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+        Assert.Empty(Messages)
+        f.TrackBar1.Value = 0
+        Handler(f, "TrackBar1_MouseUp", New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+        Assert.Equal(11.0F, M1.gridFontSize)
+        QuitApp(f)
+        Assert.Contains("Content_FontName,Size=" & M1.winGridFontName & ",11", File.ReadAllText(Path.Combine(dir, "PlusTools.ini")))
+        Directory.Delete(dir, True)
+    End Sub
+
+    Private Function VisibleColumns(ByVal f As Solnorix) As Integer
+        Return f.DGV.Columns.Cast(Of DataGridViewColumn)().Count(Function(c) c.Visible)
+    End Function
+
+    <Fact>
+    Public Sub A6_F2AndHeaderClicksToggleColumnsAndResetWidths()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = Restart(dir)
+        OpenFile(f, NewTM(dir, "one.txt"))
+        Dim all As Integer = VisibleColumns(f)
+        Key(f, Keys.F2)
+        Dim two As Integer = VisibleColumns(f)
+        Assert.True(two < all, two & " of " & all)
+        Assert.Equal(6, f.DGV.Rows.Count)
+        ' A left click on a header tells what it does, then toggles back.
+        Dim hdr As New DataGridViewCellMouseEventArgs(0, -1, 5, 5, New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+        Handler(f, "DGV_ColumnHeaderMouseClick", hdr)
+        Assert.StartsWith("Toggles All-column", Messages.Last())
+        Assert.Equal(all, VisibleColumns(f))
+        ' Right click: widths back to default on OK; Cancel keeps a dragged width.
+        Dim right As New DataGridViewCellMouseEventArgs(4, -1, 5, 5, New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))
+        Dim def As Integer = f.DGV.Columns(4).Width
+        f.DGV.Columns(4).Width = def + 77
+        Pump(100)
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is WfDialog Then CType(d, WfDialog).ButtonCancel.PerformClick() : Return True
+                       Return False
+                   End Function
+        Handler(f, "DGV_ColumnHeaderMouseClick", right)
+        Assert.Equal("Reset all column widths to default?", Messages.Last())
+        Assert.Equal(def + 77, f.DGV.Columns(4).Width)
+        OnDialog = Nothing
+        Handler(f, "DGV_ColumnHeaderMouseClick", right)
+        Assert.Equal(def, f.DGV.Columns(4).Width)
+        QuitApp(f)
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub A7_AboutShowsTheLicenceAndTheHelpLink()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = Restart(dir)
+        Dim title As String = "", product As String = "", link As String = "", done As Boolean = False
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is filterTest AndAlso Not done Then
+                           done = True
+                           Dim t As filterTest = CType(d, filterTest)
+                           title = t.Text : product = t.Label4.Text : link = t.Label3.Text
+                           ' Out of the answerer's tick, so that the licence box gets answered.
+                           ' The link goes to the system's opener (none here: it fails quietly).
+                           t.BeginInvoke(New MethodInvoker(Sub()
+                                                               t.Button3.PerformClick()
+                                                               GetType(filterTest).GetMethod("Label3_Click", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(t, New Object() {t.Label3, EventArgs.Empty})
+                                                               t.Close()
+                                                           End Sub))
+                           Return True
+                       End If
+                       Return False
+                   End Function
+        Key(f, Keys.F1)
+        Assert.Equal("About +Tools", title)
+        Assert.Equal("Solnorix +Tools", product)
+        Assert.Equal("+Tools Documentation", link)
+        Assert.Single(Messages)
+        Assert.StartsWith("All Rights Reserved", Messages(0))
+        Assert.Contains("provided ""as is""", Messages(0))
+        Assert.False(f.IsDisposed)
+        QuitApp(f)
+        Directory.Delete(dir, True)
+    End Sub
+
+    ' Issue 5: a busForm dialog (Settings, F4) and a long job with the progress bar (F5 count).
+    <Fact>
+    Public Sub SettingsDialogAndCountWithTheProgressBar()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = Restart(dir)
+        OpenFile(f, NewTM(dir, "one.txt"))
+        Dim shown As String = "", clicks As Integer = 0
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is busForm AndAlso Application.OpenForms.OfType(Of WfDialog)().Any() Then Return True
+                       If TypeOf d Is busForm AndAlso clicks < 2 Then
+                           shown = M1.busFormDialogName
+                           ' OK with no e-mail and no initials is refused; filled in, it closes.
+                           If clicks = 1 Then CType(d, busForm).TextBox4.Text = "tu@test.example" : CType(d, busForm).TextBox1.Text = "TU, Test User"
+                           clicks += 1
+                           d.BeginInvoke(New MethodInvoker(Sub() CType(d, busForm).Button1.PerformClick()))
+                           Return True
+                       End If
+                       ' The bar closes itself when the job is done (a short job may close before a look).
+                       If TypeOf d Is progressBar Then Return True
+                       Return False
+                   End Function
+        File.Delete(Path.Combine(dir, "PlusTools.ini"))
+        Key(f, Keys.F4)
+        Assert.Equal("settings", shown)
+        Assert.Equal(2, Messages.Count)
+        Assert.StartsWith("Please enter an email address.", Messages(0))
+        Assert.StartsWith("Please enter initials", Messages(1))
+        Assert.False(Global.PlusTools.My.MyProject.Forms.busForm.Visible)
+        Assert.Equal(MsgBoxResult.Ok, M1.busformReturn)
+        Assert.Contains("UserInit=TU, Test User", File.ReadAllText(Path.Combine(dir, "PlusTools.ini")))
+
+        Messages.Clear()
+        Key(f, Keys.F5)
+        Assert.False(M1.progressBarShown)
+        Assert.Equal(0, M1.theJob)
+        Assert.StartsWith("Approximately 6 lines found.", Messages.Last())
+        QuitApp(f)
+        Directory.Delete(dir, True)
+    End Sub
+End Class
