@@ -126,7 +126,7 @@ Partial Public Module M1
     Public thisTMindex(1) As String
     Public timeNow As System.Diagnostics.Stopwatch = System.Diagnostics.Stopwatch.StartNew()
     Public tmTUs(50) As String
-    Public tuFields() As String
+    Public tuFields(50) As String
     Public typeOfFilter(22) As Integer
     Public userEducation(50) As Integer
     Public writeBuilder(22) As Boolean

@@ -51,7 +51,7 @@ Public Module Harness
         Next
     End Sub
 
-    ''' <summary>Puts the globals back as a new process has them, so no test inherits another's files.</summary>
+    ' Puts the globals back as a new process has them, so no test inherits another's files.
     Private Sub ResetGlobals()
         For Each kv As KeyValuePair(Of FieldInfo, Object) In fresh
             Dim v As Object = kv.Value
@@ -62,8 +62,10 @@ Public Module Harness
         Next
     End Sub
 
+    ''' <summary>A test's data folder; the test starts from the globals of a new process.</summary>
     Public Function NewDataDir() As String
         TakeFreshGlobals()
+        ResetGlobals()
         Dim d As String = Path.Combine(Path.GetTempPath(), "PlusToolsTest_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(d)
         Return d
@@ -90,7 +92,6 @@ Public Module Harness
     Public Sub QuitApp(ByVal f As PlusTools.Solnorix)
         f.Close()
         Pump(200)
-        ResetGlobals()
     End Sub
 
     Public Sub Pump(ByVal ms As Integer)
