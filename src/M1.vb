@@ -105,7 +105,7 @@ Partial Public Module M1
     Public linePtr(321, 2) As Long
     Public MTstatus(42) As Integer
     Public MTtimer(42) As Long
-    Public mtTUs(42) As String
+    Public mtTUs(50) As String
     Public nCol(22, 21) As String
     Public pairedTagsArray(2) As String
     Public prevFormats(20, 2) As String

@@ -533,6 +533,11 @@ Partial Public Class Solnorix
 
     End Sub
 
+    ' .NET makes a cell selected in a single-select grid the current one; Mono does not.
+    Private Sub DGV_CellStateChanged(sender As Object, e As DataGridViewCellStateChangedEventArgs) Handles DGV.CellStateChanged
+        If e.StateChanged = DataGridViewElementStates.Selected AndAlso e.Cell.Selected AndAlso DGV.CurrentCell IsNot e.Cell Then DGV.CurrentCell = e.Cell
+    End Sub
+
     Public Function myInvokeScript(ByVal scriptName As String, Optional ByVal returnIsNeeded As Boolean = False, Optional ByVal theParam As String = "") As String
         Dim result As Object
         Dim tBrowser As WebBrowser
