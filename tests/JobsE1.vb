@@ -34,7 +34,7 @@ Public Class JobsE1
     Private Shared Function OpenDoc(ByVal dir As String) As Solnorix
         Dim f As Solnorix = StartApp(dir)
         M1.catTMfile = Path.Combine(dir, "tm.txt")
-        File.WriteAllText(M1.catTMfile, TU("The dog is black and the cat is white.", "Le chien est noir et le chat est blanc.") &
+        File.WriteAllText(M1.catTMfile, "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000002" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf & TU("The dog is black and the cat is white.", "Le chien est noir et le chat est blanc.") &
                           TU("Paris is a big town.", "Paris est une grande ville."), U8)
         M1.catGlossaryFile(0) = Path.Combine(dir, "glo.txt")
         File.WriteAllText(M1.catGlossaryFile(0), "house" & vbTab & "maison" & vbCrLf & "dog" & vbTab & "chien" & vbCrLf, U8)
@@ -55,27 +55,75 @@ Public Class JobsE1
         Return f
     End Function
 
-    Private Shared Sub Dump(f As Solnorix)
-        Console.WriteLine("type=" & M1.fnPtr(M1.fileChannel, 3) & " file=" & M1.fileName(M1.fileChannel, 0))
-        Console.WriteLine("msgs: " & String.Join("|", Messages))
-        For Each r As DataGridViewRow In f.DGV.Rows
-            Dim t = "" : For Each c As DataGridViewCell In r.Cells : t &= "[" & CStr(c.Value) & "]" : Next
-            Console.WriteLine(t)
-        Next
-    End Sub
+    Private Shared Function DocXml(ByVal file As String) As String
+        Using z As ZipArchive = ZipFile.OpenRead(file)
+            Using r As New StreamReader(z.GetEntry("word/document.xml").Open())
+                Return r.ReadToEnd()
+            End Using
+        End Using
+    End Function
 
+    ' B3 + issue 3 + E23: the bold run becomes tags of the XLIFF, and Ctrl+S writes the runs back
+    ' into doc_fr.docx, a valid DOCX with the same XML (no target yet, so the source stands).
     <Fact>
-    Public Sub Explore()
+    Public Sub DocxGoesToXliffAndSavesBackAsTheSameXml()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
         Try
-            Dump(f)
-            Pump(1500)
-            Console.WriteLine("st=" & M1.flObject(M1.fileChannel).bStatus & " lenDB=" & Len(M1.dataBlock) & " lenSB=" & Len(M1.singleBlock) & " fl=" & M1.flObject(M1.fileChannel).bFileLenChars & " src=" & M1.flObject(M1.fileChannel).bSourceLang)
-            f.displayEditorPage(False)
-            Dump(f)
-            For Each fl In Directory.GetFiles(dir) : Console.WriteLine(fl) : Next
-            Console.WriteLine(File.ReadAllText(M1.fileName(M1.fileChannel, 0)))
+            Assert.Equal(5, M1.fnPtr(M1.fileChannel, 3))
+            Assert.Equal(4, f.DGV.RowCount)
+            Assert.Equal("‹1›The ‹2›red‹3› house is big.‹4›", CStr(f.DGV.Rows(0).Cells(1).Value))
+            Dim xlf As String = File.ReadAllText(Path.Combine(dir, "doc.docx.ptxlf"))
+            Assert.Contains("&lt;w:rPr&gt;&lt;w:b/&gt;&lt;/w:rPr&gt;&lt;w:t&gt;</ph>red<ph id=""2"">", xlf)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.S Or Keys.Control))
+            Pump(300)
+            Assert.Contains("There were no QA errors.~~The document will be saved as translated.", Messages)
+            ' only a line break after the XML declaration differs
+            Dim body = Function(x As String) Mid(x, InStr(x, "<w:document"))
+            Assert.Equal(body(DocXml(Path.Combine(dir, "doc.docx"))), body(DocXml(Path.Combine(dir, "doc_fr.docx"))))
+        Finally
+            QuitApp(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    ' E12, E14, E21 run their loop through the progress bar and end; E26 jumps to a segment.
+    <Fact>
+    Public Sub LongJobsRunThroughTheProgressBarAndEnd()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Dim threshold As String = "40"
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is busForm AndAlso M1.busFormDialogName = "getFuzzyThreshold" Then
+                           Dim b As busForm = CType(d, busForm)
+                           If threshold = "" Then Return True
+                           b.TextBox1.Text = threshold : b.CheckBox2.Checked = False
+                           ' clicked after this tick, so the message box it may raise gets answered
+                           Dim t As String = threshold
+                           threshold = ""
+                           b.BeginInvoke(New MethodInvoker(Sub()
+                                                               b.Button1.PerformClick()
+                                                               If t = "40" Then threshold = "70"
+                                                           End Sub))
+                           Return True
+                       End If
+                       Return TypeOf d Is progressBar
+                   End Function
+        Try
+            Messages.Clear()
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(1)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F5 Or Keys.Control))
+            Pump(200)
+            Assert.Contains("The threshold value must be 50 to 100.", Messages)
+            Assert.Equal(70, M1.mtThreshold)
+            Assert.Contains("""Pretranslation"" has been completed", Messages)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F3 Or Keys.Control))
+            Pump(200)
+            Assert.Contains("""Commit all"" has been completed", Messages)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Q Or Keys.Control))
+            Pump(200)
+            Assert.Contains("There were no QA errors.", Messages)
+            Assert.False(M1.progressBarShown)
         Finally
             QuitApp(f)
             Directory.Delete(dir, True)
