@@ -55,6 +55,19 @@ Public Class JobsE1
         Return f
     End Function
 
+    ' quits, and leaves the tabs and the grid as a new process finds them (no file, no CAT mode)
+    Private Shared Sub Quit(ByVal f As Solnorix)
+        ' the jobs leave the editor panes laid over the grid; the same form instance comes back
+        f.WebBrowserTarget.Visible = False : f.WebBrowserSource.Visible = False
+        QuitApp(f)
+        If Not f.IsDisposed Then f.DGV.Rows.Clear()
+        For i As Integer = 0 To 5
+            M1.fileName(i, 0) = "" : M1.fnPtr(i, 3) = 0 : M1.fnPtr(i, 5) = 0 : M1.flObject(i).bStatus = 0
+        Next
+        M1.fileChannel = 0
+        For i As Integer = 0 To M1.recentFiles.Length - 1 : M1.recentFiles(i) = "" : Next
+    End Sub
+
     Private Shared Function DocXml(ByVal file As String) As String
         Using z As ZipArchive = ZipFile.OpenRead(file)
             Using r As New StreamReader(z.GetEntry("word/document.xml").Open())
@@ -63,33 +76,11 @@ Public Class JobsE1
         End Using
     End Function
 
-    ' B3 + issue 3 + E23: the bold run becomes tags of the XLIFF, and Ctrl+S writes the runs back
+    ' B3 + issue 3: the bold run becomes tags of the XLIFF. E12, E14, E21 run their loop through
+    ' the progress bar and end (the threshold is checked first). E23: Ctrl+S writes the runs back
     ' into doc_fr.docx, a valid DOCX with the same XML (no target yet, so the source stands).
     <Fact>
-    Public Sub DocxGoesToXliffAndSavesBackAsTheSameXml()
-        Dim dir As String = NewDataDir()
-        Dim f As Solnorix = OpenDoc(dir)
-        Try
-            Assert.Equal(5, M1.fnPtr(M1.fileChannel, 3))
-            Assert.Equal(4, f.DGV.RowCount)
-            Assert.Equal("‹1›The ‹2›red‹3› house is big.‹4›", CStr(f.DGV.Rows(0).Cells(1).Value))
-            Dim xlf As String = File.ReadAllText(Path.Combine(dir, "doc.docx.ptxlf"))
-            Assert.Contains("&lt;w:rPr&gt;&lt;w:b/&gt;&lt;/w:rPr&gt;&lt;w:t&gt;</ph>red<ph id=""2"">", xlf)
-            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.S Or Keys.Control))
-            Pump(300)
-            Assert.Contains("There were no QA errors.~~The document will be saved as translated.", Messages)
-            ' only a line break after the XML declaration differs
-            Dim body = Function(x As String) Mid(x, InStr(x, "<w:document"))
-            Assert.Equal(body(DocXml(Path.Combine(dir, "doc.docx"))), body(DocXml(Path.Combine(dir, "doc_fr.docx"))))
-        Finally
-            QuitApp(f)
-            Directory.Delete(dir, True)
-        End Try
-    End Sub
-
-    ' E12, E14, E21 run their loop through the progress bar and end; E26 jumps to a segment.
-    <Fact>
-    Public Sub LongJobsRunThroughTheProgressBarAndEnd()
+    Public Sub DocxToXliffLongJobsAndSaveBackToTheSameXml()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
         Dim threshold As String = "40"
@@ -110,6 +101,12 @@ Public Class JobsE1
                        Return TypeOf d Is progressBar
                    End Function
         Try
+            Assert.Equal(5, M1.fnPtr(M1.fileChannel, 3))
+            Assert.Equal(4, f.DGV.RowCount)
+            Assert.Equal("‹1›The ‹2›red‹3› house is big.‹4›", CStr(f.DGV.Rows(0).Cells(1).Value))
+            Dim xlf As String = File.ReadAllText(Path.Combine(dir, "doc.docx.ptxlf"))
+            Assert.Contains("&lt;w:rPr&gt;&lt;w:b/&gt;&lt;/w:rPr&gt;&lt;w:t&gt;</ph>red<ph id=""2"">", xlf)
+
             Messages.Clear()
             f.DGV.CurrentCell = f.DGV.Rows(0).Cells(1)
             f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F5 Or Keys.Control))
@@ -124,8 +121,15 @@ Public Class JobsE1
             Pump(200)
             Assert.Contains("There were no QA errors.", Messages)
             Assert.False(M1.progressBarShown)
+
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.S Or Keys.Control))
+            Pump(300)
+            Assert.Contains("There were no QA errors.~~The document will be saved as translated.", Messages)
+            ' only a line break after the XML declaration differs
+            Dim body = Function(x As String) Mid(x, InStr(x, "<w:document"))
+            Assert.Equal(body(DocXml(Path.Combine(dir, "doc.docx"))), body(DocXml(Path.Combine(dir, "doc_fr.docx"))))
         Finally
-            QuitApp(f)
+            Quit(f)
             Directory.Delete(dir, True)
         End Try
     End Sub
