@@ -1,0 +1,136 @@
+Imports System.IO
+Imports System.IO.Compression
+Imports System.Text
+Imports System.Windows.Forms
+Imports Xunit
+Imports PlusTools
+
+Public Class JobsE1
+    Private Shared ReadOnly U8 As New UTF8Encoding(False)
+
+    ' A DOCX of three paragraphs with bold and italic runs.
+    Private Shared Sub MakeDocx(ByVal file As String)
+        Using z As ZipArchive = ZipFile.Open(file, ZipArchiveMode.Create)
+            Dim put = Sub(n As String, t As String)
+                          Using w As New StreamWriter(z.CreateEntry(n).Open(), U8)
+                              w.Write(t)
+                          End Using
+                      End Sub
+            put("[Content_Types].xml", "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""rels"" ContentType=""application/vnd.openxmlformats-package.relationships+xml""/><Default Extension=""xml"" ContentType=""application/xml""/><Override PartName=""/word/document.xml"" ContentType=""application/vnd.openxmlformats-officedocument.wordprocessingml.document.main+xml""/></Types>")
+            put("_rels/.rels", "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/officeDocument"" Target=""word/document.xml""/></Relationships>")
+            put("word/document.xml", "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body>" &
+                "<w:p><w:r><w:t xml:space=""preserve"">The </w:t></w:r><w:r><w:rPr><w:b/></w:rPr><w:t>red</w:t></w:r><w:r><w:t xml:space=""preserve""> house is big.</w:t></w:r></w:p>" &
+                "<w:p><w:r><w:t xml:space=""preserve"">The cat is </w:t></w:r><w:r><w:rPr><w:i/></w:rPr><w:t>small</w:t></w:r><w:r><w:t>.</w:t></w:r></w:p>" &
+                "<w:p><w:r><w:t>The dog is black and the cat is white.</w:t></w:r></w:p>" &
+                "<w:p><w:r><w:t>Paris is a big city.</w:t></w:r></w:p>" &
+                "</w:body></w:document>")
+        End Using
+    End Sub
+
+    Private Shared Function TU(ByVal s As String, ByVal t As String) As String
+        Return "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & s & vbTab & "FR-FR" & vbTab & t & vbCrLf
+    End Function
+
+    Private Shared Function OpenDoc(ByVal dir As String) As Solnorix
+        Dim f As Solnorix = StartApp(dir)
+        M1.catTMfile = Path.Combine(dir, "tm.txt")
+        File.WriteAllText(M1.catTMfile, "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000002" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf & TU("The dog is black and the cat is white.", "Le chien est noir et le chat est blanc.") &
+                          TU("Paris is a big town.", "Paris est une grande ville."), U8)
+        M1.catGlossaryFile(0) = Path.Combine(dir, "glo.txt")
+        File.WriteAllText(M1.catGlossaryFile(0), "house" & vbTab & "maison" & vbCrLf & "dog" & vbTab & "chien" & vbCrLf, U8)
+        Dim docx As String = Path.Combine(dir, "doc.docx")
+        MakeDocx(docx)
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is busForm AndAlso M1.busFormDialogName = "preTranslate" Then
+                           Dim b As busForm = CType(d, busForm)
+                           b.ComboBox1.Text = "en-US" : b.ComboBox2.Text = "fr-FR"
+                           b.Button1.PerformClick()
+                           Return True
+                       End If
+                       Return TypeOf d Is progressBar
+                   End Function
+        M1.zh = {docx}
+        f.processDragDrop()
+        Pump(500)
+        Return f
+    End Function
+
+    ' quits, and leaves the tabs and the grid as a new process finds them (no file, no CAT mode)
+    Private Shared Sub Quit(ByVal f As Solnorix)
+        ' the jobs leave the editor panes laid over the grid; the same form instance comes back
+        f.WebBrowserTarget.Visible = False : f.WebBrowserSource.Visible = False
+        QuitApp(f)
+        If Not f.IsDisposed Then f.DGV.Rows.Clear()
+        For i As Integer = 0 To 5
+            M1.fileName(i, 0) = "" : M1.fnPtr(i, 3) = 0 : M1.fnPtr(i, 5) = 0 : M1.flObject(i).bStatus = 0
+        Next
+        M1.fileChannel = 0
+        For i As Integer = 0 To M1.recentFiles.Length - 1 : M1.recentFiles(i) = "" : Next
+    End Sub
+
+    Private Shared Function DocXml(ByVal file As String) As String
+        Using z As ZipArchive = ZipFile.OpenRead(file)
+            Using r As New StreamReader(z.GetEntry("word/document.xml").Open())
+                Return r.ReadToEnd()
+            End Using
+        End Using
+    End Function
+
+    ' B3 + issue 3: the bold run becomes tags of the XLIFF. E12, E14, E21 run their loop through
+    ' the progress bar and end (the threshold is checked first). E23: Ctrl+S writes the runs back
+    ' into doc_fr.docx, a valid DOCX with the same XML (no target yet, so the source stands).
+    <Fact>
+    Public Sub DocxToXliffLongJobsAndSaveBackToTheSameXml()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Dim threshold As String = "40"
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is busForm AndAlso M1.busFormDialogName = "getFuzzyThreshold" Then
+                           Dim b As busForm = CType(d, busForm)
+                           If threshold = "" Then Return True
+                           b.TextBox1.Text = threshold : b.CheckBox2.Checked = False
+                           ' clicked after this tick, so the message box it may raise gets answered
+                           Dim t As String = threshold
+                           threshold = ""
+                           b.BeginInvoke(New MethodInvoker(Sub()
+                                                               b.Button1.PerformClick()
+                                                               If t = "40" Then threshold = "70"
+                                                           End Sub))
+                           Return True
+                       End If
+                       Return TypeOf d Is progressBar
+                   End Function
+        Try
+            Assert.Equal(5, M1.fnPtr(M1.fileChannel, 3))
+            Assert.Equal(4, f.DGV.RowCount)
+            Assert.Equal("‹1›The ‹2›red‹3› house is big.‹4›", CStr(f.DGV.Rows(0).Cells(1).Value))
+            Dim xlf As String = File.ReadAllText(Path.Combine(dir, "doc.docx.ptxlf"))
+            Assert.Contains("&lt;w:rPr&gt;&lt;w:b/&gt;&lt;/w:rPr&gt;&lt;w:t&gt;</ph>red<ph id=""2"">", xlf)
+
+            Messages.Clear()
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(1)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F5 Or Keys.Control))
+            Pump(200)
+            Assert.Contains("The threshold value must be 50 to 100.", Messages)
+            Assert.Equal(70, M1.mtThreshold)
+            Assert.Contains("""Pretranslation"" has been completed", Messages)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F3 Or Keys.Control))
+            Pump(200)
+            Assert.Contains("""Commit all"" has been completed", Messages)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Q Or Keys.Control))
+            Pump(200)
+            Assert.Contains("There were no QA errors.", Messages)
+            Assert.False(M1.progressBarShown)
+
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.S Or Keys.Control))
+            Pump(300)
+            Assert.Contains("There were no QA errors.~~The document will be saved as translated.", Messages)
+            ' only a line break after the XML declaration differs
+            Dim body = Function(x As String) Mid(x, InStr(x, "<w:document"))
+            Assert.Equal(body(DocXml(Path.Combine(dir, "doc.docx"))), body(DocXml(Path.Combine(dir, "doc_fr.docx"))))
+        Finally
+            Quit(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+End Class
