@@ -157,7 +157,7 @@ Partial Public Class Solnorix
 			startEntryTag = ""
 			Return
 		End If
-		If InStr(fileName(fileChannel, 0), "://") > 0 Then Exit Sub
+		If InStr(fileName(fileChannel, 0), "://") > 0 Then getTXTheaderDetails() : Exit Sub
 
 		If tuFields.Length < 4 Then ReDim tuFields(10)
 

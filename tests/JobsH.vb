@@ -169,4 +169,22 @@ Public Class JobsH
             StopServer()
         End Try
     End Sub
+    <Fact>
+    Public Sub H2_InsertIsWrittenOnTheServer()
+        StartServer()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Connect(f, "wf://me:pw@127.0.0.1:" & port & "/my.txt")
+            OnDialog = Nothing
+            Console.WriteLine("LANG[" & M1.flObject(M1.fileChannel).bSourceLang & "][" & M1.flObject(M1.fileChannel).bTargetLang & "] addr=" & f.addressBox.Text & " user=" & M1.userSourceLang & "/" & M1.userTargetLang)
+            f.DGV.CurrentCell = f.DGV.Rows(1).Cells(4)
+            f.insertNewLine("A yellow bike") : Pump(800)
+            Console.WriteLine("SRV=" & ServerFile())
+            Console.WriteLine("MSG=" & String.Join("|", Messages))
+            Console.WriteLine("ROWS=" & f.DGV.Rows.Count)
+        Finally
+            QuitApp(f)
+            StopServer()
+        End Try
+    End Sub
 End Class
