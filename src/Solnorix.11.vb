@@ -57,17 +57,17 @@ Partial Public Class Solnorix
         singleBlockPtr = tmpSingleBlockPtr
         FilterIsApplied(fileChannel) = tmpFilter
 
-        ' Remote sources keep type 6 or 7 only and return early, skipping language and
-        ' column-index setup. Type 7 gets 6 columns and ToolTips, anything else 11.
+        ' Remote sources keep type 6 or 7 only and return early, skipping language setup.
+        ' Type 7 gets 6 columns and ToolTips, anything else 11.
         If InStr(fileName(fileChannel, 0), "://") > 0 Then
 
             fileBlockSize = 10001     ' reading filename as "fileName"
             fnPtr(fileChannel, 5) = 0   ' avoid logging
             If fnPtr(fileChannel, 3) < 6 Or fnPtr(fileChannel, 3) > 7 Then fnPtr(fileChannel, 3) = 6
             If fnPtr(fileChannel, 3) = 7 Then
-                fnPtr(fileChannel, 6) = 1
+                fnPtr(fileChannel, 6) = 1 : tuSourceIdx = 0 : tuTargetIdx = 1
             Else
-                fnPtr(fileChannel, 6) = 0
+                fnPtr(fileChannel, 6) = 0 : tuSourceIdx = 4 : tuTargetIdx = 6
             End If
             If fnPtr(fileChannel, 6) = 1 Then
                 dgvColumnCount(fileChannel) = 6

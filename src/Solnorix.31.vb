@@ -5,10 +5,12 @@ Partial Public Class Solnorix
 
     ''' <summary>
     ''' Shows the active filter in the status bar. A field filter (type 0 or 1) takes its
-    ''' description from the expression set up in the filter dialog, findFilter(ch, 0).
+    ''' description from the expression set up in the filter dialog, findFilter(ch, 0). A remote
+    ''' file is filtered by the server (cmd 15, checkFilterConcordance), which is given the value.
     ''' </summary>
     Public Sub explainFilter()
         Dim filterNote As String
+        If InStr(fileName(fileChannel, 0), "://") > 0 Then findConc(fileChannel) = filterOperande(fileChannel)
         If typeOfFilter(fileChannel) <= 1 And Len(findFilter(fileChannel, 0)) > 0 Then
             findFilter(fileChannel, 2) = findFilter(fileChannel, 0)
             filterNote = "FILTER:  " & findFilter(fileChannel, 2)

@@ -182,6 +182,61 @@ Public Class JobsH
             Console.WriteLine("SRV=" & ServerFile())
             Console.WriteLine("MSG=" & String.Join("|", Messages))
             Console.WriteLine("ROWS=" & f.DGV.Rows.Count)
+            Messages.Clear()
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(4)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Delete)) : Pump(300)
+            Console.WriteLine("DEL=" & String.Join("|", Messages))
+        Finally
+            QuitApp(f)
+            StopServer()
+        End Try
+    End Sub
+    <Fact>
+    Public Sub H2_SearchAsksTheServer()
+        StartServer()
+        Dim sb As New Text.StringBuilder
+        For i As Integer = 1 To 300
+            If i = 150 Then sb.Append("20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "The purple moon" & vbTab & "FR-FR" & vbTab & "La lune violette" & vbCrLf)
+            sb.Append("20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "Filler line " & i & vbTab & "FR-FR" & vbTab & "Ligne " & i & vbCrLf)
+        Next
+        File.AppendAllText(Path.Combine(srvDir, "my.txt"), sb.ToString)
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Connect(f, "wf://me:pw@127.0.0.1:" & port & "/my.txt")
+            OnDialog = Nothing
+            Console.WriteLine("ROWS=" & f.DGV.Rows.Count & " last=" & f.DGV.Rows(f.DGV.Rows.Count - 1).Cells(4).Value)
+            f.searchBox.Text = "purple moon"
+            Key(f, "searchBox_KeyUp", f.searchBox, Keys.Enter) : Pump(500)
+            Console.WriteLine("CUR=" & If(f.DGV.CurrentCell Is Nothing, "none", f.DGV.CurrentCell.RowIndex & "," & f.DGV.CurrentCell.ColumnIndex & "," & f.DGV.CurrentCell.Value) & " status=" & f.ToolStripStatusLabel1.Text & " row0=" & f.DGV.Rows(0).Cells(4).Value & " n=" & f.DGV.Rows.Count & " bp=" & M1.flObject(0).bBlockPointer & " fp=" & M1.fnPtr(0, 0) & "," & M1.fnPtr(0, 1) & " sel=" & f.DGV.SelectedCells.Count)
+            f.searchBox.Text = "red house"
+            Key(f, "searchBox_KeyUp", f.searchBox, Keys.Up Or Keys.Control) : Pump(500)
+            Console.WriteLine("CUR=" & If(f.DGV.CurrentCell Is Nothing, "none", f.DGV.CurrentCell.RowIndex & "," & f.DGV.CurrentCell.ColumnIndex & "," & f.DGV.CurrentCell.Value) & " status=" & f.ToolStripStatusLabel1.Text & " row0=" & f.DGV.Rows(0).Cells(4).Value & " n=" & f.DGV.Rows.Count & " bp=" & M1.flObject(0).bBlockPointer & " fp=" & M1.fnPtr(0, 0) & "," & M1.fnPtr(0, 1) & " sel=" & f.DGV.SelectedCells.Count)
+            f.searchBox.Text = "zebra"
+            Key(f, "searchBox_KeyUp", f.searchBox, Keys.Enter) : Pump(500)
+            Console.WriteLine("CUR=" & If(f.DGV.CurrentCell Is Nothing, "none", f.DGV.CurrentCell.RowIndex & "," & f.DGV.CurrentCell.ColumnIndex & "," & f.DGV.CurrentCell.Value) & " status=" & f.ToolStripStatusLabel1.Text & " row0=" & f.DGV.Rows(0).Cells(4).Value & " n=" & f.DGV.Rows.Count & " bp=" & M1.flObject(0).bBlockPointer & " fp=" & M1.fnPtr(0, 0) & "," & M1.fnPtr(0, 1) & " sel=" & f.DGV.SelectedCells.Count)
+            Console.WriteLine("MSG=" & String.Join("|", Messages))
+        Finally
+            QuitApp(f)
+            StopServer()
+        End Try
+    End Sub
+    <Fact>
+    Public Sub H2_FilterAsksTheServer()
+        StartServer()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Connect(f, "wf://me:pw@127.0.0.1:" & port & "/my.txt")
+            OnDialog = Function(d As Form)
+                           If TypeOf d Is busForm AndAlso M1.busFormDialogName = "filter" Then
+                               Dim b As busForm = CType(d, busForm)
+                               b.ComboBox1.SelectedIndex = 4 : b.ComboBox2.SelectedIndex = 0 : b.TextBox1.Text = "house"
+                               b.Button1.PerformClick() : Return True
+                           End If
+                           Return False
+                       End Function
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.L Or Keys.Control)) : Pump(500)
+            Console.WriteLine("ROWS=" & f.DGV.Rows.Count & " r0=" & f.DGV.Rows(0).Cells(4).Value & " flt=" & M1.FilterIsApplied(0) & " conc=" & M1.findConc(0) & " filt=" & M1.findFilter(0, 0))
+            Console.WriteLine("MSG=" & String.Join("|", Messages))
         Finally
             QuitApp(f)
             StopServer()

@@ -150,7 +150,8 @@ Module WfsStub
                 s.status = reply
 
             Case 80, 81
-                ' "[-id;|-r;|-idr;]pointer;text": i = any case, r = backwards from the pointer.
+                ' "[-id;|-r;|-idr;]pointer;text": i = any case, r = backwards from the pointer. The reply
+                ' gives the start of the entry's line, as for 8 (the client reads from 20 characters before it).
                 Dim flags As String = "", a() As String
                 If para.StartsWith("-") Then flags = Left(para, InStr(para, ";")) : para = Mid(para, flags.Length + 1)
                 a = Split(para, ";", 2)
@@ -161,7 +162,7 @@ Module WfsStub
                 Else
                     i = text.IndexOf(a(1), i, how)
                 End If
-                If i >= 0 Then reply = "[0." & cmd & ".]" & vbCr & i Else reply = "[0." & cmd & ".] 000 not found"
+                If i >= 0 Then reply = "[0." & cmd & ".]" & vbCr & lineStart(text, i) Else reply = "[0." & cmd & ".] 000 not found"
                 s.status = reply
 
             Case 15
