@@ -52,7 +52,7 @@ Partial Public Class Solnorix
         Dim backupCurrentFile As String
 
         HideModeless()
-        If fnPtr(fileChannel, 3) = 5 Or fnPtr(fileChannel, 3) = 6 Or fnPtr(fileChannel, 3) = 7 Then notPossibleYet() : Exit Sub
+        If fnPtr(fileChannel, 3) = 5 Then notPossibleYet() : Exit Sub
         iChan = fileChannel
         backupCurrentFile = fileName(fileChannel, 0)
 

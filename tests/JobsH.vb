@@ -169,63 +169,88 @@ Public Class JobsH
             StopServer()
         End Try
     End Sub
+    Private Shared Function TU(src As String, trg As String, Optional lang As String = "EN-US") As String
+        Return "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & lang & vbTab & src & vbTab & "FR-FR" & vbTab & trg & vbCrLf
+    End Function
+
     <Fact>
-    Public Sub H2_InsertIsWrittenOnTheServer()
+    Public Sub H2_InsertTakesTheLanguagesOfTheRemoteFile()
         StartServer()
         Dim f As Solnorix = StartApp(dir)
         Try
             Connect(f, "wf://me:pw@127.0.0.1:" & port & "/my.txt")
+            ' The languages come from the file's header line, read in the first block.
+            Assert.EndsWith("EN-US > FR-FR", f.addressBox.Text)
             OnDialog = Nothing
-            Console.WriteLine("LANG[" & M1.flObject(M1.fileChannel).bSourceLang & "][" & M1.flObject(M1.fileChannel).bTargetLang & "] addr=" & f.addressBox.Text & " user=" & M1.userSourceLang & "/" & M1.userTargetLang)
             f.DGV.CurrentCell = f.DGV.Rows(1).Cells(4)
-            f.insertNewLine("A yellow bike") : Pump(800)
-            Console.WriteLine("SRV=" & ServerFile())
-            Console.WriteLine("MSG=" & String.Join("|", Messages))
-            Console.WriteLine("ROWS=" & f.DGV.Rows.Count)
+            f.insertNewLine("A yellow bike") : Pump(500)
+            Assert.Contains(vbTab & "EN-US" & vbTab & "A yellow bike" & vbTab & "FR-FR" & vbTab & "Target text here *************", ServerFile())
+            Assert.Equal(4, f.DGV.Rows.Count)
+
+            ' The delete confirmation names source and target; answered No, nothing is deleted.
             Messages.Clear()
+            OnDialog = Function(d As Form)
+                           If TypeOf d Is WfDialog Then CType(d, WfDialog).ButtonNO.PerformClick() : Return True
+                           Return False
+                       End Function
             f.DGV.CurrentCell = f.DGV.Rows(0).Cells(4)
             f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Delete)) : Pump(300)
-            Console.WriteLine("DEL=" & String.Join("|", Messages))
+            Assert.Equal("Source:~  The red house~~Target:~  La maison rouge", Messages(0))
+            Assert.Contains("The red house", ServerFile())
         Finally
             QuitApp(f)
             StopServer()
         End Try
     End Sub
+
     <Fact>
     Public Sub H2_SearchAsksTheServer()
         StartServer()
         Dim sb As New Text.StringBuilder
         For i As Integer = 1 To 300
-            If i = 150 Then sb.Append("20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "The purple moon" & vbTab & "FR-FR" & vbTab & "La lune violette" & vbCrLf)
-            sb.Append("20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "Filler line " & i & vbTab & "FR-FR" & vbTab & "Ligne " & i & vbCrLf)
+            If i = 150 Then sb.Append(TU("The purple moon", "La lune violette"))
+            sb.Append(TU("Filler line " & i, "Ligne " & i))
         Next
         File.AppendAllText(Path.Combine(srvDir, "my.txt"), sb.ToString)
         Dim f As Solnorix = StartApp(dir)
         Try
             Connect(f, "wf://me:pw@127.0.0.1:" & port & "/my.txt")
             OnDialog = Nothing
-            Console.WriteLine("ROWS=" & f.DGV.Rows.Count & " last=" & f.DGV.Rows(f.DGV.Rows.Count - 1).Cells(4).Value)
+            ' Beyond the page: the server gives the entry's place (cmd 80) and the page moves there.
             f.searchBox.Text = "purple moon"
-            Key(f, "searchBox_KeyUp", f.searchBox, Keys.Enter) : Pump(500)
-            Console.WriteLine("CUR=" & If(f.DGV.CurrentCell Is Nothing, "none", f.DGV.CurrentCell.RowIndex & "," & f.DGV.CurrentCell.ColumnIndex & "," & f.DGV.CurrentCell.Value) & " status=" & f.ToolStripStatusLabel1.Text & " row0=" & f.DGV.Rows(0).Cells(4).Value & " n=" & f.DGV.Rows.Count & " bp=" & M1.flObject(0).bBlockPointer & " fp=" & M1.fnPtr(0, 0) & "," & M1.fnPtr(0, 1) & " sel=" & f.DGV.SelectedCells.Count)
+            Key(f, "searchBox_KeyUp", f.searchBox, Keys.Enter) : Pump(300)
+            Assert.Equal("The purple moon", f.DGV.Rows(0).Cells(4).Value)
+            Assert.Equal(4, M1.fnPtr(M1.fileChannel, 1))
+            ' Find previous searches backwards on the server.
             f.searchBox.Text = "red house"
-            Key(f, "searchBox_KeyUp", f.searchBox, Keys.Up Or Keys.Control) : Pump(500)
-            Console.WriteLine("CUR=" & If(f.DGV.CurrentCell Is Nothing, "none", f.DGV.CurrentCell.RowIndex & "," & f.DGV.CurrentCell.ColumnIndex & "," & f.DGV.CurrentCell.Value) & " status=" & f.ToolStripStatusLabel1.Text & " row0=" & f.DGV.Rows(0).Cells(4).Value & " n=" & f.DGV.Rows.Count & " bp=" & M1.flObject(0).bBlockPointer & " fp=" & M1.fnPtr(0, 0) & "," & M1.fnPtr(0, 1) & " sel=" & f.DGV.SelectedCells.Count)
+            Key(f, "searchBox_KeyUp", f.searchBox, Keys.Up Or Keys.Control) : Pump(300)
+            Assert.Equal("The red house", f.DGV.Rows(0).Cells(4).Value)
             f.searchBox.Text = "zebra"
-            Key(f, "searchBox_KeyUp", f.searchBox, Keys.Enter) : Pump(500)
-            Console.WriteLine("CUR=" & If(f.DGV.CurrentCell Is Nothing, "none", f.DGV.CurrentCell.RowIndex & "," & f.DGV.CurrentCell.ColumnIndex & "," & f.DGV.CurrentCell.Value) & " status=" & f.ToolStripStatusLabel1.Text & " row0=" & f.DGV.Rows(0).Cells(4).Value & " n=" & f.DGV.Rows.Count & " bp=" & M1.flObject(0).bBlockPointer & " fp=" & M1.fnPtr(0, 0) & "," & M1.fnPtr(0, 1) & " sel=" & f.DGV.SelectedCells.Count)
-            Console.WriteLine("MSG=" & String.Join("|", Messages))
+            Key(f, "searchBox_KeyUp", f.searchBox, Keys.Enter) : Pump(300)
+            Assert.Equal("[zebra] was not found.", f.ToolStripStatusLabel1.Text)
         Finally
             QuitApp(f)
             StopServer()
         End Try
     End Sub
+
     <Fact>
-    Public Sub H2_FilterAsksTheServer()
+    Public Sub H2_FilterAndAppendGoThroughTheServer()
         StartServer()
+        File.WriteAllText(Path.Combine(dir, "Clipboard.tmp"),
+            "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000002" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "Other TM" & vbCrLf &
+            TU("The white cat", "Le chat blanc") & TU("Der Hund", "Le chien", "DE-DE"))
         Dim f As Solnorix = StartApp(dir)
         Try
             Connect(f, "wf://me:pw@127.0.0.1:" & port & "/my.txt")
+            ' Appending a TM (here the clipboard's): entries of matching languages are sent (cmd 10),
+            ' the German one is left out.
+            OnDialog = Function(d As Form) TypeOf d Is progressBar
+            f.appendTM(True) : Pump(500)
+            Assert.EndsWith(TU("The white cat", "Le chat blanc"), ServerFile())
+            Assert.DoesNotContain("Der Hund", ServerFile())
+
+            ' The filter "Source contains house" is run by the server (cmd 15).
             OnDialog = Function(d As Form)
                            If TypeOf d Is busForm AndAlso M1.busFormDialogName = "filter" Then
                                Dim b As busForm = CType(d, busForm)
@@ -235,8 +260,8 @@ Public Class JobsH
                            Return False
                        End Function
             f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.L Or Keys.Control)) : Pump(500)
-            Console.WriteLine("ROWS=" & f.DGV.Rows.Count & " r0=" & f.DGV.Rows(0).Cells(4).Value & " flt=" & M1.FilterIsApplied(0) & " conc=" & M1.findConc(0) & " filt=" & M1.findFilter(0, 0))
-            Console.WriteLine("MSG=" & String.Join("|", Messages))
+            Assert.Equal(1, f.DGV.Rows.Count)
+            Assert.Equal("The red house", f.DGV.Rows(0).Cells(4).Value)
         Finally
             QuitApp(f)
             StopServer()
