@@ -169,4 +169,102 @@ Public Class JobsH
             StopServer()
         End Try
     End Sub
+    Private Shared Function TU(src As String, trg As String, Optional lang As String = "EN-US") As String
+        Return "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & lang & vbTab & src & vbTab & "FR-FR" & vbTab & trg & vbCrLf
+    End Function
+
+    <Fact>
+    Public Sub H2_InsertTakesTheLanguagesOfTheRemoteFile()
+        StartServer()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Connect(f, "wf://me:pw@127.0.0.1:" & port & "/my.txt")
+            ' The languages come from the file's header line, read in the first block.
+            Assert.EndsWith("EN-US > FR-FR", f.addressBox.Text)
+            OnDialog = Nothing
+            f.DGV.CurrentCell = f.DGV.Rows(1).Cells(4)
+            f.insertNewLine("A yellow bike") : Pump(500)
+            Assert.Contains(vbTab & "EN-US" & vbTab & "A yellow bike" & vbTab & "FR-FR" & vbTab & "Target text here *************", ServerFile())
+            Assert.Equal(4, f.DGV.Rows.Count)
+
+            ' The delete confirmation names source and target; answered No, nothing is deleted.
+            Messages.Clear()
+            OnDialog = Function(d As Form)
+                           If TypeOf d Is WfDialog Then CType(d, WfDialog).ButtonNO.PerformClick() : Return True
+                           Return False
+                       End Function
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(4)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Delete)) : Pump(300)
+            Assert.Equal("Source:~  The red house~~Target:~  La maison rouge", Messages(0))
+            Assert.Contains("The red house", ServerFile())
+        Finally
+            QuitApp(f)
+            StopServer()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub H2_SearchAsksTheServer()
+        StartServer()
+        Dim sb As New Text.StringBuilder
+        For i As Integer = 1 To 300
+            If i = 150 Then sb.Append(TU("The purple moon", "La lune violette"))
+            sb.Append(TU("Filler line " & i, "Ligne " & i))
+        Next
+        File.AppendAllText(Path.Combine(srvDir, "my.txt"), sb.ToString)
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Connect(f, "wf://me:pw@127.0.0.1:" & port & "/my.txt")
+            OnDialog = Nothing
+            ' Beyond the page: the server gives the entry's place (cmd 80) and the page moves there.
+            f.searchBox.Text = "purple moon"
+            Key(f, "searchBox_KeyUp", f.searchBox, Keys.Enter) : Pump(300)
+            Assert.Equal("The purple moon", f.DGV.Rows(0).Cells(4).Value)
+            Assert.Equal(4, M1.fnPtr(M1.fileChannel, 1))
+            ' Find previous searches backwards on the server.
+            f.searchBox.Text = "red house"
+            Key(f, "searchBox_KeyUp", f.searchBox, Keys.Up Or Keys.Control) : Pump(300)
+            Assert.Equal("The red house", f.DGV.Rows(0).Cells(4).Value)
+            f.searchBox.Text = "zebra"
+            Key(f, "searchBox_KeyUp", f.searchBox, Keys.Enter) : Pump(300)
+            Assert.Equal("[zebra] was not found.", f.ToolStripStatusLabel1.Text)
+        Finally
+            QuitApp(f)
+            StopServer()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub H2_FilterAndAppendGoThroughTheServer()
+        StartServer()
+        File.WriteAllText(Path.Combine(dir, "Clipboard.tmp"),
+            "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000002" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "Other TM" & vbCrLf &
+            TU("The white cat", "Le chat blanc") & TU("Der Hund", "Le chien", "DE-DE"))
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Connect(f, "wf://me:pw@127.0.0.1:" & port & "/my.txt")
+            ' Appending a TM (here the clipboard's): entries of matching languages are sent (cmd 10),
+            ' the German one is left out.
+            OnDialog = Function(d As Form) TypeOf d Is progressBar
+            f.appendTM(True) : Pump(500)
+            Assert.EndsWith(TU("The white cat", "Le chat blanc"), ServerFile())
+            Assert.DoesNotContain("Der Hund", ServerFile())
+
+            ' The filter "Source contains house" is run by the server (cmd 15).
+            OnDialog = Function(d As Form)
+                           If TypeOf d Is busForm AndAlso M1.busFormDialogName = "filter" Then
+                               Dim b As busForm = CType(d, busForm)
+                               b.ComboBox1.SelectedIndex = 4 : b.ComboBox2.SelectedIndex = 0 : b.TextBox1.Text = "house"
+                               b.Button1.PerformClick() : Return True
+                           End If
+                           Return False
+                       End Function
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.L Or Keys.Control)) : Pump(500)
+            Assert.Equal(1, f.DGV.Rows.Count)
+            Assert.Equal("The red house", f.DGV.Rows(0).Cells(4).Value)
+        Finally
+            QuitApp(f)
+            StopServer()
+        End Try
+    End Sub
 End Class
