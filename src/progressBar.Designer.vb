@@ -5,9 +5,6 @@ Partial Class progressBar
     'Form overrides dispose to clean up the component list.
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-        ' A worker that closes the bar while ShowDialog runs: on Mono a disposed modal form never
-        ' ends its loop, so it is only closed here and disposed by the next showProgressBar.
-        If disposing AndAlso Modal Then DialogResult = DialogResult.Cancel : Return
         Try
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
