@@ -713,6 +713,8 @@ finish:
             showProgressBar("Committing all segments to TM")
         ElseIf autoMode = 6 Then
             showProgressBar("QA check in progress")
+        ElseIf autoMode = 1 Then
+            loopSegments()
         End If
         modelessFormRunning = 0
         theJob = 0
