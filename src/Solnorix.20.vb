@@ -178,13 +178,13 @@ Partial Public Class Solnorix
         End If
 
         ' A prefix longer than 10 characters replaces the hint text.
-        If statusPrefix.Length > 10 Then newline = ""
+        If Len(statusPrefix) > 10 Then newline = ""
         ToolStripStatusLabel1.Text = statusPrefix & newline
         ' Chr(160) marks a prefix that has already been shown once, so a long prefix survives
         ' exactly two updates: the first tags it, the second clears it unless autoMode is set.
         If InStr(statusPrefix, Chr(160)) > 0 Then
             If autoMode = 0 Then statusPrefix = ""
-        ElseIf statusPrefix.Length > 10 Then
+        ElseIf Len(statusPrefix) > 10 Then
             statusPrefix = statusPrefix & Chr(160)
         End If
         If fnPtr(fileChannel, 3) <> 5 Then
