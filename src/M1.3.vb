@@ -403,7 +403,7 @@ Partial Public Module M1
             Else
                 pad = Space(oldLen)
                 writeBinaryText(filePos, pad, False)
-                filePos = flObject(fileChannel).bFileLenChars
+                filePos = flObject(fileChannel).bFileLenChars - flObject(fileChannel).bBomSize / (2 - flObject(fileChannel).bUnicode Mod 2)
                 pad = thisEntry
                 If Not pad.EndsWith(vbLf) Then pad &= fileEOL(fileChannel)
                 writeBinaryText(filePos, pad, False)

@@ -861,6 +861,8 @@ Partial Public Module M1
         Dim user As String = fileUserInitials
         Dim k As String = "%"
         Dim title As String = "Solnorix Classic TM"
+        ' a reversed file (reorganize) gets its languages swapped, here and on its channel
+        If theJob = 3 And reorganizeReverseFile Then src = flObject(fileChannel).bSourceLang : flObject(fileChannel).bSourceLang = flObject(fileChannel).bTargetLang : flObject(fileChannel).bTargetLang = src
         lgSourceTargetLanguages(src, trg)
         If Len(user) < 1 Then user = fileName(fileChannel, 5)
         If Len(user) < 1 Then user = "X"

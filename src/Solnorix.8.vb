@@ -19,6 +19,7 @@ Partial Public Class Solnorix
         ' work in the root file
         pushFileVariables(7, False)
         goGetOneTU()
+        trimWhiteSpaces(thisEntry, "", 0)
         If flObject(fileChannel).bFileLenChars > 1000000000 Then
             WfMessageBox("Sorry, file too large for this operation.", vbOKOnly, "+Tools")
             Exit Sub

@@ -205,7 +205,7 @@ Partial Public Module g
         Try
             If theForm.IsHandleCreated Then
                 theForm.Close()
-                theForm.Dispose()
+                If Not theForm.Modal Then theForm.Dispose() ' a modal form left in its loop under Mono
             End If
         Catch ex As Exception
             If isDebugger Then debugReport("Error closing form")

@@ -4,6 +4,7 @@ Imports System.Windows.Forms
 Imports Xunit
 Imports PlusTools
 
+' Group D: editing entries and whole-file jobs on a WFC TXT TM, checked on the file on disk.
 Public Class JobsD
     Private Const H As String = "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000000" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "%Solnorix Classic TM" & vbCrLf
 
@@ -11,32 +12,206 @@ Public Class JobsD
         Return "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & src & vbTab & "FR-FR" & vbTab & trg & vbCrLf
     End Function
 
-    ' Opens a file the way the Browse icon does.
-    Private Shared Sub OpenIt(ByVal f As Solnorix, ByVal file As String)
+    ' Starts the program on a three-entry TM, opened as the Browse icon opens a file.
+    Private Shared Function OpenTm(ByVal dir As String, ByVal tm As String) As Solnorix
+        File.WriteAllText(tm, H & Tu("Hello world", "Bonjour le monde") & Tu("Good day", "Bonne journée") & Tu("Yes", "Oui"), New UTF8Encoding(True))
+        Dim f As Solnorix = StartApp(dir)
         g.closeBinaryFile()
-        M1.fileName(M1.fileChannel, 0) = file
-        f.userOpensFile(file)
+        M1.fileName(M1.fileChannel, 0) = tm
+        f.userOpensFile(tm)
         f.reallyOpenFile()
+        Pump(300)
+        Return f
+    End Function
+
+    Private Shared Sub Key(ByVal f As Solnorix, ByVal k As Keys)
+        f.DGV_KeyDown(f.DGV, New KeyEventArgs(k))
+        Pump(200)
+    End Sub
+
+    Private Shared Sub EditBoxKeyUp(ByVal f As Solnorix, ByVal k As Keys)
+        GetType(Solnorix).GetMethod("gridEditBox_KeyUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {f.gridEditBox, New KeyEventArgs(k)})
+        Pump(200)
+    End Sub
+
+    ' A row of the main menu list, as clicked.
+    Private Shared Sub Menu(ByVal f As Solnorix, ByVal row As String)
+        M1.theDGV2key = row
+        GetType(Solnorix).GetMethod("processDGVcellMouseUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, Nothing)
         Pump(300)
     End Sub
 
+    ' The job's progress bar runs the job: it is left alone; a busForm page is set up, then OK.
+    Private Shared Sub AnswerBusForm(ByVal setUp As Action(Of busForm))
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is progressBar Then Return True
+                       If Not TypeOf d Is busForm Then Return False
+                       setUp(CType(d, busForm))
+                       CType(d, busForm).Button1.PerformClick()
+                       Return True
+                   End Function
+    End Sub
+
     <Fact>
-    Public Sub Explore()
+    Public Sub EnterEditsOneCellAndEscapeCancels()
         Dim dir As String = NewDataDir()
         Dim tm As String = Path.Combine(dir, "tm.txt")
-        File.WriteAllText(tm, H & Tu("Hello world", "Bonjour le monde") & Tu("Good day", "Bonne journée") & Tu("Yes", "Oui"), New UTF8Encoding(True))
-        Dim f As Solnorix = StartApp(dir)
+        Dim f As Solnorix = OpenTm(dir, tm)
         Try
-            OpenIt(f, tm)
-            IO.File.AppendAllText("/tmp/jobsD/out.txt", vbLf & "rows=" & f.DGV.Rows.Count & " cols=" & f.DGV.Columns.Count & " type=" & M1.fnPtr(M1.fileChannel, 3))
-            For Each r As DataGridViewRow In f.DGV.Rows
-                Dim s As String = ""
-                For Each c As DataGridViewCell In r.Cells
-                    s &= "|" & CStr(c.Value)
-                Next
-                IO.File.AppendAllText("/tmp/jobsD/out.txt", vbLf & s)
-            Next
-            IO.File.AppendAllText("/tmp/jobsD/out.txt", vbLf & "MSG:" & String.Join("//", Messages))
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(6)
+            Key(f, Keys.Enter)
+            EditBoxKeyUp(f, Keys.Enter)     ' the release of the Enter that opened the box
+            f.gridEditBox.Text = "changed"
+            EditBoxKeyUp(f, Keys.Escape)
+            Assert.False(f.gridEditBox.Visible)
+            f.DGV.CurrentCell = f.DGV.Rows(1).Cells(6)
+            Key(f, Keys.Enter)
+            EditBoxKeyUp(f, Keys.Enter)
+            Assert.Equal("Bonne journée", f.gridEditBox.Text)
+            f.gridEditBox.Text = "Bonne journée à vous"
+            EditBoxKeyUp(f, Keys.Enter)
+            ' Longer than before: the old line is blanked and the entry goes to the end.
+            Dim lines() As String = File.ReadAllLines(tm)
+            Assert.Contains("Bonjour le monde", lines(1))
+            Assert.Equal("", lines(2).Trim())
+            Assert.EndsWith(vbTab & "Good day" & vbTab & "FR-FR" & vbTab & "Bonne journée à vous", lines(4))
+            Assert.StartsWith("2024", lines(4))
+        Finally
+            QuitApp(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CtrlEnterEditsTheWholeEntryFreehand()
+        Dim dir As String = NewDataDir()
+        Dim tm As String = Path.Combine(dir, "tm.txt")
+        Dim f As Solnorix = OpenTm(dir, tm)
+        Try
+            Dim shown As String = ""
+            AnswerBusForm(Sub(b)
+                              shown = b.TextBox1.Text
+                              b.TextBox1.Text = shown.Replace("Oui", "Oui vraiment")
+                          End Sub)
+            f.DGV.CurrentCell = f.DGV.Rows(2).Cells(4)
+            Key(f, Keys.Enter Or Keys.Control)
+            Assert.Equal("20240101~120000⮀TU⮀0⮀EN-US⮀Yes⮀FR-FR⮀Oui", shown)
+            Assert.EndsWith(vbTab & "Yes" & vbTab & "FR-FR" & vbTab & "Oui vraiment", File.ReadAllLines(tm)(4))
+        Finally
+            QuitApp(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub InsertAddsAnEntryDeleteBlanksOneAndNoKeepsIt()
+        Dim dir As String = NewDataDir()
+        Dim tm As String = Path.Combine(dir, "tm.txt")
+        Dim f As Solnorix = OpenTm(dir, tm)
+        Try
+            OnDialog = Function(d As Form)
+                           If d.Text <> "New entry" Then Return False
+                           For Each c As Control In d.Controls
+                               If TypeOf c Is TextBox Then c.Text = "Good night"
+                           Next
+                           For Each c As Control In d.Controls
+                               If c.Text = "OK" Then CType(c, Button).PerformClick()
+                           Next
+                           Return True
+                       End Function
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(4)
+            Key(f, Keys.Insert)
+            Assert.Equal(4, f.DGV.Rows.Count)
+            Assert.Contains(vbTab & "EN-US" & vbTab & "Good night" & vbTab & "FR-FR" & vbTab & "Target text here", File.ReadAllText(tm))
+            ' Delete asks first: No keeps the line, Yes blanks it in place.
+            OnDialog = Function(d As Form)
+                           If Not TypeOf d Is WfDialog Then Return False
+                           CType(d, WfDialog).ButtonNO.PerformClick()
+                           Return True
+                       End Function
+            f.DGV.CurrentCell = f.DGV.Rows(2).Cells(4)
+            Key(f, Keys.Delete)
+            Assert.Contains("Good day", File.ReadAllText(tm))
+            OnDialog = Nothing
+            f.DGV.CurrentCell = f.DGV.Rows(2).Cells(4)
+            Key(f, Keys.Delete)
+            Assert.Equal(3, f.DGV.Rows.Count)
+            Assert.DoesNotContain("Good day", File.ReadAllText(tm))
+            Assert.Contains("Hello world", File.ReadAllText(tm))
+        Finally
+            QuitApp(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AltDelShiftsTheTargetsUp()
+        Dim dir As String = NewDataDir()
+        Dim tm As String = Path.Combine(dir, "tm.txt")
+        Dim f As Solnorix = OpenTm(dir, tm)
+        Try
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(6)
+            Key(f, Keys.Delete Or Keys.Alt)
+            Dim lines() As String = File.ReadAllLines(tm)
+            Assert.EndsWith("Hello world" & vbTab & "FR-FR" & vbTab & "Bonne journée", lines(1))
+            Assert.EndsWith("Good day" & vbTab & "FR-FR" & vbTab & "Oui", lines(2))
+            Assert.Equal(2, f.DGV.Rows.Count)
+        Finally
+            QuitApp(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReorganizeReversesTheFileThenCustomExportWritesCsv()
+        Dim dir As String = NewDataDir()
+        Dim tm As String = Path.Combine(dir, "tm.txt")
+        Dim f As Solnorix = OpenTm(dir, tm)
+        Try
+            AnswerBusForm(Sub(b)
+                              b.CheckBox1.Checked = False
+                              b.CheckBox3.Checked = True
+                          End Sub)
+            Menu(f, "Reorganize file")
+            Assert.True(File.Exists(Path.Combine(dir, "tm.bak")))
+            Dim lines() As String = File.ReadAllLines(tm)
+            Assert.Contains(vbTab & "%FR-FR" & vbTab & "%L=0000000003" & vbTab & "%EN-US" & vbTab, lines(0))
+            Assert.Contains(vbTab & "FR-FR" & vbTab & "Bonne journée" & vbTab & "EN-US" & vbTab & "Good day" & vbTab, File.ReadAllText(tm))
+            Assert.Equal(3, f.DGV.Rows.Count)
+
+            AnswerBusForm(Sub(b)
+                              b.CheckBox1.Checked = True
+                              b.CheckBox2.Checked = True
+                              b.RadioButton2.Checked = True
+                          End Sub)
+            Menu(f, "Custom export")
+            Assert.Equal({"Bonjour le monde,Hello world", "Bonne journée,Good day", "Oui,Yes"}, File.ReadAllLines(Path.Combine(dir, "tm_export.csv")))
+            Assert.Contains("3 lines were exported", Messages(Messages.Count - 1))
+        Finally
+            QuitApp(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CtrlAltTConvertsTxtToTmxAndBackIntoTheGrid()
+        Dim dir As String = NewDataDir()
+        Dim tm As String = Path.Combine(dir, "tm.txt")
+        Dim f As Solnorix = OpenTm(dir, tm)
+        Try
+            OnDialog = Function(d As Form) TypeOf d Is progressBar
+            Key(f, Keys.T Or Keys.Alt Or Keys.Control)
+            Dim tmx As String = File.ReadAllText(Path.Combine(dir, "tm.tmx"))
+            Assert.Contains("srclang=""EN-US""", tmx)
+            Assert.Contains("<tuv xml:lang=""FR-FR""><seg>Bonne journée</seg></tuv>", tmx)
+            Assert.EndsWith("</tmx>", tmx.Trim())
+            ' The TMX is opened: its header and entries read back into the grid.
+            Assert.Equal(Path.Combine(dir, "tm.tmx"), M1.fileName(M1.fileChannel, 0))
+            Assert.Equal(3, f.DGV.Rows.Count)
+            Key(f, Keys.T Or Keys.Alt Or Keys.Control)
+            Dim back As String = File.ReadAllText(Path.Combine(dir, "tm.tmx.txt"))
+            Assert.Contains("EN-US" & vbTab & "Yes" & vbTab & "FR-FR" & vbTab & "Oui", back)
+            Assert.Equal(3, f.DGV.Rows.Count)
         Finally
             QuitApp(f)
             Directory.Delete(dir, True)
