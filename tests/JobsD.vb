@@ -24,6 +24,16 @@ Public Class JobsD
         Return f
     End Function
 
+    ' Quits; the open file names stay in the globals, which a new process would not have.
+    Private Shared Sub Quit(ByVal f As Solnorix, ByVal dir As String)
+        QuitApp(f)
+        For c As Integer = 0 To 5
+            M1.fileName(c, 0) = ""
+        Next
+        M1.fileChannel = 0 : M1.suspendDisplay = False : M1.modelessFormRunning = 0 : M1.isGridKeyDown = False : M1.dgvCellEditing = 0 : M1.vbBusy = False : M1.dgvRowCount = 0 : M1.blockEvents = False : M1.isEscape = False
+        Directory.Delete(dir, True)
+    End Sub
+
     Private Shared Sub Key(ByVal f As Solnorix, ByVal k As Keys)
         f.DGV_KeyDown(f.DGV, New KeyEventArgs(k))
         Pump(200)
@@ -77,8 +87,7 @@ Public Class JobsD
             Assert.EndsWith(vbTab & "Good day" & vbTab & "FR-FR" & vbTab & "Bonne journée à vous", lines(4))
             Assert.StartsWith("2024", lines(4))
         Finally
-            QuitApp(f)
-            Directory.Delete(dir, True)
+            Quit(f, dir)
         End Try
     End Sub
 
@@ -98,8 +107,7 @@ Public Class JobsD
             Assert.Equal("20240101~120000⮀TU⮀0⮀EN-US⮀Yes⮀FR-FR⮀Oui", shown)
             Assert.EndsWith(vbTab & "Yes" & vbTab & "FR-FR" & vbTab & "Oui vraiment", File.ReadAllLines(tm)(4))
         Finally
-            QuitApp(f)
-            Directory.Delete(dir, True)
+            Quit(f, dir)
         End Try
     End Sub
 
@@ -139,8 +147,7 @@ Public Class JobsD
             Assert.DoesNotContain("Good day", File.ReadAllText(tm))
             Assert.Contains("Hello world", File.ReadAllText(tm))
         Finally
-            QuitApp(f)
-            Directory.Delete(dir, True)
+            Quit(f, dir)
         End Try
     End Sub
 
@@ -157,8 +164,7 @@ Public Class JobsD
             Assert.EndsWith("Good day" & vbTab & "FR-FR" & vbTab & "Oui", lines(2))
             Assert.Equal(2, f.DGV.Rows.Count)
         Finally
-            QuitApp(f)
-            Directory.Delete(dir, True)
+            Quit(f, dir)
         End Try
     End Sub
 
@@ -188,8 +194,7 @@ Public Class JobsD
             Assert.Equal({"Bonjour le monde,Hello world", "Bonne journée,Good day", "Oui,Yes"}, File.ReadAllLines(Path.Combine(dir, "tm_export.csv")))
             Assert.Contains("3 lines were exported", Messages(Messages.Count - 1))
         Finally
-            QuitApp(f)
-            Directory.Delete(dir, True)
+            Quit(f, dir)
         End Try
     End Sub
 
@@ -213,8 +218,7 @@ Public Class JobsD
             Assert.Contains("EN-US" & vbTab & "Yes" & vbTab & "FR-FR" & vbTab & "Oui", back)
             Assert.Equal(3, f.DGV.Rows.Count)
         Finally
-            QuitApp(f)
-            Directory.Delete(dir, True)
+            Quit(f, dir)
         End Try
     End Sub
 End Class
