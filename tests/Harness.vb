@@ -24,7 +24,8 @@ Public Module Harness
 
     Private Sub answerer_Tick(sender As Object, e As EventArgs) Handles answerer.Tick
         For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-            If Not f.Visible Or Not f.Modal Then Continue For
+            ' The progress bar runs the long jobs and closes itself.
+            If Not f.Visible Or Not f.Modal Or TypeOf f Is PlusTools.progressBar Then Continue For
             If TypeOf f Is PlusTools.WfDialog Then Messages.Add(PlusTools.M1.msgBoxText)
             If OnDialog IsNot Nothing AndAlso OnDialog(f) Then Continue For
             If TypeOf f Is PlusTools.WfDialog Then
