@@ -1,3 +1,4 @@
+Imports System.Linq
 Imports System.IO
 Imports System.IO.Compression
 Imports System.Windows.Forms
@@ -313,6 +314,75 @@ Public Class JobsB
             Assert.EndsWith("<!--resumed-->", File.ReadAllText(ptxlf))
             Assert.Equal(ptxlf, M1.fileName(0, 0))
             Assert.Equal(5, M1.fnPtr(0, 3))
+        Finally
+            Quit(f, dir)
+        End Try
+    End Sub
+
+    ' Answers the save dialog as a user: types the name and clicks Save.
+    Private Shared Function SaveAs(ByVal p As String) As Func(Of Form, Boolean)
+        Return Function(d As Form)
+                   Dim all As New List(Of Control)
+                   Dim walk As Action(Of Control) = Sub(c As Control)
+                                                        all.Add(c)
+                                                        For Each k As Control In c.Controls
+                                                            walk(k)
+                                                        Next
+                                                    End Sub
+                   walk(d)
+                   Dim box As ComboBox = all.OfType(Of ComboBox)().FirstOrDefault(Function(c) c.Name = "fileNameComboBox" OrElse c.DropDownStyle = ComboBoxStyle.DropDown)
+                   Dim save As Button = all.OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = "Save")
+                   If box Is Nothing Or save Is Nothing Then Return False
+                   box.Text = p
+                   save.PerformClick()
+                   Return True
+               End Function
+    End Function
+
+    <Fact>
+    Public Sub B7_NewTxtTmFromTheSettings()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = Start(dir)
+        Dim tm As String = Path.Combine(dir, "new.txt")
+        Try
+            ' a TM is open (its line ends and languages go to the new file)
+            BrowseOpen(f, TxtTm(dir))
+            Dim step1 As Boolean = False
+            OnDialog = Function(d As Form)
+                           Dim b As busForm = TryCast(d, busForm)
+                           If b IsNot Nothing Then
+                               If step1 Then Return False
+                               step1 = True
+                               d.BeginInvoke(New MethodInvoker(Sub()
+                                                                   Dim tab As Label = b.Controls.OfType(Of Label)().First(Function(l) l.Visible AndAlso TypeOf l.Tag Is Integer AndAlso l.Text = "TM")
+                                                                   GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(tab, {EventArgs.Empty})
+                                                                   b.Button3.PerformClick()
+                                                                   b.ComboBox1.Text = "en-US" : b.ComboBox2.Text = "fr-FR"
+                                                                   b.CheckBox1.Checked = True
+                                                                   b.Button1.PerformClick()
+                                                               End Sub))
+                               Return True
+                           End If
+                           If TypeOf d Is WfDialog Then Return False
+                           Return SaveAs(tm)(d)
+                       End Function
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F4))
+            Pump(1500)
+            ' the file holds the header and one sample entry, and opens in a new tab ("Yes" to "the current file?")
+            Assert.EndsWith("the current file?", Messages.Last())
+            Dim lines() As String = File.ReadAllText(tm).Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+            Assert.Equal(2, lines.Length)
+            Assert.Matches("^%\d{8}~\d{6}\t%TU\t%S=0+\t%en\t", lines(0))
+            Assert.EndsWith("Solnorix Classic TM", lines(0))
+            Assert.Contains(vbTab & "en" & vbTab & "Edit source text (press Enter)" & vbTab & "fr" & vbTab, lines(1))
+            Assert.Equal(1, M1.fileChannel)
+            Assert.Equal(tm, M1.fileName(1, 0))
+            Assert.Equal(1, M1.fnPtr(1, 3))
+            Assert.Equal(1, f.DGV.Rows.Count)
+            ' the save dialog cancelled: nothing is made
+            OnDialog = Nothing
+            Assert.False(f.createNewFile())
+            Assert.Equal(1, Directory.GetFiles(dir, "*.txt").Length - 1)
         Finally
             Quit(f, dir)
         End Try
