@@ -77,7 +77,7 @@ Public Class filterTest
             zg = Split(zh(i), vbTab)  ' we now have the fields
             ' Only lines with a non-empty source and target become rows. j counts rows added, so
             ' it is the ListView index of the row being filled.
-            If zg.Length > 1 AndAlso zg(0).Length > 0 And zg(1).Length > 0 Then
+            If zg.Length > 1 AndAlso zg(0).Length > 0 AndAlso zg(1).Length > 0 Then
                 ' Separators are tried in the order , ; : | and the first kind present wins, not
                 ' the leftmost one. "A|B, C" is cut at the comma into "A|B" and "C". The remainder
                 ' is split again when its own line is reached, so "A, B, C" ends as three rows.

@@ -364,4 +364,103 @@ Public Class JobsFG
             Directory.Delete(dir, True)
         End Try
     End Sub
+
+    ' A mouse button released on a control.
+    Private Shared Sub MouseUp(c As Control, b As MouseButtons)
+        GetType(Control).GetMethod("OnMouseUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {New MouseEventArgs(b, 1, 5, 5, 0)})
+    End Sub
+
+    <Fact>
+    Public Sub F6_GlossaryChosenAndPastedColumnsAdded()
+        Dim dir As String = NewDataDir()
+        Dim tbx As String = Path.Combine(dir, "glo.txt")
+        File.WriteAllText(tbx, "!20240101~101010" & vbTab & "!TU" & vbTab & "!S=0000000000" & vbTab & "!en" & vbTab & "!L=0000000001" & vbTab & "!fr" & vbTab & "!M=0000000000" & vbTab & "Solnorix Glossary" & vbCrLf & "mouse" & vbTab & "souris" & vbCrLf)
+        Dim tm As String = Path.Combine(dir, "tm.txt")
+        File.WriteAllText(tm, "%20240101~101010" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%en" & vbTab & "%L=0000000001" & vbTab & "%fr" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf &
+            "20240101~101010" & vbTab & "TU" & vbTab & "0" & vbTab & "en" & vbTab & "Hello" & vbTab & "fr" & vbTab & "Bonjour" & vbCrLf)
+        Dim f As Solnorix = StartApp(dir)
+        Dim steps As New List(Of String)
+        Try
+            ' a file is open while the settings are used
+            M1.fileName(M1.fileChannel, 0) = tm
+            f.userOpensFile(tm)
+            f.reallyOpenFile()
+            Dim b As busForm = Nothing
+            OnDialog = Function(d As Form) As Boolean
+                           If TypeOf d Is busForm AndAlso d.Text = "File languages and columns" Then
+                               Dim l = CType(d, busForm)
+                               l.ComboBox1.Text = "en" : l.ComboBox2.Text = "fr"
+                               For Each it As ListViewItem In l.ListView1.Items
+                                   it.Checked = True
+                               Next
+                               l.Button1.PerformClick()
+                               Return True
+                           End If
+                           If TypeOf d Is busForm Then
+                               If b IsNot Nothing Then Return True
+                               b = CType(d, busForm)
+                               d.BeginInvoke(New MethodInvoker(Sub()
+                                                                   GoToTab(b, "Glossaries")
+                                                                   ' left click: choose the glossary file
+                                                                   MouseUp(b.Button3, MouseButtons.Left)
+                                                                   steps.Add(M1.catGlossaryFile(0))
+                                                                   ' right click: paste columns, preview, save into it
+                                                                   MouseUp(b.Button3, MouseButtons.Right)
+                                                                   b.Button1.PerformClick()
+                                                               End Sub))
+                               Return True
+                           End If
+                           If TypeOf d Is filterTest Then
+                               Dim t = CType(d, filterTest)
+                               If t.Tag Is "done" Then Return True
+                               t.Tag = "done"
+                               d.BeginInvoke(New MethodInvoker(Sub()
+                                                                   ' one line is not enough
+                                                                   t.TextBox1.Text = "key" & vbTab & "touche"
+                                                                   GetType(Control).GetMethod("OnKeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(t.TextBox1, {New KeyEventArgs(Keys.V Or Keys.Control)})
+                                                                   t.Button5.PerformClick()
+                                                                   t.TextBox1.Text = "key, button" & vbTab & "touche" & vbCrLf & "screen" & vbTab & "écran" & vbTab & "noun" & vbCrLf
+                                                                   GetType(Control).GetMethod("OnKeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(t.TextBox1, {New KeyEventArgs(Keys.V Or Keys.Control)})
+                                                                   t.Button5.PerformClick()
+                                                                   steps.Add(CStr(t.ListViewGlo.Items.Count))
+                                                                   t.Button1.PerformClick()
+                                                               End Sub))
+                               Return True
+                           End If
+                           If TypeOf d Is WfDialog AndAlso M1.msgBoxText.StartsWith("This does not look like") Then
+                               CType(d, WfDialog).ButtonNO.PerformClick()   ' go on with it
+                               Return True
+                           End If
+                           If d.GetType().Name = "DialogForm" Then
+                               Dim all As New List(Of Control)
+                               Dim walk As Action(Of Control) = Sub(c As Control)
+                                                                    all.Add(c)
+                                                                    For Each k As Control In c.Controls
+                                                                        walk(k)
+                                                                    Next
+                                                                End Sub
+                               walk(d)
+                               all.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = tbx
+                               all.OfType(Of Button)().First(Function(c) c.Text.Replace("&", "") = "Open").PerformClick()
+                               Return True
+                           End If
+                           Return False
+                       End Function
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F4))
+            Pump(500)
+            ' the chosen file is the critical glossary; the pasted lines are previewed as three rows
+            ' ("key, button" gives two) and saved into it, and its index is loaded
+            Assert.Equal(tbx, steps(0))
+            Assert.Equal("3", steps(1))
+            Assert.Contains(Messages, Function(m) m.Contains("Please paste at least two lines"))
+            ' the text box held the file: what is saved is its header and the previewed rows
+            Dim txt As String = File.ReadAllText(tbx)
+            Assert.StartsWith("!", txt)
+            Assert.EndsWith("Solnorix Glossary" & vbCrLf & "key" & vbTab & "touche" & vbTab & vbCrLf & "button" & vbTab & "touche" & vbTab & vbCrLf & "screen" & vbTab & "écran" & vbTab & "noun" & vbTab & vbCrLf, txt)
+            Assert.Contains(vbCr & "screen" & vbTab & "écran", M1.CatGloIndex(0))
+        Finally
+            QuitApp(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
 End Class
