@@ -333,6 +333,8 @@ Partial Public Module M1
         propSelected(ch) = cfgValue(ini, k & "SelectedProps=")
         descSelected(ch) = cfgValue(ini, k & "SelectedDescs=")
         flObject(ch).bStatus = 0
+        ' Until a file says otherwise, lines end as the program writes them.
+        fileEOL(ch) = vbCrLf
     End Sub
 
     ' A key is matched at the start of a line only ("Concordance=" is not "TestConcordance=").

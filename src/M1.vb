@@ -195,7 +195,7 @@ Partial Public Module M1
     Public editedCellText As String
     Public editFreehand As String
     Public editorHTMLforecolor As String
-    Public endEntryTag As String
+    Public endEntryTag As String = ""
     Public entriesToAdd As String
     Public fileAllLanguages As String
     Public fileOfAnonymous As String
