@@ -133,4 +133,41 @@ Public Class JobsE1
             Directory.Delete(dir, True)
         End Try
     End Sub
+    ' E2's setup for TM lookups: the TM and the glossary are on
+    Private Shared Function OpenCat(ByVal dir As String) As Solnorix
+        Dim f As Solnorix = OpenDoc(dir)
+        M1.userUsesTM = True : M1.catMinimalSetup = False : M1.userUsesGlo1 = True
+        If M1.mtTUs.Length < 51 Then ReDim Preserve M1.mtTUs(50)
+        If M1.zg Is Nothing Then ReDim M1.zg(10)
+        Return f
+    End Function
+
+    Private Shared Sub OpenRow(ByVal f As Solnorix, ByVal row As Integer)
+        f.DGV.CurrentCell = f.DGV.Rows(row).Cells(1)
+        f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Down Or Keys.Alt))
+        Pump(300)
+    End Sub
+
+    ' E3: opening a segment scores the TM's units: the same sentence at 100, "town" for "city" below it
+    <Fact>
+    Public Sub E3_LocalTMExactAndFuzzy()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenCat(dir)
+        Try
+            OpenRow(f, 2)
+            Assert.StartsWith("TM 100Le chien est noir et le chat est blanc." & vbEtx, M1.tmTUs(0))
+            f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.Escape))
+            Pump(300)
+            OpenRow(f, 3)
+            Assert.StartsWith("TM  83Paris est une grande ville." & vbEtx, M1.tmTUs(0))
+            f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.Escape))
+            Pump(300)
+            ' nothing like "The cat is small." in the TM
+            OpenRow(f, 1)
+            Assert.DoesNotContain("TM ", M1.tmTUs(0) & "")
+        Finally
+            Quit(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
 End Class
