@@ -243,7 +243,18 @@ Partial Public Module M1
     Public Sub afterEditEntry(ByVal commit As Boolean)
         Dim targetCol As Integer
         If commit Then
-            If fnPtr(fileChannel, 3) = 5 Then
+            If fnPtr(fileChannel, 3) = 5 And autoMode = 2 Then
+                ' Pretranslation writes no page: the best TM unit at or above the threshold, else the source when asked.
+                newTargetAsSeenInBrowser = ""
+                If safeIntVal(Mid(tmTUs(0), 4, 3)) >= mtThreshold Then
+                    newTargetAsSeenInBrowser = Solnorix.makeTargetSegment(tmTUs(0))
+                ElseIf catCopySource Then
+                    newTargetAsSeenInBrowser = docSourceXLIFF
+                End If
+                If newTargetAsSeenInBrowser.Length = 0 Then Exit Sub
+                insertTargetIntoThisEntry()
+                Solnorix.setDGVcellValue(fnPtr(fileChannel, 0), If(catShowNumbers, 2, 1), removePlusToolsTags(newTargetAsSeenInBrowser, False))
+            ElseIf fnPtr(fileChannel, 3) = 5 Then
                 webBrowserTargetSegmentHTML = getBrowserSegmentInnerHTML(Solnorix.WebBrowserTarget)
                 targetAsSeenInBrowser = convertHtmlTagsToVisibleTags(webBrowserTargetSegmentHTML)
                 ' Warnings land in qaTotalWarnings; Alt+Up stays on the segment when there are any.

@@ -170,4 +170,43 @@ Public Class JobsE1
             Directory.Delete(dir, True)
         End Try
     End Sub
+    ' Answers the threshold dialog (Ctrl+F5) with t, MT off, source not copied
+    Private Shared Sub AnswerThreshold(ByVal t As String)
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is busForm AndAlso M1.busFormDialogName = "getFuzzyThreshold" Then
+                           Dim b As busForm = CType(d, busForm)
+                           b.TextBox1.Text = t : b.CheckBox2.Checked = False
+                           b.BeginInvoke(New MethodInvoker(Sub() b.Button1.PerformClick()))
+                           Return True
+                       End If
+                       Return TypeOf d Is progressBar
+                   End Function
+    End Sub
+
+    ' E12: Ctrl+F5 at 80 fills the 100 and the 83 units from the TM, not the others; E23 writes them in the runs
+    <Fact>
+    Public Sub E12_E23_PretranslateFromTMAndSave()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenCat(dir)
+        Try
+            AnswerThreshold("80")
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(1)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F5 Or Keys.Control))
+            Pump(300)
+            Assert.Contains("""Pretranslation"" has been completed", Messages)
+            Dim xlf As String = File.ReadAllText(M1.fileName(M1.fileChannel, 0))
+            Assert.Contains("<target>Le chien est noir et le chat est blanc.</target>", xlf)
+            Assert.Contains("<target>Paris est une grande ville.</target>", xlf)
+            Assert.Equal("", CStr(f.DGV.Rows(1).Cells(2).Value))
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.S Or Keys.Control))
+            Pump(300)
+            Dim x As String = DocXml(Path.Combine(dir, "doc_fr.docx"))
+            Assert.Contains("<w:r><w:t>Le chien est noir et le chat est blanc.</w:t></w:r>", x)
+            Assert.Contains("<w:t>Paris est une grande ville.</w:t>", x)
+            Assert.Contains("<w:t xml:space=""preserve"">The cat is </w:t>", x)
+        Finally
+            Quit(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
 End Class
