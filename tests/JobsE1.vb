@@ -209,4 +209,25 @@ Public Class JobsE1
             Directory.Delete(dir, True)
         End Try
     End Sub
+    ' E13: F9 from the 100 segment pastes its TM target and stops, opened, on the 83 segment (threshold 90)
+    <Fact>
+    Public Sub E13_F9TranslatesUntilFuzzy()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenCat(dir)
+        Try
+            M1.autoFuzzyThreshold = 90
+            ' F9 in the editor of the 100 segment closes it and runs the grid's F9 from there
+            OpenRow(f, 2)
+            f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.F9))
+            Pump(300)
+            Assert.Contains("<target>Le chien est noir et le chat est blanc.</target>", File.ReadAllText(M1.fileName(M1.fileChannel, 0)))
+            Assert.Equal("Le chien est noir et le chat est blanc.", CStr(f.DGV.Rows(2).Cells(2).Value))
+            Assert.Equal("Paris is a big city.", M1.docSourceXLIFF)
+            Assert.DoesNotContain("Paris est", File.ReadAllText(M1.fileName(M1.fileChannel, 0)))
+            Assert.Equal(0, M1.autoMode)
+        Finally
+            Quit(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
 End Class
