@@ -230,4 +230,22 @@ Public Class JobsE1
             Directory.Delete(dir, True)
         End Try
     End Sub
+    ' E26: the QA report's segment number goes to that trans-unit's row; an unknown number leaves the row
+    <Fact>
+    Public Sub E26_GotoSegmentNumber()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenCat(dir)
+        Try
+            Dim id As String = CStr(f.DGV.Rows(3).Cells(0).Value)
+            f.gotoSegment(CInt(id))
+            Dim row As Integer = M1.fnPtr(M1.fileChannel, 0)
+            Assert.Equal(id, CStr(f.DGV.Rows(row).Cells(0).Value))
+            Assert.Equal("Paris is a big city.", CStr(f.DGV.Rows(row).Cells(1).Value))
+            f.gotoSegment(999)
+            Assert.Equal(row, M1.fnPtr(M1.fileChannel, 0))
+        Finally
+            Quit(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
 End Class
