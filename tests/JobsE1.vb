@@ -133,4 +133,119 @@ Public Class JobsE1
             Directory.Delete(dir, True)
         End Try
     End Sub
+    ' E2's setup for TM lookups: the TM and the glossary are on
+    Private Shared Function OpenCat(ByVal dir As String) As Solnorix
+        Dim f As Solnorix = OpenDoc(dir)
+        M1.userUsesTM = True : M1.catMinimalSetup = False : M1.userUsesGlo1 = True
+        If M1.mtTUs.Length < 51 Then ReDim Preserve M1.mtTUs(50)
+        If M1.zg Is Nothing Then ReDim M1.zg(10)
+        Return f
+    End Function
+
+    Private Shared Sub OpenRow(ByVal f As Solnorix, ByVal row As Integer)
+        f.DGV.CurrentCell = f.DGV.Rows(row).Cells(1)
+        f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Down Or Keys.Alt))
+        Pump(300)
+    End Sub
+
+    ' E3: opening a segment scores the TM's units: the same sentence at 100, "town" for "city" below it
+    <Fact>
+    Public Sub E3_LocalTMExactAndFuzzy()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenCat(dir)
+        Try
+            OpenRow(f, 2)
+            Assert.StartsWith("TM 100Le chien est noir et le chat est blanc." & vbEtx, M1.tmTUs(0))
+            f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.Escape))
+            Pump(300)
+            OpenRow(f, 3)
+            Assert.StartsWith("TM  83Paris est une grande ville." & vbEtx, M1.tmTUs(0))
+            f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.Escape))
+            Pump(300)
+            ' nothing like "The cat is small." in the TM
+            OpenRow(f, 1)
+            Assert.DoesNotContain("TM ", M1.tmTUs(0) & "")
+        Finally
+            Quit(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+    ' Answers the threshold dialog (Ctrl+F5) with t, MT off, source not copied
+    Private Shared Sub AnswerThreshold(ByVal t As String)
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is busForm AndAlso M1.busFormDialogName = "getFuzzyThreshold" Then
+                           Dim b As busForm = CType(d, busForm)
+                           b.TextBox1.Text = t : b.CheckBox2.Checked = False
+                           b.BeginInvoke(New MethodInvoker(Sub() b.Button1.PerformClick()))
+                           Return True
+                       End If
+                       Return TypeOf d Is progressBar
+                   End Function
+    End Sub
+
+    ' E12: Ctrl+F5 at 80 fills the 100 and the 83 units from the TM, not the others; E23 writes them in the runs
+    <Fact>
+    Public Sub E12_E23_PretranslateFromTMAndSave()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenCat(dir)
+        Try
+            AnswerThreshold("80")
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(1)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F5 Or Keys.Control))
+            Pump(300)
+            Assert.Contains("""Pretranslation"" has been completed", Messages)
+            Dim xlf As String = File.ReadAllText(M1.fileName(M1.fileChannel, 0))
+            Assert.Contains("<target>Le chien est noir et le chat est blanc.</target>", xlf)
+            Assert.Contains("<target>Paris est une grande ville.</target>", xlf)
+            Assert.Equal("", CStr(f.DGV.Rows(1).Cells(2).Value))
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.S Or Keys.Control))
+            Pump(300)
+            Dim x As String = DocXml(Path.Combine(dir, "doc_fr.docx"))
+            Assert.Contains("<w:r><w:t>Le chien est noir et le chat est blanc.</w:t></w:r>", x)
+            Assert.Contains("<w:t>Paris est une grande ville.</w:t>", x)
+            Assert.Contains("<w:t xml:space=""preserve"">The cat is </w:t>", x)
+        Finally
+            Quit(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+    ' E13: F9 from the 100 segment pastes its TM target and stops, opened, on the 83 segment (threshold 90)
+    <Fact>
+    Public Sub E13_F9TranslatesUntilFuzzy()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenCat(dir)
+        Try
+            M1.autoFuzzyThreshold = 90
+            ' F9 in the editor of the 100 segment closes it and runs the grid's F9 from there
+            OpenRow(f, 2)
+            f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.F9))
+            Pump(300)
+            Assert.Contains("<target>Le chien est noir et le chat est blanc.</target>", File.ReadAllText(M1.fileName(M1.fileChannel, 0)))
+            Assert.Equal("Le chien est noir et le chat est blanc.", CStr(f.DGV.Rows(2).Cells(2).Value))
+            Assert.Equal("Paris is a big city.", M1.docSourceXLIFF)
+            Assert.DoesNotContain("Paris est", File.ReadAllText(M1.fileName(M1.fileChannel, 0)))
+            Assert.Equal(0, M1.autoMode)
+        Finally
+            Quit(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+    ' E26: the QA report's segment number goes to that trans-unit's row; an unknown number leaves the row
+    <Fact>
+    Public Sub E26_GotoSegmentNumber()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenCat(dir)
+        Try
+            Dim id As String = CStr(f.DGV.Rows(3).Cells(0).Value)
+            f.gotoSegment(CInt(id))
+            Dim row As Integer = M1.fnPtr(M1.fileChannel, 0)
+            Assert.Equal(id, CStr(f.DGV.Rows(row).Cells(0).Value))
+            Assert.Equal("Paris is a big city.", CStr(f.DGV.Rows(row).Cells(1).Value))
+            f.gotoSegment(999)
+            Assert.Equal(row, M1.fnPtr(M1.fileChannel, 0))
+        Finally
+            Quit(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
 End Class
