@@ -525,7 +525,7 @@ Partial Public Class Solnorix
                 Case ctrlKey & "+B"
 
                     DGV_KeyDown(DataGridView2, New KeyEventArgs(Keys.Control Or Keys.B))
-                Case "v+R"
+                Case ctrlKey & "+R"
 
                     DGV_KeyDown(DataGridView2, New KeyEventArgs(Keys.Control Or Keys.R))
                 Case ctrlKey & "+L"

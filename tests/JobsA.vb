@@ -301,4 +301,81 @@ Public Class JobsA
         QuitApp(f)
         Directory.Delete(dir, True)
     End Sub
+    ' A8: opens the ☰ menu and returns its rows as "Label=Shortcut" (separators left out).
+    Private Function MenuRows(ByVal f As Solnorix) As List(Of String)
+        Handler(f, "hamburgerMenu_MouseUp", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+        Assert.True(f.DataGridView2.Visible)
+        Return f.DataGridView2.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(1).Value).Trim() & "=" & CStr(r.Cells(2).Value)).Where(Function(t) Not t.StartsWith("-")).ToList()
+    End Function
+
+    ' Opens the menu and chooses the row of that label with Enter, as the user does.
+    Private Sub Choose(ByVal f As Solnorix, ByVal label As String)
+        MenuRows(f)
+        Dim r As DataGridViewRow = f.DataGridView2.Rows.Cast(Of DataGridViewRow)().First(Function(x) CStr(x.Cells(1).Value).Trim() = label)
+        f.DataGridView2.ClearSelection()
+        r.Cells(1).Selected = True
+        GetType(Solnorix).GetMethod("dataGridView2_Keydown", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, New Object() {f.DataGridView2, New KeyEventArgs(Keys.Enter)})
+        Pump(600)
+        Assert.False(f.DataGridView2.Visible)
+    End Sub
+
+    Private Function Selected() As Integer
+        Return M1.singleBlockPtr.Count(Function(c) c = Chr(4))
+    End Function
+
+    <Fact>
+    Public Sub A8_MenuRowsRunTheirCommandsOnATM()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = Restart(dir)
+        Dim tm As String = NewTM(dir, "one.txt")
+        OpenFile(f, tm)
+        Assert.Equal({"Settings=F4", "Filter=Ctrl+L", "Reorganize file=Ctrl+R", "Custom export=" & Chr(160), "Convert to TMX=Ctrl+Alt+T", "Paste from clipboard=Ctrl+V", "Append a TM=Ctrl+D", "Open in editor=Ctrl+E", "About=F1"}, MenuRows(f).ToArray())
+        ' A second click closes it.
+        Handler(f, "hamburgerMenu_MouseUp", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+        Assert.False(f.DataGridView2.Visible)
+
+        Dim shown As New List(Of String)
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is busForm AndAlso Not shown.Contains(M1.busFormDialogName) Then
+                           Dim b As busForm = CType(d, busForm)
+                           shown.Add(M1.busFormDialogName)
+                           If M1.busFormDialogName = "filter" Then b.ComboBox1.SelectedIndex = 4 : b.ComboBox2.SelectedIndex = 0 : b.TextBox1.Text = "number"
+                           b.BeginInvoke(New MethodInvoker(Sub() b.Button1.PerformClick()))
+                           Return True
+                       End If
+                       If TypeOf d Is filterTest Then shown.Add(d.Text)
+                       Return TypeOf d Is progressBar
+                   End Function
+        Choose(f, "Custom export")
+        Assert.Equal("customExport", shown.Last())
+        Assert.Contains(Messages, Function(m) m.Contains("lines were exported"))
+        Choose(f, "Convert to TMX")
+        Assert.Contains(Messages, Function(m) m.Contains("lines were converted"))
+        Assert.True(File.Exists(Path.ChangeExtension(tm, ".tmx")))
+        Choose(f, "Reorganize file")
+        Assert.Equal("reorganize", shown.Last())
+        Assert.True(File.Exists(Path.ChangeExtension(tm, ".bak")))
+        Assert.Equal(6, f.DGV.Rows.Count)
+
+        ' With a filter on, the selection rows replay their keys.
+        Choose(f, "Filter")
+        Assert.Equal("filter", shown.Last())
+        Assert.Equal(1, M1.FilterIsApplied(M1.fileChannel))
+        Assert.Equal({"Settings=F4", "Select all=Ctrl+A", "Unselect all=Ctrl+B", "Reverse select=Ctrl+R", "Copy to clipboard=Ctrl+C", "Delete selected=Ctrl+Del", "Custom export=" & Chr(160), "Convert to TMX=Ctrl+Alt+T", "Paste from clipboard=Ctrl+V", "Open in editor=Ctrl+E", "About=F1"}, MenuRows(f).ToArray())
+        Handler(f, "hamburgerMenu_MouseUp", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+        Choose(f, "Unselect all")
+        Assert.Equal(0, Selected())
+        Choose(f, "Select all")
+        Assert.Equal(6, Selected())
+        ' Reverse select (its case label was "v+R" and never matched).
+        Choose(f, "Reverse select")
+        Assert.Equal(0, Selected())
+        Choose(f, "Reverse select")
+        Assert.Equal(6, Selected())
+
+        Choose(f, "About")
+        Assert.Equal("About +Tools", shown.Last())
+        QuitApp(f)
+        Directory.Delete(dir, True)
+    End Sub
 End Class
