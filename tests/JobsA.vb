@@ -333,25 +333,27 @@ Public Class JobsA
         ' A second click closes it.
         Handler(f, "hamburgerMenu_MouseUp", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
         Assert.False(f.DataGridView2.Visible)
-
-        Dim shown As New List(Of String)
+        Dim shown As New List(Of String), cancel As Boolean = True
         OnDialog = Function(d As Form)
                        If TypeOf d Is busForm AndAlso Not shown.Contains(M1.busFormDialogName) Then
                            Dim b As busForm = CType(d, busForm)
                            shown.Add(M1.busFormDialogName)
                            If M1.busFormDialogName = "filter" Then b.ComboBox1.SelectedIndex = 4 : b.ComboBox2.SelectedIndex = 0 : b.TextBox1.Text = "number"
-                           b.BeginInvoke(New MethodInvoker(Sub() b.Button1.PerformClick()))
+                           b.BeginInvoke(New MethodInvoker(Sub() If cancel Then b.Button2.PerformClick() Else b.Button1.PerformClick()))
                            Return True
                        End If
                        If TypeOf d Is filterTest Then shown.Add(d.Text)
                        Return TypeOf d Is progressBar
                    End Function
+        ' Reorganize cancelled leaves the file alone.
+        Choose(f, "Reorganize file")
+        Assert.Equal("reorganize", shown.Last())
+        Assert.False(File.Exists(Path.ChangeExtension(tm, ".bak")))
+        shown.Clear() : cancel = False
+
         Choose(f, "Custom export")
         Assert.Equal("customExport", shown.Last())
         Assert.Contains(Messages, Function(m) m.Contains("lines were exported"))
-        Choose(f, "Convert to TMX")
-        Assert.Contains(Messages, Function(m) m.Contains("lines were converted"))
-        Assert.True(File.Exists(Path.ChangeExtension(tm, ".tmx")))
         Choose(f, "Reorganize file")
         Assert.Equal("reorganize", shown.Last())
         Assert.True(File.Exists(Path.ChangeExtension(tm, ".bak")))
@@ -367,7 +369,7 @@ Public Class JobsA
         Assert.Equal(0, Selected())
         Choose(f, "Select all")
         Assert.Equal(6, Selected())
-        ' Reverse select (its case label was "v+R" and never matched).
+        ' Reverse select (its case label was "v+R", and Ctrl+R went to find paging in place of Ctrl+N).
         Choose(f, "Reverse select")
         Assert.Equal(0, Selected())
         Choose(f, "Reverse select")
@@ -375,6 +377,11 @@ Public Class JobsA
 
         Choose(f, "About")
         Assert.Equal("About +Tools", shown.Last())
+        ' Convert writes a TMX and, on OK, opens it in a new tab.
+        Choose(f, "Convert to TMX")
+        Assert.Contains(Messages, Function(m) m.Contains("lines were converted"))
+        Assert.Equal(Path.ChangeExtension(tm, ".tmx"), M1.fileName(M1.fileChannel, 0))
+        Assert.Equal(3, M1.fnPtr(M1.fileChannel, 3))
         QuitApp(f)
         Directory.Delete(dir, True)
     End Sub
