@@ -385,4 +385,52 @@ Public Class JobsA
         QuitApp(f)
         Directory.Delete(dir, True)
     End Sub
+    <Fact>
+    Public Sub A8_MenuRowsInCatMode()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = Restart(dir)
+        M1.catTMfile = NewTM(dir, "tm.txt")
+        Dim docx As String = Path.Combine(dir, "doc.docx")
+        Using z As IO.Compression.ZipArchive = IO.Compression.ZipFile.Open(docx, IO.Compression.ZipArchiveMode.Create)
+            For Each kv In {({"[Content_Types].xml", "<?xml version=""1.0""?><Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""rels"" ContentType=""application/vnd.openxmlformats-package.relationships+xml""/><Default Extension=""xml"" ContentType=""application/xml""/><Override PartName=""/word/document.xml"" ContentType=""application/vnd.openxmlformats-officedocument.wordprocessingml.document.main+xml""/></Types>"}),
+                            ({"_rels/.rels", "<?xml version=""1.0""?><Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/officeDocument"" Target=""word/document.xml""/></Relationships>"}),
+                            ({"word/document.xml", "<?xml version=""1.0""?><w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body><w:p><w:r><w:t>Hello number 2</w:t></w:r></w:p><w:p><w:r><w:t>The cat is white.</w:t></w:r></w:p></w:body></w:document>"})}
+                Using w As New StreamWriter(z.CreateEntry(kv(0)).Open())
+                    w.Write(kv(1))
+                End Using
+            Next
+        End Using
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is busForm AndAlso M1.busFormDialogName = "preTranslate" Then
+                           Dim b As busForm = CType(d, busForm)
+                           b.ComboBox1.Text = "en-US" : b.ComboBox2.Text = "fr-FR"
+                           b.Button1.PerformClick()
+                           Return True
+                       End If
+                       Return TypeOf d Is progressBar
+                   End Function
+        M1.zh = {docx}
+        f.processDragDrop()
+        Pump(500)
+        Try
+            Assert.Equal(5, M1.fnPtr(M1.fileChannel, 3))
+            Assert.Equal({"Settings=F4", "Translate to fuzzy=F9", "Analyze document=F5", "Save translated file=Ctrl+S", "Commit segments=Ctrl+F3", "Run a QA check=Ctrl+Q", "Pretranslate=Ctrl+F5", "About=F1"}, MenuRows(f).ToArray())
+            Handler(f, "hamburgerMenu_MouseUp", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+            ' Analyze: the report (HTML for the Analysis window) counts the segments.
+            Choose(f, "Analyze document")
+            Assert.Contains("ANALYSIS REPORT", M1.thisEntry)
+            Assert.True(Global.PlusTools.My.MyProject.Forms.Concordance.Visible)
+            Assert.Equal(2, M1.analysisCounters(10, 6))
+            Assert.Contains("Document: " & docx & ".ptxlf", M1.thisEntry)
+            Choose(f, "Run a QA check")
+            Assert.Contains("There were no QA errors.", Messages)
+        Finally
+            Global.PlusTools.My.MyProject.Forms.Concordance.Close()
+            f.WebBrowserTarget.Visible = False : f.WebBrowserSource.Visible = False
+            QuitApp(f)
+            If Not f.IsDisposed Then f.DGV.Rows.Clear()
+            M1.fnPtr(0, 3) = 0 : M1.fileName(0, 0) = "" : M1.fileChannel = 0
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
 End Class
