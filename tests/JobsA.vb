@@ -301,4 +301,136 @@ Public Class JobsA
         QuitApp(f)
         Directory.Delete(dir, True)
     End Sub
+    ' A8: opens the ☰ menu and returns its rows as "Label=Shortcut" (separators left out).
+    Private Function MenuRows(ByVal f As Solnorix) As List(Of String)
+        Handler(f, "hamburgerMenu_MouseUp", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+        Assert.True(f.DataGridView2.Visible)
+        Return f.DataGridView2.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(1).Value).Trim() & "=" & CStr(r.Cells(2).Value)).Where(Function(t) Not t.StartsWith("-")).ToList()
+    End Function
+
+    ' Opens the menu and chooses the row of that label with Enter, as the user does.
+    Private Sub Choose(ByVal f As Solnorix, ByVal label As String)
+        MenuRows(f)
+        Dim r As DataGridViewRow = f.DataGridView2.Rows.Cast(Of DataGridViewRow)().First(Function(x) CStr(x.Cells(1).Value).Trim() = label)
+        f.DataGridView2.ClearSelection()
+        r.Cells(1).Selected = True
+        GetType(Solnorix).GetMethod("dataGridView2_Keydown", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, New Object() {f.DataGridView2, New KeyEventArgs(Keys.Enter)})
+        Pump(600)
+        Assert.False(f.DataGridView2.Visible)
+    End Sub
+
+    Private Function Selected() As Integer
+        Return M1.singleBlockPtr.Count(Function(c) c = Chr(4))
+    End Function
+
+    <Fact>
+    Public Sub A8_MenuRowsRunTheirCommandsOnATM()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = Restart(dir)
+        Dim tm As String = NewTM(dir, "one.txt")
+        OpenFile(f, tm)
+        Assert.Equal({"Settings=F4", "Filter=Ctrl+L", "Reorganize file=Ctrl+R", "Custom export=" & Chr(160), "Convert to TMX=Ctrl+Alt+T", "Paste from clipboard=Ctrl+V", "Append a TM=Ctrl+D", "Open in editor=Ctrl+E", "About=F1"}, MenuRows(f).ToArray())
+        ' A second click closes it.
+        Handler(f, "hamburgerMenu_MouseUp", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+        Assert.False(f.DataGridView2.Visible)
+        Dim shown As New List(Of String), cancel As Boolean = True
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is busForm AndAlso Not shown.Contains(M1.busFormDialogName) Then
+                           Dim b As busForm = CType(d, busForm)
+                           shown.Add(M1.busFormDialogName)
+                           If M1.busFormDialogName = "filter" Then b.ComboBox1.SelectedIndex = 4 : b.ComboBox2.SelectedIndex = 0 : b.TextBox1.Text = "number"
+                           b.BeginInvoke(New MethodInvoker(Sub() If cancel Then b.Button2.PerformClick() Else b.Button1.PerformClick()))
+                           Return True
+                       End If
+                       If TypeOf d Is filterTest Then shown.Add(d.Text)
+                       Return TypeOf d Is progressBar
+                   End Function
+        ' Reorganize cancelled leaves the file alone.
+        Choose(f, "Reorganize file")
+        Assert.Equal("reorganize", shown.Last())
+        Assert.False(File.Exists(Path.ChangeExtension(tm, ".bak")))
+        shown.Clear() : cancel = False
+
+        Choose(f, "Custom export")
+        Assert.Equal("customExport", shown.Last())
+        Assert.Contains(Messages, Function(m) m.Contains("lines were exported"))
+        Choose(f, "Reorganize file")
+        Assert.Equal("reorganize", shown.Last())
+        Assert.True(File.Exists(Path.ChangeExtension(tm, ".bak")))
+        Assert.Equal(6, f.DGV.Rows.Count)
+
+        ' With a filter on, the selection rows replay their keys.
+        Choose(f, "Filter")
+        Assert.Equal("filter", shown.Last())
+        Assert.Equal(1, M1.FilterIsApplied(M1.fileChannel))
+        Assert.Equal({"Settings=F4", "Select all=Ctrl+A", "Unselect all=Ctrl+B", "Reverse select=Ctrl+R", "Copy to clipboard=Ctrl+C", "Delete selected=Ctrl+Del", "Custom export=" & Chr(160), "Convert to TMX=Ctrl+Alt+T", "Paste from clipboard=Ctrl+V", "Open in editor=Ctrl+E", "About=F1"}, MenuRows(f).ToArray())
+        Handler(f, "hamburgerMenu_MouseUp", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+        Choose(f, "Unselect all")
+        Assert.Equal(0, Selected())
+        Choose(f, "Select all")
+        Assert.Equal(6, Selected())
+        ' Reverse select (its case label was "v+R", and Ctrl+R went to find paging in place of Ctrl+N).
+        Choose(f, "Reverse select")
+        Assert.Equal(0, Selected())
+        Choose(f, "Reverse select")
+        Assert.Equal(6, Selected())
+
+        Choose(f, "About")
+        Assert.Equal("About +Tools", shown.Last())
+        ' Convert writes a TMX and, on OK, opens it in a new tab.
+        Choose(f, "Convert to TMX")
+        Assert.Contains(Messages, Function(m) m.Contains("lines were converted"))
+        Assert.Equal(Path.ChangeExtension(tm, ".tmx"), M1.fileName(M1.fileChannel, 0))
+        Assert.Equal(3, M1.fnPtr(M1.fileChannel, 3))
+        QuitApp(f)
+        Directory.Delete(dir, True)
+    End Sub
+    <Fact>
+    Public Sub A8_MenuRowsInCatMode()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = Restart(dir)
+        M1.catTMfile = NewTM(dir, "tm.txt")
+        Dim docx As String = Path.Combine(dir, "doc.docx")
+        Using z As IO.Compression.ZipArchive = IO.Compression.ZipFile.Open(docx, IO.Compression.ZipArchiveMode.Create)
+            For Each kv In {({"[Content_Types].xml", "<?xml version=""1.0""?><Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""rels"" ContentType=""application/vnd.openxmlformats-package.relationships+xml""/><Default Extension=""xml"" ContentType=""application/xml""/><Override PartName=""/word/document.xml"" ContentType=""application/vnd.openxmlformats-officedocument.wordprocessingml.document.main+xml""/></Types>"}),
+                            ({"_rels/.rels", "<?xml version=""1.0""?><Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/officeDocument"" Target=""word/document.xml""/></Relationships>"}),
+                            ({"word/document.xml", "<?xml version=""1.0""?><w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body><w:p><w:r><w:t>Hello number 2</w:t></w:r></w:p><w:p><w:r><w:t>The cat is white.</w:t></w:r></w:p></w:body></w:document>"})}
+                Using w As New StreamWriter(z.CreateEntry(kv(0)).Open())
+                    w.Write(kv(1))
+                End Using
+            Next
+        End Using
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is busForm AndAlso M1.busFormDialogName = "preTranslate" Then
+                           Dim b As busForm = CType(d, busForm)
+                           b.ComboBox1.Text = "en-US" : b.ComboBox2.Text = "fr-FR"
+                           b.Button1.PerformClick()
+                           Return True
+                       End If
+                       Return TypeOf d Is progressBar
+                   End Function
+        M1.zh = {docx}
+        f.processDragDrop()
+        Pump(500)
+        Try
+            Assert.Equal(5, M1.fnPtr(M1.fileChannel, 3))
+            Assert.Equal({"Settings=F4", "Translate to fuzzy=F9", "Analyze document=F5", "Save translated file=Ctrl+S", "Commit segments=Ctrl+F3", "Run a QA check=Ctrl+Q", "Pretranslate=Ctrl+F5", "About=F1"}, MenuRows(f).ToArray())
+            Handler(f, "hamburgerMenu_MouseUp", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+            ' Analyze: the report (HTML for the Analysis window) counts the segments.
+            Choose(f, "Analyze document")
+            Assert.Contains("ANALYSIS REPORT", M1.thisEntry)
+            Assert.True(Global.PlusTools.My.MyProject.Forms.Concordance.Visible)
+            Assert.Equal(2, M1.analysisCounters(10, 6))
+            Assert.Contains("Document: " & docx & ".ptxlf", M1.thisEntry)
+            Choose(f, "Run a QA check")
+            Assert.Contains("There were no QA errors.", Messages)
+        Finally
+            Global.PlusTools.My.MyProject.Forms.Concordance.Close()
+            f.WebBrowserTarget.Visible = False : f.WebBrowserSource.Visible = False
+            QuitApp(f)
+            If Not f.IsDisposed Then f.DGV.Rows.Clear()
+            M1.fnPtr(0, 3) = 0 : M1.fileName(0, 0) = "" : M1.fileChannel = 0
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
 End Class
