@@ -337,7 +337,7 @@ Partial Public Class Solnorix
                 updateStatusBar()
                 setActiveControl(False)
             End If
-            If securityWarning.Length > 2 Then
+            If Len(securityWarning) > 2 Then
                 WfMessageBox(securityWarning, MsgBoxStyle.OkOnly, "+Tools")
             End If
             If InStr(fileName(fileChannel, 0), "://") > 0 Then ToolStripStatusLabel1.Text = ""

@@ -130,7 +130,7 @@ Partial Public Class Solnorix
             fnPtr(fileChannel, 3) = 0
             ' The Tag "!" makes the message box appear once per failure; a later update with rows
             ' clears the Tag and re-arms it.
-            If ToolStripStatusLabel1.Tag.ToString <> "!" Then
+            If CStr(ToolStripStatusLabel1.Tag) <> "!" Then
                 newline = Replace(newline, ". ", ".~~")
                 WfMessageBox(newline, MsgBoxStyle.OkOnly, "+Tools")
                 ToolStripStatusLabel1.Tag() = "!"
@@ -178,13 +178,13 @@ Partial Public Class Solnorix
         End If
 
         ' A prefix longer than 10 characters replaces the hint text.
-        If statusPrefix.Length > 10 Then newline = ""
+        If Len(statusPrefix) > 10 Then newline = ""
         ToolStripStatusLabel1.Text = statusPrefix & newline
         ' Chr(160) marks a prefix that has already been shown once, so a long prefix survives
         ' exactly two updates: the first tags it, the second clears it unless autoMode is set.
         If InStr(statusPrefix, Chr(160)) > 0 Then
             If autoMode = 0 Then statusPrefix = ""
-        ElseIf statusPrefix.Length > 10 Then
+        ElseIf Len(statusPrefix) > 10 Then
             statusPrefix = statusPrefix & Chr(160)
         End If
         If fnPtr(fileChannel, 3) <> 5 Then

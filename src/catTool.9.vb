@@ -90,7 +90,7 @@ Partial Public Module catTool
     Public Sub singleParagraphs(ByRef strT As String, Optional ByVal noParagraphs As Boolean = False, Optional ByVal reduceToJustCR As Boolean = False)
         ' noRet1 is built once and then reused. After § becomes CR, it lists CR LF, LF, CR space
         ' CR, CR CR and a double space, each paired with a CR or a single space.
-        If noRet1.Length < 10 Then
+        If Len(noRet1) < 10 Then
             noRet1 = "§" & vbLf & ":§," & vbLf & ":§,§ §:§,§§:§,  : "
             noRet1 = noRet1.Replace("§", vbCr)
         End If

@@ -185,13 +185,13 @@ Partial Public Module g
         If bResetMicroSymbol Then paramList = paramList.Replace(ChrW(6), "")
         'perform the translation normally
         ListReplace(hayStack, paramList, iCase)
-        If alternateCharsComma.Length = 1 Then
+        If Len(alternateCharsComma) = 1 Then
             If hayStack.IndexOf(alternateCharsComma) > -1 Then
                 hayStack = Replace(hayStack, alternateCharsComma, ",")
             End If
             alternateCharsComma = ""
         End If
-        If alternateCharsColon.Length = 1 Then
+        If Len(alternateCharsColon) = 1 Then
             If hayStack.IndexOf(alternateCharsColon) > -1 Then
                 hayStack = Replace(hayStack, alternateCharsColon, ":")
             End If
