@@ -238,7 +238,7 @@ Partial Public Class Solnorix
 								End If
 
 								' Use ctrl+up..down for paging buttons
-								If InStr(" 38 40 80 82 ", " " + CStr(i) + " ") > 0 And e.Control And Not e.Alt Then
+								If InStr(" 38 40 78 80 ", " " + CStr(i) + " ") > 0 And e.Control And Not e.Alt Then
 									e.SuppressKeyPress = True
 
 									searchBox_KeyUp(DGV, e)

@@ -540,8 +540,32 @@ Partial Public Class Solnorix
             modelessFormRunning = 811
             showProgressBar("Sorting redundant entries")
 
-            ' zh is read from index 1, and index 0 is never used.
+            ' Each fetched unit is its 9-character key, the entry and its pointer, ended by Chr(7).
+            ' Sorted on the key, then on the pointer, a group's units follow each other in file
+            ' order; the empty piece after the last Chr(7) sorts first, so zh(0) is never used.
+            zh = Split(strBuild1.ToString, Chr(7))
+            Array.Sort(Of String)(zh, Function(a As String, b As String) If(String.CompareOrdinal(Strings.Left(a, 9), Strings.Left(b, 9)) <> 0, String.CompareOrdinal(Strings.Left(a, 9), Strings.Left(b, 9)), String.CompareOrdinal(Strings.Right(a, 2), Strings.Right(b, 2))))
+            ' The first unit of each group (the youngest one with redYoungest) is unselected (Chr(5)).
+            Dim g As Integer = 1
+            For k = 2 To zh.Length
+                If k = zh.Length OrElse Strings.Left(zh(k), 9) <> Strings.Left(zh(g), 9) Then
+                    n = g
+                    If redYoungest Then
+                        For entryLen = g + 1 To k - 1
+                            simpleSplitAnyLineToFields(Mid(zh(entryLen), 10)) : thisEntry = tuFields(0)
+                            simpleSplitAnyLineToFields(Mid(zh(n), 10))
+                            If String.CompareOrdinal(thisEntry, tuFields(0)) > 0 Then n = entryLen
+                        Next
+                    End If
+                    If Len(zh(n)) > 12 Then zh(n) = Strings.Left(zh(n), Len(zh(n)) - 3) & Chr(5) & Strings.Right(zh(n), 2)
+                    g = k
+                End If
+            Next
+            strBuild1 = New Text.StringBuilder("")
+            n = 0
+
             For k = 1 To zh.Length - 1 Step 1
+                strBuild1.Append(Mid(zh(k), 10) & vbCrLf)
 
                 entryLen = Len(zh(k))
                 ' Keeps the last three characters of each entry longer than 4 characters. For
@@ -553,6 +577,9 @@ Partial Public Class Solnorix
             Next
 
             strBuildFilter.Append(vbCrLf)
+            singleBlock = strBuild1.ToString
+            ' The 811 bar only shows; left open, it would make the next processEntireFile skip its job.
+            closeForm(My.Forms.progressBar) : progressBarShown = False : modelessFormRunning = 0
         End If
 
         singleBlockPtr = strBuildFilter.ToString

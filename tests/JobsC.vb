@@ -22,27 +22,220 @@ Public Class JobsC
         g.closeBinaryFile()
         M1.fileName(M1.fileChannel, 0) = p
         f.userOpensFile(p)
-        Try
-            f.reallyOpenFile()
-        Catch ex As Exception
-            File.AppendAllText("/tmp/jobsC/probe.txt", ex.ToString())
-        End Try
+        f.reallyOpenFile()
         Pump(300)
-        File.AppendAllText("/tmp/jobsC/probe.txt", vbLf & "type=" & M1.fnPtr(0, 3) & " st=" & M1.flObject(0).bStatus & " rows=" & M1.dgvRowCount & " L=" & M1.fnPtr(0, 7) & " db=" & Len(M1.dataBlock) & " sb=" & Len(M1.singleBlock) & " file=" & M1.fileName(0, 0) & " msgs=" & String.Join("|", Messages) & " status=" & f.ToolStripStatusLabel1.Text)
+    End Sub
+
+    Private Shared Sub Key(ByVal f As Solnorix, ByVal k As Keys)
+        f.DGV_KeyDown(f.DGV, New KeyEventArgs(k))
+        Pump(100)
+    End Sub
+
+    ' Quits and leaves no open file nor filter to the next test.
+    Private Shared Sub Done(ByVal f As Solnorix, ByVal dir As String)
+        QuitApp(f)
+        M1.fileName(0, 0) = "" : M1.FilterIsApplied(0) = 0 : M1.typeOfFilter(0) = 0
+        Directory.Delete(dir, True)
+    End Sub
+
+    ' A message box of the program is waiting for its answer.
+    Private Shared Function MessageOpen() As Boolean
+        For Each w As Form In Application.OpenForms
+            If TypeOf w Is WfDialog AndAlso w.Visible Then Return True
+        Next
+        Return False
+    End Function
+
+    ' Clicks the tab of a tabbed busForm page as the user does.
+    Private Shared Sub ClickTab(ByVal b As Form, ByVal i As Integer)
+        For Each c As Control In b.Controls
+            If TypeOf c Is Label AndAlso TypeOf c.Tag Is Integer AndAlso CInt(c.Tag) = i Then
+                GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
+                Exit For
+            End If
+        Next
+    End Sub
+
+    ' A small TM: (source, target) pairs, dated in the order given.
+    Private Shared Function MakeSmallTm(ByVal dir As String) As String
+        Dim pairs() As String = {"The cat sleeps.|Le chat dort.", "The cat sleeps.|Le chat dort.", "the cat sleeps.|Le chat dort!",
+            "Open file 12.|Ouvrir le fichier 12.", "Open file 13.|Ouvrir le fichier 13.", "Hello world|Hello world",
+            "A short one.|Une phrase beaucoup beaucoup beaucoup plus longue que sa source.", "Price list|%%% ### $$$ !!",
+            "The dog runs.|Le chien court."}
+        Dim sb As New StringBuilder("%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000000" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "%Solnorix Classic TM" & vbCrLf)
+        For i As Integer = 0 To pairs.Length - 1
+            Dim st() As String = pairs(i).Split("|"c)
+            sb.Append("2024010" & (i + 1) & "~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & st(0) & vbTab & "FR-FR" & vbTab & st(1) & vbCrLf)
+        Next
+        Dim p As String = Path.Combine(dir, "small.txt")
+        File.WriteAllText(p, sb.ToString())
+        Return p
+    End Function
+
+    ' The grid rows as "source|target", selected ones (blue) marked with "*".
+    Private Shared Function Rows(ByVal f As Solnorix) As String
+        Dim r As New List(Of String)
+        For i As Integer = 0 To M1.dgvRowCount - 1
+            r.Add(If(f.DGV.Rows(i).DefaultCellStyle.BackColor = M1.gridSelectedBackground, "*", "") & CStr(f.DGV.Rows(i).Cells(4).Value) & "|" & CStr(f.DGV.Rows(i).Cells(6).Value))
+        Next
+        Return String.Join(vbLf, r)
+    End Function
+
+    ' Ctrl+L, the filter dialog's tab, its controls set by fill, then Apply.
+    Private Shared Sub RunFilter(ByVal f As Solnorix, ByVal tabIdx As Integer, ByVal fill As Action(Of busForm))
+        OnDialog = Function(d As Form)
+                       If Not TypeOf d Is busForm Then Return False
+                       Dim b As busForm = CType(d, busForm)
+                       If tabIdx > 0 Then ClickTab(b, tabIdx) : Pump(50)
+                       fill(b)
+                       b.Button1.PerformClick()
+                       Return True
+                   End Function
+        Key(f, Keys.Control Or Keys.L)
+        OnDialog = Nothing
     End Sub
 
     <Fact>
-    Public Sub Probe()
+    Public Sub RedundantFilterGroupsDuplicatesAndKeepsOneOfEach()
         Dim dir As String = NewDataDir()
-        Dim p As String = MakeTm(dir, 400)
         Dim f As Solnorix = StartApp(dir)
         Try
-            OpenTm(f, p)
-            File.AppendAllText("/tmp/jobsC/probe.txt", vbLf & "type=" & M1.fnPtr(0, 3) & " rows=" & f.DGV.RowCount & " L=" & M1.fnPtr(0, 7) & " first=" & f.DGV.Rows(0).Cells(4).Value)
-            File.AppendAllText("/tmp/jobsC/probe.txt", vbLf & "msgs=" & String.Join("|", Messages))
+            OpenTm(f, MakeSmallTm(dir))
+            Assert.Equal(9, M1.dgvRowCount)
+            ' defaults: source only, case and numbers ignored, the first of a group kept
+            RunFilter(f, 3, Sub(b)
+                                b.CheckBox1.Checked = False : b.CheckBox2.Checked = False : b.CheckBox3.Checked = False
+                                b.CheckBox4.Checked = False : b.CheckBox5.Checked = False
+                            End Sub)
+            Assert.Equal(3, M1.typeOfFilter(0))
+            Assert.Equal("Open file 12.|Ouvrir le fichier 12." & vbLf & "*Open file 13.|Ouvrir le fichier 13." & vbLf &
+                         "The cat sleeps.|Le chat dort." & vbLf & "*The cat sleeps.|Le chat dort." & vbLf & "*the cat sleeps.|Le chat dort!", Rows(f))
+            Key(f, Keys.F8)
+            ' numbers count and the youngest is kept
+            RunFilter(f, 3, Sub(b)
+                                b.CheckBox3.Checked = True : b.CheckBox4.Checked = True
+                            End Sub)
+            Assert.Equal("*The cat sleeps.|Le chat dort." & vbLf & "*The cat sleeps.|Le chat dort." & vbLf & "the cat sleeps.|Le chat dort!", Rows(f))
+            Key(f, Keys.F8)
+            ' case-sensitive, on source and target: no duplicate left but the first two
+            RunFilter(f, 3, Sub(b)
+                                b.CheckBox1.Checked = True : b.CheckBox2.Checked = True : b.CheckBox4.Checked = False
+                            End Sub)
+            Assert.Equal("The cat sleeps.|Le chat dort." & vbLf & "*The cat sleeps.|Le chat dort.", Rows(f))
         Finally
-            QuitApp(f)
-            Directory.Delete(dir, True)
+            Done(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SuspiciousFilterShowsTheEntriesThatFailItsConditions()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            OpenTm(f, MakeSmallTm(dir))
+            ' nothing ticked: the code's message, the dialog stays open until cancelled
+            Dim clicks As Integer = 0
+            OnDialog = Function(d As Form)
+                           If Not TypeOf d Is busForm Then Return False
+                           If MessageOpen() Then Return True
+                           Dim b As busForm = CType(d, busForm)
+                           clicks += 1
+                           If clicks = 1 Then ClickTab(b, 2) : Pump(50)
+                           For Each c As CheckBox In {b.CheckBox1, b.CheckBox2, b.CheckBox3, b.CheckBox4, b.CheckBox5}
+                               c.Checked = False
+                           Next
+                           b.BeginInvoke(New MethodInvoker(AddressOf If(clicks = 1, b.Button1, b.Button2).PerformClick))
+                           Return True
+                       End Function
+            Key(f, Keys.Control Or Keys.L)
+            Assert.Contains("Select at least one condition!", Messages)
+            Assert.Equal(0, M1.FilterIsApplied(0))
+            Assert.Equal(9, M1.dgvRowCount)
+            RunFilter(f, 2, Sub(b) b.CheckBox5.Checked = True)
+            Assert.Equal(7, M1.typeOfFilter(0))
+            Assert.Equal("*Hello world|Hello world", Rows(f))
+            Assert.Contains("Identical", f.ToolStripStatusLabel1.Text)
+            Key(f, Keys.F8)
+            RunFilter(f, 2, Sub(b)
+                                b.CheckBox5.Checked = False
+                                b.CheckBox2.Checked = True : b.TextBox2.Text = "2.5"
+                                b.CheckBox4.Checked = True : b.TextBox4.Text = "50"
+                            End Sub)
+            Assert.Equal("*A short one.|Une phrase beaucoup beaucoup beaucoup plus longue que sa source." & vbLf & "*Price list|%%% ### $$$ !!", Rows(f))
+            Assert.Equal("2.5", M1.suspiciousLengthRatioValue)
+        Finally
+            Done(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub FilterExpressionPicksLinesAndIsSavedAsFltFile()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Dim p As String = MakeSmallTm(dir)
+            OpenTm(f, p)
+            ' a wrong Regex gets the code's message and the dialog stays open
+            Dim clicks As Integer = 0
+            OnDialog = Function(d As Form)
+                           If Not TypeOf d Is busForm Then Return False
+                           If MessageOpen() Then Return True
+                           Dim b As busForm = CType(d, busForm)
+                           clicks += 1
+                           b.ComboBox1.SelectedIndex = 4 : b.ComboBox2.SelectedIndex = 6 : b.TextBox1.Text = "(["
+                           b.BeginInvoke(New MethodInvoker(AddressOf If(clicks = 1, b.Button1, b.Button2).PerformClick))
+                           Return True
+                       End Function
+            Key(f, Keys.Control Or Keys.L)
+            Assert.Equal(2, clicks)
+            Assert.Equal(1, Messages.Count)
+            Assert.Equal(0, M1.FilterIsApplied(0))
+            ' target contains "fichier" and not "13"
+            RunFilter(f, 0, Sub(b)
+                                b.ComboBox1.SelectedIndex = 6 : b.ComboBox2.SelectedIndex = 0 : b.TextBox1.Text = "fichier"
+                                b.RadioButton1.Checked = True : b.ComboBox4.SelectedIndex = 1 : b.TextBox2.Text = "13"
+                            End Sub)
+            Assert.Equal("*Open file 12.|Ouvrir le fichier 12.", Rows(f))
+            Dim flt As String = M1.makeFltFileName(p)
+            Assert.True(File.Exists(flt))
+            Assert.Contains("Ouvrir le fichier 12.", File.ReadAllText(flt))
+            Assert.Contains("fichier", f.ToolStripStatusLabel1.Text)
+        Finally
+            Done(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SelectionsOfAFilteredViewAndF8Toggle()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            OpenTm(f, MakeTm(dir, 400))
+            RunFilter(f, 0, Sub(b)
+                                b.ComboBox1.SelectedIndex = 4 : b.ComboBox2.SelectedIndex = 0 : b.TextBox1.Text = "Pear"
+                            End Sub)
+            ' the fetch runs over both blocks of the file
+            Assert.Equal(57, M1.linesInsingleBlock)
+            Assert.StartsWith("*Source line 7 apple Pear", Rows(f))
+            Key(f, Keys.Control Or Keys.B)
+            Assert.DoesNotContain("*", Rows(f))
+            f.DGV.CurrentCell = f.DGV.Rows(1).Cells(4) : M1.fnPtr(0, 0) = 1
+            Key(f, Keys.Space)
+            Assert.StartsWith("Source line 7 apple Pear", Rows(f))
+            Assert.Contains(vbLf & "*Source line 14 ", Rows(f))
+            Key(f, Keys.Control Or Keys.R)
+            Assert.StartsWith("*Source line 7 ", Rows(f))
+            Assert.Contains(vbLf & "Source line 14 ", Rows(f))
+            Key(f, Keys.Control Or Keys.A)
+            Assert.DoesNotContain(vbLf & "Source", Rows(f))
+            Key(f, Keys.F8)
+            Assert.Equal(0, M1.FilterIsApplied(0))
+            Assert.Contains(vbLf & "Source line 15 apple x", Rows(f))
+            Key(f, Keys.F8)
+            Assert.Equal(1, M1.FilterIsApplied(0))
+            Assert.StartsWith("*Source line 7 apple Pear", Rows(f))
+        Finally
+            Done(f, dir)
         End Try
     End Sub
 End Class
