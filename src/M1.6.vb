@@ -472,6 +472,8 @@ Partial Public Module M1
         Next
         If score = 0 Then lgAnalysisSeen.Clear()
         score = 0
+        ' a tag's content (the document's own markup) is neither text nor a second tag
+        sourceText = Regex.Replace(sourceText, "<(ph|bpt|ept|it)\b[^>]*>.*?</\1>", "<$1/>")
         tags = Regex.Matches(sourceText, "<[^>]*>").Count
         plain = lgPlainText(sourceText).Trim(allWhite)
         If plain.Length < 1 Then Exit Sub

@@ -31,11 +31,11 @@ Public Class JobsE1
         Return "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & s & vbTab & "FR-FR" & vbTab & t & vbCrLf
     End Function
 
-    Private Shared Function OpenDoc(ByVal dir As String) As Solnorix
+    Private Shared Function OpenDoc(ByVal dir As String, Optional ByVal moreTM As String = "") As Solnorix
         Dim f As Solnorix = StartApp(dir)
         M1.catTMfile = Path.Combine(dir, "tm.txt")
         File.WriteAllText(M1.catTMfile, "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000002" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf & TU("The dog is black and the cat is white.", "Le chien est noir et le chat est blanc.") &
-                          TU("Paris is a big town.", "Paris est une grande ville."), U8)
+                          TU("Paris is a big town.", "Paris est une grande ville.") & moreTM, U8)
         M1.catGlossaryFile(0) = Path.Combine(dir, "glo.txt")
         File.WriteAllText(M1.catGlossaryFile(0), "house" & vbTab & "maison" & vbCrLf & "dog" & vbTab & "chien" & vbCrLf, U8)
         Dim docx As String = Path.Combine(dir, "doc.docx")
@@ -134,8 +134,8 @@ Public Class JobsE1
         End Try
     End Sub
     ' E2's setup for TM lookups: the TM and the glossary are on
-    Private Shared Function OpenCat(ByVal dir As String) As Solnorix
-        Dim f As Solnorix = OpenDoc(dir)
+    Private Shared Function OpenCat(ByVal dir As String, Optional ByVal moreTM As String = "") As Solnorix
+        Dim f As Solnorix = OpenDoc(dir, moreTM)
         M1.userUsesTM = True : M1.catMinimalSetup = False : M1.userUsesGlo1 = True
         If M1.mtTUs.Length < 51 Then ReDim Preserve M1.mtTUs(50)
         If M1.zg Is Nothing Then ReDim M1.zg(10)
@@ -243,6 +243,35 @@ Public Class JobsE1
             Assert.Equal("Paris is a big city.", CStr(f.DGV.Rows(row).Cells(1).Value))
             f.gotoSegment(999)
             Assert.Equal(row, M1.fnPtr(M1.fileChannel, 0))
+        Finally
+            Quit(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+    ' the progress bar's own Click handler (Private)
+    Private Shared Sub ClickBar(ByVal f As Solnorix)
+        GetType(Solnorix).GetMethod("ProgressBar1_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {f.ProgressBar1, EventArgs.Empty})
+    End Sub
+    ' E15: the progress bar's click analyses the document against the TM: one 100%, one 75-84%
+    ' (83), two without match; refused while a segment is open
+    <Fact>
+    Public Sub E15_AnalyzeDocument()
+        Dim dir As String = NewDataDir()
+        ' the tagged "The cat is small." is in the TM as plain text
+        Dim f As Solnorix = OpenCat(dir, TU("The cat is small.", "Le chat est petit."))
+        Try
+            OpenRow(f, 1)
+            ClickBar(f)
+            Assert.Contains("Close the opened segment to analyze a file.", Messages)
+            f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.Escape))
+            Pump(300)
+            ClickBar(f)
+            Pump(200)
+            ' 100%: the dog sentence and the tagged cat sentence (4 tags), 83: Paris, none: the red house
+            Assert.Contains("100%&nbsp;</td><td align=right>2</td><td align=right>13</td><td align=right>55</td><td align=right>57</td><td align=right>4</td>", M1.thisEntry)
+            Assert.Equal(1, M1.analysisCounters(3, 6))
+            Assert.Equal(1, M1.analysisCounters(0, 6))
+            Assert.Equal(4, M1.analysisCounters(10, 6))
         Finally
             Quit(f)
             Directory.Delete(dir, True)
