@@ -277,4 +277,51 @@ Public Class JobsE1
             Directory.Delete(dir, True)
         End Try
     End Sub
+    ' Starts the MT stand-in on a free port and points channel 0 (Google form) at it, active
+    Private Shared Function StartMT() As Process
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Dim port As Integer = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+        l.Stop()
+        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
+        Do Until Directory.Exists(Path.Combine(d, "stubs"))
+            d = Path.GetDirectoryName(d.TrimEnd("/"c))
+        Loop
+        Dim stub As Process = Process.Start(New ProcessStartInfo("mono", Path.Combine(d, "stubs", "mt/bin/Debug/net48/MtStub.exe") & " " & port) With {.UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = Path.GetTempPath()})
+        stub.StandardOutput.ReadLine()   ' listening
+        g.resetMT("google")
+        M1.mtProperties(0).mtDef = Replace(Replace(M1.mtProperties(0).mtDef, "https://www.googleapis.com", "http://127.0.0.1:" & port), "[active=no]", "[active=yes]")
+        M1.mtProperties(0).mtUrl = "" : M1.catUsesMT = True   ' parsed again from the definition
+        Return stub
+    End Function
+
+    ' E5 (issue 9): opening the tagged "The cat is small." asks the stand-in through channel 0;
+    ' the answer, whose segment id matches, is the GT suggestion with its tags. The same answer
+    ' for another segment id is dropped.
+    <Fact>
+    Public Sub E5_MachineTranslationThroughTheStandIn()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenCat(dir)
+        Dim stub As Process = StartMT()
+        Try
+            OpenRow(f, 1)
+            ' F6 asks again and waits for the answer
+            f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.F6))
+            For i As Integer = 1 To 40
+                If Len(M1.mtTUs(0)) > 0 Then Exit For
+                Pump(100)
+            Next
+            Assert.StartsWith("MT GT ‹1›Le chat est ‹2›petit‹3›.‹4›", M1.mtTUs(0))
+            Dim answer As String = M1.mtProperties(22).mtName
+            Assert.Contains("(Z02Y)", answer)
+            ' the same answer marked for segment 9
+            M1.mtChannel = 0 : M1.flObject(0).bDataReturn = Replace(answer, "(Z02Y)", "(Z09Y)")
+            g.getMachineTranslate()
+            Assert.Equal("", M1.mtTUs(0))
+        Finally
+            Quit(f)
+            If Not stub.HasExited Then stub.Kill()
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
 End Class
