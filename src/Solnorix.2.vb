@@ -305,7 +305,7 @@ Partial Public Class Solnorix
                     wasKeyProcessed = True
                     GoTo finish
 
-                ElseIf InStr(" 35 38 40 83 ", " " & eKeyboardCode & " ") > 0 Then
+                ElseIf InStr(" 33 35 38 40 83 ", " " & eKeyboardCode & " ") > 0 Then
                     timedKeyCode = eKeyboardCode
                     wasKeyProcessed = processSpecialKeys(eKeyboardCode, eAlt, eControl, eShift)
                     GoTo finish
