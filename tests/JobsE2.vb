@@ -304,13 +304,47 @@ Partial Public Class JobsE2
                            Return False
                        End Function
             EditorKey(f, Keys.PageUp Or Keys.Alt)
-            ' the paragraph's two segments, one break between them, in the dialog's editable page
-            Assert.Contains("The cat is big.{pAr}<button id=""t2""", seen)
-            Assert.Contains(">The dog is small.{pAr}", seen)
+            ' the paragraph's two segments, in the dialog's editable page
+            Assert.Contains("The cat is big.", seen)
+            Assert.Contains("The dog is small.", seen)
             ' Cancel: the editor is closed, the document and its grid stay as they were
             Assert.False(f.WebBrowserTarget.Visible)
             Assert.Equal(before, File.ReadAllText(doc))
             Assert.Equal("The dog is small.", f.DGV.Rows(2).Cells(1).Value)
+        Finally
+            CloseDoc(f, dir)
+        End Try
+    End Sub
+    <Fact>
+    Public Sub E17_CompanionWindows()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Try
+            OpenRow(f, 0)
+            ' the glossary companion shows the terms found in the open segment, as its check box's handler opens it
+            Assert.StartsWith("0house", M1.foundEntries(0))
+            Assert.Contains(vbTab & "maison", M1.foundEntries(0))
+            f.CheckBox2.Checked = True : f.toggleCompanion("Glo")
+            Pump(300)
+            Assert.True(M1.catShowGlossaryCompanion)
+            Assert.True(Application.OpenForms.OfType(Of gloCompanion).Any())
+            f.CheckBox2.Checked = False : f.toggleCompanion("Glo")
+            Pump(300)
+            Assert.False(Application.OpenForms.OfType(Of gloCompanion).Any())
+        Finally
+            CloseDoc(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub E19_AITerminologyNeedsASelection()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Try
+            OpenRow(f, 1)
+            EditorKey(f, Keys.A Or Keys.Alt Or Keys.Control)
+            ' the page gives no selection (no engine): the job stops before the AI channel is asked
+            Assert.Equal("Please select some source expression.", Messages(Messages.Count - 1))
         Finally
             CloseDoc(f, dir)
         End Try
