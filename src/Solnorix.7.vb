@@ -427,7 +427,7 @@ Partial Public Class Solnorix
             Return lastFilterFound
         Else
             lastFilterInspectedBlock = flObject(fileChannel).bBlockPointer
-            If filterOperator(fileChannel) > 0 Then
+            If filterOperator(fileChannel) > 0 Or filterOperator(fileChannel + 7) = 2 Then
                 lastFilterFound = True
                 Return True
             Else

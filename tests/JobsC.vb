@@ -200,6 +200,13 @@ Public Class JobsC
             Assert.True(File.Exists(flt))
             Assert.Contains("Ouvrir le fichier 12.", File.ReadAllText(flt))
             Assert.Contains("fichier", f.ToolStripStatusLabel1.Text)
+            Key(f, Keys.F8)
+            ' source contains "dog" or contains "Hello": both entries, the first one earlier in the block
+            RunFilter(f, 0, Sub(b)
+                                b.ComboBox1.SelectedIndex = 4 : b.ComboBox2.SelectedIndex = 0 : b.TextBox1.Text = "dog"
+                                b.RadioButton2.Checked = True : b.ComboBox4.SelectedIndex = 0 : b.TextBox2.Text = "Hello"
+                            End Sub)
+            Assert.Equal("*Hello world|Hello world" & vbLf & "*The dog runs.|Le chien court.", Rows(f))
         Finally
             Done(f, dir)
         End Try
