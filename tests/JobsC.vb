@@ -245,4 +245,54 @@ Public Class JobsC
             Done(f, dir)
         End Try
     End Sub
+    ' The first source shown in the grid.
+    Private Shared Function FirstSource(ByVal f As Solnorix) As String
+        Return Left(CStr(f.DGV.Rows(0).Cells(4).Value), 16)
+    End Function
+
+    <Fact>
+    Public Sub KeysScrollThroughBothBlocksOfTheFile()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            OpenTm(f, MakeTm(dir, 400))
+            ' Up on the first line stays there
+            Key(f, Keys.Up)
+            Assert.Equal("Source line 1 ap", FirstSource(f))
+            Key(f, Keys.Down)
+            Assert.Equal(1, f.DGV.CurrentCell.RowIndex)
+            Dim n As Integer = M1.dgvRowCount
+            Key(f, Keys.PageDown)
+            Assert.Equal("Source line " & n & " ", FirstSource(f).Substring(0, 12 + CStr(n).Length + 1))
+            ' the last line is in the second block of the file
+            Key(f, Keys.Control Or Keys.End)
+            Assert.StartsWith("Source line 400 ", CStr(f.DGV.Rows(M1.dgvRowCount - 1).Cells(4).Value))
+            Dim top As Integer = CInt(Split(FirstSource(f), " ")(2))
+            Key(f, Keys.PageUp)
+            Assert.InRange(CInt(Split(FirstSource(f), " ")(2)), top - n, top - 1)
+            Key(f, Keys.Control Or Keys.Home)
+            Assert.Equal("Source line 1 ap", FirstSource(f))
+        Finally
+            Done(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub F5CountsTheLinesOrTheFilteredOnes()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            OpenTm(f, MakeSmallTm(dir))
+            Key(f, Keys.F5)
+            Assert.StartsWith("Approximately 9 lines found.", Messages(0))
+            Assert.Equal(9, M1.dgvRowCount)
+            RunFilter(f, 0, Sub(b)
+                                b.ComboBox1.SelectedIndex = 4 : b.ComboBox2.SelectedIndex = 0 : b.TextBox1.Text = "cat"
+                            End Sub)
+            Key(f, Keys.F5)
+            Assert.Equal("3 lines.", Messages(Messages.Count - 1))
+        Finally
+            Done(f, dir)
+        End Try
+    End Sub
 End Class
