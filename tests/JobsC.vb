@@ -295,4 +295,59 @@ Public Class JobsC
             Done(f, dir)
         End Try
     End Sub
+    ' Types in the search box and sends a key there, as the user does.
+    Private Shared Sub SearchKey(ByVal f As Solnorix, ByVal text As String, ByVal k As Keys)
+        If text IsNot Nothing Then f.searchBox.Text = text
+        GetType(Control).GetMethod("OnKeyUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f.searchBox, {New KeyEventArgs(k)})
+        Pump(100)
+    End Sub
+
+    ' The source of the current line.
+    Private Shared Function Current(ByVal f As Solnorix) As String
+        Return Left(CStr(f.DGV.CurrentRow.Cells(4).Value), 25)
+    End Function
+
+    ' Clicks a label of the search bar.
+    Private Shared Sub Click(ByVal c As Control)
+        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
+        Pump(50)
+    End Sub
+
+    <Fact>
+    Public Sub FindTextNextPreviousCaseAndWholeWord()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            OpenTm(f, MakeTm(dir, 400))
+            Key(f, Keys.Control Or Keys.F)
+            Assert.True(f.searchBox.Visible)
+            SearchKey(f, "Pear", Keys.Return)
+            Assert.Equal("Source line 7 apple Pear ", Current(f))
+            Assert.Equal(1, M1.fnPtr(0, 11))
+            Key(f, Keys.Control Or Keys.N)
+            Assert.Equal("Source line 14 apple Pear", Current(f))
+            Click(f.findNextIcon)
+            Assert.Equal("Source line 21 apple Pear", Current(f))
+            SearchKey(f, Nothing, Keys.Control Or Keys.Up)
+            Assert.Equal("Source line 14 apple Pear", Current(f))
+            ' found in the second block of the file
+            SearchKey(f, "line 399 ", Keys.Return)
+            Assert.Equal("Source line 399 apple Pea", Current(f))
+            ' case-sensitive, then whole words only
+            Click(f.findCaseIcon)
+            SearchKey(f, "pear", Keys.Return)
+            Assert.Equal("[pear] was not found.", f.ToolStripStatusLabel1.Text)
+            Click(f.findCaseIcon)
+            Click(f.findWholeIcon)
+            SearchKey(f, "pea", Keys.Return)
+            Assert.Equal("[pea] was not found.", f.ToolStripStatusLabel1.Text)
+            SearchKey(f, "pear", Keys.Return)
+            Assert.Equal("Source line 399 apple Pea", Current(f))
+            ' Escape cancels the highlights
+            SearchKey(f, Nothing, Keys.Escape)
+            Assert.Equal(0, M1.fnPtr(0, 11))
+        Finally
+            Done(f, dir)
+        End Try
+    End Sub
 End Class
