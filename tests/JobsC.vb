@@ -350,4 +350,47 @@ Public Class JobsC
             Done(f, dir)
         End Try
     End Sub
+    ' Ctrl+Alt+C, the concordance dialog's keywords and columns, then its first button.
+    Private Shared Sub Concordance(ByVal f As Solnorix, ByVal words As String, ByVal src As Boolean, ByVal trg As Boolean)
+        Dim clicks As Integer = 0
+        OnDialog = Function(d As Form)
+                       If Not TypeOf d Is busForm Then Return False
+                       If MessageOpen() Then Return True
+                       Dim b As busForm = CType(d, busForm)
+                       clicks += 1
+                       b.TextBox1.Text = words : b.CheckBox1.Checked = False
+                       b.CheckBox2.Checked = src : b.CheckBox3.Checked = trg
+                       b.BeginInvoke(New MethodInvoker(AddressOf If(clicks = 1, b.Button1, b.Button2).PerformClick))
+                       Return True
+                   End Function
+        Key(f, Keys.Control Or Keys.Alt Or Keys.C)
+        OnDialog = Nothing
+    End Sub
+
+    <Fact>
+    Public Sub ConcordanceShowsTheEntriesWithAllTheWords()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            OpenTm(f, MakeSmallTm(dir))
+            Concordance(f, "", True, False)
+            Assert.Equal("No concordance keywords!", Messages(0))
+            Assert.Equal(0, M1.FilterIsApplied(0))
+            ' all the words, in any order and case, in the source
+            Concordance(f, "sleeps CAT", True, False)
+            Assert.Equal(2, M1.typeOfFilter(0))
+            Assert.Equal("*The cat sleeps.|Le chat dort." & vbLf & "*The cat sleeps.|Le chat dort." & vbLf & "*the cat sleeps.|Le chat dort!", Rows(f))
+            Key(f, Keys.F8)
+            Concordance(f, "chien", False, True)
+            Assert.Equal("*The dog runs.|Le chien court.", Rows(f))
+            Key(f, Keys.F8)
+            ' a target word is not in the sources
+            Concordance(f, "chien", True, False)
+            Assert.Contains("did not find any qualifying data", Messages(Messages.Count - 1))
+            Assert.Equal(0, M1.FilterIsApplied(0))
+            Assert.Equal(9, M1.dgvRowCount)
+        Finally
+            Done(f, dir)
+        End Try
+    End Sub
 End Class
