@@ -393,4 +393,43 @@ Public Class JobsC
             Done(f, dir)
         End Try
     End Sub
+    <Fact>
+    Public Sub FindAndReplaceInTheWholeFileConfirmsEachLine()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Dim p As String = MakeSmallTm(dir)
+            OpenTm(f, p)
+            Dim clicks As Integer = 0, confirms As Integer = 0
+            OnDialog = Function(d As Form)
+                           If MessageOpen() Then Return False
+                           If TypeOf d Is filterTest Then
+                               ' Replace, Skip, Replace
+                               Dim t As filterTest = CType(d, filterTest)
+                               confirms += 1
+                               t.BeginInvoke(New MethodInvoker(AddressOf If(confirms = 2, t.Button3, t.Button1).PerformClick))
+                               Return True
+                           End If
+                           If Not TypeOf d Is busForm Then Return False
+                           Dim b As busForm = CType(d, busForm)
+                           clicks += 1
+                           If clicks > 1 Then Return False
+                           b.TextBox1.Text = "cat" : b.TextBox2.Text = "dog" : b.ComboBox1.SelectedIndex = 4
+                           b.BeginInvoke(New MethodInvoker(AddressOf b.Button1.PerformClick))
+                           Return True
+                       End Function
+            Key(f, Keys.Control Or Keys.H)
+            Pump(300)
+            OnDialog = Nothing
+            Assert.Equal(3, confirms)
+            Assert.EndsWith("Replacements occurred in 2 lines.", Messages(Messages.Count - 1))
+            Assert.StartsWith("The dog sleeps.|Le chat dort." & vbLf & "The cat sleeps.|Le chat dort." & vbLf & "the dog sleeps.|", Rows(f))
+            Dim txt As String = File.ReadAllText(p)
+            Assert.Contains(vbTab & "The dog sleeps." & vbTab, txt)
+            Assert.Contains(vbTab & "The cat sleeps." & vbTab, txt)
+            Assert.True(File.Exists(Path.ChangeExtension(p, ".bak")))
+        Finally
+            Done(f, dir)
+        End Try
+    End Sub
 End Class
