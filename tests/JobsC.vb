@@ -200,6 +200,13 @@ Public Class JobsC
             Assert.True(File.Exists(flt))
             Assert.Contains("Ouvrir le fichier 12.", File.ReadAllText(flt))
             Assert.Contains("fichier", f.ToolStripStatusLabel1.Text)
+            Key(f, Keys.F8)
+            ' source contains "dog" or contains "Hello": both entries, the first one earlier in the block
+            RunFilter(f, 0, Sub(b)
+                                b.ComboBox1.SelectedIndex = 4 : b.ComboBox2.SelectedIndex = 0 : b.TextBox1.Text = "dog"
+                                b.RadioButton2.Checked = True : b.ComboBox4.SelectedIndex = 0 : b.TextBox2.Text = "Hello"
+                            End Sub)
+            Assert.Equal("*Hello world|Hello world" & vbLf & "*The dog runs.|Le chien court.", Rows(f))
         Finally
             Done(f, dir)
         End Try
@@ -234,6 +241,193 @@ Public Class JobsC
             Key(f, Keys.F8)
             Assert.Equal(1, M1.FilterIsApplied(0))
             Assert.StartsWith("*Source line 7 apple Pear", Rows(f))
+        Finally
+            Done(f, dir)
+        End Try
+    End Sub
+    ' The first source shown in the grid.
+    Private Shared Function FirstSource(ByVal f As Solnorix) As String
+        Return Left(CStr(f.DGV.Rows(0).Cells(4).Value), 16)
+    End Function
+
+    <Fact>
+    Public Sub KeysScrollThroughBothBlocksOfTheFile()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            OpenTm(f, MakeTm(dir, 400))
+            ' Up on the first line stays there
+            Key(f, Keys.Up)
+            Assert.Equal("Source line 1 ap", FirstSource(f))
+            Key(f, Keys.Down)
+            Assert.Equal(1, f.DGV.CurrentCell.RowIndex)
+            Dim n As Integer = M1.dgvRowCount
+            Key(f, Keys.PageDown)
+            Assert.Equal("Source line " & n & " ", FirstSource(f).Substring(0, 12 + CStr(n).Length + 1))
+            ' the last line is in the second block of the file
+            Key(f, Keys.Control Or Keys.End)
+            Assert.StartsWith("Source line 400 ", CStr(f.DGV.Rows(M1.dgvRowCount - 1).Cells(4).Value))
+            Dim top As Integer = CInt(Split(FirstSource(f), " ")(2))
+            Key(f, Keys.PageUp)
+            Assert.InRange(CInt(Split(FirstSource(f), " ")(2)), top - n, top - 1)
+            Key(f, Keys.Control Or Keys.Home)
+            Assert.Equal("Source line 1 ap", FirstSource(f))
+        Finally
+            Done(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub F5CountsTheLinesOrTheFilteredOnes()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            OpenTm(f, MakeSmallTm(dir))
+            Key(f, Keys.F5)
+            Assert.StartsWith("Approximately 9 lines found.", Messages(0))
+            Assert.Equal(9, M1.dgvRowCount)
+            RunFilter(f, 0, Sub(b)
+                                b.ComboBox1.SelectedIndex = 4 : b.ComboBox2.SelectedIndex = 0 : b.TextBox1.Text = "cat"
+                            End Sub)
+            Key(f, Keys.F5)
+            Assert.Equal("3 lines.", Messages(Messages.Count - 1))
+        Finally
+            Done(f, dir)
+        End Try
+    End Sub
+    ' Types in the search box and sends a key there, as the user does.
+    Private Shared Sub SearchKey(ByVal f As Solnorix, ByVal text As String, ByVal k As Keys)
+        If text IsNot Nothing Then f.searchBox.Text = text
+        GetType(Control).GetMethod("OnKeyUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f.searchBox, {New KeyEventArgs(k)})
+        Pump(100)
+    End Sub
+
+    ' The source of the current line.
+    Private Shared Function Current(ByVal f As Solnorix) As String
+        Return Left(CStr(f.DGV.CurrentRow.Cells(4).Value), 25)
+    End Function
+
+    ' Clicks a label of the search bar.
+    Private Shared Sub Click(ByVal c As Control)
+        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
+        Pump(50)
+    End Sub
+
+    <Fact>
+    Public Sub FindTextNextPreviousCaseAndWholeWord()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            OpenTm(f, MakeTm(dir, 400))
+            Key(f, Keys.Control Or Keys.F)
+            Assert.True(f.searchBox.Visible)
+            SearchKey(f, "Pear", Keys.Return)
+            Assert.Equal("Source line 7 apple Pear ", Current(f))
+            Assert.Equal(1, M1.fnPtr(0, 11))
+            Key(f, Keys.Control Or Keys.N)
+            Assert.Equal("Source line 14 apple Pear", Current(f))
+            Click(f.findNextIcon)
+            Assert.Equal("Source line 21 apple Pear", Current(f))
+            SearchKey(f, Nothing, Keys.Control Or Keys.Up)
+            Assert.Equal("Source line 14 apple Pear", Current(f))
+            ' found in the second block of the file
+            SearchKey(f, "line 399 ", Keys.Return)
+            Assert.Equal("Source line 399 apple Pea", Current(f))
+            ' case-sensitive, then whole words only
+            Click(f.findCaseIcon)
+            SearchKey(f, "pear", Keys.Return)
+            Assert.Equal("[pear] was not found.", f.ToolStripStatusLabel1.Text)
+            Click(f.findCaseIcon)
+            Click(f.findWholeIcon)
+            SearchKey(f, "pea", Keys.Return)
+            Assert.Equal("[pea] was not found.", f.ToolStripStatusLabel1.Text)
+            SearchKey(f, "pear", Keys.Return)
+            Assert.Equal("Source line 399 apple Pea", Current(f))
+            ' Escape cancels the highlights
+            SearchKey(f, Nothing, Keys.Escape)
+            Assert.Equal(0, M1.fnPtr(0, 11))
+        Finally
+            Done(f, dir)
+        End Try
+    End Sub
+    ' Ctrl+Alt+C, the concordance dialog's keywords and columns, then its first button.
+    Private Shared Sub Concordance(ByVal f As Solnorix, ByVal words As String, ByVal src As Boolean, ByVal trg As Boolean)
+        Dim clicks As Integer = 0
+        OnDialog = Function(d As Form)
+                       If Not TypeOf d Is busForm Then Return False
+                       If MessageOpen() Then Return True
+                       Dim b As busForm = CType(d, busForm)
+                       clicks += 1
+                       b.TextBox1.Text = words : b.CheckBox1.Checked = False
+                       b.CheckBox2.Checked = src : b.CheckBox3.Checked = trg
+                       b.BeginInvoke(New MethodInvoker(AddressOf If(clicks = 1, b.Button1, b.Button2).PerformClick))
+                       Return True
+                   End Function
+        Key(f, Keys.Control Or Keys.Alt Or Keys.C)
+        OnDialog = Nothing
+    End Sub
+
+    <Fact>
+    Public Sub ConcordanceShowsTheEntriesWithAllTheWords()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            OpenTm(f, MakeSmallTm(dir))
+            Concordance(f, "", True, False)
+            Assert.Equal("No concordance keywords!", Messages(0))
+            Assert.Equal(0, M1.FilterIsApplied(0))
+            ' all the words, in any order and case, in the source
+            Concordance(f, "sleeps CAT", True, False)
+            Assert.Equal(2, M1.typeOfFilter(0))
+            Assert.Equal("*The cat sleeps.|Le chat dort." & vbLf & "*The cat sleeps.|Le chat dort." & vbLf & "*the cat sleeps.|Le chat dort!", Rows(f))
+            Key(f, Keys.F8)
+            Concordance(f, "chien", False, True)
+            Assert.Equal("*The dog runs.|Le chien court.", Rows(f))
+            Key(f, Keys.F8)
+            ' a target word is not in the sources
+            Concordance(f, "chien", True, False)
+            Assert.Contains("did not find any qualifying data", Messages(Messages.Count - 1))
+            Assert.Equal(0, M1.FilterIsApplied(0))
+            Assert.Equal(9, M1.dgvRowCount)
+        Finally
+            Done(f, dir)
+        End Try
+    End Sub
+    <Fact>
+    Public Sub FindAndReplaceInTheWholeFileConfirmsEachLine()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Dim p As String = MakeSmallTm(dir)
+            OpenTm(f, p)
+            Dim clicks As Integer = 0, confirms As Integer = 0
+            OnDialog = Function(d As Form)
+                           If MessageOpen() Then Return False
+                           If TypeOf d Is filterTest Then
+                               ' Replace, Skip, Replace
+                               Dim t As filterTest = CType(d, filterTest)
+                               confirms += 1
+                               t.BeginInvoke(New MethodInvoker(AddressOf If(confirms = 2, t.Button3, t.Button1).PerformClick))
+                               Return True
+                           End If
+                           If Not TypeOf d Is busForm Then Return False
+                           Dim b As busForm = CType(d, busForm)
+                           clicks += 1
+                           If clicks > 1 Then Return False
+                           b.TextBox1.Text = "cat" : b.TextBox2.Text = "dog" : b.ComboBox1.SelectedIndex = 4
+                           b.BeginInvoke(New MethodInvoker(AddressOf b.Button1.PerformClick))
+                           Return True
+                       End Function
+            Key(f, Keys.Control Or Keys.H)
+            Pump(300)
+            OnDialog = Nothing
+            Assert.Equal(3, confirms)
+            Assert.EndsWith("Replacements occurred in 2 lines.", Messages(Messages.Count - 1))
+            Assert.StartsWith("The dog sleeps.|Le chat dort." & vbLf & "The cat sleeps.|Le chat dort." & vbLf & "the dog sleeps.|", Rows(f))
+            Dim txt As String = File.ReadAllText(p)
+            Assert.Contains(vbTab & "The dog sleeps." & vbTab, txt)
+            Assert.Contains(vbTab & "The cat sleeps." & vbTab, txt)
+            Assert.True(File.Exists(Path.ChangeExtension(p, ".bak")))
         Finally
             Done(f, dir)
         End Try
