@@ -215,6 +215,8 @@ Public Class JobsD
             Assert.Equal(3, f.DGV.Rows.Count)
             Key(f, Keys.T Or Keys.Alt Or Keys.Control)
             Dim back As String = File.ReadAllText(Path.Combine(dir, "tm.tmx.txt"))
+            ' The TMX's languages come from its header and <tuv>s: the TXT starts with its % header.
+            Assert.Matches("^%\d{8}~\d{6}\t%[^\t]*\t%S=0+\t%EN-US\t%L=\d+\t%FR-FR\t", back)
             Assert.Contains("EN-US" & vbTab & "Yes" & vbTab & "FR-FR" & vbTab & "Oui", back)
             Assert.Equal(3, f.DGV.Rows.Count)
         Finally
