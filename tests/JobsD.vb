@@ -223,4 +223,46 @@ Public Class JobsD
             Quit(f, dir)
         End Try
     End Sub
+    <Fact>
+    Public Sub CtrlCCopiesTheFilteredLinesCtrlDelDeletesThemCtrlVPastesThemBack()
+        Dim dir As String = NewDataDir()
+        Dim tm As String = Path.Combine(dir, "tm.txt")
+        Dim f As Solnorix = OpenTm(dir, tm)
+        Try
+            ' without a filter Ctrl+C is the plain copy: no clipboard file
+            Key(f, Keys.C Or Keys.Control)
+            Assert.False(File.Exists(M1.applicationDir & "Clipboard.tmp"))
+            ' Ctrl+L: source contains "Good"
+            OnDialog = Function(d As Form)
+                           If Not TypeOf d Is busForm Then Return False
+                           Dim b As busForm = CType(d, busForm)
+                           b.ComboBox1.SelectedIndex = 4 : b.ComboBox2.SelectedIndex = 0 : b.TextBox1.Text = "Good"
+                           b.Button1.PerformClick()
+                           Return True
+                       End Function
+            Key(f, Keys.L Or Keys.Control)
+            ' the clipboard file is not opened in a new tab
+            OnDialog = Function(d As Form)
+                           If Not TypeOf d Is WfDialog OrElse InStr(M1.msgBoxText, "new tab") = 0 Then Return False
+                           CType(d, WfDialog).ButtonNO.PerformClick()
+                           Return True
+                       End Function
+            Assert.Equal(1, M1.FilterIsApplied(0))
+            Key(f, Keys.C Or Keys.Control)
+            Dim clip As String = File.ReadAllText(M1.applicationDir & "Clipboard.tmp")
+            Assert.EndsWith(vbLf & Tu("Good day", "Bonne journée"), clip.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf))
+            Assert.DoesNotContain("Hello", clip)
+            Assert.Contains("1 lines were copied to the clipboard.", Messages(Messages.Count - 1))
+            Key(f, Keys.Delete Or Keys.Control)
+            Assert.Contains("1 lines were deleted.~~2 lines remaining.", Messages(Messages.Count - 1))
+            Assert.DoesNotContain("Good day", File.ReadAllText(tm))
+            Assert.Equal(2, f.DGV.Rows.Count)
+            Key(f, Keys.V Or Keys.Control)
+            Dim back As String = File.ReadAllText(tm)
+            Assert.True(InStr(back, "Yes") < InStr(back, "Good day"))
+            Assert.EndsWith(vbTab & "Good day" & vbTab & "FR-FR" & vbTab & "Bonne journée", back.TrimEnd())
+        Finally
+            Quit(f, dir)
+        End Try
+    End Sub
 End Class
