@@ -611,17 +611,6 @@ Partial Public Module M1
         With flObject(fileChannel)
             If .bSourceLang Is Nothing Then .bSourceLang = ""
             If .bTargetLang Is Nothing Then .bTargetLang = ""
-            ' a TMX names its source in the header (srclang) and its target on the first other <tuv>
-            If fnPtr(fileChannel, 3) = 3 And (.bSourceLang.Length < 2 Or .bTargetLang.Length < 2 Or InStr(1, .bSourceLang, "xx", CompareMethod.Text) = 1) And Len(dataBlock) > 0 Then
-                Dim src As String = getAttributeByName(Mid(dataBlock, InStr(1, dataBlock, "<header", CompareMethod.Text) + 1, 500), "srclang")
-                Dim p As Integer = InStr(1, dataBlock, "xml:lang=", CompareMethod.Text)
-                Do While p > 0 And p < 20000
-                    Dim v As String = getAttributeByName(Mid(dataBlock, p, 40), "xml:lang")
-                    If src.Length < 2 Then src = v
-                    If Not v.Equals(src, StringComparison.OrdinalIgnoreCase) Then .bSourceLang = src : .bTargetLang = v : Exit Do
-                    p = InStr(p + 9, dataBlock, "xml:lang=", CompareMethod.Text)
-                Loop
-            End If
             If .bSourceLang.Length < 2 Or InStr(1, .bSourceLang, "xx", CompareMethod.Text) = 1 Then .bSourceLang = userSourceLang
             If .bTargetLang.Length < 2 Or InStr(1, .bTargetLang, "xx", CompareMethod.Text) = 1 Then .bTargetLang = userTargetLang
             If .bSourceLang Is Nothing Then .bSourceLang = ""

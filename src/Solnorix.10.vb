@@ -129,6 +129,19 @@ Partial Public Class Solnorix
                 flObject(fileChannel).bBlockPointer = gridHeaderSize
 
             Case 3 ' TMTX
+                With flObject(fileChannel)
+                    ' a TMX names its source in the header (srclang) and its target on the first other <tuv>
+                    If (.bSourceLang.Length < 2 Or .bTargetLang.Length < 2 Or InStr(1, .bSourceLang, "xx", CompareMethod.Text) = 1) And Len(dataBlock) > 0 Then
+                        Dim src As String = getAttributeByName(Mid(dataBlock, InStr(1, dataBlock, "<header", CompareMethod.Text) + 1, 500), "srclang")
+                        Dim p As Integer = InStr(1, dataBlock, "xml:lang=", CompareMethod.Text)
+                        Do While p > 0 And p < 20000
+                            Dim v As String = getAttributeByName(Mid(dataBlock, p, 40), "xml:lang")
+                            If src.Length < 2 Then src = v
+                            If Not v.Equals(src, StringComparison.OrdinalIgnoreCase) Then .bSourceLang = src : .bTargetLang = v : Exit Do
+                            p = InStr(p + 9, dataBlock, "xml:lang=", CompareMethod.Text)
+                        Loop
+                    End If
+                End With
                 If Not getLanguages() Then Return ""
 
                 fnPtr(9, 3) = 1
