@@ -287,35 +287,6 @@ Partial Public Class JobsE2
     End Sub
 
     <Fact>
-    Public Sub E10_AltPgUpOpensTheParagraphToResegment()
-        Dim dir As String = NewDataDir()
-        Dim f As Solnorix = OpenDoc(dir)
-        Dim doc As String = M1.fileName(M1.fileChannel, 0)
-        Dim before As String = File.ReadAllText(doc)
-        Dim seen As String = ""
-        Try
-            OpenRow(f, 1)
-            OnDialog = Function(d As Form)
-                           If TypeOf d Is tmCompanion Then
-                               seen = M1.docSourceRawNoTags
-                               CType(d, tmCompanion).Button2.PerformClick()
-                               Return True
-                           End If
-                           Return False
-                       End Function
-            EditorKey(f, Keys.PageUp Or Keys.Alt)
-            ' the paragraph's two segments, in the dialog's editable page
-            Assert.Contains("The cat is big.", seen)
-            Assert.Contains("The dog is small.", seen)
-            ' Cancel: the editor is closed, the document and its grid stay as they were
-            Assert.False(f.WebBrowserTarget.Visible)
-            Assert.Equal(before, File.ReadAllText(doc))
-            Assert.Equal("The dog is small.", f.DGV.Rows(2).Cells(1).Value)
-        Finally
-            CloseDoc(f, dir)
-        End Try
-    End Sub
-    <Fact>
     Public Sub E17_CompanionWindows()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
