@@ -527,7 +527,7 @@ Partial Public Class Solnorix
         isGridBusy = True
         Try
             If fnPtr(fileChannel, 0) > -1 And fnPtr(fileChannel, 0) < dgvRowCount Then
-                DGV.CurrentCell = DGV.Rows(fnPtr(fileChannel, 0)).Cells(fnPtr(fileChannel, 1))
+                DGV.Rows(fnPtr(fileChannel, 0)).Cells(fnPtr(fileChannel, 1)).Selected = True
             End If
             If Not WebBrowserTarget.Visible And autoMode = 0 Then setToolStrip()
         Catch ex As Exception

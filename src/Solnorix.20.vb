@@ -55,7 +55,7 @@ Partial Public Class Solnorix
             ' Selection is attempted only on a visible cell, and any failure is ignored.
             If DGV.Rows(fnPtr(fileChannel, 0)).Cells(fnPtr(fileChannel, 1)).Visible() Then
                 Try
-                    DGV.CurrentCell = DGV.Rows(fnPtr(fileChannel, 0)).Cells(fnPtr(fileChannel, 1))
+                    DGV.Rows(fnPtr(fileChannel, 0)).Cells(fnPtr(fileChannel, 1)).Selected() = True
                     If Not WebBrowserTarget.Visible() Then setToolStrip()
                 Catch ex As Exception
 
