@@ -95,6 +95,37 @@ Public Module Harness
         Pump(200)
     End Sub
 
+    ''' <summary>The full path of a stand-in of stubs/, such as "mt/bin/Debug/net48/MtStub.exe".</summary>
+    Public Function StandIn(ByVal exe As String) As String
+        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
+        Do Until Directory.Exists(Path.Combine(d, "stubs"))
+            d = Path.GetDirectoryName(d.TrimEnd("/"c))
+        Loop
+        Return Path.Combine(d, "stubs", exe)
+    End Function
+
+    ''' <summary>Starts a stand-in on a free local port (its first argument) and returns once it listens.</summary>
+    Public Function StartStandIn(ByVal exePath As String, ByVal args As String, ByRef port As Integer) As Process
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start() : port = CType(l.LocalEndpoint, Net.IPEndPoint).Port : l.Stop()
+        Dim p As Process = Process.Start(New ProcessStartInfo("mono", """" & exePath & """ " & port & " " & args) With {.UseShellExecute = False, .WorkingDirectory = Path.GetTempPath()})
+        For i As Integer = 1 To 100
+            Try
+                Using c As New Net.Sockets.TcpClient("127.0.0.1", port)
+                End Using
+                Exit For
+            Catch ex As Net.Sockets.SocketException
+                Threading.Thread.Sleep(100)
+            End Try
+        Next
+        Return p
+    End Function
+
+    Public Sub StopStandIn(ByVal p As Process)
+        If Not p.HasExited Then p.Kill()
+        p.WaitForExit()
+    End Sub
+
     Public Sub Pump(ByVal ms As Integer)
         Dim sw As Stopwatch = Stopwatch.StartNew()
         Do

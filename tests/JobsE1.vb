@@ -279,16 +279,8 @@ Public Class JobsE1
     End Sub
     ' Starts the MT stand-in on a free port and points channel 0 (Google form) at it, active
     Private Shared Function StartMT() As Process
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start()
-        Dim port As Integer = CType(l.LocalEndpoint, Net.IPEndPoint).Port
-        l.Stop()
-        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until Directory.Exists(Path.Combine(d, "stubs"))
-            d = Path.GetDirectoryName(d.TrimEnd("/"c))
-        Loop
-        Dim stub As Process = Process.Start(New ProcessStartInfo("mono", Path.Combine(d, "stubs", "mt/bin/Debug/net48/MtStub.exe") & " " & port) With {.UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = Path.GetTempPath()})
-        stub.StandardOutput.ReadLine()   ' listening
+        Dim port As Integer
+        Dim stub As Process = StartStandIn(StandIn("mt/bin/Debug/net48/MtStub.exe"), "", port)
         g.resetMT("google")
         M1.mtProperties(0).mtDef = Replace(Replace(M1.mtProperties(0).mtDef, "https://www.googleapis.com", "http://127.0.0.1:" & port), "[active=no]", "[active=yes]")
         M1.mtProperties(0).mtUrl = "" : M1.catUsesMT = True   ' parsed again from the definition
@@ -320,7 +312,7 @@ Public Class JobsE1
             Assert.Equal("", M1.mtTUs(0))
         Finally
             Quit(f)
-            If Not stub.HasExited Then stub.Kill()
+            StopStandIn(stub)
             Directory.Delete(dir, True)
         End Try
     End Sub

@@ -260,16 +260,13 @@ Partial Public Class JobsE2
         Dim dir As String = NewDataDir()
         Dim srvDir As String = Path.Combine(dir, "srv")
         Directory.CreateDirectory(srvDir)
-        Dim stub As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "wfs", "bin", "Debug", "net48", "WfsStub.exe"))
-        File.Copy(stub, Path.Combine(srvDir, "WfsStub.exe"))
+        File.Copy(StandIn("wfs/bin/Debug/net48/WfsStub.exe"), Path.Combine(srvDir, "WfsStub.exe"))
         File.WriteAllText(Path.Combine(srvDir, "accounts.txt"), "me" & vbTab & "pw" & vbTab & "my.txt" & vbTab & "my-glo.txt" & vbTab & "2" & vbLf)
         File.WriteAllText(Path.Combine(srvDir, "my.txt"), "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000001" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf &
             "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "The cat is big." & vbTab & "FR-FR" & vbTab & "Le chat est grand." & vbCrLf)
         File.WriteAllText(Path.Combine(srvDir, "my-glo.txt"), "cat" & vbTab & "matou" & vbCrLf)
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start() : Dim port As Integer = CType(l.LocalEndpoint, Net.IPEndPoint).Port : l.Stop()
-        Dim srv As Process = Process.Start(New ProcessStartInfo("mono", Path.Combine(srvDir, "WfsStub.exe") & " " & port & " " & srvDir) With {.UseShellExecute = False})
-        Threading.Thread.Sleep(700)
+        Dim port As Integer
+        Dim srv As Process = StartStandIn(Path.Combine(srvDir, "WfsStub.exe"), srvDir, port)
         Dim f As Solnorix = OpenDoc(dir)
         Try
             M1.catRemoteTMactive = True
@@ -280,8 +277,7 @@ Partial Public Class JobsE2
             Assert.Contains(">cat</span> is big.", M1.sourceInBrowserHighlighted)
         Finally
             M1.catRemoteTMactive = False : M1.catRemoteTM = ""
-            If Not srv.HasExited Then srv.Kill()
-            srv.WaitForExit()
+            StopStandIn(srv)
             CloseDoc(f, dir)
         End Try
     End Sub

@@ -35,14 +35,6 @@ Public Class JobsFG
         Pump(300)
     End Sub
 
-    Private Shared Function StandIn(exe As String) As String
-        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until Directory.Exists(Path.Combine(d, "stubs"))
-            d = Path.GetDirectoryName(d.TrimEnd("/"c))
-        Loop
-        Return Path.Combine(d, "stubs", exe)
-    End Function
-
     ' A mouse click on a control (the settings tabs are labels).
     Private Shared Sub Click(c As Control)
         GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
@@ -125,11 +117,8 @@ Public Class JobsFG
     <Fact>
     Public Sub F3_MtEngineEditedTestedAgainstTheStandInAndReset()
         Dim dir As String = NewDataDir()
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start()
-        Dim port As Integer = CType(l.LocalEndpoint, Net.IPEndPoint).Port
-        l.Stop()
-        Dim stub As Process = Process.Start(New ProcessStartInfo("mono", StandIn("mt/bin/Debug/net48/MtStub.exe") & " " & port) With {.UseShellExecute = False, .WorkingDirectory = Path.GetTempPath()})
+        Dim port As Integer
+        Dim stub As Process = StartStandIn(StandIn("mt/bin/Debug/net48/MtStub.exe"), "", port)
         Dim f As Solnorix = StartApp(dir)
         Try
             M1.userSourceLang = "en" : M1.userTargetLang = "fr"
@@ -170,7 +159,7 @@ Public Class JobsFG
             Assert.Contains("[key=none]", M1.mtProperties(0).mtDef)
         Finally
             QuitApp(f)
-            If Not stub.HasExited Then stub.Kill()
+            StopStandIn(stub)
             Directory.Delete(dir, True)
         End Try
     End Sub

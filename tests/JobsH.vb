@@ -13,8 +13,7 @@ Public Class JobsH
         dir = NewDataDir()
         srvDir = Path.Combine(dir, "srv")
         Directory.CreateDirectory(srvDir)
-        Dim stub As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "wfs", "bin", "Debug", "net48", "WfsStub.exe"))
-        File.Copy(stub, Path.Combine(srvDir, "WfsStub.exe"))
+        File.Copy(StandIn("wfs/bin/Debug/net48/WfsStub.exe"), Path.Combine(srvDir, "WfsStub.exe"))
         File.WriteAllText(Path.Combine(srvDir, "accounts.txt"), "me" & vbTab & "pw" & vbTab & "my.txt" & vbTab & "my-glo.txt" & vbTab & "2" & vbLf & "mine" & vbTab & "pw2" & vbTab & "other.txt" & vbTab & "" & vbTab & "2" & vbLf)
         File.WriteAllText(Path.Combine(srvDir, "my.txt"),
             "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000003" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf &
@@ -22,15 +21,11 @@ Public Class JobsH
             "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "A blue car" & vbTab & "FR-FR" & vbTab & "Une voiture bleue" & vbCrLf &
             "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "The green tree" & vbTab & "FR-FR" & vbTab & "L'arbre vert" & vbCrLf)
         File.WriteAllText(Path.Combine(srvDir, "my-glo.txt"), "house" & vbTab & "maison" & vbCrLf & "car" & vbTab & "voiture" & vbCrLf)
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start() : port = CType(l.LocalEndpoint, Net.IPEndPoint).Port : l.Stop()
-        srv = Process.Start(New ProcessStartInfo("mono", Path.Combine(srvDir, "WfsStub.exe") & " " & port & " " & srvDir) With {.UseShellExecute = False})
-        Threading.Thread.Sleep(700)
+        srv = StartStandIn(Path.Combine(srvDir, "WfsStub.exe"), srvDir, port)
     End Sub
 
     Private Sub StopServer()
-        If Not srv.HasExited Then srv.Kill()
-        srv.WaitForExit()
+        StopStandIn(srv)
         Directory.Delete(dir, True)
     End Sub
 
