@@ -340,7 +340,7 @@ Partial Public Class Solnorix
                 openBinaryFile(False)
                 'Find the last line, if there is one.
 
-                targetPointer = flObject(9).bFileLenChars - 1
+                targetPointer = flObject(9).bFileLenChars - flObject(9).bBomSize / (2 - flObject(9).bUnicode Mod 2)
 
                 If fnPtr(fileChannel, 5) = 1 Then
                     oprogress = targetPointer - 1024

@@ -259,6 +259,7 @@ Public Class JobsD
             Assert.Equal(2, f.DGV.Rows.Count)
             Key(f, Keys.V Or Keys.Control)
             Dim back As String = File.ReadAllText(tm)
+            Assert.DoesNotContain(CByte(0), File.ReadAllBytes(tm))
             Assert.True(InStr(back, "Yes") < InStr(back, "Good day"))
             Assert.EndsWith(vbTab & "Good day" & vbTab & "FR-FR" & vbTab & "Bonne journée", back.TrimEnd())
         Finally
