@@ -502,6 +502,8 @@ Partial Public Module M1
         For i = 0 To 6
             If tuFields(i) Is Nothing Then tuFields(i) = ""
         Next
+        ' A text line starts with its date: a <tu> without one gets the time of the conversion.
+        If tuFields(0).Length < 1 Then tuFields(0) = Format(Now(), "yyyyMMdd~hhmmss")
         ignoreLastCol = 1
         Dim s As String = tuFields(0)
         For i = 1 To 10

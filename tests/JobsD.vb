@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Linq
 Imports System.Text
 Imports System.Windows.Forms
 Imports Xunit
@@ -262,6 +263,58 @@ Public Class JobsD
             Assert.DoesNotContain(CByte(0), File.ReadAllBytes(tm))
             Assert.True(InStr(back, "Yes") < InStr(back, "Good day"))
             Assert.EndsWith(vbTab & "Good day" & vbTab & "FR-FR" & vbTab & "Bonne journée", back.TrimEnd())
+        Finally
+            Quit(f, dir)
+        End Try
+    End Sub
+
+    ' Answers the program's file dialog (Mono's own form) with a path, as typed and opened.
+    Private Shared Function PickFile(ByVal d As Form, ByVal path As String) As Boolean
+        If Not d.Text.StartsWith("Open") Then Return False
+        Dim all As New List(Of Control)({d})
+        For i As Integer = 0 To Integer.MaxValue
+            If i >= all.Count Then Exit For
+            all.AddRange(all(i).Controls.Cast(Of Control)())
+        Next
+        all.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = path
+        d.BeginInvoke(Sub() all.OfType(Of Button)().First(Function(b) b.Text = "Open").PerformClick())
+        Return True
+    End Function
+
+    <Fact>
+    Public Sub AppendATmxMatchesTheLanguagesAndAGlossaryIsRefused()
+        Dim dir As String = NewDataDir()
+        Dim tm As String = Path.Combine(dir, "tm.txt")
+        Dim tmx As String = Path.Combine(dir, "more.tmx")
+        File.WriteAllText(tmx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<tmx version=""1.4""><header srclang=""EN-US"" /><body>" & vbCrLf &
+            "<tu><tuv xml:lang=""EN-US""><seg>Thank you</seg></tuv><tuv xml:lang=""FR-FR""><seg>Merci</seg></tuv></tu>" & vbCrLf &
+            "<tu><tuv xml:lang=""FR-FR""><seg>Au revoir</seg></tuv><tuv xml:lang=""EN-US""><seg>Goodbye</seg></tuv></tu>" & vbCrLf &
+            "<tu><tuv xml:lang=""DE-DE""><seg>Danke</seg></tuv><tuv xml:lang=""IT-IT""><seg>Grazie</seg></tuv></tu>" & vbCrLf & "</body></tmx>" & vbCrLf, New UTF8Encoding(True))
+        Dim tbx As String = Path.Combine(dir, "glo.tbx")
+        File.WriteAllText(tbx, "<?xml version=""1.0""?>" & vbCrLf & "<martif type=""TBX""><text><body>" & vbCrLf & "<termEntry><langSet xml:lang=""EN-US""><tig><term>cat</term></tig></langSet><langSet xml:lang=""FR-FR""><tig><term>chat</term></tig></langSet></termEntry>" & vbCrLf & "</body></text></martif>" & vbCrLf)
+        Dim f As Solnorix = OpenTm(dir, tm)
+        Try
+            OnDialog = Function(d As Form) TypeOf d Is progressBar OrElse PickFile(d, tmx)
+            Menu(f, "Append a TM")
+            Dim txt As String = File.ReadAllText(tm)
+            Assert.DoesNotContain(CByte(0), File.ReadAllBytes(tm))
+            Assert.Contains("EN-US" & vbTab & "Thank you" & vbTab & "FR-FR" & vbTab & "Merci" & vbCrLf, txt)
+            Assert.Contains("EN-US" & vbTab & "Goodbye" & vbTab & "FR-FR" & vbTab & "Au revoir" & vbCrLf, txt)
+            Assert.DoesNotContain("Danke", txt)
+            Assert.Contains("2 lines were added from", Messages.Find(Function(m) m.Contains("were added")))
+            Assert.Equal(5, f.DGV.Rows.Count)
+            ' a glossary into a TM: refused, the file stays
+            OnDialog = Function(d As Form) PickFile(d, tbx)
+            Menu(f, "Append a TM")
+            Assert.Contains("glossary content to a glossary", Messages(Messages.Count - 1))
+            Assert.Equal(txt, File.ReadAllText(tm))
+            ' the other way: the TM's lines become <tu>s before the TMX's </body>
+            g.closeBinaryFile() : M1.fileName(M1.fileChannel, 0) = tmx : f.userOpensFile(tmx) : f.reallyOpenFile() : Pump(300)
+            OnDialog = Function(d As Form) TypeOf d Is progressBar OrElse PickFile(d, tm)
+            Menu(f, "Append a TM")
+            Dim x As String = File.ReadAllText(tmx)
+            Assert.Matches("<tuv xml:lang=""FR-FR""><seg>Au revoir</seg></tuv>\s*</tu>\s*</body>\s*</tmx>\s*$", x)
+            Assert.Equal(2, Text.RegularExpressions.Regex.Matches(x, "<seg>Merci</seg>").Count)
         Finally
             Quit(f, dir)
         End Try
