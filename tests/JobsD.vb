@@ -14,8 +14,8 @@ Public Class JobsD
     End Function
 
     ' Starts the program on a three-entry TM, opened as the Browse icon opens a file.
-    Private Shared Function OpenTm(ByVal dir As String, ByVal tm As String) As Solnorix
-        File.WriteAllText(tm, H & Tu("Hello world", "Bonjour le monde") & Tu("Good day", "Bonne journée") & Tu("Yes", "Oui"), New UTF8Encoding(True))
+    Private Shared Function OpenTm(ByVal dir As String, ByVal tm As String, Optional ByVal body As String = Nothing) As Solnorix
+        File.WriteAllText(tm, H & If(body, Tu("Hello world", "Bonjour le monde") & Tu("Good day", "Bonne journée") & Tu("Yes", "Oui")), New UTF8Encoding(True))
         Dim f As Solnorix = StartApp(dir)
         g.closeBinaryFile()
         M1.fileName(M1.fileChannel, 0) = tm
@@ -315,6 +315,44 @@ Public Class JobsD
             Dim x As String = File.ReadAllText(tmx)
             Assert.Matches("<tuv xml:lang=""FR-FR""><seg>Au revoir</seg></tuv>\s*</tu>\s*</body>\s*</tmx>\s*$", x)
             Assert.Equal(2, Text.RegularExpressions.Regex.Matches(x, "<seg>Merci</seg>").Count)
+        Finally
+            Quit(f, dir)
+        End Try
+    End Sub
+
+    ' A page of the settings dialog, as its tab is clicked.
+    Private Shared Sub SettingsTab(ByVal b As busForm, ByVal caption As String)
+        Dim tab As Label = b.Controls.OfType(Of Label)().First(Function(l) l.Text = caption AndAlso l.Cursor Is Cursors.Hand)
+        GetType(busForm).GetMethod("busTab_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(b, {tab, EventArgs.Empty})
+    End Sub
+
+    <Fact>
+    Public Sub AnonymizeSettingsAreSavedAndReorganizeMasksTheEntries()
+        Dim dir As String = NewDataDir()
+        Dim tm As String = Path.Combine(dir, "tm.txt")
+        Dim f As Solnorix = OpenTm(dir, tm, Tu("Alice paid 42 euros", "Alice a payé 42 euros") & Tu("Write to bob.smith@example.com", "Écrivez à bob.smith@example.com") & Tu("Ask Bob", "Demandez à Bob"))
+        Try
+            ' a blank line in the list makes no empty name
+            AnswerBusForm(Sub(b)
+                              SettingsTab(b, "Anonymize")
+                              b.TextBox1.Text = "Alice" & vbCrLf & vbCrLf & "Bob"
+                              b.CheckBox1.Checked = True : b.CheckBox2.Checked = True : b.CheckBox3.Checked = True
+                          End Sub)
+            Menu(f, "Settings")
+            Assert.Contains("AnonymizationNameList=Alice,Bob" & vbCrLf, File.ReadAllText(M1.iniPathFile))
+            AnswerBusForm(Sub(b) b.CheckBox1.Checked = True)
+            Menu(f, "Reorganize file")
+            Dim txt As String = File.ReadAllText(tm)
+            Assert.Contains(vbTab & "XXX paid 00 euros" & vbTab & "FR-FR" & vbTab & "XXX a payé 00 euros", txt)
+            Assert.Contains(vbTab & "Write to xxx@xxx.xx" & vbTab & "FR-FR" & vbTab & "Écrivez à xxx@xxx.xx", txt)
+            Assert.Contains(vbTab & "Ask XXX" & vbTab, txt)
+            Assert.Contains("Bob", File.ReadAllText(Path.Combine(dir, "tm.bak")))
+            ' a restart reads the settings back
+            QuitApp(f)
+            M1.listOfAnonymous = "" : M1.anonymousFigures = False
+            f = StartApp(dir)
+            Assert.Equal("Alice,Bob", M1.listOfAnonymous)
+            Assert.True(M1.anonymousFigures And M1.anonymousEmails And M1.anonymousInList)
         Finally
             Quit(f, dir)
         End Try
