@@ -28,11 +28,15 @@ Public Class JobsD
     ' Quits; the open file names stay in the globals, which a new process would not have.
     Private Shared Sub Quit(ByVal f As Solnorix, ByVal dir As String)
         QuitApp(f)
+        AsANewProcess()
+        Directory.Delete(dir, True)
+    End Sub
+
+    Private Shared Sub AsANewProcess()
         For c As Integer = 0 To 5
             M1.fileName(c, 0) = ""
         Next
         M1.fileChannel = 0 : M1.suspendDisplay = False : M1.modelessFormRunning = 0 : M1.isGridKeyDown = False : M1.dgvCellEditing = 0 : M1.vbBusy = False : M1.dgvRowCount = 0 : M1.blockEvents = False : M1.isEscape = False
-        Directory.Delete(dir, True)
     End Sub
 
     Private Shared Sub Key(ByVal f As Solnorix, ByVal k As Keys)
@@ -353,6 +357,56 @@ Public Class JobsD
             f = StartApp(dir)
             Assert.Equal("Alice,Bob", M1.listOfAnonymous)
             Assert.True(M1.anonymousFigures And M1.anonymousEmails And M1.anonymousInList)
+        Finally
+            Quit(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LanguagesAndPropertiesChosenForATmxWithoutThemStayAfterARestart()
+        Dim dir As String = NewDataDir()
+        Dim tmx As String = Path.Combine(dir, "props.tmx")
+        File.WriteAllText(tmx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<tmx version=""1.4""><header /><body>" & vbCrLf &
+            "<tu><prop type=""client"">ACME</prop><prop type=""project"">P1</prop><tuv xml:lang=""en-GB""><seg>Thank you</seg></tuv><tuv xml:lang=""de-DE""><seg>Danke</seg></tuv></tu>" & vbCrLf &
+            "<tu><prop type=""client"">Initech</prop><tuv xml:lang=""en-GB""><seg>Yes</seg></tuv><tuv xml:lang=""de-DE""><seg>Ja</seg></tuv></tu>" & vbCrLf & "</body></tmx>" & vbCrLf, New UTF8Encoding(True))
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Dim shown As New List(Of String)
+            OnDialog = Function(d As Form)
+                           If Not TypeOf d Is busForm Then Return False
+                           Dim b As busForm = CType(d, busForm)
+                           shown.Add(d.Text)
+                           For Each it As ListViewItem In b.ListView1.Items
+                               shown.Add(it.Text)
+                           Next
+                           b.ComboBox1.Text = "en-GB" : b.ComboBox2.Text = "de-DE"
+                           b.ListView1.Items(0).Checked = True
+                           b.Button1.PerformClick()
+                           Return True
+                       End Function
+            g.closeBinaryFile()
+            M1.fileName(M1.fileChannel, 0) = tmx
+            f.userOpensFile(tmx)
+            f.reallyOpenFile()
+            Pump(300)
+            Assert.Equal({"File languages and columns", "client", "project"}, shown)
+            Assert.Equal("en-GB", M1.flObject(0).bSourceLang)
+            Assert.Equal("de-DE", M1.flObject(0).bTargetLang)
+            Assert.Equal("client", f.DGV.Columns(7).HeaderText)
+            Assert.Equal("ACME", f.DGV.Rows(0).Cells(7).Value)
+            Assert.False(f.DGV.Columns(8).Visible)
+            QuitApp(f)
+            Assert.Contains("File#1Languages=en-GB,de-DE" & vbCrLf, File.ReadAllText(M1.iniPathFile))
+            Assert.Contains("File#1SelectedProps=client" & vbTab & vbCrLf, File.ReadAllText(M1.iniPathFile))
+            ' the restart opens the file with them, and asks nothing
+            shown.Clear()
+            AsANewProcess()
+            M1.propSelected(0) = "" : M1.flObject(0).bSourceLang = "" : M1.flObject(0).bTargetLang = ""
+            f = StartApp(dir)
+            Assert.Empty(shown)
+            Assert.Equal("de-DE", M1.flObject(0).bTargetLang)
+            Assert.Equal("client", f.DGV.Columns(7).HeaderText)
+            Assert.Equal("Initech", f.DGV.Rows(1).Cells(7).Value)
         Finally
             Quit(f, dir)
         End Try
