@@ -703,11 +703,11 @@ Partial Public Module M1
     End Function
 
     ''' <summary>
-    ''' Default stop words or abbreviations (comma lists) of a language; the one asked for is the
-    ''' argument the caller passes as a variable.
+    ''' Stop words or abbreviations (comma lists) of a language: the user's own lists when saved,
+    ''' else the defaults; the one asked for is the argument the caller passes as a variable.
     ''' </summary>
     Sub langResources(ByVal langCode As String, ByRef stopWords As String, ByRef abbreviations As String)
-        Dim sw As String = "", ab As String = ""
+        Dim sw As String = "", ab As String = "", own As String = ""
         Select Case LCase(Mid(langCode & "  ", 1, 2))
             Case "en"
                 sw = "a,an,the,and,or,of,to,in,on,at,for,with,by,from,is,are,was,were,be,been,it,this,that,these,those,as,not,but,if,then,which,who,will,can,has,have,had,do,does"
@@ -731,6 +731,11 @@ Partial Public Module M1
                 sw = "de,het,een,en,of,van,in,op,aan,met,voor,door,is,zijn,was,niet,dat,die,dit,deze,als,maar,ook,er,te"
                 ab = "bijv.,d.w.z.,enz.,nr.,blz.,dhr.,mevr.,dr.,prof.,art.,ca.,jan.,feb.,apr.,aug.,sept.,okt.,nov.,dec."
         End Select
+        ' the lists edited in the settings (Stop words, Abbreviations) replace the defaults
+        readFileIntoString(applicationDir & "StopWords_" & LCase(Mid(langCode & "  ", 1, 2)) & ".txt", own)
+        If own.Trim(allWhite).Length > 1 Then sw = own.Trim(allWhite)
+        readFileIntoString(applicationDir & "Abbreviations_" & LCase(Mid(langCode & "  ", 1, 2)) & ".txt", own)
+        If own.Trim(allWhite).Length > 1 Then ab = own.Trim(allWhite)
         If stopWords IsNot Nothing AndAlso stopWords.Length < 2 Then stopWords = sw
         If abbreviations IsNot Nothing AndAlso abbreviations.Length < 2 Then abbreviations = ab
     End Sub

@@ -187,8 +187,8 @@ Partial Public Class Solnorix
 		If iniTargetStopWords.Length < 2 Then langResources(flObject(fileChannel).bTargetLang, iniTargetStopWords, "")
 		If iniTargetAbbreviations.Length < 2 Then langResources(flObject(fileChannel).bTargetLang, "", iniTargetAbbreviations)
 		iniAllStopWords = iniSourceStopWords & "," & iniTargetStopWords
-		actingSourceAbbreviations = iniSourceStopWords
-		actingTargetAbbreviations = iniTargetStopWords
+		actingSourceAbbreviations = "," & iniSourceAbbreviations
+		actingTargetAbbreviations = "," & iniTargetAbbreviations
 		' also add all capital letters (accented chars messier)
 		For xx = 65 To 92
 			actingSourceAbbreviations &= "," & Chr(xx) & ".,"

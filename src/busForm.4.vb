@@ -962,6 +962,8 @@ Partial Public Class busForm
         iniSourceStopWords = busList(TextBox1.Text)
         iniTargetStopWords = busList(TextBox2.Text)
         iniAllStopWords = iniSourceStopWords & "," & iniTargetStopWords
+        saveLangList("StopWords_", flObject(fileChannel).bSourceLang, iniSourceStopWords)
+        saveLangList("StopWords_", flObject(fileChannel).bTargetLang, iniTargetStopWords)
     End Sub
 
     ''' <summary>
@@ -978,6 +980,14 @@ Partial Public Class busForm
             actingSourceAbbreviations &= Chr(xx) & ".,"
             actingTargetAbbreviations &= Chr(xx) & ".,"
         Next
+        saveLangList("Abbreviations_", flObject(fileChannel).bSourceLang, iniSourceAbbreviations)
+        saveLangList("Abbreviations_", flObject(fileChannel).bTargetLang, iniTargetAbbreviations)
+    End Sub
+
+    ' A list of a language is kept in the data folder, read back by langResources.
+    Private Sub saveLangList(ByVal kind As String, ByVal langCode As String, ByVal theList As String)
+        If Len(langCode) < 2 Or InStr(1, langCode, "xx", CompareMethod.Text) = 1 Then Exit Sub
+        writeStringIntoFile(applicationDir & kind & LCase(Mid(langCode, 1, 2)) & ".txt", theList)
     End Sub
 
     ' A typed list (commas or one item a line) as "a,b,c".

@@ -411,4 +411,36 @@ Public Class JobsD
             Quit(f, dir)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub StopWordsAndAbbreviationsOfALanguageAreSavedAndReadBackAtTheNextOpen()
+        Dim dir As String = NewDataDir()
+        Dim tm As String = Path.Combine(dir, "tm.txt")
+        Dim f As Solnorix = OpenTm(dir, tm)
+        Try
+            Dim shown As String = ""
+            ' a blank line and spaces around the commas make no empty item
+            AnswerBusForm(Sub(b)
+                              SettingsTab(b, "Abbreviations")
+                              shown = b.TextBox1.Text
+                              b.TextBox1.Text = "Mr." & vbCrLf & vbCrLf & "approx."
+                              SettingsTab(b, "Stop words")
+                              b.TextBox2.Text = "le , la,les"
+                          End Sub)
+            Menu(f, "Settings")
+            Assert.StartsWith("Mr.,Mrs.,", shown)
+            Assert.Equal("Mr.,approx.", File.ReadAllText(Path.Combine(dir, "Abbreviations_en.txt")).Trim())
+            Assert.Equal("le,la,les", File.ReadAllText(Path.Combine(dir, "StopWords_fr.txt")).Trim())
+            ' the next start loads them with the file, for segmentation and the suspicious filter
+            QuitApp(f)
+            AsANewProcess()
+            f = StartApp(dir)
+            Assert.Equal(3, f.DGV.Rows.Count)
+            Assert.Equal("le,la,les", M1.iniTargetStopWords)
+            Assert.StartsWith(",Mr.,approx.,", M1.actingSourceAbbreviations)
+            Assert.StartsWith("a,an,the,", M1.iniSourceStopWords)
+        Finally
+            Quit(f, dir)
+        End Try
+    End Sub
 End Class
