@@ -94,6 +94,15 @@ Partial Public Class Solnorix
                 ' The command chosen in DataGridView2.
                 processDGVcellMouseUp()
             Case Else
+                Dim mtSaved As Integer = mtChannel
+                ' Pre-MT of an imported document (channel 20) runs in the background: the next
+                ' chunk is sent, or the answer aligned into the .ali cache.
+                If (Len(sourceChunkToMT) > 2 Or MTstatus(20) = 2) And Not isDoingEvents Then
+                    catTool.preMachineTranslate(False)
+                    mtChannel = mtSaved
+                    Timer1.Start()
+                    timerIsStarted = True
+                End If
                 If Not WebBrowserTarget.Visible Then Exit Sub
                 theKey = timedKeyCode
                 timedKeyCode = 0
@@ -111,6 +120,11 @@ Partial Public Class Solnorix
                     processSpecialKeys(theKey, eAlt, eControl, eShift)
                 End If
                 If Not WebBrowserTarget.Visible Then Exit Sub
+                ' An MT answer sent when the segment opened (status 2) is shown once it arrives.
+                For ch As Integer = 0 To 19
+                    If MTstatus(ch) = 2 And Not isDoingEvents Then mtChannel = ch : catTool.doMachineTranslate(True)
+                Next
+                mtChannel = mtSaved
                 If repaintProgressBar1 Then
                     repaintProgressBar1 = False
                     If catProgress Then refreshTranslationProgress()

@@ -31,8 +31,11 @@ Public Class JobsE1
         Return "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & s & vbTab & "FR-FR" & vbTab & t & vbCrLf
     End Function
 
-    Private Shared Function OpenDoc(ByVal dir As String, Optional ByVal moreTM As String = "") As Solnorix
+    ' with preMT, the MT stand-in is started first (mtStub) and "Pretranslate" is ticked
+    Private Shared mtStub As Process
+    Private Shared Function OpenDoc(ByVal dir As String, Optional ByVal moreTM As String = "", Optional ByVal preMT As Boolean = False) As Solnorix
         Dim f As Solnorix = StartApp(dir)
+        If preMT Then mtStub = StartMT()
         M1.catTMfile = Path.Combine(dir, "tm.txt")
         File.WriteAllText(M1.catTMfile, "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000002" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf & TU("The dog is black and the cat is white.", "Le chien est noir et le chat est blanc.") &
                           TU("Paris is a big town.", "Paris est une grande ville.") & moreTM, U8)
@@ -43,7 +46,7 @@ Public Class JobsE1
         OnDialog = Function(d As Form)
                        If TypeOf d Is busForm AndAlso M1.busFormDialogName = "preTranslate" Then
                            Dim b As busForm = CType(d, busForm)
-                           b.ComboBox1.Text = "en-US" : b.ComboBox2.Text = "fr-FR"
+                           b.ComboBox1.Text = "en-US" : b.ComboBox2.Text = "fr-FR" : b.CheckBox2.Checked = preMT
                            b.Button1.PerformClick()
                            Return True
                        End If
@@ -134,8 +137,8 @@ Public Class JobsE1
         End Try
     End Sub
     ' E2's setup for TM lookups: the TM and the glossary are on
-    Private Shared Function OpenCat(ByVal dir As String, Optional ByVal moreTM As String = "") As Solnorix
-        Dim f As Solnorix = OpenDoc(dir, moreTM)
+    Private Shared Function OpenCat(ByVal dir As String, Optional ByVal moreTM As String = "", Optional ByVal preMT As Boolean = False) As Solnorix
+        Dim f As Solnorix = OpenDoc(dir, moreTM, preMT)
         M1.userUsesTM = True : M1.catMinimalSetup = False : M1.userUsesGlo1 = True
         If M1.mtTUs.Length < 51 Then ReDim Preserve M1.mtTUs(50)
         If M1.zg Is Nothing Then ReDim M1.zg(10)
@@ -310,6 +313,51 @@ Public Class JobsE1
             M1.mtChannel = 0 : M1.flObject(0).bDataReturn = Replace(answer, "(Z02Y)", "(Z09Y)")
             g.getMachineTranslate()
             Assert.Equal("", M1.mtTUs(0))
+        Finally
+            Quit(f)
+            StopStandIn(stub)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+    ' E11: a DOCX imported with "Pretranslate" and the MT stand-in active is sent whole on
+    ' channel 20 by the timer; the answer is aligned into doc_GT.ali. Once the document is
+    ' drawn again, opening a segment takes its MT from that cache (the stand-in is gone by then).
+    <Fact>
+    Public Sub E11_PreMTOnImportWritesTheAliCache()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenCat(dir, "", True)
+        Dim ali As String = Path.Combine(M1.applicationDir, "doc_GT.ali")
+        Try
+            For i As Integer = 1 To 50
+                If File.Exists(ali) Then Exit For
+                Pump(100)
+            Next
+            Dim cache As String = File.ReadAllText(ali)
+            StopStandIn(mtStub)
+            Assert.Contains("Paris is a big city." & vbTab, cache)
+            f.redrawEditor()
+            OpenRow(f, 3)
+            Assert.StartsWith("MT GT Paris", M1.mtTUs(0))
+        Finally
+            Quit(f)
+            StopStandIn(mtStub)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+    ' Issue 14: the MT answer asked for when the segment opened arrives later; the translation
+    ' timer hands it to doMachineTranslate and it becomes the GT suggestion without F6
+    <Fact>
+    Public Sub E5_LateMTAnswerArrivesWithoutF6()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenCat(dir)
+        Dim stub As Process = StartMT()
+        Try
+            OpenRow(f, 1)
+            For i As Integer = 1 To 40
+                If Len(M1.mtTUs(0)) > 0 Then Exit For
+                Pump(100)
+            Next
+            Assert.StartsWith("MT GT ‹1›Le chat est ‹2›petit‹3›.‹4›", M1.mtTUs(0))
         Finally
             Quit(f)
             StopStandIn(stub)
