@@ -373,6 +373,11 @@ Partial Public Module M1
         dataBlock = Mid(dataBlock, 1, k - 1) & thisEntry & Mid(dataBlock, k + thisEntryBeforeEdit.Length)
 
         If fnPtr(fileChannel, 3) = 5 Then
+            ' Progress: a unit given its first target counts its source characters as translated
+            ' and leaves the untranslated ones; a target emptied again counts back.
+            k = Math.Sign(grabPairedTag(thisEntry, "<target", 0, 1, True).Trim.Length) - Math.Sign(grabPairedTag(thisEntryBeforeEdit, "<target", 0, 1, True).Trim.Length)
+            catTranslatedChars += k * Len(convertHTML2Text(grabPairedTag(thisEntry, "<source", 0, 1, True)))
+            catEmptyTargets -= k
             ' XLIFF is one block: the whole block is written back.
             singleBlock = dataBlock
             catBlockIsDirty = 1

@@ -57,7 +57,7 @@ Partial Public Class Solnorix
         j = analysisCounters(0, 0) / analysisCounters(10, 0) * 100
         thisEntry &= theText & "No match&nbsp;§" & analysisCounters(0, 6) & "*" & analysisCounters(0, 1) & "*" & analysisCounters(0, 0) & "*" & j & "*" & analysisCounters(0, 2)
         thisEntry &= "][Total§" & analysisCounters(10, 6) & "*" & analysisCounters(10, 1) & "*" & analysisCounters(10, 0) & "*100*" & analysisCounters(10, 2)
-        If analysisCounters(0, 1) > 0 Then charsPerWord = CInt(analysisCounters(10, 0) / analysisCounters(10, 1)) : Else : charsPerWord = 1.0!
+        If analysisCounters(0, 1) > 0 Then charsPerWord = CInt(analysisCounters(10, 0) / analysisCounters(10, 1)) Else charsPerWord = 1.0!
         thisEntry &= "][Chars/Word§" & Format(charsPerWord, "##.00") & "</td><td colspan=4>]</table></body></html>"
         ' Expands the shorthand used above: § and * open a right-aligned cell, ] ends a row, [
         ' starts one.

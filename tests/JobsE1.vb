@@ -275,6 +275,8 @@ Public Class JobsE1
             Assert.Equal(1, M1.analysisCounters(3, 6))
             Assert.Equal(1, M1.analysisCounters(0, 6))
             Assert.Equal(4, M1.analysisCounters(10, 6))
+            ' 96 characters in 23 words, rounded to whole characters
+            Assert.Contains("<td>Chars/Word</td><td align=right>4.00</td>", M1.thisEntry)
         Finally
             Quit(f)
             Directory.Delete(dir, True)
@@ -361,6 +363,35 @@ Public Class JobsE1
         Finally
             Quit(f)
             StopStandIn(stub)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+    ' E16: Ctrl+F5 at 80 gives targets to the dog (38 characters) and Paris (20) units: 58 of
+    ' the 96 source characters, 60% on the bar and its label, 2 of 4 units left. The loop's end
+    ' zeroes the totals, so the 60% is read back from the counters written into <!--WFCN-->.
+    <Fact>
+    Public Sub E16_TranslationProgress()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenCat(dir)
+        Try
+            Assert.Equal("0%", f.LabelProgress.Text)
+            AnswerThreshold("80")
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(1)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F5 Or Keys.Control))
+            Pump(300)
+            Assert.Equal("60%", f.LabelProgress.Text)
+            Assert.Equal(60, f.ProgressBar1.Value)
+            Assert.Equal("4 segments, 2 are untranslated. Click for more stats.", f.ToolTip1.GetToolTip(f.LabelProgress))
+            Dim xlf As String = M1.fileName(M1.fileChannel, 0)
+            Assert.Contains("<!--WFCN00000058A-00000096B-00000002C-00000004D-NCFW-->", File.ReadAllText(xlf))
+            ' an untranslated segment left with Escape changes nothing
+            OpenRow(f, 1)
+            f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.Escape))
+            Pump(300)
+            Assert.Equal("60%", f.LabelProgress.Text)
+            Assert.Equal(2, M1.catEmptyTargets)
+        Finally
+            Quit(f)
             Directory.Delete(dir, True)
         End Try
     End Sub
