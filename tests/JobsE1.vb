@@ -395,4 +395,45 @@ Public Class JobsE1
             Directory.Delete(dir, True)
         End Try
     End Sub
+    ' E20: Ctrl+Alt+C in the CAT grid searches the TM for the keywords: "cat white" finds the dog
+    ' unit, both words highlighted in its source, and not the Paris one; empty keywords are refused
+    ' first (the dialog stays). The document's channel is back after the search.
+    <Fact>
+    Public Sub E20_ConcordanceOverTheTM()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenCat(dir)
+        Dim asked As Boolean = False
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is busForm AndAlso M1.busFormDialogName = "CATconcordance" Then
+                           Dim b As busForm = CType(d, busForm)
+                           If asked Then Return True
+                           asked = True
+                           b.BeginInvoke(New MethodInvoker(Sub()
+                                                               b.TextBox1.Text = " "
+                                                               b.Button1.PerformClick()
+                                                               b.TextBox1.Text = "cat white"
+                                                               b.Button1.PerformClick()
+                                                           End Sub))
+                           Return True
+                       End If
+                       Return False
+                   End Function
+        Try
+            Dim ch As Integer = M1.fileChannel
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(1)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.C Or Keys.Control Or Keys.Alt))
+            Pump(300)
+            Assert.Contains("No concordance keywords!", Messages)
+            Assert.True(Global.PlusTools.My.MyProject.Forms.Concordance.Visible)
+            Assert.Contains("The dog is black and the <span class=hl>cat</span> is <span class=hl>white</span>.</div>", M1.thisEntry)
+            Assert.Contains("Le chien est noir et le chat est blanc.", M1.thisEntry)
+            Assert.DoesNotContain("Paris", M1.thisEntry)
+            Assert.Equal(ch, M1.fileChannel)
+            Assert.Equal(4, f.DGV.RowCount)
+        Finally
+            Global.PlusTools.My.MyProject.Forms.Concordance.Close()
+            Quit(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
 End Class
