@@ -120,9 +120,14 @@ Partial Public Class Solnorix
                     processSpecialKeys(theKey, eAlt, eControl, eShift)
                 End If
                 If Not WebBrowserTarget.Visible Then Exit Sub
-                ' An MT answer sent when the segment opened (status 2) is shown once it arrives.
+                ' An MT answer asked for when the segment opened (status 2) is read, and shown once
+                ' it has arrived, as F6 does (the status bar counts the seconds meanwhile).
                 For ch As Integer = 0 To 19
-                    If MTstatus(ch) = 2 And Not isDoingEvents Then mtChannel = ch : catTool.doMachineTranslate(True)
+                    If MTstatus(ch) = 2 And Not isDoingEvents Then
+                        mtChannel = ch
+                        getMachineTranslate()
+                        If Len(mtTUs(ch)) > 0 Then catTool.showTUsinPopup(True)
+                    End If
                 Next
                 mtChannel = mtSaved
                 If repaintProgressBar1 Then

@@ -347,7 +347,7 @@ Public Class JobsE1
         End Try
     End Sub
     ' Issue 14: the MT answer asked for when the segment opened arrives later; the translation
-    ' timer hands it to doMachineTranslate and it becomes the GT suggestion without F6
+    ' timer hands it to getMachineTranslate and it becomes the GT suggestion without F6
     <Fact>
     Public Sub E5_LateMTAnswerArrivesWithoutF6()
         Dim dir As String = NewDataDir()
@@ -360,6 +360,8 @@ Public Class JobsE1
                 Pump(100)
             Next
             Assert.StartsWith("MT GT ‹1›Le chat est ‹2›petit‹3›.‹4›", M1.mtTUs(0))
+            ' read once: no second request is left waiting
+            Assert.Equal(3, M1.MTstatus(0))
         Finally
             Quit(f)
             StopStandIn(stub)
