@@ -94,6 +94,15 @@ Partial Public Class Solnorix
                 ' The command chosen in DataGridView2.
                 processDGVcellMouseUp()
             Case Else
+                Dim mtSaved As Integer = mtChannel
+                ' Pre-MT of an imported document (channel 20) runs in the background: the next
+                ' chunk is sent, or the answer aligned into the .ali cache.
+                If (Len(sourceChunkToMT) > 2 Or MTstatus(20) = 2) And Not isDoingEvents Then
+                    catTool.preMachineTranslate(False)
+                    mtChannel = mtSaved
+                    Timer1.Start()
+                    timerIsStarted = True
+                End If
                 If Not WebBrowserTarget.Visible Then Exit Sub
                 theKey = timedKeyCode
                 timedKeyCode = 0
@@ -111,6 +120,16 @@ Partial Public Class Solnorix
                     processSpecialKeys(theKey, eAlt, eControl, eShift)
                 End If
                 If Not WebBrowserTarget.Visible Then Exit Sub
+                ' An MT answer asked for when the segment opened (status 2) is read, and shown once
+                ' it has arrived, as F6 does (the status bar counts the seconds meanwhile).
+                For ch As Integer = 0 To 19
+                    If MTstatus(ch) = 2 And Not isDoingEvents Then
+                        mtChannel = ch
+                        getMachineTranslate()
+                        If Len(mtTUs(ch)) > 0 Then catTool.showTUsinPopup(True)
+                    End If
+                Next
+                mtChannel = mtSaved
                 If repaintProgressBar1 Then
                     repaintProgressBar1 = False
                     If catProgress Then refreshTranslationProgress()

@@ -31,8 +31,11 @@ Public Class JobsE1
         Return "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & s & vbTab & "FR-FR" & vbTab & t & vbCrLf
     End Function
 
-    Private Shared Function OpenDoc(ByVal dir As String, Optional ByVal moreTM As String = "") As Solnorix
+    ' with preMT, the MT stand-in is started first (mtStub) and "Pretranslate" is ticked
+    Private Shared mtStub As Process
+    Private Shared Function OpenDoc(ByVal dir As String, Optional ByVal moreTM As String = "", Optional ByVal preMT As Boolean = False) As Solnorix
         Dim f As Solnorix = StartApp(dir)
+        If preMT Then mtStub = StartMT()
         M1.catTMfile = Path.Combine(dir, "tm.txt")
         File.WriteAllText(M1.catTMfile, "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000002" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf & TU("The dog is black and the cat is white.", "Le chien est noir et le chat est blanc.") &
                           TU("Paris is a big town.", "Paris est une grande ville.") & moreTM, U8)
@@ -43,7 +46,7 @@ Public Class JobsE1
         OnDialog = Function(d As Form)
                        If TypeOf d Is busForm AndAlso M1.busFormDialogName = "preTranslate" Then
                            Dim b As busForm = CType(d, busForm)
-                           b.ComboBox1.Text = "en-US" : b.ComboBox2.Text = "fr-FR"
+                           b.ComboBox1.Text = "en-US" : b.ComboBox2.Text = "fr-FR" : b.CheckBox2.Checked = preMT
                            b.Button1.PerformClick()
                            Return True
                        End If
@@ -134,8 +137,8 @@ Public Class JobsE1
         End Try
     End Sub
     ' E2's setup for TM lookups: the TM and the glossary are on
-    Private Shared Function OpenCat(ByVal dir As String, Optional ByVal moreTM As String = "") As Solnorix
-        Dim f As Solnorix = OpenDoc(dir, moreTM)
+    Private Shared Function OpenCat(ByVal dir As String, Optional ByVal moreTM As String = "", Optional ByVal preMT As Boolean = False) As Solnorix
+        Dim f As Solnorix = OpenDoc(dir, moreTM, preMT)
         M1.userUsesTM = True : M1.catMinimalSetup = False : M1.userUsesGlo1 = True
         If M1.mtTUs.Length < 51 Then ReDim Preserve M1.mtTUs(50)
         If M1.zg Is Nothing Then ReDim M1.zg(10)
@@ -272,6 +275,8 @@ Public Class JobsE1
             Assert.Equal(1, M1.analysisCounters(3, 6))
             Assert.Equal(1, M1.analysisCounters(0, 6))
             Assert.Equal(4, M1.analysisCounters(10, 6))
+            ' 96 characters in 23 words, rounded to whole characters
+            Assert.Contains("<td>Chars/Word</td><td align=right>4.00</td>", M1.thisEntry)
         Finally
             Quit(f)
             Directory.Delete(dir, True)
@@ -313,6 +318,123 @@ Public Class JobsE1
         Finally
             Quit(f)
             StopStandIn(stub)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+    ' E11: a DOCX imported with "Pretranslate" and the MT stand-in active is sent whole on
+    ' channel 20 by the timer; the answer is aligned into doc_GT.ali. Once the document is
+    ' drawn again, opening a segment takes its MT from that cache (the stand-in is gone by then).
+    <Fact>
+    Public Sub E11_PreMTOnImportWritesTheAliCache()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenCat(dir, "", True)
+        Dim ali As String = Path.Combine(M1.applicationDir, "doc_GT.ali")
+        Try
+            For i As Integer = 1 To 50
+                If File.Exists(ali) Then Exit For
+                Pump(100)
+            Next
+            Dim cache As String = File.ReadAllText(ali)
+            StopStandIn(mtStub)
+            Assert.Contains("Paris is a big city." & vbTab, cache)
+            f.redrawEditor()
+            OpenRow(f, 3)
+            Assert.StartsWith("MT GT Paris", M1.mtTUs(0))
+        Finally
+            Quit(f)
+            StopStandIn(mtStub)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+    ' Issue 14: the MT answer asked for when the segment opened arrives later; the translation
+    ' timer hands it to getMachineTranslate and it becomes the GT suggestion without F6
+    <Fact>
+    Public Sub E5_LateMTAnswerArrivesWithoutF6()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenCat(dir)
+        Dim stub As Process = StartMT()
+        Try
+            OpenRow(f, 1)
+            For i As Integer = 1 To 40
+                If Len(M1.mtTUs(0)) > 0 Then Exit For
+                Pump(100)
+            Next
+            Assert.StartsWith("MT GT ‹1›Le chat est ‹2›petit‹3›.‹4›", M1.mtTUs(0))
+            ' read once: no second request is left waiting
+            Assert.Equal(3, M1.MTstatus(0))
+        Finally
+            Quit(f)
+            StopStandIn(stub)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+    ' E16: Ctrl+F5 at 80 gives targets to the dog (38 characters) and Paris (20) units: 58 of
+    ' the 96 source characters, 60% on the bar and its label, 2 of 4 units left. The loop's end
+    ' zeroes the totals, so the 60% is read back from the counters written into <!--WFCN-->.
+    <Fact>
+    Public Sub E16_TranslationProgress()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenCat(dir)
+        Try
+            Assert.Equal("0%", f.LabelProgress.Text)
+            AnswerThreshold("80")
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(1)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F5 Or Keys.Control))
+            Pump(300)
+            Assert.Equal("60%", f.LabelProgress.Text)
+            Assert.Equal(60, f.ProgressBar1.Value)
+            Assert.Equal("4 segments, 2 are untranslated. Click for more stats.", f.ToolTip1.GetToolTip(f.LabelProgress))
+            Dim xlf As String = M1.fileName(M1.fileChannel, 0)
+            Assert.Contains("<!--WFCN00000058A-00000096B-00000002C-00000004D-NCFW-->", File.ReadAllText(xlf))
+            ' an untranslated segment left with Escape changes nothing
+            OpenRow(f, 1)
+            f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.Escape))
+            Pump(300)
+            Assert.Equal("60%", f.LabelProgress.Text)
+            Assert.Equal(2, M1.catEmptyTargets)
+        Finally
+            Quit(f)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+    ' E20: Ctrl+Alt+C in the CAT grid searches the TM for the keywords: "cat white" finds the dog
+    ' unit, both words highlighted in its source, and not the Paris one; empty keywords are refused
+    ' first (the dialog stays). The document's channel is back after the search.
+    <Fact>
+    Public Sub E20_ConcordanceOverTheTM()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenCat(dir)
+        Dim asked As Boolean = False
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is busForm AndAlso M1.busFormDialogName = "CATconcordance" Then
+                           Dim b As busForm = CType(d, busForm)
+                           If asked Then Return True
+                           asked = True
+                           b.BeginInvoke(New MethodInvoker(Sub()
+                                                               b.TextBox1.Text = " "
+                                                               b.Button1.PerformClick()
+                                                               b.TextBox1.Text = "cat white"
+                                                               b.Button1.PerformClick()
+                                                           End Sub))
+                           Return True
+                       End If
+                       Return False
+                   End Function
+        Try
+            Dim ch As Integer = M1.fileChannel
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(1)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.C Or Keys.Control Or Keys.Alt))
+            Pump(300)
+            Assert.Contains("No concordance keywords!", Messages)
+            Assert.True(Global.PlusTools.My.MyProject.Forms.Concordance.Visible)
+            Assert.Contains("The dog is black and the <span class=hl>cat</span> is <span class=hl>white</span>.</div>", M1.thisEntry)
+            Assert.Contains("Le chien est noir et le chat est blanc.", M1.thisEntry)
+            Assert.DoesNotContain("Paris", M1.thisEntry)
+            Assert.Equal(ch, M1.fileChannel)
+            Assert.Equal(4, f.DGV.RowCount)
+        Finally
+            Global.PlusTools.My.MyProject.Forms.Concordance.Close()
+            Quit(f)
             Directory.Delete(dir, True)
         End Try
     End Sub
