@@ -605,6 +605,9 @@ Partial Public Module M1
             Dim content As String = grabPairedTag(unit, "<target", fp, 1, True)
             If content.Trim(allWhite).Length = 0 Then content = grabPairedTag(unit, "<source", fp, 1, True)
             sb.Append(content)
+            ' a segment's tail tag stays in the unit, after its target
+            fp = InStr(InStrRev(unit, "</target>") + 1, unit, "<!--WFX")
+            If fp > 0 Then sb.Append(Mid(unit, fp, InStrRev(unit, "XFW-->") + 6 - fp))
             p = a + unit.Length
             a = instrTag(p, theText, "<trans-unit", CompareMethod.Binary)
         Loop

@@ -289,6 +289,7 @@ Partial Public Class Solnorix
         docSourceRawNoTags = untagHTMLtoXLIFF(docSourceRawNoTags, 0)
 
         docSourceRawNoTags = untagXLIFF_to_XML(docSourceRawNoTags, False)
+        ListReplace(docSourceRawNoTags, "<!--:,-->:,", CompareMethod.Binary) ' the set-aside parts come back from their tags
         docSourceRawNoTags = Replace(docSourceRawNoTags, "zzapQyy--", "<!--")
         docSourceRawNoTags = Replace(docSourceRawNoTags, "--yyQpazz", "-->")
         If InStr(docSourceRawNoTags, ChrW(1)) > 0 Then

@@ -135,8 +135,8 @@ Public Class tmCompanion
                 .Navigate("about:blank")
                 waitUntilWebbrowserLoaded(WebBrowserTM)
 
-                .Document.OpenNew(replaceInHistory:=False)
-                .Document.Write("<html><body></body></html>")
+                .Document?.OpenNew(replaceInHistory:=False)
+                .Document?.Write("<html><body></body></html>")
                 ' Give the document a little time to refresh the DOM
                 waitUntilWebbrowserLoaded(WebBrowserTM)
             End If

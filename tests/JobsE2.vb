@@ -316,4 +316,73 @@ Partial Public Class JobsE2
             CloseDoc(f, dir)
         End Try
     End Sub
+    ' What the re-segment dialog's page holds in its "segment" div (tmFormRefresh's replacements), with
+    ' the user's change made; OK gives it back as the div's InnerHtml.
+    Private Shared Function ResegmentPage(ByVal html As String, ByVal find As String, ByVal put As String) As String
+        Dim a As Integer = html.IndexOf(">", html.IndexOf("<div id=""segment""")) + 1
+        Dim seg As String = html.Substring(a, html.IndexOf("</div></td>", a) - a)
+        Return seg.Replace("{pAr}", "</p><p>").Replace("<br>", "").Replace(find, put)
+    End Function
+
+    <Fact>
+    Public Sub E10_AltPgUpSplitsAndJoinsSegments()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Dim doc As String = M1.fileName(M1.fileChannel, 0)
+        Dim before As String = File.ReadAllText(doc)
+        Dim edit As String() = {"", ""}
+        Dim refreshed As Boolean = False
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is tmCompanion Then
+                           ' the user answers once the page is written
+                           If M1.companionIsRefreshing Then Return True
+                           refreshed = True
+                           ' Enter/Delete in the page, then OK (the page's InnerHtml) or Cancel
+                           If edit(0) = "" Then
+                               CType(d, tmCompanion).Button2.PerformClick()
+                           Else
+                               M1.docSourceRawNoTags = ResegmentPage(M1.docSourceRawNoTags, edit(0), edit(1))
+                               d.Close()
+                           End If
+                           Return True
+                       End If
+                       Return False
+                   End Function
+        Try
+            ' Cancel: the editor closes, the document stays as it was
+            OpenRow(f, 1)
+            EditorKey(f, Keys.PageUp Or Keys.Alt)
+            Assert.True(refreshed)
+            Assert.False(f.WebBrowserTarget.Visible)
+            Assert.Equal(before, File.ReadAllText(doc))
+            ' a line break after "The house" splits the first paragraph in two units
+            edit = {"The house ", "The house</p><p> "}
+            OpenRow(f, 0)
+            EditorKey(f, Keys.PageUp Or Keys.Alt)
+            Dim x As String = File.ReadAllText(doc)
+            Assert.Contains("<trans-unit id=""1"">" & vbCrLf & "<source>The house</source>", x)
+            Assert.Contains("<trans-unit id=""2"">" & vbCrLf & "<source>is red.</source>", x)
+            Assert.Contains("<trans-unit id=""4"">" & vbCrLf & "<source>The dog is small.</source>", x)
+            ' removing the break after "big." joins the two sentences of the second one
+            edit = {"big.</p><p>", "big."}
+            OpenRow(f, 3)
+            EditorKey(f, Keys.PageUp Or Keys.Alt)
+            x = File.ReadAllText(doc)
+            Assert.Contains("<trans-unit id=""3"">" & vbCrLf & "<source>The cat is big. The dog is small.</source>", x)
+            Assert.DoesNotContain("id=""4""", x)
+            Assert.DoesNotContain("<!--<", x)
+            ' Ctrl+S writes a valid DOCX with the runs closed again
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(1)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.S Or Keys.Control))
+            Pump(300)
+            Using z As ZipArchive = ZipFile.OpenRead(Path.Combine(dir, "doc_fr.docx"))
+                Dim xd As New Xml.XmlDocument()
+                xd.Load(z.GetEntry("word/document.xml").Open())
+                Assert.Equal(2, xd.GetElementsByTagName("w:t").Count)
+                Assert.Equal("The house is red.The cat is big. The dog is small.", xd.InnerText)
+            End Using
+        Finally
+            CloseDoc(f, dir)
+        End Try
+    End Sub
 End Class
