@@ -285,7 +285,7 @@ Partial Public Class Solnorix
                 timerFunctionNumber = 88
                 Timer1.Interval = 148
 
-            ElseIf Not eAlt And InStr(" 77 ", " " & eKeyboardCode & " ") > 0 Then
+            ElseIf Not eAlt And InStr(" 71 77 ", " " & eKeyboardCode & " ") > 0 Then
                 timedKeyCode = 0
                 wasKeyProcessed = processSpecialKeys(eKeyboardCode, eAlt, eControl, eShift)
 

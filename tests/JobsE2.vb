@@ -385,4 +385,25 @@ Partial Public Class JobsE2
             CloseDoc(f, dir)
         End Try
     End Sub
+    <Fact>
+    Public Sub E9_CtrlGTagAssistance()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Try
+            OpenRow(f, 1)
+            M1.targetAsSeenInBrowser = "Le chat est grand."
+            EditorKey(f, Keys.G Or Keys.Control)
+            ' the timer runs fixTags: its warning, then the page's target ("" here, no engine) ends it
+            Assert.Contains(Messages, Function(m) m.Contains("This feature uses the internet"))
+            Assert.Equal("", M1.targetAsSeenInBrowser)
+            Assert.Equal(0, M1.autoMode)
+            Assert.True(f.WebBrowserTarget.Visible)
+            ' what it does with an MT output: each tag goes next to the same word
+            Dim t As String = "Le chat est grand."
+            M1.tryToFixAllTags("Le " & M1.lessThan & "1" & M1.moreThan & "chat" & M1.lessThan & "2" & M1.moreThan & " est grand.", t)
+            Assert.Equal("Le " & M1.lessThan & "1" & M1.moreThan & "chat" & M1.lessThan & "2" & M1.moreThan & " est grand.", t)
+        Finally
+            CloseDoc(f, dir)
+        End Try
+    End Sub
 End Class
