@@ -406,4 +406,28 @@ Partial Public Class JobsE2
             CloseDoc(f, dir)
         End Try
     End Sub
+    <Fact>
+    Public Sub E8_AltSpaceListsTheSuggestions()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Try
+            OpenRow(f, 0)
+            EditorKey(f, Keys.Space Or Keys.Alt)
+            ' the list of the segment's TM and MT units, as a popup under the caret
+            Assert.True(f.DataGridView2.Visible)
+            Assert.Equal(1, M1.acListType)
+            Assert.Equal("La maison est rouge.", f.DataGridView2.Rows(0).Cells(1).Value)
+            ' typed letters come from the page ("" here); the candidates the list takes for "ma":
+            ' the segment's glossary term, then none past it; "12" and "PlusTools" are placeables
+            Dim w As String = "ma"
+            Assert.True(M1.isGlossaryPlaceable(w, 0))
+            Assert.Equal("house" & M1.gloArrow & "maison", w)
+            w = "ma"
+            Assert.False(M1.isGlossaryPlaceable(w, 1))
+            Assert.True(M1.isPlaceable("12", 0) And M1.isPlaceable("PlusTools", 0))
+            Assert.False(M1.isPlaceable("house", 0))
+        Finally
+            CloseDoc(f, dir)
+        End Try
+    End Sub
 End Class
