@@ -132,7 +132,10 @@ Public Class tmCompanion
 
                 ' Document is only available after a navigation completes, so a blank page is
                 ' loaded and waited for before OpenNew.
-                .Navigate("about:blank")
+                Try
+                    .Navigate("about:blank")
+                Catch ex As NullReferenceException ' a browser without engine (Mono) once another one is disposed
+                End Try
                 waitUntilWebbrowserLoaded(WebBrowserTM)
 
                 .Document?.OpenNew(replaceInHistory:=False)
