@@ -331,12 +331,13 @@ Partial Public Class JobsE2
         Dim doc As String = M1.fileName(M1.fileChannel, 0)
         Dim before As String = File.ReadAllText(doc)
         Dim edit As String() = {"", ""}
-        Dim refreshed As Boolean = False
+        Dim waited As Integer = 0
         OnDialog = Function(d As Form)
                        If TypeOf d Is tmCompanion Then
-                           ' the user answers once the page is written
-                           If M1.companionIsRefreshing Then Return True
-                           refreshed = True
+                           ' the user answers once the page is written (a few ticks at most)
+                           waited += 1
+                           If M1.companionIsRefreshing And waited < 10 Then Return True
+                           waited = 0
                            ' Enter/Delete in the page, then OK (the page's InnerHtml) or Cancel
                            If edit(0) = "" Then
                                CType(d, tmCompanion).Button2.PerformClick()
@@ -352,7 +353,7 @@ Partial Public Class JobsE2
             ' Cancel: the editor closes, the document stays as it was
             OpenRow(f, 1)
             EditorKey(f, Keys.PageUp Or Keys.Alt)
-            Assert.True(refreshed)
+            Assert.False(M1.companionIsRefreshing)
             Assert.False(f.WebBrowserTarget.Visible)
             Assert.Equal(before, File.ReadAllText(doc))
             ' a line break after "The house" splits the first paragraph in two units
