@@ -316,4 +316,119 @@ Partial Public Class JobsE2
             CloseDoc(f, dir)
         End Try
     End Sub
+    ' What the re-segment dialog's page holds in its "segment" div (tmFormRefresh's replacements), with
+    ' the user's change made; OK gives it back as the div's InnerHtml.
+    Private Shared Function ResegmentPage(ByVal html As String, ByVal find As String, ByVal put As String) As String
+        Dim a As Integer = html.IndexOf(">", html.IndexOf("<div id=""segment""")) + 1
+        Dim seg As String = html.Substring(a, html.IndexOf("</div></td>", a) - a)
+        Return seg.Replace("{pAr}", "</p><p>").Replace("<br>", "").Replace(find, put)
+    End Function
+
+    <Fact>
+    Public Sub E10_AltPgUpSplitsAndJoinsSegments()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Dim doc As String = M1.fileName(M1.fileChannel, 0)
+        Dim before As String = File.ReadAllText(doc)
+        Dim edit As String() = {"", ""}
+        Dim waited As Integer = 0
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is tmCompanion Then
+                           ' the user answers once the page is written (a few ticks at most)
+                           waited += 1
+                           If M1.companionIsRefreshing And waited < 10 Then Return True
+                           waited = 0
+                           ' Enter/Delete in the page, then OK (the page's InnerHtml) or Cancel
+                           If edit(0) = "" Then
+                               CType(d, tmCompanion).Button2.PerformClick()
+                           Else
+                               M1.docSourceRawNoTags = ResegmentPage(M1.docSourceRawNoTags, edit(0), edit(1))
+                               d.Close()
+                           End If
+                           Return True
+                       End If
+                       Return False
+                   End Function
+        Try
+            ' Cancel: the editor closes, the document stays as it was
+            OpenRow(f, 1)
+            EditorKey(f, Keys.PageUp Or Keys.Alt)
+            Assert.False(M1.companionIsRefreshing)
+            Assert.False(f.WebBrowserTarget.Visible)
+            Assert.Equal(before, File.ReadAllText(doc))
+            ' a line break after "The house" splits the first paragraph in two units
+            edit = {"The house ", "The house</p><p> "}
+            OpenRow(f, 0)
+            EditorKey(f, Keys.PageUp Or Keys.Alt)
+            Dim x As String = File.ReadAllText(doc)
+            Assert.Contains("<trans-unit id=""1"">" & vbCrLf & "<source>The house</source>", x)
+            Assert.Contains("<trans-unit id=""2"">" & vbCrLf & "<source>is red.</source>", x)
+            Assert.Contains("<trans-unit id=""4"">" & vbCrLf & "<source>The dog is small.</source>", x)
+            ' removing the break after "big." joins the two sentences of the second one
+            edit = {"big.</p><p>", "big."}
+            OpenRow(f, 3)
+            EditorKey(f, Keys.PageUp Or Keys.Alt)
+            x = File.ReadAllText(doc)
+            Assert.Contains("<trans-unit id=""3"">" & vbCrLf & "<source>The cat is big. The dog is small.</source>", x)
+            Assert.DoesNotContain("id=""4""", x)
+            Assert.DoesNotContain("<!--<", x)
+            ' Ctrl+S writes a valid DOCX with the runs closed again
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(1)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.S Or Keys.Control))
+            Pump(300)
+            Using z As ZipArchive = ZipFile.OpenRead(Path.Combine(dir, "doc_fr.docx"))
+                Dim xd As New Xml.XmlDocument()
+                xd.Load(z.GetEntry("word/document.xml").Open())
+                Assert.Equal(2, xd.GetElementsByTagName("w:t").Count)
+                Assert.Equal("The house is red.The cat is big. The dog is small.", xd.InnerText)
+            End Using
+        Finally
+            CloseDoc(f, dir)
+        End Try
+    End Sub
+    <Fact>
+    Public Sub E9_CtrlGTagAssistance()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Try
+            OpenRow(f, 1)
+            M1.targetAsSeenInBrowser = "Le chat est grand."
+            EditorKey(f, Keys.G Or Keys.Control)
+            ' the timer runs fixTags: its warning, then the page's target ("" here, no engine) ends it
+            Assert.Contains(Messages, Function(m) m.Contains("This feature uses the internet"))
+            Assert.Equal("", M1.targetAsSeenInBrowser)
+            Assert.Equal(0, M1.autoMode)
+            Assert.True(f.WebBrowserTarget.Visible)
+            ' what it does with an MT output: each tag goes next to the same word
+            Dim t As String = "Le chat est grand."
+            M1.tryToFixAllTags("Le " & M1.lessThan & "1" & M1.moreThan & "chat" & M1.lessThan & "2" & M1.moreThan & " est grand.", t)
+            Assert.Equal("Le " & M1.lessThan & "1" & M1.moreThan & "chat" & M1.lessThan & "2" & M1.moreThan & " est grand.", t)
+        Finally
+            CloseDoc(f, dir)
+        End Try
+    End Sub
+    <Fact>
+    Public Sub E8_AltSpaceListsTheSuggestions()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Try
+            OpenRow(f, 0)
+            EditorKey(f, Keys.Space Or Keys.Alt)
+            ' the list of the segment's TM and MT units, as a popup under the caret
+            Assert.True(f.DataGridView2.Visible)
+            Assert.Equal(1, M1.acListType)
+            Assert.Equal("La maison est rouge.", f.DataGridView2.Rows(0).Cells(1).Value)
+            ' typed letters come from the page ("" here); the candidates the list takes for "ma":
+            ' the segment's glossary term, then none past it; "12" and "PlusTools" are placeables
+            Dim w As String = "ma"
+            Assert.True(M1.isGlossaryPlaceable(w, 0))
+            Assert.Equal("house" & M1.gloArrow & "maison", w)
+            w = "ma"
+            Assert.False(M1.isGlossaryPlaceable(w, 1))
+            Assert.True(M1.isPlaceable("12", 0) And M1.isPlaceable("PlusTools", 0))
+            Assert.False(M1.isPlaceable("house", 0))
+        Finally
+            CloseDoc(f, dir)
+        End Try
+    End Sub
 End Class
