@@ -26,10 +26,6 @@ Partial Public Class JobsE2
 
     Private Shared Function OpenDoc(ByVal dir As String) As Solnorix
         Dim f As Solnorix = StartApp(dir)
-        ' firstMTindex 50 ("no MT match yet") indexes mtTUs: M1.vb's mtTUs(42) is to become mtTUs(50).
-        If M1.mtTUs.Length < 51 Then ReDim Preserve M1.mtTUs(50)
-        ' findWordInGlossary reads zg.Length before any Split fills it: M1.vb's zg() is to become zg(10), as zh(10).
-        If M1.zg Is Nothing Then ReDim M1.zg(10)
         ' a TM as the program writes it: its header line first (a unit at offset 0 would get no index pointer)
         M1.userUsesTM = True : M1.catMinimalSetup = False : M1.userUsesGlo1 = True
         M1.catTMfile = Path.Combine(dir, "tm.txt")
@@ -307,12 +303,26 @@ Partial Public Class JobsE2
     Public Sub E19_AITerminologyNeedsASelection()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
+        Dim stub As Process = Nothing, port As Integer
         Try
             OpenRow(f, 1)
             EditorKey(f, Keys.A Or Keys.Alt Or Keys.Control)
             ' the page gives no selection (no engine): the job stops before the AI channel is asked
             Assert.Equal("Please select some source expression.", Messages(Messages.Count - 1))
+            EditorKey(f, Keys.Escape)
+            ' the AI channel it would ask (OpenAI chat form, channel 7), on the stand-in: the segment's answer
+            stub = StartStandIn(StandIn("mt/bin/Debug/net48/MtStub.exe"), "", port)
+            g.resetMT("openai")
+            M1.mtProperties(7).mtDef = Replace(Replace(M1.mtProperties(7).mtDef, "https://api.openai.com", "http://127.0.0.1:" & port & "/api.openai.com"), "[active=no]", "[active=yes]")
+            M1.mtProperties(7).mtUrl = "" : M1.catUsesMT = True
+            OpenRow(f, 1)
+            For i As Integer = 1 To 40
+                If Len(M1.mtTUs(7)) > 0 Then Exit For
+                Pump(100)
+            Next
+            Assert.StartsWith("MT A1 Le chat est grand.", M1.mtTUs(7))
         Finally
+            If stub IsNot Nothing Then StopStandIn(stub)
             CloseDoc(f, dir)
         End Try
     End Sub
