@@ -359,11 +359,29 @@ Public Class JobsFG
         GetType(Control).GetMethod("OnMouseUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {New MouseEventArgs(b, 1, 5, 5, 0)})
     End Sub
 
+    ' Types a path in the open-file dialog and clicks Open.
+    Private Shared Function OpenFile(d As Form, fileName As String) As Boolean
+        If d.Tag IsNot Nothing Then Return True
+        Dim all As New List(Of Control)
+        Dim walk As Action(Of Control) = Sub(c As Control)
+                                             all.Add(c)
+                                             For Each k As Control In c.Controls
+                                                 walk(k)
+                                             Next
+                                         End Sub
+        walk(d)
+        d.Tag = "typed"
+        all.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
+        d.BeginInvoke(New MethodInvoker(Sub() all.OfType(Of Button)().First(Function(c) c.Text.Replace("&", "") = "Open").PerformClick()))
+        Return True
+    End Function
+
     <Fact>
-    Public Sub F6_GlossaryChosenAndPastedColumnsAdded()
+    Public Sub F6_TbxGlossaryChosenAndPastedColumnsAdded()
         Dim dir As String = NewDataDir()
-        Dim tbx As String = Path.Combine(dir, "glo.txt")
-        File.WriteAllText(tbx, "!20240101~101010" & vbTab & "!TU" & vbTab & "!S=0000000000" & vbTab & "!en" & vbTab & "!L=0000000001" & vbTab & "!fr" & vbTab & "!M=0000000000" & vbTab & "Solnorix Glossary" & vbCrLf & "mouse" & vbTab & "souris" & vbCrLf)
+        Dim tbx As String = Path.Combine(dir, "terms.tbx")
+        File.WriteAllText(tbx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<martif type=""TBX"" xml:lang=""en""><martifHeader><fileDesc><sourceDesc><p>x</p></sourceDesc></fileDesc></martifHeader>" & vbCrLf & "<text>" & vbCrLf & "<body>" & vbCrLf &
+            "<termEntry id=""1""><langSet xml:lang=""en""><tig><term>mouse</term></tig></langSet><langSet xml:lang=""fr""><tig><term>souris</term></tig></langSet></termEntry>" & vbCrLf & "</body>" & vbCrLf & "</text>" & vbCrLf & "</martif>" & vbCrLf)
         Dim tm As String = Path.Combine(dir, "tm.txt")
         File.WriteAllText(tm, "%20240101~101010" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%en" & vbTab & "%L=0000000001" & vbTab & "%fr" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf &
             "20240101~101010" & vbTab & "TU" & vbTab & "0" & vbTab & "en" & vbTab & "Hello" & vbTab & "fr" & vbTab & "Bonjour" & vbCrLf)
@@ -390,7 +408,7 @@ Public Class JobsFG
                                b = CType(d, busForm)
                                d.BeginInvoke(New MethodInvoker(Sub()
                                                                    GoToTab(b, "Glossaries")
-                                                                   ' left click: choose the glossary file
+                                                                   ' left click: choose the glossary file, a TBX converted to TXT
                                                                    MouseUp(b.Button3, MouseButtons.Left)
                                                                    steps.Add(M1.catGlossaryFile(0))
                                                                    ' right click: paste columns, preview, save into it
@@ -420,33 +438,24 @@ Public Class JobsFG
                                CType(d, WfDialog).ButtonNO.PerformClick()   ' go on with it
                                Return True
                            End If
-                           If d.GetType().Name = "DialogForm" Then
-                               Dim all As New List(Of Control)
-                               Dim walk As Action(Of Control) = Sub(c As Control)
-                                                                    all.Add(c)
-                                                                    For Each k As Control In c.Controls
-                                                                        walk(k)
-                                                                    Next
-                                                                End Sub
-                               walk(d)
-                               all.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = tbx
-                               all.OfType(Of Button)().First(Function(c) c.Text.Replace("&", "") = "Open").PerformClick()
-                               Return True
-                           End If
+                           If d.GetType().Name = "DialogForm" Then Return OpenFile(d, tbx)
                            Return False
                        End Function
             f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F4))
             Pump(500)
-            ' the chosen file is the critical glossary; the pasted lines are previewed as three rows
+            ' the TXT made of the chosen TBX is the critical glossary; the pasted lines are previewed as three rows
             ' ("key, button" gives two) and saved into it, and its index is loaded
-            Assert.Equal(tbx, steps(0))
+            Assert.Equal(tbx & ".txt", steps(0))
             Assert.Equal("3", steps(1))
             Assert.Contains(Messages, Function(m) m.Contains("Please paste at least two lines"))
+            tbx &= ".txt"
             ' the text box held the file: what is saved is its header and the previewed rows
             Dim txt As String = File.ReadAllText(tbx)
             Assert.StartsWith("!", txt)
             Assert.EndsWith("Solnorix Glossary" & vbCrLf & "key" & vbTab & "touche" & vbTab & vbCrLf & "button" & vbTab & "touche" & vbTab & vbCrLf & "screen" & vbTab & "écran" & vbTab & "noun" & vbTab & vbCrLf, txt)
             Assert.Contains(vbCr & "screen" & vbTab & "écran", M1.CatGloIndex(0))
+            f = Restart(f, dir)
+            Assert.Equal(tbx, M1.catGlossaryFile(0))
         Finally
             QuitApp(f)
             Directory.Delete(dir, True)
