@@ -72,10 +72,22 @@ Public Class JobsFG
             Pump(300)
             Assert.Contains(Messages, Function(m) m.StartsWith("Please enter an email address"))
             Assert.False(b.Visible)
+            ' the admin password is asked when a remote file is opened (nothing here checks it)
+            Answer(GetType(busForm), Act(Sub(d)
+                                             Dim p = CType(d, busForm)
+                                             p.TextBox1.Text = "secret"
+                                             p.Button1.PerformClick()
+                                         End Sub))
+            f.addressBox.Text = "wf://me:pw@127.0.0.1:1/my.txt"
+            GetType(Solnorix).GetMethod("addressBox_KeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {f.addressBox, New KeyEventArgs(Keys.Enter)})
+            Pump(300)
+            Assert.Equal("secret", M1.adminPassword)
+            Assert.Contains(Messages, Function(m) m.StartsWith("Sorry, no data to display."))   ' no server there
             f = Restart(f, dir)
             Assert.Equal("JD, Jane Doe", M1.userInitialsCommaName)
             Assert.Equal("jane@example.org", M1.fileUserEmail)
             Assert.Equal(6, M1.languageTolerance)
+            Assert.Equal("secret", M1.adminPassword)
         Finally
             QuitApp(f)
             Directory.Delete(dir, True)
