@@ -46,8 +46,19 @@ Public Class JobsFG
 
     Private Shared Function Restart(f As Solnorix, dir As String) As Solnorix
         QuitApp(f)
+        M1.dgvRowCount = 0     ' a new process starts with the grid empty
         Return StartApp(dir)
     End Function
+
+    ' Opens a small TM as the browse icon does.
+    Private Shared Sub OpenTM(f As Solnorix, dir As String)
+        Dim tm As String = Path.Combine(dir, "tm.txt")
+        File.WriteAllText(tm, "%20240101~101010" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%en" & vbTab & "%L=0000000001" & vbTab & "%fr" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf &
+            "20240101~101010" & vbTab & "TU" & vbTab & "0" & vbTab & "en" & vbTab & "Hello" & vbTab & "fr" & vbTab & "Bonjour" & vbCrLf)
+        M1.fileName(M1.fileChannel, 0) = tm
+        f.userOpensFile(tm)
+        f.reallyOpenFile()
+    End Sub
 
     <Fact>
     Public Sub F1_GeneralSettingsAreCheckedAndKeptAfterARestart()
@@ -94,10 +105,15 @@ Public Class JobsFG
         End Try
     End Sub
     <Fact>
-    Public Sub F2_ViewSettingsThemeIconsAndGridFont()
+    Public Sub F2_ViewSettingsThemeIconsGridFontAndColumns()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
         Try
+            ' a column border dragged, then F2 shows only source and target
+            OpenTM(f, dir)
+            f.DGV.Columns(4).Width += 60
+            Dim w As Integer = f.DGV.Columns(4).Width
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F2))
             Settings(f, GetType(busForm), Act(Sub(d)
                                                   Dim b = CType(d, busForm)
                                                   GoToTab(b, "View")
@@ -120,6 +136,10 @@ Public Class JobsFG
             Assert.True(M1.noIconsOnTabs)
             Assert.Equal(font, M1.winGridFontName)
             Assert.Equal(16, M1.winGridFontSize)
+            Pump(300)
+            Assert.Equal(1, M1.fnPtr(M1.fileChannel, 4))
+            Assert.Equal(2, f.DGV.Columns.Cast(Of DataGridViewColumn)().Count(Function(c) c.Visible))
+            Assert.Equal(w, M1.xCol(M1.fileChannel, 4))
         Finally
             QuitApp(f)
             Directory.Delete(dir, True)
@@ -394,16 +414,10 @@ Public Class JobsFG
         Dim tbx As String = Path.Combine(dir, "terms.tbx")
         File.WriteAllText(tbx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<martif type=""TBX"" xml:lang=""en""><martifHeader><fileDesc><sourceDesc><p>x</p></sourceDesc></fileDesc></martifHeader>" & vbCrLf & "<text>" & vbCrLf & "<body>" & vbCrLf &
             "<termEntry id=""1""><langSet xml:lang=""en""><tig><term>mouse</term></tig></langSet><langSet xml:lang=""fr""><tig><term>souris</term></tig></langSet></termEntry>" & vbCrLf & "</body>" & vbCrLf & "</text>" & vbCrLf & "</martif>" & vbCrLf)
-        Dim tm As String = Path.Combine(dir, "tm.txt")
-        File.WriteAllText(tm, "%20240101~101010" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%en" & vbTab & "%L=0000000001" & vbTab & "%fr" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf &
-            "20240101~101010" & vbTab & "TU" & vbTab & "0" & vbTab & "en" & vbTab & "Hello" & vbTab & "fr" & vbTab & "Bonjour" & vbCrLf)
         Dim f As Solnorix = StartApp(dir)
         Dim steps As New List(Of String)
         Try
-            ' a file is open while the settings are used
-            M1.fileName(M1.fileChannel, 0) = tm
-            f.userOpensFile(tm)
-            f.reallyOpenFile()
+            OpenTM(f, dir)   ' a file is open while the settings are used
             Dim b As busForm = Nothing
             OnDialog = Function(d As Form) As Boolean
                            If TypeOf d Is busForm AndAlso d.Text = "File languages and columns" Then
