@@ -163,6 +163,8 @@ Public Class JobsFG
                                               End Sub),
                      GetType(filterTest), Act(Sub(d)
                                                   Dim t = CType(d, filterTest)
+                                                  t.TextBox3.Text = ""
+                                                  t.Button3.PerformClick()     ' Test: refused, no URL
                                                   t.TextBox3.Text = url
                                                   t.TextBox7.Text = "none"
                                                   t.CheckBox1.Checked = True
@@ -170,6 +172,7 @@ Public Class JobsFG
                                                   t.Button1.PerformClick()
                                               End Sub),
                      GetType(busForm), Act(Sub(d) CType(d, busForm).Button1.PerformClick()))
+            Assert.Contains("This MT definition has no URL.", Messages)
             Assert.Contains("Translation: <b>", M1.thisEntry)
             Assert.Contains("[url=" & url & "]", M1.mtProperties(0).mtDef)
             f = Restart(f, dir)
@@ -299,7 +302,9 @@ Public Class JobsFG
                                                   GoToTab(b, "Dictation")
                                                   b.CheckBox1.Checked = True
                                                   b.ListView1.Items(1).Selected = True
-                                                  GetType(busForm).GetMethod("ListView1_KeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(b, {b.ListView1, New KeyEventArgs(Keys.Enter)})
+                                                  Dim edit = GetType(busForm).GetMethod("ListView1_KeyDown", BindingFlags.NonPublic Or BindingFlags.Instance)
+                                                  edit.Invoke(b, {b.ListView1, New KeyEventArgs(Keys.Enter)})
+                                                  edit.Invoke(b, {b.ListView1, New KeyEventArgs(Keys.Enter)})
                                                   b.Button1.PerformClick()
                                               End Sub),
                      GetType(WfDialog), Act(Sub(d)
@@ -307,7 +312,13 @@ Public Class JobsFG
                                                 Assert.Equal("go back", w.TextBox1.Text)
                                                 w.TextBox1.Text = "step back"
                                                 w.ButtonOK.PerformClick()
+                                            End Sub),
+                     GetType(WfDialog), Act(Sub(d)
+                                                Dim w = CType(d, WfDialog)
+                                                w.TextBox1.Text = ""           ' an empty call word keeps the old one
+                                                w.ButtonOK.PerformClick()
                                             End Sub))
+            Assert.Equal(2, Messages.Where(Function(m) m = "Call word:").Count())
             f = Restart(f, dir)
             Assert.True(M1.dictationMode)
             Assert.Equal("Prompt=computer|next=go on|previous=step back|", M1.allCommands)
