@@ -358,12 +358,10 @@ Partial Public Module M1
     Public Sub showBusForm(ByVal dialogName As String)
         ' a page asked for while the dialog is open (the languages of a glossary it converts)
         ' opens over it, which then goes on with its own page
-        If busFormShown AndAlso busForm.Visible Then
+        If busForm.Visible Then
             Dim openPage As String = busFormDialogName
             busFormDialogName = dialogName
-            Using b As New busForm
-                b.ShowDialog()
-            End Using
+            Using b As New busForm : b.ShowDialog() : End Using
             busFormDialogName = openPage
             Exit Sub
         End If
