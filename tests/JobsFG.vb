@@ -458,14 +458,17 @@ Public Class JobsFG
                                Dim t = CType(d, filterTest)
                                If t.Tag Is "done" Then Return True
                                t.Tag = "done"
+                               ' Ctrl+V in the text box, then Preview
+                               Dim paste = Sub()
+                                               GetType(Control).GetMethod("OnKeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(t.TextBox1, {New KeyEventArgs(Keys.V Or Keys.Control)})
+                                               t.Button5.PerformClick()
+                                           End Sub
                                d.BeginInvoke(New MethodInvoker(Sub()
                                                                    ' one line is not enough
                                                                    t.TextBox1.Text = "key" & vbTab & "touche"
-                                                                   GetType(Control).GetMethod("OnKeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(t.TextBox1, {New KeyEventArgs(Keys.V Or Keys.Control)})
-                                                                   t.Button5.PerformClick()
+                                                                   paste()
                                                                    t.TextBox1.Text = "key, button" & vbTab & "touche" & vbCrLf & "screen" & vbTab & "écran" & vbTab & "noun" & vbCrLf
-                                                                   GetType(Control).GetMethod("OnKeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(t.TextBox1, {New KeyEventArgs(Keys.V Or Keys.Control)})
-                                                                   t.Button5.PerformClick()
+                                                                   paste()
                                                                    steps.Add(CStr(t.ListViewGlo.Items.Count))
                                                                    t.Button1.PerformClick()
                                                                End Sub))
