@@ -46,8 +46,19 @@ Public Class JobsFG
 
     Private Shared Function Restart(f As Solnorix, dir As String) As Solnorix
         QuitApp(f)
+        M1.dgvRowCount = 0     ' a new process starts with the grid empty
         Return StartApp(dir)
     End Function
+
+    ' Opens a small TM as the browse icon does.
+    Private Shared Sub OpenTM(f As Solnorix, dir As String)
+        Dim tm As String = Path.Combine(dir, "tm.txt")
+        File.WriteAllText(tm, "%20240101~101010" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%en" & vbTab & "%L=0000000001" & vbTab & "%fr" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf &
+            "20240101~101010" & vbTab & "TU" & vbTab & "0" & vbTab & "en" & vbTab & "Hello" & vbTab & "fr" & vbTab & "Bonjour" & vbCrLf)
+        M1.fileName(M1.fileChannel, 0) = tm
+        f.userOpensFile(tm)
+        f.reallyOpenFile()
+    End Sub
 
     <Fact>
     Public Sub F1_GeneralSettingsAreCheckedAndKeptAfterARestart()
@@ -72,20 +83,37 @@ Public Class JobsFG
             Pump(300)
             Assert.Contains(Messages, Function(m) m.StartsWith("Please enter an email address"))
             Assert.False(b.Visible)
+            ' the admin password is asked when a remote file is opened (nothing here checks it)
+            Answer(GetType(busForm), Act(Sub(d)
+                                             Dim p = CType(d, busForm)
+                                             p.TextBox1.Text = "secret"
+                                             p.Button1.PerformClick()
+                                         End Sub))
+            f.addressBox.Text = "wf://me:pw@127.0.0.1:1/my.txt"
+            GetType(Solnorix).GetMethod("addressBox_KeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {f.addressBox, New KeyEventArgs(Keys.Enter)})
+            Pump(300)
+            Assert.Equal("secret", M1.adminPassword)
+            Assert.Contains(Messages, Function(m) m.StartsWith("Sorry, no data to display."))   ' no server there
             f = Restart(f, dir)
             Assert.Equal("JD, Jane Doe", M1.userInitialsCommaName)
             Assert.Equal("jane@example.org", M1.fileUserEmail)
             Assert.Equal(6, M1.languageTolerance)
+            Assert.Equal("secret", M1.adminPassword)
         Finally
             QuitApp(f)
             Directory.Delete(dir, True)
         End Try
     End Sub
     <Fact>
-    Public Sub F2_ViewSettingsThemeIconsAndGridFont()
+    Public Sub F2_ViewSettingsThemeIconsGridFontAndColumns()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
         Try
+            ' a column border dragged, then F2 shows only source and target
+            OpenTM(f, dir)
+            f.DGV.Columns(4).Width += 60
+            Dim w As Integer = f.DGV.Columns(4).Width
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F2))
             Settings(f, GetType(busForm), Act(Sub(d)
                                                   Dim b = CType(d, busForm)
                                                   GoToTab(b, "View")
@@ -108,6 +136,10 @@ Public Class JobsFG
             Assert.True(M1.noIconsOnTabs)
             Assert.Equal(font, M1.winGridFontName)
             Assert.Equal(16, M1.winGridFontSize)
+            Pump(300)
+            Assert.Equal(1, M1.fnPtr(M1.fileChannel, 4))
+            Assert.Equal(2, f.DGV.Columns.Cast(Of DataGridViewColumn)().Count(Function(c) c.Visible))
+            Assert.Equal(w, M1.xCol(M1.fileChannel, 4))
         Finally
             QuitApp(f)
             Directory.Delete(dir, True)
@@ -131,6 +163,8 @@ Public Class JobsFG
                                               End Sub),
                      GetType(filterTest), Act(Sub(d)
                                                   Dim t = CType(d, filterTest)
+                                                  t.TextBox3.Text = ""
+                                                  t.Button3.PerformClick()     ' Test: refused, no URL
                                                   t.TextBox3.Text = url
                                                   t.TextBox7.Text = "none"
                                                   t.CheckBox1.Checked = True
@@ -138,6 +172,7 @@ Public Class JobsFG
                                                   t.Button1.PerformClick()
                                               End Sub),
                      GetType(busForm), Act(Sub(d) CType(d, busForm).Button1.PerformClick()))
+            Assert.Contains("This MT definition has no URL.", Messages)
             Assert.Contains("Translation: <b>", M1.thisEntry)
             Assert.Contains("[url=" & url & "]", M1.mtProperties(0).mtDef)
             f = Restart(f, dir)
@@ -267,7 +302,9 @@ Public Class JobsFG
                                                   GoToTab(b, "Dictation")
                                                   b.CheckBox1.Checked = True
                                                   b.ListView1.Items(1).Selected = True
-                                                  GetType(busForm).GetMethod("ListView1_KeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(b, {b.ListView1, New KeyEventArgs(Keys.Enter)})
+                                                  Dim edit = GetType(busForm).GetMethod("ListView1_KeyDown", BindingFlags.NonPublic Or BindingFlags.Instance)
+                                                  edit.Invoke(b, {b.ListView1, New KeyEventArgs(Keys.Enter)})
+                                                  edit.Invoke(b, {b.ListView1, New KeyEventArgs(Keys.Enter)})
                                                   b.Button1.PerformClick()
                                               End Sub),
                      GetType(WfDialog), Act(Sub(d)
@@ -275,7 +312,13 @@ Public Class JobsFG
                                                 Assert.Equal("go back", w.TextBox1.Text)
                                                 w.TextBox1.Text = "step back"
                                                 w.ButtonOK.PerformClick()
+                                            End Sub),
+                     GetType(WfDialog), Act(Sub(d)
+                                                Dim w = CType(d, WfDialog)
+                                                w.TextBox1.Text = ""           ' an empty call word keeps the old one
+                                                w.ButtonOK.PerformClick()
                                             End Sub))
+            Assert.Equal(2, Messages.Where(Function(m) m = "Call word:").Count())
             f = Restart(f, dir)
             Assert.True(M1.dictationMode)
             Assert.Equal("Prompt=computer|next=go on|previous=step back|", M1.allCommands)
@@ -359,21 +402,33 @@ Public Class JobsFG
         GetType(Control).GetMethod("OnMouseUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {New MouseEventArgs(b, 1, 5, 5, 0)})
     End Sub
 
+    ' Types a path in the open-file dialog and clicks Open.
+    Private Shared Function OpenFile(d As Form, fileName As String) As Boolean
+        If d.Tag IsNot Nothing Then Return True
+        Dim all As New List(Of Control)
+        Dim walk As Action(Of Control) = Sub(c As Control)
+                                             all.Add(c)
+                                             For Each k As Control In c.Controls
+                                                 walk(k)
+                                             Next
+                                         End Sub
+        walk(d)
+        d.Tag = "typed"
+        all.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
+        d.BeginInvoke(New MethodInvoker(Sub() all.OfType(Of Button)().First(Function(c) c.Text.Replace("&", "") = "Open").PerformClick()))
+        Return True
+    End Function
+
     <Fact>
-    Public Sub F6_GlossaryChosenAndPastedColumnsAdded()
+    Public Sub F6_TbxGlossaryChosenAndPastedColumnsAdded()
         Dim dir As String = NewDataDir()
-        Dim tbx As String = Path.Combine(dir, "glo.txt")
-        File.WriteAllText(tbx, "!20240101~101010" & vbTab & "!TU" & vbTab & "!S=0000000000" & vbTab & "!en" & vbTab & "!L=0000000001" & vbTab & "!fr" & vbTab & "!M=0000000000" & vbTab & "Solnorix Glossary" & vbCrLf & "mouse" & vbTab & "souris" & vbCrLf)
-        Dim tm As String = Path.Combine(dir, "tm.txt")
-        File.WriteAllText(tm, "%20240101~101010" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%en" & vbTab & "%L=0000000001" & vbTab & "%fr" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf &
-            "20240101~101010" & vbTab & "TU" & vbTab & "0" & vbTab & "en" & vbTab & "Hello" & vbTab & "fr" & vbTab & "Bonjour" & vbCrLf)
+        Dim tbx As String = Path.Combine(dir, "terms.tbx")
+        File.WriteAllText(tbx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<martif type=""TBX"" xml:lang=""en""><martifHeader><fileDesc><sourceDesc><p>x</p></sourceDesc></fileDesc></martifHeader>" & vbCrLf & "<text>" & vbCrLf & "<body>" & vbCrLf &
+            "<termEntry id=""1""><langSet xml:lang=""en""><tig><term>mouse</term></tig></langSet><langSet xml:lang=""fr""><tig><term>souris</term></tig></langSet></termEntry>" & vbCrLf & "</body>" & vbCrLf & "</text>" & vbCrLf & "</martif>" & vbCrLf)
         Dim f As Solnorix = StartApp(dir)
         Dim steps As New List(Of String)
         Try
-            ' a file is open while the settings are used
-            M1.fileName(M1.fileChannel, 0) = tm
-            f.userOpensFile(tm)
-            f.reallyOpenFile()
+            OpenTM(f, dir)   ' a file is open while the settings are used
             Dim b As busForm = Nothing
             OnDialog = Function(d As Form) As Boolean
                            If TypeOf d Is busForm AndAlso d.Text = "File languages and columns" Then
@@ -390,7 +445,7 @@ Public Class JobsFG
                                b = CType(d, busForm)
                                d.BeginInvoke(New MethodInvoker(Sub()
                                                                    GoToTab(b, "Glossaries")
-                                                                   ' left click: choose the glossary file
+                                                                   ' left click: choose the glossary file, a TBX converted to TXT
                                                                    MouseUp(b.Button3, MouseButtons.Left)
                                                                    steps.Add(M1.catGlossaryFile(0))
                                                                    ' right click: paste columns, preview, save into it
@@ -403,14 +458,17 @@ Public Class JobsFG
                                Dim t = CType(d, filterTest)
                                If t.Tag Is "done" Then Return True
                                t.Tag = "done"
+                               ' Ctrl+V in the text box, then Preview
+                               Dim paste = Sub()
+                                               GetType(Control).GetMethod("OnKeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(t.TextBox1, {New KeyEventArgs(Keys.V Or Keys.Control)})
+                                               t.Button5.PerformClick()
+                                           End Sub
                                d.BeginInvoke(New MethodInvoker(Sub()
                                                                    ' one line is not enough
                                                                    t.TextBox1.Text = "key" & vbTab & "touche"
-                                                                   GetType(Control).GetMethod("OnKeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(t.TextBox1, {New KeyEventArgs(Keys.V Or Keys.Control)})
-                                                                   t.Button5.PerformClick()
+                                                                   paste()
                                                                    t.TextBox1.Text = "key, button" & vbTab & "touche" & vbCrLf & "screen" & vbTab & "écran" & vbTab & "noun" & vbCrLf
-                                                                   GetType(Control).GetMethod("OnKeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(t.TextBox1, {New KeyEventArgs(Keys.V Or Keys.Control)})
-                                                                   t.Button5.PerformClick()
+                                                                   paste()
                                                                    steps.Add(CStr(t.ListViewGlo.Items.Count))
                                                                    t.Button1.PerformClick()
                                                                End Sub))
@@ -420,33 +478,24 @@ Public Class JobsFG
                                CType(d, WfDialog).ButtonNO.PerformClick()   ' go on with it
                                Return True
                            End If
-                           If d.GetType().Name = "DialogForm" Then
-                               Dim all As New List(Of Control)
-                               Dim walk As Action(Of Control) = Sub(c As Control)
-                                                                    all.Add(c)
-                                                                    For Each k As Control In c.Controls
-                                                                        walk(k)
-                                                                    Next
-                                                                End Sub
-                               walk(d)
-                               all.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = tbx
-                               all.OfType(Of Button)().First(Function(c) c.Text.Replace("&", "") = "Open").PerformClick()
-                               Return True
-                           End If
+                           If d.GetType().Name = "DialogForm" Then Return OpenFile(d, tbx)
                            Return False
                        End Function
             f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F4))
             Pump(500)
-            ' the chosen file is the critical glossary; the pasted lines are previewed as three rows
+            ' the TXT made of the chosen TBX is the critical glossary; the pasted lines are previewed as three rows
             ' ("key, button" gives two) and saved into it, and its index is loaded
-            Assert.Equal(tbx, steps(0))
+            Assert.Equal(tbx & ".txt", steps(0))
             Assert.Equal("3", steps(1))
             Assert.Contains(Messages, Function(m) m.Contains("Please paste at least two lines"))
+            tbx &= ".txt"
             ' the text box held the file: what is saved is its header and the previewed rows
             Dim txt As String = File.ReadAllText(tbx)
             Assert.StartsWith("!", txt)
             Assert.EndsWith("Solnorix Glossary" & vbCrLf & "key" & vbTab & "touche" & vbTab & vbCrLf & "button" & vbTab & "touche" & vbTab & vbCrLf & "screen" & vbTab & "écran" & vbTab & "noun" & vbTab & vbCrLf, txt)
             Assert.Contains(vbCr & "screen" & vbTab & "écran", M1.CatGloIndex(0))
+            f = Restart(f, dir)
+            Assert.Equal(tbx, M1.catGlossaryFile(0))
         Finally
             QuitApp(f)
             Directory.Delete(dir, True)
