@@ -293,8 +293,8 @@ Public Class JobsE1
     End Function
 
     ' E5 (issue 9): opening the tagged "The cat is small." asks the stand-in through channel 0;
-    ' the answer, whose segment id matches, is the GT suggestion with its tags. The same answer
-    ' for another segment id is dropped.
+    ' the answer, whose segment id matches, is the GT suggestion with its tags, read by the timer
+    ' or by F6. The same answer for another segment id is dropped.
     <Fact>
     Public Sub E5_MachineTranslationThroughTheStandIn()
         Dim dir As String = NewDataDir()
@@ -302,12 +302,16 @@ Public Class JobsE1
         Dim stub As Process = StartMT()
         Try
             OpenRow(f, 1)
-            ' F6 asks again and waits for the answer
-            f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.F6))
+            ' the answer arrives after the segment opened: the timer reads it once, without F6
             For i As Integer = 1 To 40
                 If Len(M1.mtTUs(0)) > 0 Then Exit For
                 Pump(100)
             Next
+            Assert.StartsWith("MT GT ‹1›Le chat est ‹2›petit‹3›.‹4›", M1.mtTUs(0))
+            Assert.Equal(3, M1.MTstatus(0))
+            ' F6 asks again and waits for the answer
+            M1.mtTUs(0) = ""
+            f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.F6))
             Assert.StartsWith("MT GT ‹1›Le chat est ‹2›petit‹3›.‹4›", M1.mtTUs(0))
             Dim answer As String = M1.mtProperties(22).mtName
             Assert.Contains("(Z02Y)", answer)
@@ -343,28 +347,6 @@ Public Class JobsE1
         Finally
             Quit(f)
             StopStandIn(mtStub)
-            Directory.Delete(dir, True)
-        End Try
-    End Sub
-    ' Issue 14: the MT answer asked for when the segment opened arrives later; the translation
-    ' timer hands it to getMachineTranslate and it becomes the GT suggestion without F6
-    <Fact>
-    Public Sub E5_LateMTAnswerArrivesWithoutF6()
-        Dim dir As String = NewDataDir()
-        Dim f As Solnorix = OpenCat(dir)
-        Dim stub As Process = StartMT()
-        Try
-            OpenRow(f, 1)
-            For i As Integer = 1 To 40
-                If Len(M1.mtTUs(0)) > 0 Then Exit For
-                Pump(100)
-            Next
-            Assert.StartsWith("MT GT ‹1›Le chat est ‹2›petit‹3›.‹4›", M1.mtTUs(0))
-            ' read once: no second request is left waiting
-            Assert.Equal(3, M1.MTstatus(0))
-        Finally
-            Quit(f)
-            StopStandIn(stub)
             Directory.Delete(dir, True)
         End Try
     End Sub
