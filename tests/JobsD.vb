@@ -228,6 +228,46 @@ Public Class JobsD
             Quit(f, dir)
         End Try
     End Sub
+    ' TXT glossary -> TBX asks the two languages (input boxes); an empty one stops the export.
+    <Fact>
+    Public Sub CtrlAltTConvertsAGlossaryToTbxAndBack()
+        Dim dir As String = NewDataDir()
+        Dim glo As String = Path.Combine(dir, "glo.txt")
+        File.WriteAllText(glo, "!20240101~101010" & vbTab & "!TU" & vbTab & "!S=0000000000" & vbTab & "!en" & vbTab & "!L=0000000002" & vbTab & "!fr" & vbTab & "!M=0000000000" & vbTab & "Solnorix Glossary" & vbCrLf &
+            "house" & vbTab & "maison" & vbCrLf & "dog" & vbTab & "chien" & vbCrLf, New UTF8Encoding(False))
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            g.closeBinaryFile()
+            M1.fileName(M1.fileChannel, 0) = glo
+            f.userOpensFile(glo)
+            f.reallyOpenFile()
+            Pump(300)
+            ' the input boxes closed: no language, nothing written
+            Key(f, Keys.T Or Keys.Alt Or Keys.Control)
+            Assert.False(File.Exists(Path.Combine(dir, "glo.tbx")))
+            ' the languages typed in the input boxes
+            OnDialog = Function(d As Form)
+                           If TypeOf d Is busForm Then CType(d, busForm).Button1.PerformClick() : Return True   ' the TBX's languages
+                           If d.Text <> "Exporting to TBX" Then Return TypeOf d Is progressBar
+                           Dim isSource As Boolean = d.Controls.Cast(Of Control)().Any(Function(c) c.Text = "Source language")
+                           d.Controls.OfType(Of TextBox)().First().Text = If(isSource, "en", "fr")
+                           CType(d.AcceptButton, Button).PerformClick()
+                           Return True
+                       End Function
+            Key(f, Keys.T Or Keys.Alt Or Keys.Control)
+            Dim tbx As String = File.ReadAllText(Path.Combine(dir, "glo.tbx"))
+            Assert.Contains("<termEntry id=""c2"">" & vbCrLf & "<langSet xml:lang=""en""><tig><term>dog</term></tig></langSet>" & vbCrLf & "<langSet xml:lang=""fr""><tig><term>chien</term></tig></langSet>", tbx)
+            Assert.Equal(4, M1.fnPtr(M1.fileChannel, 3))
+            Assert.Equal(2, f.DGV.Rows.Count)
+            Key(f, Keys.T Or Keys.Alt Or Keys.Control)
+            Dim back As String = File.ReadAllText(Path.Combine(dir, "glo.tbx.txt"))
+            Assert.Matches("^!\d{8}~\d{6}\t![^\t]*\t!S=0+\t!en\t", back)
+            Assert.Contains(vbCrLf & "house" & vbTab & "maison" & vbTab & vbCrLf & "dog" & vbTab & "chien" & vbTab, back)
+            Assert.Equal(2, M1.fnPtr(M1.fileChannel, 3))
+        Finally
+            Quit(f, dir)
+        End Try
+    End Sub
     <Fact>
     Public Sub CtrlCCopiesTheFilteredLinesCtrlDelDeletesThemCtrlVPastesThemBack()
         Dim dir As String = NewDataDir()
