@@ -388,6 +388,8 @@ Partial Public Module M1
     ''' </summary>
     Sub setThisPrompt()
         Dim p As String = thisPrompt
+        ' the expression as the dialog's box holds it: the user may have changed the selection
+        catClipText = busForm.TextBox1.Text.Trim
         If Len(p) < 2 Then p = theGeneralPrompt
         If Len(p) < 2 Then p = "Give the best translations of the following expression, with a short explanation for each."
         p = Replace(p, "{sl}", flObject(fileChannel).bSourceLang)

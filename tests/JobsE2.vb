@@ -326,6 +326,37 @@ Partial Public Class JobsE2
             CloseDoc(f, dir)
         End Try
     End Sub
+    <Fact>
+    Public Sub E19_AISearchAsksAboutTheExpressionOfItsDialog()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Dim tried As Boolean = False
+        Try
+            M1.catClipText = "cat"
+            OnDialog = Function(d As Form)
+                           If Not TypeOf d Is busForm Then Return False
+                           If tried Then Return True
+                           tried = True
+                           Dim b As busForm = CType(d, busForm)
+                           b.TextBox1.Text = ""
+                           b.BeginInvoke(Sub()
+                                             b.Button1.PerformClick()
+                                             ' the user puts another expression in place of the selected one
+                                             b.TextBox1.Text = "dog"
+                                             b.Button1.PerformClick()
+                                         End Sub)
+                           Return True
+                       End Function
+            showBusForm("AIterminology")
+            Assert.Equal("No search keywords!", Messages(Messages.Count - 1))
+            Assert.NotEqual(MsgBoxResult.Cancel, M1.busformReturn)
+            setThisPrompt()
+            Assert.EndsWith("Target language: fr-FR. Expression: ""dog""", M1.thisPrompt)
+        Finally
+            busFormClose() : M1.catClipText = ""
+            CloseDoc(f, dir)
+        End Try
+    End Sub
     ' What the re-segment dialog's page holds in its "segment" div (tmFormRefresh's replacements), with
     ' the user's change made; OK gives it back as the div's InnerHtml.
     Private Shared Function ResegmentPage(ByVal html As String, ByVal find As String, ByVal put As String) As String
