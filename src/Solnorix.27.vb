@@ -667,7 +667,6 @@ Partial Public Class Solnorix
         targetDocAfterMT = ""
         ' The channel's stored prompt is saved here and put back before leaving.
         originalPrompt = mtTUs(mtChannel)
-        mtTUs(mtChannel) = "" ' a failed request (HTTP error) must not leave the segment's MT as the answer
 
         'mtPost is a string formated as in https POST method
         updatePromptInPost(mtProperties(mtChannel).mtPost, thisPrompt)

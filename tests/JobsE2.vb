@@ -300,7 +300,7 @@ Partial Public Class JobsE2
     End Sub
 
     <Fact>
-    Public Sub E19_AITerminologyNeedsASelection()
+    Public Sub E19_AITerminologySelectionChannelAndDialog()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
         Dim stub As Process = Nothing, port As Integer
@@ -321,18 +321,11 @@ Partial Public Class JobsE2
                 Pump(100)
             Next
             Assert.StartsWith("MT A1 Le chat est grand.", M1.mtTUs(7))
-        Finally
-            If stub IsNot Nothing Then StopStandIn(stub)
-            CloseDoc(f, dir)
-        End Try
-    End Sub
-    <Fact>
-    Public Sub E19_AISearchAsksAboutTheExpressionOfItsDialog()
-        Dim dir As String = NewDataDir()
-        Dim f As Solnorix = OpenDoc(dir)
-        Dim tried As Boolean = False
-        Try
+            ' its search dialog, as a selection would open it: an empty expression is refused, and
+            ' the one the user types there is asked about
+            EditorKey(f, Keys.Escape)
             M1.catClipText = "cat"
+            Dim tried As Boolean = False
             OnDialog = Function(d As Form)
                            If Not TypeOf d Is busForm Then Return False
                            If tried Then Return True
@@ -341,7 +334,6 @@ Partial Public Class JobsE2
                            b.TextBox1.Text = ""
                            b.BeginInvoke(Sub()
                                              b.Button1.PerformClick()
-                                             ' the user puts another expression in place of the selected one
                                              b.TextBox1.Text = "dog"
                                              b.Button1.PerformClick()
                                          End Sub)
@@ -354,6 +346,7 @@ Partial Public Class JobsE2
             Assert.EndsWith("Target language: fr-FR. Expression: ""dog""", M1.thisPrompt)
         Finally
             busFormClose() : M1.catClipText = ""
+            If stub IsNot Nothing Then StopStandIn(stub)
             CloseDoc(f, dir)
         End Try
     End Sub
