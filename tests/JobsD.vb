@@ -14,8 +14,8 @@ Public Class JobsD
     End Function
 
     ' Starts the program on a three-entry TM, opened as the Browse icon opens a file.
-    Private Shared Function OpenTm(ByVal dir As String, ByVal tm As String, Optional ByVal body As String = Nothing) As Solnorix
-        File.WriteAllText(tm, H & If(body, Tu("Hello world", "Bonjour le monde") & Tu("Good day", "Bonne journée") & Tu("Yes", "Oui")), New UTF8Encoding(True))
+    Private Shared Function OpenTm(ByVal dir As String, ByVal tm As String, Optional ByVal body As String = Nothing, Optional ByVal header As String = H) As Solnorix
+        File.WriteAllText(tm, header & If(body, Tu("Hello world", "Bonjour le monde") & Tu("Good day", "Bonne journée") & Tu("Yes", "Oui")), New UTF8Encoding(True))
         Dim f As Solnorix = StartApp(dir)
         g.closeBinaryFile()
         M1.fileName(M1.fileChannel, 0) = tm
@@ -233,15 +233,9 @@ Public Class JobsD
     Public Sub CtrlAltTConvertsAGlossaryToTbxAndBack()
         Dim dir As String = NewDataDir()
         Dim glo As String = Path.Combine(dir, "glo.txt")
-        File.WriteAllText(glo, "!20240101~101010" & vbTab & "!TU" & vbTab & "!S=0000000000" & vbTab & "!en" & vbTab & "!L=0000000002" & vbTab & "!fr" & vbTab & "!M=0000000000" & vbTab & "Solnorix Glossary" & vbCrLf &
-            "house" & vbTab & "maison" & vbCrLf & "dog" & vbTab & "chien" & vbCrLf, New UTF8Encoding(False))
-        Dim f As Solnorix = StartApp(dir)
+        Dim f As Solnorix = OpenTm(dir, glo, "house" & vbTab & "maison" & vbCrLf & "dog" & vbTab & "chien" & vbCrLf,
+            "!20240101~101010" & vbTab & "!TU" & vbTab & "!S=0000000000" & vbTab & "!en" & vbTab & "!L=0000000002" & vbTab & "!fr" & vbTab & "!M=0000000000" & vbTab & "Solnorix Glossary" & vbCrLf)
         Try
-            g.closeBinaryFile()
-            M1.fileName(M1.fileChannel, 0) = glo
-            f.userOpensFile(glo)
-            f.reallyOpenFile()
-            Pump(300)
             ' the input boxes closed: no language, nothing written
             Key(f, Keys.T Or Keys.Alt Or Keys.Control)
             Assert.False(File.Exists(Path.Combine(dir, "glo.tbx")))
