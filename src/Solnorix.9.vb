@@ -894,6 +894,11 @@ skipMeterByTime:
                                     conversionId = tuFields(4)
                                     tuFields(4) = tuFields(6)
                                     tuFields(6) = conversionId
+                                    ' A tab line (TXT output) is written turned round too.
+                                    Dim cols() As String = Split(thisEntry.Trim(allWhite), vbTab)
+                                    If fnPtr(9, 3) = 1 And cols.Length > 6 Then
+                                        thisEntry = Join(cols.Take(3).Concat({cols(5), cols(6), cols(3), cols(4)}).Concat(cols.Skip(7)).ToArray(), vbTab)
+                                    End If
                                 End If
                             End If
                         Else

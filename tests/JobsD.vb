@@ -346,13 +346,23 @@ Public Class JobsD
             Menu(f, "Append a TM")
             Assert.Contains("glossary content to a glossary", Messages(Messages.Count - 1))
             Assert.Equal(txt, File.ReadAllText(tm))
-            ' the other way: the TM's lines become <tu>s before the TMX's </body>
+            ' the other way: the TM's lines become <tu>s before the TMX's </body> (its languages given at the opening)
+            AnswerBusForm(Sub(b)
+                              b.ComboBox1.Text = "EN-US" : b.ComboBox2.Text = "FR-FR"
+                          End Sub)
             g.closeBinaryFile() : M1.fileName(M1.fileChannel, 0) = tmx : f.userOpensFile(tmx) : f.reallyOpenFile() : Pump(300)
             OnDialog = Function(d As Form) TypeOf d Is progressBar OrElse PickFile(d, tm)
             Menu(f, "Append a TM")
             Dim x As String = File.ReadAllText(tmx)
             Assert.Matches("<tuv xml:lang=""FR-FR""><seg>Au revoir</seg></tuv>\s*</tu>\s*</body>\s*</tmx>\s*$", x)
             Assert.Equal(2, Text.RegularExpressions.Regex.Matches(x, "<seg>Merci</seg>").Count)
+            ' a TXT TM the other way round (FR-FR > EN-US): its lines come in turned round
+            Dim rev As String = Path.Combine(dir, "rev.txt")
+            File.WriteAllText(rev, (H & Tu("À demain", "See you tomorrow")).Replace("EN-US", "XX").Replace("FR-FR", "EN-US").Replace("XX", "FR-FR"), New UTF8Encoding(True))
+            g.closeBinaryFile() : M1.fileName(M1.fileChannel, 0) = tm : f.userOpensFile(tm) : f.reallyOpenFile() : Pump(300)
+            OnDialog = Function(d As Form) TypeOf d Is progressBar OrElse PickFile(d, rev)
+            Menu(f, "Append a TM")
+            Assert.Contains("EN-US" & vbTab & "See you tomorrow" & vbTab & "FR-FR" & vbTab & "À demain" & vbCrLf, File.ReadAllText(tm))
         Finally
             Quit(f, dir)
         End Try
