@@ -74,8 +74,6 @@ Partial Public Module M1
         End If
 
         If cfgHas(ini, "LanguageTolerance=") Then languageTolerance = safeIntVal(cfgValue(ini, "LanguageTolerance="))
-        ' As the settings dialog leaves it unticked (0 would let any language code match).
-        If languageTolerance < 2 Then languageTolerance = 2
         adminPassword = cfgValue(ini, "AdminPassword=")
 
         If cfgHas(ini, "TranslationTool=") Then

@@ -591,7 +591,7 @@ Partial Public Module M1
     Public isCase As Integer
     Public isFirstSegment As Integer
     Public keyTimerInSeconds As Double
-    Public languageTolerance As Integer
+    Public languageTolerance As Integer = 2   ' as the settings dialog leaves it unticked (0 lets any language match)
     Public lastBusFormTab As Integer
     Public lastFilterInspectedBlock As Long
     Public lastSearchDirection As Integer
