@@ -461,7 +461,7 @@ Partial Public Class Solnorix
         Call readBinaryText(localSavedBlockPtr, True)
 
         ' Restore the position to the end of the NEW dataBlock so ADDBLOCK starts processing from that offset.
-        flObject(fileChannel).bBlockPointer = localDataBlockPtr
+        flObject(fileChannel).bBlockPointer = localSavedBlockPtr
         ' After the read, dataBlock holds only the new text, so the saved text is put in front of
         ' it.
         dataBlock = savedDataBlock & dataBlock

@@ -262,4 +262,33 @@ Public Class JobsH
             StopServer()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub H1_PagingAndCtrlEndReachTheTailOfALongRemoteFile()
+        StartServer()
+        Dim sb As New Text.StringBuilder
+        For i As Integer = 1 To 300
+            sb.Append(TU("Entry " & i & " of a remote TM that the server sends in several blocks" & StrDup(80, "."), "Ligne " & i))
+        Next
+        File.AppendAllText(Path.Combine(srvDir, "my.txt"), sb.ToString)
+        Dim f As Solnorix = StartApp(dir)
+        Dim last As Func(Of String) = Function() CStr(f.DGV.Rows(f.DGV.Rows.Count - 1).Cells(4).Value)
+        Try
+            Connect(f, "wf://me:pw@127.0.0.1:" & port & "/my.txt")
+            OnDialog = Nothing
+            ' PgDn goes from block to block (cmd 26) down to the last entry.
+            For k As Integer = 1 To 30
+                If last().StartsWith("Entry 300 ") Then Exit For
+                f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.PageDown))
+            Next
+            Assert.StartsWith("Entry 300 ", last())
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Home Or Keys.Control)) : Pump(100)
+            Assert.Equal("The red house", f.DGV.Rows(0).Cells(4).Value)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.End Or Keys.Control)) : Pump(100)
+            Assert.StartsWith("Entry 300 ", last())
+        Finally
+            QuitApp(f)
+            StopServer()
+        End Try
+    End Sub
 End Class

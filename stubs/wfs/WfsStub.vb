@@ -115,10 +115,13 @@ Module WfsStub
                 End If
 
             Case 26, 77
-                ' "blockSize,start": the text from start (0-based, in characters), then a CR and
-                ' the position after it (readBinaryText takes the block's start from it).
+                ' "blockSize,start": whole entries from start (0-based, in characters), the last
+                ' end-of-line left out (readBinaryText adds one and starts the next block after it),
+                ' then a CR and the position after the text (readBinaryText takes the block's start from it).
                 Dim a() As String = Split(para, ",")
                 reply = Mid(text, CInt(a(1)) + 1, CInt(a(0)))
+                If CInt(a(1)) + reply.Length < text.Length And InStrRev(reply, vbLf) > 1 Then reply = Left(reply, InStrRev(reply, vbLf))
+                reply = reply.TrimEnd(ChrW(13), ChrW(10))
                 s.status = "[0.26.] " & reply.Length & " characters from " & a(1)
                 If reply.Length > 0 Then reply &= vbCr & (CInt(a(1)) + reply.Length)
 
