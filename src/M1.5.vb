@@ -241,29 +241,27 @@ Partial Public Module M1
     ''' written.
     ''' </summary>
     Public Sub afterEditEntry(ByVal commit As Boolean)
-        Dim targetCol As Integer
         If commit Then
-            If fnPtr(fileChannel, 3) = 5 And autoMode = 2 Then
-                ' Pretranslation writes no page: the best TM unit at or above the threshold, else the source when asked.
-                newTargetAsSeenInBrowser = ""
-                If safeIntVal(Mid(tmTUs(0), 4, 3)) >= mtThreshold Then
-                    newTargetAsSeenInBrowser = Solnorix.makeTargetSegment(tmTUs(0))
-                ElseIf catCopySource Then
-                    newTargetAsSeenInBrowser = docSourceXLIFF
+            If fnPtr(fileChannel, 3) = 5 Then
+                If autoMode = 2 Then
+                    ' Pretranslation writes no page: the best TM unit at or above the threshold, else the source when asked.
+                    newTargetAsSeenInBrowser = ""
+                    If safeIntVal(Mid(tmTUs(0), 4, 3)) >= mtThreshold Then
+                        newTargetAsSeenInBrowser = Solnorix.makeTargetSegment(tmTUs(0))
+                    ElseIf catCopySource Then
+                        newTargetAsSeenInBrowser = docSourceXLIFF
+                    End If
+                    If newTargetAsSeenInBrowser.Length = 0 Then Exit Sub
+                Else
+                    webBrowserTargetSegmentHTML = getBrowserSegmentInnerHTML(Solnorix.WebBrowserTarget)
+                    targetAsSeenInBrowser = convertHtmlTagsToVisibleTags(webBrowserTargetSegmentHTML)
+                    ' Warnings land in qaTotalWarnings; Alt+Up stays on the segment when there are any.
+                    catTool.runAllQA(True)
+                    newTargetAsSeenInBrowser = untagHTMLtoXLIFF(webBrowserTargetSegmentHTML, 0)
                 End If
-                If newTargetAsSeenInBrowser.Length = 0 Then Exit Sub
-                insertTargetIntoThisEntry()
-                Solnorix.setDGVcellValue(fnPtr(fileChannel, 0), If(catShowNumbers, 2, 1), removePlusToolsTags(newTargetAsSeenInBrowser, False))
-            ElseIf fnPtr(fileChannel, 3) = 5 Then
-                webBrowserTargetSegmentHTML = getBrowserSegmentInnerHTML(Solnorix.WebBrowserTarget)
-                targetAsSeenInBrowser = convertHtmlTagsToVisibleTags(webBrowserTargetSegmentHTML)
-                ' Warnings land in qaTotalWarnings; Alt+Up stays on the segment when there are any.
-                catTool.runAllQA(True)
-                newTargetAsSeenInBrowser = untagHTMLtoXLIFF(webBrowserTargetSegmentHTML, 0)
                 insertTargetIntoThisEntry()
                 ' The target is the third grid column when segment numbers are shown.
-                If catShowNumbers Then targetCol = 2 Else targetCol = 1
-                Solnorix.setDGVcellValue(fnPtr(fileChannel, 0), targetCol, removePlusToolsTags(newTargetAsSeenInBrowser, False))
+                Solnorix.setDGVcellValue(fnPtr(fileChannel, 0), If(catShowNumbers, 2, 1), removePlusToolsTags(newTargetAsSeenInBrowser, False))
             Else
                 lineStatusAndSplit(thisEntry, True)
                 tuFields(fnPtr(fileChannel, 1)) = editedCellText
