@@ -245,7 +245,7 @@ Partial Public Class busForm
                 userTargetLang = Trim(TextBox2.Text)
                 msg = "This option MTs the entire document, for TM matches < 99%.~"
                 msg &= "If you opt out, MT can still be queried one segment a time ""the old way"", as you translate. But in the absence of context, quality may not be optimal, and a delay may occur between segments."
-                ' The extra note appears only while CheckBox1 is disabled.
+                ' The extra note appears only while CheckBox3 is disabled.
                 If CheckBox3.Enabled = False Then msg &= "~(this becomes available if you check the ""Pretranslate"" option above.)"
                 WfMessageBox(msg, MsgBoxStyle.OkOnly, "+Tools")
         End Select
