@@ -126,6 +126,67 @@ Public Module Harness
         p.WaitForExit()
     End Sub
 
+    ''' <summary>
+    ''' A document dropped on the form; its import dialog (preTranslate) is answered en-US to fr-FR,
+    ''' "Pretranslate" set to preMT, and OK.
+    ''' </summary>
+    Public Sub DropDocument(ByVal f As PlusTools.Solnorix, ByVal doc As String, Optional ByVal preMT As Boolean = False)
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is PlusTools.busForm AndAlso PlusTools.M1.busFormDialogName = "preTranslate" Then
+                           Dim b As PlusTools.busForm = CType(d, PlusTools.busForm)
+                           b.ComboBox1.Text = "en-US" : b.ComboBox2.Text = "fr-FR" : b.CheckBox2.Checked = preMT
+                           b.Button1.PerformClick()
+                           Return True
+                       End If
+                       Return False
+                   End Function
+        PlusTools.M1.zh = {doc}
+        f.processDragDrop()
+        Pump(500)
+    End Sub
+
+    ''' <summary>Opens a row's segment in the editor, as Alt+Down in the grid does.</summary>
+    Public Sub OpenRow(ByVal f As PlusTools.Solnorix, ByVal row As Integer)
+        f.DGV.CurrentCell = f.DGV.Rows(row).Cells(1)
+        f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Down Or Keys.Alt))
+        Pump(300)
+    End Sub
+
+    ''' <summary>A DOCX of the given word/document.xml, with its two package parts.</summary>
+    Public Sub MakeDocx(ByVal file As String, ByVal documentXml As String)
+        Using z As IO.Compression.ZipArchive = IO.Compression.ZipFile.Open(file, IO.Compression.ZipArchiveMode.Create)
+            Dim put = Sub(n As String, t As String)
+                          Using w As New StreamWriter(z.CreateEntry(n).Open(), New Text.UTF8Encoding(False))
+                              w.Write(t)
+                          End Using
+                      End Sub
+            put("[Content_Types].xml", "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""rels"" ContentType=""application/vnd.openxmlformats-package.relationships+xml""/><Default Extension=""xml"" ContentType=""application/xml""/><Override PartName=""/word/document.xml"" ContentType=""application/vnd.openxmlformats-officedocument.wordprocessingml.document.main+xml""/></Types>")
+            put("_rels/.rels", "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/officeDocument"" Target=""word/document.xml""/></Relationships>")
+            put("word/document.xml", documentXml)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Starts the MT stand-in on a free port and makes it the engine's server on channel ch: the
+    ''' engine's address api becomes the stand-in's (followed by path), and the engine is active.
+    ''' </summary>
+    Public Function StartMT(ByVal engine As String, ByVal ch As Integer, ByVal api As String, Optional ByVal path As String = "") As Process
+        Dim port As Integer
+        Dim stub As Process = StartStandIn(StandIn("mt/bin/Debug/net48/MtStub.exe"), "", port)
+        PlusTools.g.resetMT(engine)
+        PlusTools.M1.mtProperties(ch).mtDef = Replace(Replace(PlusTools.M1.mtProperties(ch).mtDef, api, "http://127.0.0.1:" & port & path), "[active=no]", "[active=yes]")
+        PlusTools.M1.mtProperties(ch).mtUrl = "" : PlusTools.M1.catUsesMT = True   ' parsed again from the definition
+        Return stub
+    End Function
+
+    ''' <summary>Pumps 100 ms at a time until done, at most that many times.</summary>
+    Public Sub PumpUntil(ByVal done As Func(Of Boolean), ByVal times As Integer)
+        For i As Integer = 1 To times
+            If done() Then Exit For
+            Pump(100)
+        Next
+    End Sub
+
     Public Sub Pump(ByVal ms As Integer)
         Dim sw As Stopwatch = Stopwatch.StartNew()
         Do

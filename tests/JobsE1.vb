@@ -10,21 +10,12 @@ Public Class JobsE1
 
     ' A DOCX of three paragraphs with bold and italic runs.
     Private Shared Sub MakeDocx(ByVal file As String)
-        Using z As ZipArchive = ZipFile.Open(file, ZipArchiveMode.Create)
-            Dim put = Sub(n As String, t As String)
-                          Using w As New StreamWriter(z.CreateEntry(n).Open(), U8)
-                              w.Write(t)
-                          End Using
-                      End Sub
-            put("[Content_Types].xml", "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""rels"" ContentType=""application/vnd.openxmlformats-package.relationships+xml""/><Default Extension=""xml"" ContentType=""application/xml""/><Override PartName=""/word/document.xml"" ContentType=""application/vnd.openxmlformats-officedocument.wordprocessingml.document.main+xml""/></Types>")
-            put("_rels/.rels", "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/officeDocument"" Target=""word/document.xml""/></Relationships>")
-            put("word/document.xml", "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body>" &
-                "<w:p><w:r><w:t xml:space=""preserve"">The </w:t></w:r><w:r><w:rPr><w:b/></w:rPr><w:t>red</w:t></w:r><w:r><w:t xml:space=""preserve""> house is big.</w:t></w:r></w:p>" &
-                "<w:p><w:r><w:t xml:space=""preserve"">The cat is </w:t></w:r><w:r><w:rPr><w:i/></w:rPr><w:t>small</w:t></w:r><w:r><w:t>.</w:t></w:r></w:p>" &
-                "<w:p><w:r><w:t>The dog is black and the cat is white.</w:t></w:r></w:p>" &
-                "<w:p><w:r><w:t>Paris is a big city.</w:t></w:r></w:p>" &
-                "</w:body></w:document>")
-        End Using
+        Harness.MakeDocx(file, "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body>" &
+            "<w:p><w:r><w:t xml:space=""preserve"">The </w:t></w:r><w:r><w:rPr><w:b/></w:rPr><w:t>red</w:t></w:r><w:r><w:t xml:space=""preserve""> house is big.</w:t></w:r></w:p>" &
+            "<w:p><w:r><w:t xml:space=""preserve"">The cat is </w:t></w:r><w:r><w:rPr><w:i/></w:rPr><w:t>small</w:t></w:r><w:r><w:t>.</w:t></w:r></w:p>" &
+            "<w:p><w:r><w:t>The dog is black and the cat is white.</w:t></w:r></w:p>" &
+            "<w:p><w:r><w:t>Paris is a big city.</w:t></w:r></w:p>" &
+            "</w:body></w:document>")
     End Sub
 
     Private Shared Function TU(ByVal s As String, ByVal t As String) As String
@@ -35,7 +26,7 @@ Public Class JobsE1
     Private Shared mtStub As Process
     Private Shared Function OpenDoc(ByVal dir As String, Optional ByVal moreTM As String = "", Optional ByVal preMT As Boolean = False) As Solnorix
         Dim f As Solnorix = StartApp(dir)
-        If preMT Then mtStub = StartMT()
+        If preMT Then mtStub = StartMT("google", 0, "https://www.googleapis.com")
         M1.catTMfile = Path.Combine(dir, "tm.txt")
         File.WriteAllText(M1.catTMfile, "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000002" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf & TU("The dog is black and the cat is white.", "Le chien est noir et le chat est blanc.") &
                           TU("Paris is a big town.", "Paris est une grande ville.") & moreTM, U8)
@@ -43,18 +34,7 @@ Public Class JobsE1
         File.WriteAllText(M1.catGlossaryFile(0), "house" & vbTab & "maison" & vbCrLf & "dog" & vbTab & "chien" & vbCrLf, U8)
         Dim docx As String = Path.Combine(dir, "doc.docx")
         MakeDocx(docx)
-        OnDialog = Function(d As Form)
-                       If TypeOf d Is busForm AndAlso M1.busFormDialogName = "preTranslate" Then
-                           Dim b As busForm = CType(d, busForm)
-                           b.ComboBox1.Text = "en-US" : b.ComboBox2.Text = "fr-FR" : b.CheckBox2.Checked = preMT
-                           b.Button1.PerformClick()
-                           Return True
-                       End If
-                       Return TypeOf d Is progressBar
-                   End Function
-        M1.zh = {docx}
-        f.processDragDrop()
-        Pump(500)
+        DropDocument(f, docx, preMT)
         Return f
     End Function
 
@@ -144,12 +124,6 @@ Public Class JobsE1
         If M1.zg Is Nothing Then ReDim M1.zg(10)
         Return f
     End Function
-
-    Private Shared Sub OpenRow(ByVal f As Solnorix, ByVal row As Integer)
-        f.DGV.CurrentCell = f.DGV.Rows(row).Cells(1)
-        f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Down Or Keys.Alt))
-        Pump(300)
-    End Sub
 
     ' E3: opening a segment scores the TM's units: the same sentence at 100, "town" for "city" below it
     <Fact>
@@ -282,16 +256,6 @@ Public Class JobsE1
             Directory.Delete(dir, True)
         End Try
     End Sub
-    ' Starts the MT stand-in on a free port and points channel 0 (Google form) at it, active
-    Private Shared Function StartMT() As Process
-        Dim port As Integer
-        Dim stub As Process = StartStandIn(StandIn("mt/bin/Debug/net48/MtStub.exe"), "", port)
-        g.resetMT("google")
-        M1.mtProperties(0).mtDef = Replace(Replace(M1.mtProperties(0).mtDef, "https://www.googleapis.com", "http://127.0.0.1:" & port), "[active=no]", "[active=yes]")
-        M1.mtProperties(0).mtUrl = "" : M1.catUsesMT = True   ' parsed again from the definition
-        Return stub
-    End Function
-
     ' E5 (issue 9): opening the tagged "The cat is small." asks the stand-in through channel 0;
     ' the answer, whose segment id matches, is the GT suggestion with its tags, read by the timer
     ' or by F6. The same answer for another segment id is dropped.
@@ -299,14 +263,11 @@ Public Class JobsE1
     Public Sub E5_MachineTranslationThroughTheStandIn()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenCat(dir)
-        Dim stub As Process = StartMT()
+        Dim stub As Process = StartMT("google", 0, "https://www.googleapis.com")
         Try
             OpenRow(f, 1)
             ' the answer arrives after the segment opened: the timer reads it once, without F6
-            For i As Integer = 1 To 40
-                If Len(M1.mtTUs(0)) > 0 Then Exit For
-                Pump(100)
-            Next
+            PumpUntil(Function() Len(M1.mtTUs(0)) > 0, 40)
             Assert.StartsWith("MT GT ‹1›Le chat est ‹2›petit‹3›.‹4›", M1.mtTUs(0))
             Assert.Equal(3, M1.MTstatus(0))
             ' F6 asks again and waits for the answer
@@ -334,10 +295,7 @@ Public Class JobsE1
         Dim f As Solnorix = OpenCat(dir, "", True)
         Dim ali As String = Path.Combine(M1.applicationDir, "doc_GT.ali")
         Try
-            For i As Integer = 1 To 50
-                If File.Exists(ali) Then Exit For
-                Pump(100)
-            Next
+            PumpUntil(Function() File.Exists(ali), 50)
             Dim cache As String = File.ReadAllText(ali)
             StopStandIn(mtStub)
             Assert.Contains("Paris is a big city." & vbTab, cache)

@@ -6,24 +6,6 @@ Imports Xunit
 Imports PlusTools
 
 Partial Public Class JobsE2
-    Private Shared Sub MakeDocx(ByVal file As String, ByVal paras As String())
-        Using z As ZipArchive = ZipFile.Open(file, ZipArchiveMode.Create)
-            Dim put = Sub(n As String, t As String)
-                          Using w As New StreamWriter(z.CreateEntry(n).Open(), New UTF8Encoding(False))
-                              w.Write(t)
-                          End Using
-                      End Sub
-            put("[Content_Types].xml", "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""rels"" ContentType=""application/vnd.openxmlformats-package.relationships+xml""/><Default Extension=""xml"" ContentType=""application/xml""/><Override PartName=""/word/document.xml"" ContentType=""application/vnd.openxmlformats-officedocument.wordprocessingml.document.main+xml""/></Types>")
-            put("_rels/.rels", "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/officeDocument"" Target=""word/document.xml""/></Relationships>")
-            Dim b As New StringBuilder("<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body>")
-            For Each p As String In paras
-                b.Append("<w:p><w:r><w:t>" & p & "</w:t></w:r></w:p>")
-            Next
-            b.Append("</w:body></w:document>")
-            put("word/document.xml", b.ToString())
-        End Using
-    End Sub
-
     Private Shared Function OpenDoc(ByVal dir As String) As Solnorix
         Dim f As Solnorix = StartApp(dir)
         ' a TM as the program writes it: its header line first (a unit at offset 0 would get no index pointer)
@@ -34,19 +16,9 @@ Partial Public Class JobsE2
         M1.catGlossaryFile(0) = Path.Combine(dir, "glo.txt")
         File.WriteAllText(M1.catGlossaryFile(0), "house" & vbTab & "maison" & vbCrLf & "dog" & vbTab & "chien" & vbCrLf, New UTF8Encoding(False))
         Dim docx As String = Path.Combine(dir, "doc.docx")
-        MakeDocx(docx, {"The house is red.", "The cat is big. The dog is small."})
-        OnDialog = Function(d As Form)
-                       If TypeOf d Is busForm Then
-                           Dim b As busForm = CType(d, busForm)
-                           b.ComboBox1.Text = "en-US" : b.ComboBox2.Text = "fr-FR"
-                           b.Button1.PerformClick()
-                           Return True
-                       End If
-                       Return False
-                   End Function
-        M1.zh = {docx}
-        f.processDragDrop()
-        Pump(500)
+        MakeDocx(docx, "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body>" &
+            "<w:p><w:r><w:t>The house is red.</w:t></w:r></w:p><w:p><w:r><w:t>The cat is big. The dog is small.</w:t></w:r></w:p></w:body></w:document>")
+        DropDocument(f, docx)
         Return f
     End Function
 
@@ -54,12 +26,6 @@ Partial Public Class JobsE2
     Private Shared Sub EditorKey(ByVal f As Solnorix, ByVal k As Keys)
         f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(k))
         Pump(400)
-    End Sub
-
-    Private Shared Sub OpenRow(ByVal f As Solnorix, ByVal row As Integer)
-        f.DGV.CurrentCell = f.DGV.Rows(row).Cells(1)
-        f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Down Or Keys.Alt))
-        Pump(300)
     End Sub
 
     ' Quits and forgets the document, TM and glossary, so the next start opens none of them.
@@ -303,7 +269,7 @@ Partial Public Class JobsE2
     Public Sub E19_AITerminologySelectionChannelAndDialog()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
-        Dim stub As Process = Nothing, port As Integer
+        Dim stub As Process = Nothing
         Try
             OpenRow(f, 1)
             EditorKey(f, Keys.A Or Keys.Alt Or Keys.Control)
@@ -311,15 +277,9 @@ Partial Public Class JobsE2
             Assert.Equal("Please select some source expression.", Messages(Messages.Count - 1))
             EditorKey(f, Keys.Escape)
             ' the AI channel it would ask (OpenAI chat form, channel 7), on the stand-in: the segment's answer
-            stub = StartStandIn(StandIn("mt/bin/Debug/net48/MtStub.exe"), "", port)
-            g.resetMT("openai")
-            M1.mtProperties(7).mtDef = Replace(Replace(M1.mtProperties(7).mtDef, "https://api.openai.com", "http://127.0.0.1:" & port & "/api.openai.com"), "[active=no]", "[active=yes]")
-            M1.mtProperties(7).mtUrl = "" : M1.catUsesMT = True
+            stub = StartMT("openai", 7, "https://api.openai.com", "/api.openai.com")
             OpenRow(f, 1)
-            For i As Integer = 1 To 40
-                If Len(M1.mtTUs(7)) > 0 Then Exit For
-                Pump(100)
-            Next
+            PumpUntil(Function() Len(M1.mtTUs(7)) > 0, 40)
             Assert.StartsWith("MT A1 Le chat est grand.", M1.mtTUs(7))
             ' its search dialog, as a selection would open it: an empty expression is refused, and
             ' the one the user types there is asked about
