@@ -126,6 +126,15 @@ Public Module Harness
         p.WaitForExit()
     End Sub
 
+    ''' <summary>What the browse icon runs once its open dialog returned a path.</summary>
+    Public Sub BrowseOpen(ByVal f As PlusTools.Solnorix, ByVal p As String)
+        PlusTools.g.closeBinaryFile()
+        PlusTools.M1.fileName(PlusTools.M1.fileChannel, 0) = p
+        f.userOpensFile(p)
+        f.reallyOpenFile()
+        Pump(300)
+    End Sub
+
     ''' <summary>
     ''' A document dropped on the form; its import dialog (preTranslate) is answered en-US to fr-FR,
     ''' "Pretranslate" set to preMT, and OK.
@@ -164,6 +173,23 @@ Public Module Harness
             put("_rels/.rels", "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/officeDocument"" Target=""word/document.xml""/></Relationships>")
             put("word/document.xml", documentXml)
         End Using
+    End Sub
+
+    ''' <summary>A control and all the controls inside it, at any depth.</summary>
+    Public Function AllControls(ByVal c As Control) As List(Of Control)
+        Dim all As New List(Of Control)({c})
+        For i As Integer = 0 To Integer.MaxValue
+            If i >= all.Count Then Exit For
+            all.AddRange(all(i).Controls.Cast(Of Control)())
+        Next
+        Return all
+    End Function
+
+    ''' <summary>Types a path in the file dialog (Mono's own form) and clicks its button (Open) after this tick.</summary>
+    Public Sub TypeInFileDialog(ByVal d As Form, ByVal path As String, ByVal button As String)
+        Dim all As List(Of Control) = AllControls(d)
+        all.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = path
+        d.BeginInvoke(New MethodInvoker(Sub() all.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = button).PerformClick()))
     End Sub
 
     ''' <summary>

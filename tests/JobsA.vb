@@ -19,14 +19,6 @@ Public Class JobsA
         Return p
     End Function
 
-    ' As the browse icon does once its dialog returns the file.
-    Private Sub OpenFile(ByVal f As Solnorix, ByVal p As String)
-        M1.fileName(M1.fileChannel, 0) = p
-        f.userOpensFile(p)
-        f.reallyOpenFile()
-        Pump(200)
-    End Sub
-
     ' A new process starts with the grid empty (the harness keeps the globals of the last run).
     Private Function Restart(ByVal dir As String) As Solnorix
         M1.dgvRowCount = 0
@@ -49,7 +41,7 @@ Public Class JobsA
         Dim dir As String = NewDataDir()
         Dim tm As String = NewTM(dir, "one.txt")
         Dim f As Solnorix = Restart(dir)
-        OpenFile(f, tm)
+        BrowseOpen(f, tm)
         Assert.Equal(6, f.DGV.Rows.Count)
         Assert.Equal("Hello number 1", f.DGV.Rows(0).Cells(4).Value)
         QuitApp(f)
@@ -106,7 +98,7 @@ Public Class JobsA
     Public Sub A3_QuitAsksAndTheCloseIconDoesNot()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = Restart(dir)
-        OpenFile(f, NewTM(dir, "one.txt"))
+        BrowseOpen(f, NewTM(dir, "one.txt"))
         Dim quitKey As Keys = If(M1.osType = 1, Keys.Q, Keys.F4) Or Keys.Alt
         ' Cancel keeps the program open.
         OnDialog = Function(d As Form)
@@ -172,7 +164,7 @@ Public Class JobsA
     Public Sub A5_TrackBarZoomsTheGridFont()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = Restart(dir)
-        OpenFile(f, NewTM(dir, "one.txt"))
+        BrowseOpen(f, NewTM(dir, "one.txt"))
         f.TrackBar1.Value = 4
         Handler(f, "TrackBar1_MouseUp", New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
         Assert.Equal(4, M1.ptFontSize)
@@ -199,7 +191,7 @@ Public Class JobsA
     Public Sub A6_F2AndHeaderClicksToggleColumnsAndResetWidths()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = Restart(dir)
-        OpenFile(f, NewTM(dir, "one.txt"))
+        BrowseOpen(f, NewTM(dir, "one.txt"))
         Dim all As Integer = VisibleColumns(f)
         Key(f, Keys.F2)
         Dim two As Integer = VisibleColumns(f)
@@ -267,7 +259,7 @@ Public Class JobsA
     Public Sub SettingsDialogAndCountWithTheProgressBar()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = Restart(dir)
-        OpenFile(f, NewTM(dir, "one.txt"))
+        BrowseOpen(f, NewTM(dir, "one.txt"))
         Dim shown As String = "", clicks As Integer = 0
         OnDialog = Function(d As Form)
                        If TypeOf d Is busForm AndAlso Application.OpenForms.OfType(Of WfDialog)().Any() Then Return True
@@ -328,7 +320,7 @@ Public Class JobsA
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = Restart(dir)
         Dim tm As String = NewTM(dir, "one.txt")
-        OpenFile(f, tm)
+        BrowseOpen(f, tm)
         Assert.Equal({"Settings=F4", "Filter=Ctrl+L", "Reorganize file=Ctrl+R", "Custom export=" & Chr(160), "Convert to TMX=Ctrl+Alt+T", "Paste from clipboard=Ctrl+V", "Append a TM=Ctrl+D", "Open in editor=Ctrl+E", "About=F1"}, MenuRows(f).ToArray())
         ' A second click closes it.
         Handler(f, "hamburgerMenu_MouseUp", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
@@ -391,27 +383,8 @@ Public Class JobsA
         Dim f As Solnorix = Restart(dir)
         M1.catTMfile = NewTM(dir, "tm.txt")
         Dim docx As String = Path.Combine(dir, "doc.docx")
-        Using z As IO.Compression.ZipArchive = IO.Compression.ZipFile.Open(docx, IO.Compression.ZipArchiveMode.Create)
-            For Each kv In {({"[Content_Types].xml", "<?xml version=""1.0""?><Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""rels"" ContentType=""application/vnd.openxmlformats-package.relationships+xml""/><Default Extension=""xml"" ContentType=""application/xml""/><Override PartName=""/word/document.xml"" ContentType=""application/vnd.openxmlformats-officedocument.wordprocessingml.document.main+xml""/></Types>"}),
-                            ({"_rels/.rels", "<?xml version=""1.0""?><Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/officeDocument"" Target=""word/document.xml""/></Relationships>"}),
-                            ({"word/document.xml", "<?xml version=""1.0""?><w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body><w:p><w:r><w:t>Hello number 2</w:t></w:r></w:p><w:p><w:r><w:t>The cat is white.</w:t></w:r></w:p></w:body></w:document>"})}
-                Using w As New StreamWriter(z.CreateEntry(kv(0)).Open())
-                    w.Write(kv(1))
-                End Using
-            Next
-        End Using
-        OnDialog = Function(d As Form)
-                       If TypeOf d Is busForm AndAlso M1.busFormDialogName = "preTranslate" Then
-                           Dim b As busForm = CType(d, busForm)
-                           b.ComboBox1.Text = "en-US" : b.ComboBox2.Text = "fr-FR"
-                           b.Button1.PerformClick()
-                           Return True
-                       End If
-                       Return TypeOf d Is progressBar
-                   End Function
-        M1.zh = {docx}
-        f.processDragDrop()
-        Pump(500)
+        MakeDocx(docx, "<?xml version=""1.0""?><w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body><w:p><w:r><w:t>Hello number 2</w:t></w:r></w:p><w:p><w:r><w:t>The cat is white.</w:t></w:r></w:p></w:body></w:document>")
+        DropDocument(f, docx)
         Try
             Assert.Equal(5, M1.fnPtr(M1.fileChannel, 3))
             Assert.Equal({"Settings=F4", "Translate to fuzzy=F9", "Analyze document=F5", "Save translated file=Ctrl+S", "Commit segments=Ctrl+F3", "Run a QA check=Ctrl+Q", "Pretranslate=Ctrl+F5", "About=F1"}, MenuRows(f).ToArray())

@@ -6,15 +6,6 @@ Imports Xunit
 Imports PlusTools
 
 Public Class JobsB
-    ' What iconBrowse_Click runs once the open dialog returned a path.
-    Private Shared Sub BrowseOpen(ByVal f As Solnorix, ByVal p As String)
-        g.closeBinaryFile()
-        M1.fileName(M1.fileChannel, 0) = p
-        f.userOpensFile(p)
-        f.reallyOpenFile()
-        Pump(300)
-    End Sub
-
     ' A new process starts with no tabs and no languages: the globals the tests leave are cleared.
     Private Shared Function Start(ByVal dir As String) As Solnorix
         Clear()
@@ -39,16 +30,7 @@ Public Class JobsB
 
     ' A small DOCX: one paragraph of a plain and a bold run.
     Private Shared Sub MakeDocx(ByVal p As String)
-        Using z As New ZipArchive(File.Create(p), ZipArchiveMode.Create)
-            Dim put = Sub(n As String, t As String)
-                          Using w As New StreamWriter(z.CreateEntry(n).Open())
-                              w.Write(t)
-                          End Using
-                      End Sub
-            put("[Content_Types].xml", "<?xml version=""1.0"" encoding=""UTF-8""?><Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""rels"" ContentType=""application/vnd.openxmlformats-package.relationships+xml""/><Default Extension=""xml"" ContentType=""application/xml""/><Override PartName=""/word/document.xml"" ContentType=""application/vnd.openxmlformats-officedocument.wordprocessingml.document.main+xml""/></Types>")
-            put("_rels/.rels", "<?xml version=""1.0"" encoding=""UTF-8""?><Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/officeDocument"" Target=""word/document.xml""/></Relationships>")
-            put("word/document.xml", "<?xml version=""1.0"" encoding=""UTF-8""?><w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body><w:p><w:r><w:t xml:space=""preserve"">Press the </w:t></w:r><w:r><w:rPr><w:b/></w:rPr><w:t>red button</w:t></w:r><w:r><w:t xml:space=""preserve""> now.</w:t></w:r></w:p><w:p><w:r><w:t>Second paragraph.</w:t></w:r></w:p></w:body></w:document>")
-        End Using
+        Harness.MakeDocx(p, "<?xml version=""1.0"" encoding=""UTF-8""?><w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body><w:p><w:r><w:t xml:space=""preserve"">Press the </w:t></w:r><w:r><w:rPr><w:b/></w:rPr><w:t>red button</w:t></w:r><w:r><w:t xml:space=""preserve""> now.</w:t></w:r></w:p><w:p><w:r><w:t>Second paragraph.</w:t></w:r></w:p></w:body></w:document>")
     End Sub
 
     Private Shared Function TxtTm(ByVal dir As String) As String
@@ -322,14 +304,7 @@ Public Class JobsB
     ' Answers the save dialog as a user: types the name and clicks Save.
     Private Shared Function SaveAs(ByVal p As String) As Func(Of Form, Boolean)
         Return Function(d As Form)
-                   Dim all As New List(Of Control)
-                   Dim walk As Action(Of Control) = Sub(c As Control)
-                                                        all.Add(c)
-                                                        For Each k As Control In c.Controls
-                                                            walk(k)
-                                                        Next
-                                                    End Sub
-                   walk(d)
+                   Dim all As List(Of Control) = AllControls(d)
                    Dim box As ComboBox = all.OfType(Of ComboBox)().FirstOrDefault(Function(c) c.Name = "fileNameComboBox" OrElse c.DropDownStyle = ComboBoxStyle.DropDown)
                    Dim save As Button = all.OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = "Save")
                    If box Is Nothing Or save Is Nothing Then Return False

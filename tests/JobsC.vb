@@ -18,14 +18,6 @@ Public Class JobsC
         Return p
     End Function
 
-    Private Shared Sub OpenTm(ByVal f As Solnorix, ByVal p As String)
-        g.closeBinaryFile()
-        M1.fileName(M1.fileChannel, 0) = p
-        f.userOpensFile(p)
-        f.reallyOpenFile()
-        Pump(300)
-    End Sub
-
     Private Shared Sub Key(ByVal f As Solnorix, ByVal k As Keys)
         f.DGV_KeyDown(f.DGV, New KeyEventArgs(k))
         Pump(100)
@@ -100,7 +92,7 @@ Public Class JobsC
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
         Try
-            OpenTm(f, MakeSmallTm(dir))
+            BrowseOpen(f, MakeSmallTm(dir))
             Assert.Equal(9, M1.dgvRowCount)
             ' defaults: source only, case and numbers ignored, the first of a group kept
             RunFilter(f, 3, Sub(b)
@@ -132,7 +124,7 @@ Public Class JobsC
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
         Try
-            OpenTm(f, MakeSmallTm(dir))
+            BrowseOpen(f, MakeSmallTm(dir))
             ' nothing ticked: the code's message, the dialog stays open until cancelled
             Dim clicks As Integer = 0
             OnDialog = Function(d As Form)
@@ -174,7 +166,7 @@ Public Class JobsC
         Dim f As Solnorix = StartApp(dir)
         Try
             Dim p As String = MakeSmallTm(dir)
-            OpenTm(f, p)
+            BrowseOpen(f, p)
             ' a wrong Regex gets the code's message and the dialog stays open
             Dim clicks As Integer = 0
             OnDialog = Function(d As Form)
@@ -217,7 +209,7 @@ Public Class JobsC
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
         Try
-            OpenTm(f, MakeTm(dir, 400))
+            BrowseOpen(f, MakeTm(dir, 400))
             RunFilter(f, 0, Sub(b)
                                 b.ComboBox1.SelectedIndex = 4 : b.ComboBox2.SelectedIndex = 0 : b.TextBox1.Text = "Pear"
                             End Sub)
@@ -255,7 +247,7 @@ Public Class JobsC
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
         Try
-            OpenTm(f, MakeTm(dir, 400))
+            BrowseOpen(f, MakeTm(dir, 400))
             ' Up on the first line stays there
             Key(f, Keys.Up)
             Assert.Equal("Source line 1 ap", FirstSource(f))
@@ -282,7 +274,7 @@ Public Class JobsC
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
         Try
-            OpenTm(f, MakeSmallTm(dir))
+            BrowseOpen(f, MakeSmallTm(dir))
             Key(f, Keys.F5)
             Assert.StartsWith("Approximately 9 lines found.", Messages(0))
             Assert.Equal(9, M1.dgvRowCount)
@@ -318,7 +310,7 @@ Public Class JobsC
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
         Try
-            OpenTm(f, MakeTm(dir, 400))
+            BrowseOpen(f, MakeTm(dir, 400))
             Key(f, Keys.Control Or Keys.F)
             Assert.True(f.searchBox.Visible)
             SearchKey(f, "Pear", Keys.Return)
@@ -372,7 +364,7 @@ Public Class JobsC
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
         Try
-            OpenTm(f, MakeSmallTm(dir))
+            BrowseOpen(f, MakeSmallTm(dir))
             Concordance(f, "", True, False)
             Assert.Equal("No concordance keywords!", Messages(0))
             Assert.Equal(0, M1.FilterIsApplied(0))
@@ -399,7 +391,7 @@ Public Class JobsC
         Dim f As Solnorix = StartApp(dir)
         Try
             Dim p As String = MakeSmallTm(dir)
-            OpenTm(f, p)
+            BrowseOpen(f, p)
             Dim clicks As Integer = 0, confirms As Integer = 0
             OnDialog = Function(d As Form)
                            If MessageOpen() Then Return False

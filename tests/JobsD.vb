@@ -17,11 +17,7 @@ Public Class JobsD
     Private Shared Function OpenTm(ByVal dir As String, ByVal tm As String, Optional ByVal body As String = Nothing, Optional ByVal header As String = H) As Solnorix
         File.WriteAllText(tm, header & If(body, Tu("Hello world", "Bonjour le monde") & Tu("Good day", "Bonne journée") & Tu("Yes", "Oui")), New UTF8Encoding(True))
         Dim f As Solnorix = StartApp(dir)
-        g.closeBinaryFile()
-        M1.fileName(M1.fileChannel, 0) = tm
-        f.userOpensFile(tm)
-        f.reallyOpenFile()
-        Pump(300)
+        BrowseOpen(f, tm)
         Return f
     End Function
 
@@ -309,13 +305,7 @@ Public Class JobsD
     ' Answers the program's file dialog (Mono's own form) with a path, as typed and opened.
     Private Shared Function PickFile(ByVal d As Form, ByVal path As String) As Boolean
         If Not d.Text.StartsWith("Open") Then Return False
-        Dim all As New List(Of Control)({d})
-        For i As Integer = 0 To Integer.MaxValue
-            If i >= all.Count Then Exit For
-            all.AddRange(all(i).Controls.Cast(Of Control)())
-        Next
-        all.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = path
-        d.BeginInvoke(Sub() all.OfType(Of Button)().First(Function(b) b.Text = "Open").PerformClick())
+        TypeInFileDialog(d, path, "Open")
         Return True
     End Function
 
@@ -350,7 +340,7 @@ Public Class JobsD
             AnswerBusForm(Sub(b)
                               b.ComboBox1.Text = "EN-US" : b.ComboBox2.Text = "FR-FR"
                           End Sub)
-            g.closeBinaryFile() : M1.fileName(M1.fileChannel, 0) = tmx : f.userOpensFile(tmx) : f.reallyOpenFile() : Pump(300)
+            BrowseOpen(f, tmx)
             OnDialog = Function(d As Form) TypeOf d Is progressBar OrElse PickFile(d, tm)
             Menu(f, "Append a TM")
             Dim x As String = File.ReadAllText(tmx)
@@ -359,7 +349,7 @@ Public Class JobsD
             ' a TXT TM the other way round (FR-FR > EN-US): its lines come in turned round
             Dim rev As String = Path.Combine(dir, "rev.txt")
             File.WriteAllText(rev, (H & Tu("À demain", "See you tomorrow")).Replace("EN-US", "XX").Replace("FR-FR", "EN-US").Replace("XX", "FR-FR"), New UTF8Encoding(True))
-            g.closeBinaryFile() : M1.fileName(M1.fileChannel, 0) = tm : f.userOpensFile(tm) : f.reallyOpenFile() : Pump(300)
+            BrowseOpen(f, tm)
             OnDialog = Function(d As Form) TypeOf d Is progressBar OrElse PickFile(d, rev)
             Menu(f, "Append a TM")
             Assert.Contains("EN-US" & vbTab & "See you tomorrow" & vbTab & "FR-FR" & vbTab & "À demain" & vbCrLf, File.ReadAllText(tm))
@@ -428,11 +418,7 @@ Public Class JobsD
                            b.Button1.PerformClick()
                            Return True
                        End Function
-            g.closeBinaryFile()
-            M1.fileName(M1.fileChannel, 0) = tmx
-            f.userOpensFile(tmx)
-            f.reallyOpenFile()
-            Pump(300)
+            BrowseOpen(f, tmx)
             Assert.Equal({"File languages and columns", "client", "project"}, shown)
             Assert.Equal("en-GB", M1.flObject(0).bSourceLang)
             Assert.Equal("de-DE", M1.flObject(0).bTargetLang)

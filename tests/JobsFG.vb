@@ -55,9 +55,7 @@ Public Class JobsFG
         Dim tm As String = Path.Combine(dir, "tm.txt")
         File.WriteAllText(tm, "%20240101~101010" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%en" & vbTab & "%L=0000000001" & vbTab & "%fr" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf &
             "20240101~101010" & vbTab & "TU" & vbTab & "0" & vbTab & "en" & vbTab & "Hello" & vbTab & "fr" & vbTab & "Bonjour" & vbCrLf)
-        M1.fileName(M1.fileChannel, 0) = tm
-        f.userOpensFile(tm)
-        f.reallyOpenFile()
+        BrowseOpen(f, tm)
     End Sub
 
     <Fact>
@@ -405,17 +403,8 @@ Public Class JobsFG
     ' Types a path in the open-file dialog and clicks Open.
     Private Shared Function OpenFile(d As Form, fileName As String) As Boolean
         If d.Tag IsNot Nothing Then Return True
-        Dim all As New List(Of Control)
-        Dim walk As Action(Of Control) = Sub(c As Control)
-                                             all.Add(c)
-                                             For Each k As Control In c.Controls
-                                                 walk(k)
-                                             Next
-                                         End Sub
-        walk(d)
         d.Tag = "typed"
-        all.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
-        d.BeginInvoke(New MethodInvoker(Sub() all.OfType(Of Button)().First(Function(c) c.Text.Replace("&", "") = "Open").PerformClick()))
+        TypeInFileDialog(d, fileName, "Open")
         Return True
     End Function
 
