@@ -569,12 +569,6 @@ Partial Public Module M1
         Dim fp As Integer
         Dim p As Integer = 1
         Dim a As Integer = instrTag(p, xmlText, "<w:p", CompareMethod.Binary)
-        ' the first part opens with the XLIFF head (guessFileType reads the languages from <file>)
-        ' and the original's path, which updateZipped reads back; both lie before the
-        ' "<w:document " that updateZipped starts the part from.
-        If chunkIndex = 0 Then sb.Append("<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<xliff version=""1.2""><file original=""" &
-            IO.Path.GetFileName(docPath) & """ source-language=""" & flObject(fileChannel).bSourceLang & """ target-language=""" &
-            flObject(fileChannel).bTargetLang & """ datatype=""x-docx""><!--WFN" & docPath & "NFW-->" & vbCrLf)
         Do While a > 0
             Dim thePar As String = grabPairedTag(xmlText, "<w:p", fp, a, False)
             If thePar.Length = 0 Then Exit Do
