@@ -536,8 +536,7 @@ Partial Public Module M1
     ' XML text of a field as it goes into a tab line: entities decoded, no tabs or line breaks.
     Private Function ioOneLine(ByVal theText As String) As String
         If theText Is Nothing Then Return ""
-        theText = theText.Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbLf, " ").Replace(vbTab, " ")
-        Return theText.Replace("&lt;", "<").Replace("&gt;", ">").Replace("&quot;", """").Replace("&apos;", "'").Replace("&amp;", "&")
+        Return unescapeCodes(theText.Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbLf, " ").Replace(vbTab, " "))
     End Function
 
     ''' <summary>Trims white space and empty trailing fields of an entry or header line.</summary>
