@@ -136,7 +136,6 @@ Partial Public Module M1
     Private Function ioSplitXmlEntry(ByVal theEntry As String, ByVal splitFields As Boolean) As Integer
         Dim i As Integer
         Dim status As Integer = 1
-        Dim lowEntry As String = theEntry
 
         If splitFields Then
             resetStringArray(tuFields, Math.Max(13, dgvColumnCount(fileChannel)), False)
