@@ -136,7 +136,6 @@ Partial Public Module M1
     Private Function ioSplitXmlEntry(ByVal theEntry As String, ByVal splitFields As Boolean) As Integer
         Dim i As Integer
         Dim status As Integer = 1
-        Dim lowEntry As String = theEntry
 
         If splitFields Then
             resetStringArray(tuFields, Math.Max(13, dgvColumnCount(fileChannel)), False)
@@ -536,8 +535,7 @@ Partial Public Module M1
     ' XML text of a field as it goes into a tab line: entities decoded, no tabs or line breaks.
     Private Function ioOneLine(ByVal theText As String) As String
         If theText Is Nothing Then Return ""
-        theText = theText.Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbLf, " ").Replace(vbTab, " ")
-        Return theText.Replace("&lt;", "<").Replace("&gt;", ">").Replace("&quot;", """").Replace("&apos;", "'").Replace("&amp;", "&")
+        Return unescapeCodes(theText.Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbLf, " ").Replace(vbTab, " "))
     End Function
 
     ''' <summary>Trims white space and empty trailing fields of an entry or header line.</summary>
