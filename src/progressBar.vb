@@ -33,8 +33,6 @@ Public Class progressBar
         ElseIf modelessFormRunning = 1025 Then
             ' Saving the translated document.
             g.updateZipped()
-        ElseIf modelessFormRunning = 1026 Then
-            Solnorix.wfsReplace()
         ElseIf theJob > 0 Then
             Solnorix.processFile(jobCaption)
         ElseIf autoMode > 0 Then
