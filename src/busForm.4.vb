@@ -755,9 +755,6 @@ Partial Public Class busForm
                 placeButtons(iTop, "&OK", "&Cancel")
         End Select
 
-        For Each t As Label In busTabs
-            If busTabPages Is Nothing OrElse CInt(t.Tag) >= busTabPages.Length Then t.Visible = False
-        Next
         ResumeLayout()
         Refresh()
         lastBusFormTab = busFormDialogTab
