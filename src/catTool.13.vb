@@ -23,12 +23,11 @@ Partial Public Module catTool
             If Not fileExists(catGlossaryFile(i), False) Then Continue For
             content = ""
             readFileIntoString(catGlossaryFile(i), content, "")
-            If content Is Nothing Then content = ""
             CatGloContent(i) = content
             content = Replace(Replace(content, vbCrLf, vbCr), vbLf, vbCr)
             ' a tab next to a space would hide the term from the "term + tab" look-up
-            If InStr(content, " " & vbTab) > 0 Then ReplaceIfFound(content, " " & vbTab, vbTab, CompareMethod.Binary)
-            If InStr(content, vbTab & " ") > 0 Then ReplaceIfFound(content, vbTab & " ", vbTab, CompareMethod.Binary)
+            ReplaceIfFound(content, " " & vbTab, vbTab, CompareMethod.Binary)
+            ReplaceIfFound(content, vbTab & " ", vbTab, CompareMethod.Binary)
             CatGloIndexCase(i) = vbCr & content & vbCr
             CatGloIndex(i) = CatGloIndexCase(i).ToLower
         Next
