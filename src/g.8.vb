@@ -395,6 +395,8 @@ Clean:
         Try
             If osType = 0 Then
                 Process.Start("explorer.exe", """" & theFile & """")
+            ElseIf osType = OStypes.Linux Then
+                Process.Start("xdg-open", """" & theFile & """")
             Else
                 Process.Start(theFile)
             End If

@@ -205,6 +205,31 @@ Public Module Harness
         Return stub
     End Function
 
+    ''' <summary>
+    ''' What the program hands to the desktop opener (xdg-open on Linux) while act runs, a line a call:
+    ''' the opener is a script of the test, first on the PATH, that writes down what it was given.
+    ''' </summary>
+    Public Function Opened(ByVal dir As String, ByVal act As Action) As String
+        Dim bin As String = Path.Combine(dir, "bin")
+        Dim log As String = Path.Combine(dir, "opened.txt")
+        Directory.CreateDirectory(bin)
+        File.WriteAllText(Path.Combine(bin, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$@"" >> '" & log & "'" & vbLf)
+        Process.Start(New ProcessStartInfo("chmod", "+x """ & Path.Combine(bin, "xdg-open") & """") With {.UseShellExecute = False}).WaitForExit()
+        Dim oldPath As String = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", bin & ":" & oldPath)
+        Try
+            act()
+        Finally
+            Environment.SetEnvironmentVariable("PATH", oldPath)
+        End Try
+        PumpUntil(Function() File.Exists(log), 15)
+        Pump(300)
+        If Not File.Exists(log) Then Return ""
+        Dim s As String = File.ReadAllText(log).TrimEnd()
+        File.Delete(log)
+        Return s
+    End Function
+
     ''' <summary>Pumps 100 ms at a time until done, at most that many times.</summary>
     Public Sub PumpUntil(ByVal done As Func(Of Boolean), ByVal times As Integer)
         For i As Integer = 1 To times

@@ -232,7 +232,7 @@ Public Class JobsA
                            Dim t As filterTest = CType(d, filterTest)
                            title = t.Text : product = t.Label4.Text : link = t.Label3.Text
                            ' Out of the answerer's tick, so that the licence box gets answered.
-                           ' The link goes to the system's opener (none here: it fails quietly).
+                           ' The link goes to the desktop opener.
                            t.BeginInvoke(New MethodInvoker(Sub()
                                                                t.Button3.PerformClick()
                                                                GetType(filterTest).GetMethod("Label3_Click", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(t, New Object() {t.Label3, EventArgs.Empty})
@@ -242,7 +242,7 @@ Public Class JobsA
                        End If
                        Return False
                    End Function
-        Key(f, Keys.F1)
+        Assert.Equal(M1.homeDocUrl, Opened(dir, Sub() Key(f, Keys.F1)))
         Assert.Equal("About +Tools", title)
         Assert.Equal("Solnorix +Tools", product)
         Assert.Equal("+Tools Documentation", link)

@@ -141,35 +141,6 @@ Public Class JobsB
         Pump(300)
     End Sub
 
-    ' The system's opener as the Windows branch of openProcess calls it ("explorer.exe" "file"),
-    ' replaced by a script of the test that writes down what it was given.
-    Private Shared Function Opened(ByVal dir As String, ByVal act As Action) As String
-        Dim bin As String = Path.Combine(dir, "bin")
-        Dim log As String = Path.Combine(dir, "opened.txt")
-        Directory.CreateDirectory(bin)
-        File.WriteAllText(Path.Combine(bin, "explorer.exe"), "#!/bin/sh" & vbLf & "echo ""$@"" > '" & log & "'" & vbLf)
-        Process.Start(New ProcessStartInfo("chmod", "+x """ & Path.Combine(bin, "explorer.exe") & """") With {.UseShellExecute = False}).WaitForExit()
-        Dim oldPath As String = Environment.GetEnvironmentVariable("PATH")
-        Dim oldOs As Integer = M1.osType
-        Environment.SetEnvironmentVariable("PATH", bin & ":" & oldPath)
-        M1.osType = 0
-        Try
-            act()
-        Finally
-            M1.osType = oldOs
-            Environment.SetEnvironmentVariable("PATH", oldPath)
-        End Try
-        Dim sw As Stopwatch = Stopwatch.StartNew()
-        Do While Not File.Exists(log) And sw.ElapsedMilliseconds < 1500
-            Pump(50)
-        Loop
-        Pump(100)
-        If Not File.Exists(log) Then Return ""
-        Dim s As String = File.ReadAllText(log).Trim()
-        File.Delete(log)
-        Return s
-    End Function
-
     <Fact>
     Public Sub B2_B5_B6_DroppedFilesOpenInTabsThatSwitchCloseAndOpenOutside()
         Dim dir As String = NewDataDir()
