@@ -738,12 +738,15 @@ Partial Public Class Solnorix
         Dim fileFilter As String = ""
         Dim newEntry As String
         Dim newChannel As Integer = -1
+        Dim userInitials As String = fileUserInitials
 
         isCatFile = fnPtr(fileChannel, 3) = 5
-        ' The current channel's column 6 holds slot 22's value while the header and first entry
-        ' are built, and gets its own value back after.
-        pos = fnPtr(fileChannel, 6)
-        fnPtr(fileChannel, 6) = fnPtr(22, 6)
+        ' The header and first entry are built on slot 22, which holds the dialog's languages and
+        ' choices, with a count of 1 and the TM initials; the channel and initials are put back after.
+        pos = fileChannel
+        fileChannel = 22
+        fnPtr(22, 7) = 1
+        If Len(tmFileUserInitials) > 0 Then fileUserInitials = tmFileUserInitials
         ' Slot 22 column 5 at 0 picks TXT, with column 6 choosing glossary or TM; otherwise column
         ' 6 picks TMX (0) or TBX.
         If fnPtr(22, 5) = 0 Then
@@ -769,7 +772,8 @@ Partial Public Class Solnorix
             newName = "PlusTools_GLO.tbx"
         End If
         newEntry = createNewEntry(fileUserInitials, "Edit source text (press Enter)", "Edit target text (press Enter)")
-        fnPtr(fileChannel, 6) = pos
+        fileChannel = pos
+        fileUserInitials = userInitials
         header = header & fileEOL(fileChannel) & newEntry & fileEOL(fileChannel)
         newName = saveFileAs(newName, fileFilter)
 

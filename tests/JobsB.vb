@@ -285,50 +285,75 @@ Public Class JobsB
                End Function
     End Function
 
+    ' Settings (F4), page TM or Glossaries, "Create a ...": TM initials QZ and de-DE > es-ES on the TM
+    ' page, TXT or (xml) TMX/TBX, then the save dialog gets the name.
+    Private Shared Sub CreateFromSettings(ByVal f As Solnorix, ByVal page As String, ByVal xml As Boolean, ByVal p As String)
+        Dim step1 As Boolean = False
+        OnDialog = Function(d As Form)
+                       Dim b As busForm = TryCast(d, busForm)
+                       If b IsNot Nothing Then
+                           If step1 Then Return False
+                           step1 = True
+                           d.BeginInvoke(New MethodInvoker(Sub()
+                                                               Dim tab As Label = b.Controls.OfType(Of Label)().First(Function(l) l.Visible AndAlso TypeOf l.Tag Is Integer AndAlso l.Text = page)
+                                                               GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(tab, {EventArgs.Empty})
+                                                               If page = "TM" Then
+                                                                   b.Button3.PerformClick()
+                                                                   b.TextBox3.Text = "QZ" : b.ComboBox1.Text = "de-DE" : b.ComboBox2.Text = "es-ES"
+                                                               Else
+                                                                   b.Button4.PerformClick()
+                                                               End If
+                                                               b.CheckBox1.Checked = Not xml : b.CheckBox2.Checked = xml
+                                                               b.Button1.PerformClick()
+                                                           End Sub))
+                           Return True
+                       End If
+                       If TypeOf d Is WfDialog Then Return False
+                       Return SaveAs(p)(d)
+                   End Function
+        f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F4))
+        Pump(1500)
+    End Sub
+
     <Fact>
-    Public Sub B7_NewTxtTmFromTheSettings()
+    Public Sub B7_NewTmGlossaryTmxTbxFromTheSettings()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = Start(dir)
         Dim tm As String = Path.Combine(dir, "new.txt")
         Try
-            ' a TM is open (its line ends and languages go to the new file)
+            ' a TM is open (en > fr, 2 entries): the new files take the dialog's languages and initials
             BrowseOpen(f, TxtTm(dir))
-            Dim step1 As Boolean = False
-            OnDialog = Function(d As Form)
-                           Dim b As busForm = TryCast(d, busForm)
-                           If b IsNot Nothing Then
-                               If step1 Then Return False
-                               step1 = True
-                               d.BeginInvoke(New MethodInvoker(Sub()
-                                                                   Dim tab As Label = b.Controls.OfType(Of Label)().First(Function(l) l.Visible AndAlso TypeOf l.Tag Is Integer AndAlso l.Text = "TM")
-                                                                   GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(tab, {EventArgs.Empty})
-                                                                   b.Button3.PerformClick()
-                                                                   b.ComboBox1.Text = "en-US" : b.ComboBox2.Text = "fr-FR"
-                                                                   b.CheckBox1.Checked = True
-                                                                   b.Button1.PerformClick()
-                                                               End Sub))
-                               Return True
-                           End If
-                           If TypeOf d Is WfDialog Then Return False
-                           Return SaveAs(tm)(d)
-                       End Function
-            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F4))
-            Pump(1500)
+            CreateFromSettings(f, "TM", False, tm)
             ' the file holds the header and one sample entry, and opens in a new tab ("Yes" to "the current file?")
             Assert.EndsWith("the current file?", Messages.Last())
             Dim lines() As String = File.ReadAllText(tm).Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
             Assert.Equal(2, lines.Length)
-            Assert.Matches("^%\d{8}~\d{6}\t%TU\t%S=0+\t%en\t", lines(0))
+            Assert.Matches("^%\d{8}~\d{6}\t%QZ\t%S=0+\t%de-DE\t%L=0000000001\t%es-ES\t", lines(0))
             Assert.EndsWith("Solnorix Classic TM", lines(0))
-            Assert.Contains(vbTab & "en" & vbTab & "Edit source text (press Enter)" & vbTab & "fr" & vbTab, lines(1))
+            Assert.Contains(vbTab & "QZ" & vbTab & "0" & vbTab & "de-DE" & vbTab & "Edit source text (press Enter)" & vbTab & "es-ES" & vbTab, lines(1))
             Assert.Equal(1, M1.fileChannel)
             Assert.Equal(tm, M1.fileName(1, 0))
             Assert.Equal(1, M1.fnPtr(1, 3))
             Assert.Equal(1, f.DGV.Rows.Count)
+
+            ' a glossary, a TMX and a TBX from the same choices
+            CreateFromSettings(f, "Glossaries", False, Path.Combine(dir, "glo.txt"))
+            lines = File.ReadAllText(Path.Combine(dir, "glo.txt")).Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+            Assert.Matches("^!\d{8}~\d{6}\t!QZ\t!S=0+\t!de-DE\t!L=0000000001\t!es-ES\t.*Solnorix Glossary$", lines(0))
+            Assert.StartsWith("Edit source text (press Enter)" & vbTab & "Edit target text (press Enter)", lines(1))
+            CreateFromSettings(f, "TM", True, Path.Combine(dir, "new.tmx"))
+            Dim x As String = File.ReadAllText(Path.Combine(dir, "new.tmx"))
+            Assert.Matches("srclang=""de-DE""[^>]* creationid=""QZ""", x)
+            Assert.Matches("<tu [^>]*creationid=""QZ""", x)
+            Assert.Contains("<tuv xml:lang=""de-DE""><seg>Edit source text (press Enter)</seg></tuv>" & vbCrLf & "<tuv xml:lang=""es-ES""><seg>", x)
+            CreateFromSettings(f, "Glossaries", True, Path.Combine(dir, "new.tbx"))
+            x = File.ReadAllText(Path.Combine(dir, "new.tbx"))
+            Assert.Contains("<martif type=""TBX"" xml:lang=""de-DE"">", x)
+            Assert.Contains("<langSet xml:lang=""de-DE""><tig><term>Edit source text (press Enter)</term></tig></langSet>" & vbCrLf & "<langSet xml:lang=""es-ES"">", x)
             ' the save dialog cancelled: nothing is made
             OnDialog = Nothing
             Assert.False(f.createNewFile())
-            Assert.Equal(1, Directory.GetFiles(dir, "*.txt").Length - 1)
+            Assert.Equal(2, Directory.GetFiles(dir, "*.txt").Length - 1)
         Finally
             Quit(f, dir)
         End Try
