@@ -727,24 +727,32 @@
 
         ' The current binary file is closed only when the chosen file exists.
         If fileExists(question, False) Then
+            Dim oldFile As String = fileName(fileChannel, 0), oldTabs As Integer = nbrTabs
             closeBinaryFile()
             fileName(fileChannel, 0) = question                    ' opened file name
             userOpensFile(question)
-            reallyOpenFile()
+            ' A refused file's tab was cleared (doNotOpenFile): the tab's own file is shown again.
+            If Len(fileName(fileChannel, 0)) > 0 Then
+                reallyOpenFile()
+            ElseIf Len(oldFile) > 0 Then
+                fileName(fileChannel, 0) = makeFileName(oldFile)
+                nbrTabs = oldTabs
+                OpenAnyFile()
+            End If
         End If
     End Sub
 
     Sub doNotOpenFile()
+        ' The refused file's tab is cleared, then the tabs are counted up to the first one
+        ' without a file name.
+        fileName(fileChannel, 0) = ""
+        fnPtr(fileChannel, 3) = 0
+        fnPtr(fileChannel, 5) = 0
         nbrTabs = 0
-        ' This finds the first tab slot without a file name; when all five are named the loop
-        ' stops at 5, and slot 5 is the one cleared.
         Do
             If Len(fileName(nbrTabs, 0)) < 1 Then Exit Do
             nbrTabs += 1
         Loop Until nbrTabs > 4
-        fileName(nbrTabs, 0) = ""
-        fnPtr(nbrTabs, 3) = 0
-        fnPtr(nbrTabs, 5) = 0
         drawTabs()
         redrawEditor()
     End Sub

@@ -390,6 +390,7 @@ Partial Public Class Solnorix
 
         Dim projFile As String
         Dim fn2 As String
+        Dim oldChannel As Integer = fileChannel
 
         If WebBrowserTarget.Visible Then Return
         ' zh must hold the dropped paths when this runs; only the first is opened because of Exit
@@ -424,7 +425,13 @@ Partial Public Class Solnorix
             ' The dropped name goes to the tab, as the browse icon does.
             fileName(fileChannel, 0) = projFile
             userOpensFile(projFile)
-            reallyOpenFile()
+            ' A refused file's tab was cleared (doNotOpenFile): the tab shown before comes back.
+            If Len(fileName(fileChannel, 0)) > 0 Then
+                reallyOpenFile()
+            ElseIf Len(fileName(oldChannel, 0)) > 0 Then
+                fileChannel = oldChannel
+                OpenAnyFile()
+            End If
             Exit For
 
         Next

@@ -57,6 +57,33 @@ Public Class JobsB
         Return d
     End Function
 
+    ' The tabs' files and languages, and the current grid's first row.
+    Private Shared Function Tabs(ByVal f As Solnorix) As String
+        Dim s As String = M1.nbrTabs & " tabs, on " & M1.fileChannel
+        For i As Integer = 0 To M1.nbrTabs - 1
+            s &= "|" & Path.GetFileName(M1.fileName(i, 0)) & " " & M1.flObject(i).bSourceLang & ">" & M1.flObject(i).bTargetLang
+        Next
+        Return s & "|" & String.Join(",", Row(f, 0).Values)
+    End Function
+
+    ' A file refused while act opens it: the open dialog gets p and the DOCX import dialog Cancel.
+    ' Returns the tabs after and how many other dialogs of the program showed (its messages aside).
+    Private Shared Function Refused(ByVal f As Solnorix, ByVal p As String, ByVal act As Action) As String
+        Dim others As Integer = 0
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is WfDialog Then Return False
+                       If TypeOf d Is busForm AndAlso M1.busFormDialogName = "preTranslate" Then CType(d, busForm).Button2.PerformClick() : Return True
+                       If TypeOf d Is busForm Then others += 1 : Return False
+                       TypeInFileDialog(d, p, "Open")
+                       Return True
+                   End Function
+        Messages.Clear()
+        act()
+        Pump(500)
+        OnDialog = Nothing
+        Return Tabs(f) & ", " & others & " dialogs"
+    End Function
+
     ' Answers the languages dialog of a TMX/TBX as a user: picks the codes and ticks the types found.
     Private Shared Function PickLanguages(ByVal src As String, ByVal trg As String) As Func(Of Form, Boolean)
         Return Function(d As Form)
@@ -116,11 +143,12 @@ Public Class JobsB
             Assert.Contains("a device", r.Values)
             Assert.Equal("Tastatur", Row(f, 1)("Target term"))
 
-            ' Mistakes: a type the program does not read, a name without an extension.
-            Messages.Clear()
-            File.WriteAllText(Path.Combine(dir, "doc.pdf"), "x")
-            BrowseOpen(f, Path.Combine(dir, "doc.pdf"))
-            Assert.StartsWith("Supported file types are:", Messages(0))
+            ' Mistakes: a type the program does not read, browsed: the tab keeps its file and languages;
+            ' a name without an extension.
+            Dim pdf As String = Path.Combine(dir, "doc.pdf"), before As String = Tabs(f)
+            File.WriteAllText(pdf, "x")
+            Assert.Equal(before & ", 0 dialogs", Refused(f, pdf, Sub() GetType(Solnorix).GetMethod("iconBrowse_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {f, EventArgs.Empty})))
+            Assert.StartsWith("Supported file types are:", Messages.Single())
             Messages.Clear()
             f.userOpensFile(Path.Combine(dir, "README"))
             Pump(200)
@@ -184,6 +212,15 @@ Public Class JobsB
                        End Function
             Assert.Equal("", Opened(dir, Sub() f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Control Or Keys.E))))
             OnDialog = Nothing
+
+            ' A dropped file refused (its type, or Cancel in the DOCX import dialog) leaves the tabs as they were.
+            Dim pdf As String = Path.Combine(dir, "doc.pdf"), docx As String = Path.Combine(dir, "a.docx"), before As String = Tabs(f)
+            File.WriteAllText(pdf, "x")
+            MakeDocx(docx)
+            Assert.Equal(before & ", 0 dialogs", Refused(f, pdf, Sub() Drop(f, pdf)))
+            Assert.StartsWith("Supported file types are:", Messages.Single())
+            Assert.Equal(before & ", 0 dialogs", Refused(f, docx, Sub() Drop(f, docx)))
+            Assert.Empty(Messages)
 
             ' Five tabs at most: a sixth drop gets the code's message.
             For i As Integer = 3 To 6
