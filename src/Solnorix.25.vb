@@ -242,7 +242,8 @@ Partial Public Class Solnorix
                 DGV2rowsAdd("-")
 
                 If InStr(fileName(fileChannel, 0), "://") > 0 Then
-                    DGV2rowsAdd("Send commands=" + ctrlKey + "+T")
+                    DGV2rowsAdd("Send commands=" + ctrlKey + "+" + altKey + "+T")
+                    If FilterIsApplied(fileChannel) = 0 Then DGV2rowsAdd("Reorganize file=" + ctrlKey + "+R")
                 Else
                     If FilterIsApplied(fileChannel) > 0 Then
                         DGV2rowsAdd("Select all=" + ctrlKey + "+A")

@@ -168,7 +168,7 @@ Partial Public Module g
         If writeBuilder(fileChannel) Then theString = strBuild1.ToString
         strBuild1.Length = 0
 
-        catTool.singleParagraphs(theString, True, False)
+        catTool.singleParagraphs(theString, False, True)
         For Each nugget As String In Split(theString, vbCr)
             ' Lines of three characters or fewer are dropped. Text is posted in batches of over
             ' 28000 characters, each followed by a 500 ms pause, and a remainder of ten characters

@@ -205,6 +205,25 @@ Public Module Harness
         Return stub
     End Function
 
+    ''' <summary>Opens the ☰ menu and returns its rows as "Label=Shortcut" (separators left out).</summary>
+    Public Function MenuRows(ByVal f As PlusTools.Solnorix) As List(Of String)
+        GetType(PlusTools.Solnorix).GetMethod("hamburgerMenu_MouseUp", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(f, New Object() {f, New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)})
+        Pump(100)
+        Assert.True(f.DataGridView2.Visible)
+        Return f.DataGridView2.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(1).Value).Trim() & "=" & CStr(r.Cells(2).Value)).Where(Function(t) Not t.StartsWith("-")).ToList()
+    End Function
+
+    ''' <summary>Opens the menu and chooses the row of that label with Enter, as the user does.</summary>
+    Public Sub Choose(ByVal f As PlusTools.Solnorix, ByVal label As String)
+        MenuRows(f)
+        Dim r As DataGridViewRow = f.DataGridView2.Rows.Cast(Of DataGridViewRow)().First(Function(x) CStr(x.Cells(1).Value).Trim() = label)
+        f.DataGridView2.ClearSelection()
+        r.Cells(1).Selected = True
+        GetType(PlusTools.Solnorix).GetMethod("dataGridView2_Keydown", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, New Object() {f.DataGridView2, New KeyEventArgs(Keys.Enter)})
+        Pump(600)
+        Assert.False(f.DataGridView2.Visible)
+    End Sub
+
     ''' <summary>Pumps 100 ms at a time until done, at most that many times.</summary>
     Public Sub PumpUntil(ByVal done As Func(Of Boolean), ByVal times As Integer)
         For i As Integer = 1 To times

@@ -293,24 +293,6 @@ Public Class JobsA
         QuitApp(f)
         Directory.Delete(dir, True)
     End Sub
-    ' A8: opens the ☰ menu and returns its rows as "Label=Shortcut" (separators left out).
-    Private Function MenuRows(ByVal f As Solnorix) As List(Of String)
-        Handler(f, "hamburgerMenu_MouseUp", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
-        Assert.True(f.DataGridView2.Visible)
-        Return f.DataGridView2.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(1).Value).Trim() & "=" & CStr(r.Cells(2).Value)).Where(Function(t) Not t.StartsWith("-")).ToList()
-    End Function
-
-    ' Opens the menu and chooses the row of that label with Enter, as the user does.
-    Private Sub Choose(ByVal f As Solnorix, ByVal label As String)
-        MenuRows(f)
-        Dim r As DataGridViewRow = f.DataGridView2.Rows.Cast(Of DataGridViewRow)().First(Function(x) CStr(x.Cells(1).Value).Trim() = label)
-        f.DataGridView2.ClearSelection()
-        r.Cells(1).Selected = True
-        GetType(Solnorix).GetMethod("dataGridView2_Keydown", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, New Object() {f.DataGridView2, New KeyEventArgs(Keys.Enter)})
-        Pump(600)
-        Assert.False(f.DataGridView2.Visible)
-    End Sub
-
     Private Function Selected() As Integer
         Return M1.singleBlockPtr.Count(Function(c) c = Chr(4))
     End Function

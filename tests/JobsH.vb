@@ -149,10 +149,11 @@ Public Class JobsH
                            If TypeOf d Is busForm Then shown = M1.busFormDialogName & ":" & d.Text
                            Return False
                        End Function
-            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.T Or Keys.Control Or Keys.Alt)) : Pump(500)
+            ' From the ☰ menu, as the user does: the server dialog, then the reorganize command (cmd 4).
+            Choose(f, "Send commands")
             Assert.StartsWith("wfserver", shown)
 
-            f.WFSreorganize() : Pump(300)
+            Choose(f, "Reorganize file")
             Assert.Contains(Messages, Function(m) m.StartsWith("This command reorganizes the file on the server."))
             ' One entry per source and target, sorted by source.
             Dim lines() As String = Split(ServerFile().TrimEnd(), vbCrLf)
@@ -234,7 +235,7 @@ Public Class JobsH
         StartServer()
         File.WriteAllText(Path.Combine(dir, "Clipboard.tmp"),
             "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000002" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "Other TM" & vbCrLf &
-            TU("The white cat", "Le chat blanc") & TU("Der Hund", "Le chien", "DE-DE"))
+            TU("The white cat", "Le chat blanc") & TU("Der Hund", "Le chien", "DE-DE") & TU("A black dog", "Un chien noir") & TU("The grey mouse", "La souris grise"))
         Dim f As Solnorix = StartApp(dir)
         Try
             Connect(f, "wf://me:pw@127.0.0.1:" & port & "/my.txt")
@@ -242,7 +243,7 @@ Public Class JobsH
             ' the German one is left out.
             OnDialog = Function(d As Form) TypeOf d Is progressBar
             f.appendTM(True) : Pump(500)
-            Assert.EndsWith(TU("The white cat", "Le chat blanc"), ServerFile())
+            Assert.EndsWith(TU("The white cat", "Le chat blanc") & TU("A black dog", "Un chien noir") & TU("The grey mouse", "La souris grise"), ServerFile())
             Assert.DoesNotContain("Der Hund", ServerFile())
 
             ' The filter "Source contains house" is run by the server (cmd 15).
@@ -257,6 +258,21 @@ Public Class JobsH
             f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.L Or Keys.Control)) : Pump(500)
             Assert.Equal(1, f.DGV.Rows.Count)
             Assert.Equal("The red house", f.DGV.Rows(0).Cells(4).Value)
+
+            ' F8 removes the filter; a concordance then shows the server's hit.
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F8)) : Pump(300)
+            OnDialog = Function(d As Form)
+                           If TypeOf d Is busForm AndAlso M1.busFormDialogName = "concordance" Then
+                               CType(d, busForm).TextBox1.Text = "tree"
+                               CType(d, busForm).Button1.PerformClick() : Return True
+                           End If
+                           Return False
+                       End Function
+            Messages.Clear()
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.C Or Keys.Control Or Keys.Alt)) : Pump(500)
+            Assert.DoesNotContain(Messages, Function(m) m.Contains("did not find any qualifying data"))
+            Assert.Equal(1, f.DGV.Rows.Count)
+            Assert.Equal("The green tree", f.DGV.Rows(0).Cells(4).Value)
         Finally
             QuitApp(f)
             StopServer()
