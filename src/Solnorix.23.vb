@@ -174,6 +174,8 @@ Partial Public Class Solnorix
         If InStr(fileName(fileChannel, 0), "://") > 0 Then
             checkFilterConcordance()
             dataBlock = postCommandWFR(15, findConc(fileChannel))
+            ' The server has run the filter: its job ends here, as runFilterOnFile ends a local one.
+            theJob = 0
             ' A reply of 10 characters or fewer counts as no result.
             If dataBlock.Length > 10 Then
                 ReplaceIfFound(dataBlock, vbLf, vbCr, vbBinaryCompare)

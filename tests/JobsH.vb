@@ -261,6 +261,7 @@ Public Class JobsH
 
             ' F8 removes the filter; a concordance then shows the server's hit.
             f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F8)) : Pump(300)
+            Assert.Equal(6, f.DGV.Rows.Count)
             OnDialog = Function(d As Form)
                            If TypeOf d Is busForm AndAlso M1.busFormDialogName = "concordance" Then
                                CType(d, busForm).TextBox1.Text = "tree"
