@@ -46,6 +46,18 @@ Public Class JobsH
         Pump(500)
     End Sub
 
+    ' Ctrl+Alt+C, the keywords typed in the concordance dialog.
+    Private Sub Concordance(f As Solnorix, words As String)
+        OnDialog = Function(d As Form)
+                       If TypeOf d Is busForm AndAlso M1.busFormDialogName = "concordance" Then
+                           CType(d, busForm).TextBox1.Text = words
+                           CType(d, busForm).Button1.PerformClick() : Return True
+                       End If
+                       Return False
+                   End Function
+        f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.C Or Keys.Control Or Keys.Alt)) : Pump(500)
+    End Sub
+
     Private Function ServerFile() As String
         Return File.ReadAllText(Path.Combine(srvDir, "my.txt"))
     End Function
@@ -119,14 +131,7 @@ Public Class JobsH
         Dim f As Solnorix = StartApp(dir)
         Try
             Connect(f, "wf://me:pw@127.0.0.1:" & port & "/my.txt")
-            OnDialog = Function(d As Form)
-                           If TypeOf d Is busForm AndAlso M1.busFormDialogName = "concordance" Then
-                               CType(d, busForm).TextBox1.Text = "tree"
-                               CType(d, busForm).Button1.PerformClick() : Return True
-                           End If
-                           Return False
-                       End Function
-            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.C Or Keys.Control Or Keys.Alt)) : Pump(500)
+            Concordance(f, "tree")
             ' The server's entries holding the word (cmd 15) are shown as a filter.
             Assert.Equal(1, f.DGV.Rows.Count)
             Assert.Equal("The green tree", f.DGV.Rows(0).Cells(4).Value)
@@ -262,15 +267,8 @@ Public Class JobsH
             ' F8 removes the filter; a concordance then shows the server's hit.
             f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F8)) : Pump(300)
             Assert.Equal(6, f.DGV.Rows.Count)
-            OnDialog = Function(d As Form)
-                           If TypeOf d Is busForm AndAlso M1.busFormDialogName = "concordance" Then
-                               CType(d, busForm).TextBox1.Text = "tree"
-                               CType(d, busForm).Button1.PerformClick() : Return True
-                           End If
-                           Return False
-                       End Function
             Messages.Clear()
-            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.C Or Keys.Control Or Keys.Alt)) : Pump(500)
+            Concordance(f, "tree")
             Assert.DoesNotContain(Messages, Function(m) m.Contains("did not find any qualifying data"))
             Assert.Equal(1, f.DGV.Rows.Count)
             Assert.Equal("The green tree", f.DGV.Rows(0).Cells(4).Value)
