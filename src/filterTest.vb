@@ -507,7 +507,10 @@ Public Class filterTest
                 ' buildMT writes the fields into mtDef before testMT runs, so a test applies the
                 ' edits to mtProperties(mtChannel) even if the dialog is cancelled afterwards.
                 buildMT()  ' patches together text in formfields, buildMT() needs the textboxes' text
+                Dim openPage As String = busFormDialogName
                 testMT()   'makes a request to the MT url
+                ' its companion took the page name ("testMT"); the settings are redrawn from it
+                busFormDialogName = openPage
             Case "about"
                 ShowLicense()
 
@@ -542,6 +545,10 @@ Public Class filterTest
         If filterDialog Is Nothing Then filterDialog = ""
         currentFormFocus = "filterTest"
         Label3.Cursor = Cursors.Default
+        ' the form is reused: the previous mode's controls are hidden again, as the designer has them
+        For Each c As Control In Controls
+            c.Visible = False
+        Next
         Select Case filterDialog
             Case "fonts"
                 Me.Height = reZoom(410)

@@ -153,11 +153,12 @@ Public Class JobsFG
         Try
             M1.userSourceLang = "en" : M1.userTargetLang = "fr"
             Dim url As String = "http://127.0.0.1:" & port & "/language/translate/v2?key={apiKey}"
+            Dim settingsPage As busForm = Nothing, shown As New List(Of String)
             Settings(f, GetType(busForm), Act(Sub(d)
-                                                  Dim b = CType(d, busForm)
-                                                  GoToTab(b, "MT")
-                                                  b.ListView1.Items(0).Selected = True
-                                                  b.Button5.PerformClick()
+                                                  settingsPage = CType(d, busForm)
+                                                  GoToTab(settingsPage, "MT")
+                                                  settingsPage.ListView1.Items(0).Selected = True
+                                                  settingsPage.Button5.PerformClick()
                                               End Sub),
                      GetType(filterTest), Act(Sub(d)
                                                   Dim t = CType(d, filterTest)
@@ -170,6 +171,7 @@ Public Class JobsFG
                                                   t.Button1.PerformClick()
                                               End Sub),
                      GetType(busForm), Act(Sub(d) CType(d, busForm).Button1.PerformClick()))
+            Assert.Equal("Machine translation", settingsPage.Text)   ' the settings' MT page again after the Test
             Assert.Contains("This MT definition has no URL.", Messages)
             Assert.Contains("Translation: <b>", M1.thisEntry)
             Assert.Contains("[url=" & url & "]", M1.mtProperties(0).mtDef)
@@ -186,7 +188,20 @@ Public Class JobsFG
                      GetType(filterTest), Act(Sub(d) CType(d, filterTest).Button4.PerformClick()),
                      GetType(WfDialog), Nothing,
                      GetType(filterTest), Act(Sub(d) CType(d, filterTest).Button1.PerformClick()),
+                     GetType(busForm), Act(Sub(d)
+                                               Dim b = CType(d, busForm)
+                                               GoToTab(b, "AI agents")
+                                               b.ListView1.Items(0).Selected = True
+                                               b.Button5.PerformClick()
+                                           End Sub),
+                     GetType(filterTest), Act(Sub(d)
+                                                  shown = d.Controls.Cast(Of Control)().Where(Function(c) c.Visible).Select(Function(c) c.Name).ToList()
+                                                  CType(d, filterTest).Button2.PerformClick()
+                                              End Sub),
                      GetType(busForm), Act(Sub(d) CType(d, busForm).Button1.PerformClick()))
+            ' after the MT editor, the agent editor shows its own 14 controls, not the URL, headers, key or Reset
+            Assert.Equal(14, shown.Count)
+            Assert.Empty(shown.Intersect({"TextBox3", "TextBox5", "TextBox7", "Button4"}))
             Assert.Contains("Reset this MT setup to default?", Messages)
             Assert.Contains("[url=https://www.googleapis.com/", M1.mtProperties(0).mtDef)
             Assert.Contains("[key=none]", M1.mtProperties(0).mtDef)
