@@ -669,6 +669,8 @@ Partial Public Class busForm
                 CheckBox1.Checked = Not CheckBox2.Checked
                 iTop += reZoom(68)
                 placeButtons(iTop, "&Create", "&Back")
+                ' Back redraws the settings (Button2_Click): the Cancel that CancelButton gave it would close them
+                Button2.DialogResult = DialogResult.None
 
             Case "languages"
                 Text = "Languages"

@@ -251,6 +251,7 @@ Public Class JobsFG
     Public Sub F5_TmSetupLocalAndRemote()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
+        Dim page As String = ""
         Try
             Settings(f, GetType(busForm), Act(Sub(d)
                                                   Dim b = CType(d, busForm)
@@ -258,10 +259,14 @@ Public Class JobsFG
                                                   b.CheckBox1.Checked = True
                                                   b.CheckBox2.Checked = True
                                                   b.TextBox1.Text = "wf://tm1:pw@127.0.0.1:8089"
-                                                  b.Button3.PerformClick()           ' Create a TM page, then Cancel goes back
+                                                  b.Button3.PerformClick()           ' Create a TM page, then Back goes back
                                                   b.Button2.PerformClick()
-                                                  b.Button1.PerformClick()
-                                              End Sub))
+                                              End Sub),
+                     GetType(busForm), Act(Sub(d)
+                                               page = d.Text                         ' still open, on the TM page
+                                               CType(d, busForm).Button1.PerformClick()
+                                           End Sub))
+            Assert.Equal("Translation memory", page)
             f = Restart(f, dir)
             Assert.True(M1.userUsesTM)
             Assert.True(M1.catRemoteTMactive)
