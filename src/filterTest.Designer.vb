@@ -135,7 +135,7 @@ Partial Class filterTest
         'Button1
         '
         Me.Button1.BackColor = System.Drawing.SystemColors.Control
-        Me.Button1.DialogResult = System.Windows.Forms.DialogResult.OK
+        Me.Button1.DialogResult = System.Windows.Forms.DialogResult.None
         Me.Button1.Location = New System.Drawing.Point(240, 124)
         Me.Button1.Margin = New System.Windows.Forms.Padding(3, 2, 3, 2)
         Me.Button1.Name = "Button1"

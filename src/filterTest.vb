@@ -282,14 +282,12 @@ Public Class filterTest
                 If Len(sourceAsSeenInBrowser) > 1000000 Or Len(targetAsSeenInBrowser) > 1000000 Then
                     WfMessageBox("One of the texts has more than 1 million characters.")
                     blockEvents = False
-                    cancelClosing = True
                     busformReturn = MsgBoxResult.Cancel
                     Exit Sub
                 End If
                 If Len(sourceAsSeenInBrowser) < 1000 Or Len(targetAsSeenInBrowser) < 1000 Then
                     WfMessageBox("One of the texts has less than 1,000 characters.")
                     blockEvents = False
-                    cancelClosing = True
                     busformReturn = MsgBoxResult.Cancel
                     Exit Sub
                 End If

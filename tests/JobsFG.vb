@@ -391,20 +391,35 @@ Public Class JobsFG
                 src &= "The cat number " & i & " is on the table." & vbCrLf
                 trg &= "Le chat numéro " & i & " est sur la table." & vbCrLf
             Next
+            Dim kept As String = ""
             Answer(GetType(filterTest), Act(Sub(d)
                                                 Dim t = CType(d, filterTest)
                                                 t.TextBox1.Text = "fr" : t.TextBox2.Text = "en"
                                                 t.TextBox3.Text = "Too short." : t.TextBox4.Text = "Trop court."
                                                 t.TextBox5.Text = "JD" : t.TextBox6.Text = "ALIGN_en2fr_test.txt"
                                                 t.Button1.PerformClick()              ' refused, stays open
+                                            End Sub),
+                   GetType(WfDialog), Nothing,
+                   GetType(filterTest), Act(Sub(d)
+                                                Dim t = CType(d, filterTest)
                                                 t.TextBox3.Text = trg : t.TextBox4.Text = src
                                                 t.CheckBox2.Checked = True            ' parallel texts
+                                                t.TextBox5.Text = ""
+                                                t.Button1.PerformClick()              ' refused: no user ID
+                                            End Sub),
+                   GetType(WfDialog), Nothing,
+                   GetType(filterTest), Act(Sub(d)
+                                                Dim t = CType(d, filterTest)
+                                                kept = t.TextBox3.Text & t.TextBox4.Text
+                                                t.TextBox5.Text = "JD"
                                                 t.Button1.PerformClick()
                                             End Sub))
             Dim link = f.ToolStripStatusLabel1
             GetType(Solnorix).GetMethod("ToolStripStatusLabel1_MouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {link, New MouseEventArgs(MouseButtons.Left, 1, 5, link.Height - 1, 0)})
             Pump(800)
             Assert.True(Messages.Any(Function(m) m.StartsWith("One of the texts has less than 1,000")), String.Join("|", Messages))
+            Assert.Contains("Please choose a user ID for the TM!", Messages)
+            Assert.Equal(trg & src, kept)
             Assert.Contains(Messages, Function(m) m.StartsWith("40 translation units were aligned"))
             Dim tm As String = File.ReadAllText(Path.Combine(dir, "ALIGN_en2fr_test.txt"))
             ' the English text was swapped to the source side
