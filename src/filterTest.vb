@@ -282,14 +282,12 @@ Public Class filterTest
                 If Len(sourceAsSeenInBrowser) > 1000000 Or Len(targetAsSeenInBrowser) > 1000000 Then
                     WfMessageBox("One of the texts has more than 1 million characters.")
                     blockEvents = False
-                    cancelClosing = True
                     busformReturn = MsgBoxResult.Cancel
                     Exit Sub
                 End If
                 If Len(sourceAsSeenInBrowser) < 1000 Or Len(targetAsSeenInBrowser) < 1000 Then
                     WfMessageBox("One of the texts has less than 1,000 characters.")
                     blockEvents = False
-                    cancelClosing = True
                     busformReturn = MsgBoxResult.Cancel
                     Exit Sub
                 End If
@@ -507,7 +505,10 @@ Public Class filterTest
                 ' buildMT writes the fields into mtDef before testMT runs, so a test applies the
                 ' edits to mtProperties(mtChannel) even if the dialog is cancelled afterwards.
                 buildMT()  ' patches together text in formfields, buildMT() needs the textboxes' text
+                Dim openPage As String = busFormDialogName
                 testMT()   'makes a request to the MT url
+                ' its companion took the page name ("testMT"); the settings are redrawn from it
+                busFormDialogName = openPage
             Case "about"
                 ShowLicense()
 
@@ -542,6 +543,10 @@ Public Class filterTest
         If filterDialog Is Nothing Then filterDialog = ""
         currentFormFocus = "filterTest"
         Label3.Cursor = Cursors.Default
+        ' the form is reused: the previous mode's controls are hidden again, as the designer has them
+        For Each c As Control In Controls
+            c.Visible = False
+        Next
         Select Case filterDialog
             Case "fonts"
                 Me.Height = reZoom(410)

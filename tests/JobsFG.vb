@@ -153,11 +153,12 @@ Public Class JobsFG
         Try
             M1.userSourceLang = "en" : M1.userTargetLang = "fr"
             Dim url As String = "http://127.0.0.1:" & port & "/language/translate/v2?key={apiKey}"
+            Dim settingsPage As busForm = Nothing, shown As New List(Of String)
             Settings(f, GetType(busForm), Act(Sub(d)
-                                                  Dim b = CType(d, busForm)
-                                                  GoToTab(b, "MT")
-                                                  b.ListView1.Items(0).Selected = True
-                                                  b.Button5.PerformClick()
+                                                  settingsPage = CType(d, busForm)
+                                                  GoToTab(settingsPage, "MT")
+                                                  settingsPage.ListView1.Items(0).Selected = True
+                                                  settingsPage.Button5.PerformClick()
                                               End Sub),
                      GetType(filterTest), Act(Sub(d)
                                                   Dim t = CType(d, filterTest)
@@ -170,6 +171,7 @@ Public Class JobsFG
                                                   t.Button1.PerformClick()
                                               End Sub),
                      GetType(busForm), Act(Sub(d) CType(d, busForm).Button1.PerformClick()))
+            Assert.Equal("Machine translation", settingsPage.Text)   ' the settings' MT page again after the Test
             Assert.Contains("This MT definition has no URL.", Messages)
             Assert.Contains("Translation: <b>", M1.thisEntry)
             Assert.Contains("[url=" & url & "]", M1.mtProperties(0).mtDef)
@@ -186,7 +188,20 @@ Public Class JobsFG
                      GetType(filterTest), Act(Sub(d) CType(d, filterTest).Button4.PerformClick()),
                      GetType(WfDialog), Nothing,
                      GetType(filterTest), Act(Sub(d) CType(d, filterTest).Button1.PerformClick()),
+                     GetType(busForm), Act(Sub(d)
+                                               Dim b = CType(d, busForm)
+                                               GoToTab(b, "AI agents")
+                                               b.ListView1.Items(0).Selected = True
+                                               b.Button5.PerformClick()
+                                           End Sub),
+                     GetType(filterTest), Act(Sub(d)
+                                                  shown = d.Controls.Cast(Of Control)().Where(Function(c) c.Visible).Select(Function(c) c.Name).ToList()
+                                                  CType(d, filterTest).Button2.PerformClick()
+                                              End Sub),
                      GetType(busForm), Act(Sub(d) CType(d, busForm).Button1.PerformClick()))
+            ' after the MT editor, the agent editor shows its own 14 controls, not the URL, headers, key or Reset
+            Assert.Equal(14, shown.Count)
+            Assert.Empty(shown.Intersect({"TextBox3", "TextBox5", "TextBox7", "Button4"}))
             Assert.Contains("Reset this MT setup to default?", Messages)
             Assert.Contains("[url=https://www.googleapis.com/", M1.mtProperties(0).mtDef)
             Assert.Contains("[key=none]", M1.mtProperties(0).mtDef)
@@ -236,6 +251,7 @@ Public Class JobsFG
     Public Sub F5_TmSetupLocalAndRemote()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
+        Dim page As String = ""
         Try
             Settings(f, GetType(busForm), Act(Sub(d)
                                                   Dim b = CType(d, busForm)
@@ -243,10 +259,14 @@ Public Class JobsFG
                                                   b.CheckBox1.Checked = True
                                                   b.CheckBox2.Checked = True
                                                   b.TextBox1.Text = "wf://tm1:pw@127.0.0.1:8089"
-                                                  b.Button3.PerformClick()           ' Create a TM page, then Cancel goes back
+                                                  b.Button3.PerformClick()           ' Create a TM page, then Back goes back
                                                   b.Button2.PerformClick()
-                                                  b.Button1.PerformClick()
-                                              End Sub))
+                                              End Sub),
+                     GetType(busForm), Act(Sub(d)
+                                               page = d.Text                         ' still open, on the TM page
+                                               CType(d, busForm).Button1.PerformClick()
+                                           End Sub))
+            Assert.Equal("Translation memory", page)
             f = Restart(f, dir)
             Assert.True(M1.userUsesTM)
             Assert.True(M1.catRemoteTMactive)
@@ -371,20 +391,35 @@ Public Class JobsFG
                 src &= "The cat number " & i & " is on the table." & vbCrLf
                 trg &= "Le chat numéro " & i & " est sur la table." & vbCrLf
             Next
+            Dim kept As String = ""
             Answer(GetType(filterTest), Act(Sub(d)
                                                 Dim t = CType(d, filterTest)
                                                 t.TextBox1.Text = "fr" : t.TextBox2.Text = "en"
                                                 t.TextBox3.Text = "Too short." : t.TextBox4.Text = "Trop court."
                                                 t.TextBox5.Text = "JD" : t.TextBox6.Text = "ALIGN_en2fr_test.txt"
                                                 t.Button1.PerformClick()              ' refused, stays open
+                                            End Sub),
+                   GetType(WfDialog), Nothing,
+                   GetType(filterTest), Act(Sub(d)
+                                                Dim t = CType(d, filterTest)
                                                 t.TextBox3.Text = trg : t.TextBox4.Text = src
                                                 t.CheckBox2.Checked = True            ' parallel texts
+                                                t.TextBox5.Text = ""
+                                                t.Button1.PerformClick()              ' refused: no user ID
+                                            End Sub),
+                   GetType(WfDialog), Nothing,
+                   GetType(filterTest), Act(Sub(d)
+                                                Dim t = CType(d, filterTest)
+                                                kept = t.TextBox3.Text & t.TextBox4.Text
+                                                t.TextBox5.Text = "JD"
                                                 t.Button1.PerformClick()
                                             End Sub))
             Dim link = f.ToolStripStatusLabel1
             GetType(Solnorix).GetMethod("ToolStripStatusLabel1_MouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {link, New MouseEventArgs(MouseButtons.Left, 1, 5, link.Height - 1, 0)})
             Pump(800)
             Assert.True(Messages.Any(Function(m) m.StartsWith("One of the texts has less than 1,000")), String.Join("|", Messages))
+            Assert.Contains("Please choose a user ID for the TM!", Messages)
+            Assert.Equal(trg & src, kept)
             Assert.Contains(Messages, Function(m) m.StartsWith("40 translation units were aligned"))
             Dim tm As String = File.ReadAllText(Path.Combine(dir, "ALIGN_en2fr_test.txt"))
             ' the English text was swapped to the source side
