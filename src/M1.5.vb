@@ -268,6 +268,8 @@ Partial Public Module M1
                 thisEntry = insertFieldIntoTU(fnPtr(fileChannel, 1))
             End If
         End If
+        ' A grid cell's or a freehand edit ends here; a CAT segment's editor is closed by catTool.
+        If fnPtr(fileChannel, 3) <> 5 Then suspendDisplay = False
         If thisEntry = thisEntryBeforeEdit Then Exit Sub
         ' The entry is written where it stood when the edit began.
         thisLinePtr = thisPointerBeforeEdit

@@ -45,6 +45,21 @@ Public Class JobsD
         Pump(200)
     End Sub
 
+    ' Enter on a cell, a new text, Enter: returns the text the edit box showed.
+    Private Shared Function EditCell(ByVal f As Solnorix, ByVal row As Integer, ByVal col As Integer, ByVal text As String) As String
+        f.DGV.CurrentCell = f.DGV.Rows(row).Cells(col)
+        Key(f, Keys.Enter)
+        EditBoxKeyUp(f, Keys.Enter)     ' the release of the Enter that opened the box
+        EditCell = f.gridEditBox.Text
+        f.gridEditBox.Text = text
+        EditBoxKeyUp(f, Keys.Enter)
+    End Function
+
+    ' The grid row whose source is src.
+    Private Shared Function GridRow(ByVal f As Solnorix, ByVal src As String) As Integer
+        Return f.DGV.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells(4).Value) = src).Index
+    End Function
+
     ' A row of the main menu list, as clicked.
     Private Shared Sub Menu(ByVal f As Solnorix, ByVal row As String)
         M1.theDGV2key = row
@@ -75,18 +90,21 @@ Public Class JobsD
             f.gridEditBox.Text = "changed"
             EditBoxKeyUp(f, Keys.Escape)
             Assert.False(f.gridEditBox.Visible)
-            f.DGV.CurrentCell = f.DGV.Rows(1).Cells(6)
-            Key(f, Keys.Enter)
-            EditBoxKeyUp(f, Keys.Enter)
-            Assert.Equal("Bonne journée", f.gridEditBox.Text)
-            f.gridEditBox.Text = "Bonne journée à vous"
-            EditBoxKeyUp(f, Keys.Enter)
+            Assert.Equal("Bonne journée", EditCell(f, 1, 6, "Bonne journée à vous"))
             ' Longer than before: the old line is blanked and the entry goes to the end.
             Dim lines() As String = File.ReadAllLines(tm)
             Assert.Contains("Bonjour le monde", lines(1))
             Assert.Equal("", lines(2).Trim())
             Assert.EndsWith(vbTab & "Good day" & vbTab & "FR-FR" & vbTab & "Bonne journée à vous", lines(4))
             Assert.StartsWith("2024", lines(4))
+            ' the grid shows it at once, and the next edits of the same cell reach the disk
+            Dim r As Integer = GridRow(f, "Good day")
+            Assert.Equal("Bonne journée à vous", f.DGV.Rows(r).Cells(6).Value)
+            Assert.Equal("Bonne journée à vous", EditCell(f, r, 6, "Bonne soirée"))
+            Assert.Equal("Bonne soirée", EditCell(f, GridRow(f, "Good day"), 6, "Bonne soirée à vous tous").Trim())   ' padded in place
+            Assert.Equal("Bonne soirée à vous tous", f.DGV.Rows(GridRow(f, "Good day")).Cells(6).Value)
+            Assert.Single(File.ReadAllLines(tm), Function(l) l.EndsWith(vbTab & "Good day" & vbTab & "FR-FR" & vbTab & "Bonne soirée à vous tous"))
+            Assert.Equal(3, File.ReadAllLines(tm).Count(Function(l) l.StartsWith("2024")))
         Finally
             Quit(f, dir)
         End Try
@@ -107,6 +125,13 @@ Public Class JobsD
             Key(f, Keys.Enter Or Keys.Control)
             Assert.Equal("20240101~120000⮀TU⮀0⮀EN-US⮀Yes⮀FR-FR⮀Oui", shown)
             Assert.EndsWith(vbTab & "Yes" & vbTab & "FR-FR" & vbTab & "Oui vraiment", File.ReadAllLines(tm)(4))
+            ' shown at once; a second free-hand edit and then a cell edit of the entry reach the disk
+            Assert.Equal("Oui vraiment", f.DGV.Rows(GridRow(f, "Yes")).Cells(6).Value)
+            AnswerBusForm(Sub(b) b.TextBox1.Text = b.TextBox1.Text.Replace("Yes", "Yes sir"))
+            f.DGV.CurrentCell = f.DGV.Rows(GridRow(f, "Yes")).Cells(4)
+            Key(f, Keys.Enter Or Keys.Control)
+            Assert.Equal("Oui vraiment", EditCell(f, GridRow(f, "Yes sir"), 6, "Oui"))
+            Assert.Single(File.ReadAllLines(tm), Function(l) l.TrimEnd().EndsWith(vbTab & "Yes sir" & vbTab & "FR-FR" & vbTab & "Oui"))
         Finally
             Quit(f, dir)
         End Try
