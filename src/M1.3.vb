@@ -392,7 +392,7 @@ Partial Public Module M1
             writeStringIntoFile(makeFltFileName(fileName(fileChannel, 0)), dataBlock)
         Else
             ' Same room or less: written in place, padded with spaces. Longer: the old entry is
-            ' blanked and the new one goes to the end of the file.
+            ' blanked and the new one goes to the end of the file, or before </body> in XML.
             oldLen = thisEntryBeforeEdit.Length + diffUTF16toUTF8(thisEntryBeforeEdit)
             newLen = thisEntry.Length + diffUTF16toUTF8(thisEntry)
             filePos = thisLinePtr
@@ -410,7 +410,14 @@ Partial Public Module M1
                 filePos = flObject(fileChannel).bFileLenChars - flObject(fileChannel).bBomSize / (2 - flObject(fileChannel).bUnicode Mod 2)
                 pad = thisEntry
                 If Not pad.EndsWith(vbLf) Then pad &= fileEOL(fileChannel)
-                writeBinaryText(filePos, pad, False)
+                If fnPtr(fileChannel, 5) = 1 Then
+                    ' as an insert goes; insertLineAtPointer leaves the file's tail in thisEntry
+                    thisEntryBeforeEdit = thisEntry
+                    Solnorix.insertLineAtPointer(pad, filePos)
+                    thisEntry = thisEntryBeforeEdit
+                Else
+                    writeBinaryText(filePos, pad, False)
+                End If
             End If
         End If
         thisEntryBeforeEdit = thisEntry

@@ -55,6 +55,22 @@ Public Class JobsD
         EditBoxKeyUp(f, Keys.Enter)
     End Function
 
+    ' Insert on a row, the new entry's source typed, OK.
+    Private Shared Sub InsertEntry(ByVal f As Solnorix, ByVal row As Integer, ByVal src As String)
+        OnDialog = Function(d As Form)
+                       If d.Text <> "New entry" Then Return False
+                       For Each c As Control In d.Controls
+                           If TypeOf c Is TextBox Then c.Text = src
+                       Next
+                       For Each c As Control In d.Controls
+                           If c.Text = "OK" Then CType(c, Button).PerformClick()
+                       Next
+                       Return True
+                   End Function
+        f.DGV.CurrentCell = f.DGV.Rows(row).Cells(4)
+        Key(f, Keys.Insert)
+    End Sub
+
     ' The grid row whose source is src.
     Private Shared Function GridRow(ByVal f As Solnorix, ByVal src As String) As Integer
         Return f.DGV.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells(4).Value) = src).Index
@@ -105,6 +121,22 @@ Public Class JobsD
             Assert.Equal("Bonne soirée à vous tous", f.DGV.Rows(GridRow(f, "Good day")).Cells(6).Value)
             Assert.Single(File.ReadAllLines(tm), Function(l) l.EndsWith(vbTab & "Good day" & vbTab & "FR-FR" & vbTab & "Bonne soirée à vous tous"))
             Assert.Equal(3, File.ReadAllLines(tm).Count(Function(l) l.StartsWith("2024")))
+            ' a TMX: a longer edit and then an insert stay inside <body>
+            Dim tmx As String = Path.Combine(dir, "tm.tmx")
+            File.WriteAllText(tmx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<tmx version=""1.4""><header srclang=""EN-US"" />" & vbCrLf & "<body>" & vbCrLf &
+                String.Concat({"Open it|Ouvrez-le", "Close it|Fermez-le", "Stop|Arrêtez"}.Select(Function(p) "<tu><tuv xml:lang=""EN-US""><seg>" & p.Replace("|", "</seg></tuv><tuv xml:lang=""FR-FR""><seg>") & "</seg></tuv></tu>" & vbCrLf)) &
+                "</body>" & vbCrLf & "</tmx>" & vbCrLf, New UTF8Encoding(True))
+            AnswerBusForm(Sub(b)
+                              b.ComboBox1.Text = "EN-US" : b.ComboBox2.Text = "FR-FR"
+                          End Sub)
+            BrowseOpen(f, tmx)
+            Assert.Equal("Fermez-le", EditCell(f, GridRow(f, "Close it"), 6, "Fermez-la bien"))
+            Assert.Equal("Fermez-la bien", f.DGV.Rows(GridRow(f, "Close it")).Cells(6).Value)
+            InsertEntry(f, 0, "Good night")
+            Dim x As New Xml.XmlDocument
+            x.Load(tmx)
+            Assert.Equal({"Close it", "Good night", "Open it", "Stop"}, x.SelectNodes("//tu/tuv[1]/seg").Cast(Of Xml.XmlNode)().Select(Function(n) n.InnerText).OrderBy(Function(t) t))
+            Assert.Equal("Fermez-la bien", x.SelectSingleNode("//tu[tuv/seg='Close it']/tuv[2]/seg").InnerText)
         Finally
             Quit(f, dir)
         End Try
@@ -143,18 +175,7 @@ Public Class JobsD
         Dim tm As String = Path.Combine(dir, "tm.txt")
         Dim f As Solnorix = OpenTm(dir, tm)
         Try
-            OnDialog = Function(d As Form)
-                           If d.Text <> "New entry" Then Return False
-                           For Each c As Control In d.Controls
-                               If TypeOf c Is TextBox Then c.Text = "Good night"
-                           Next
-                           For Each c As Control In d.Controls
-                               If c.Text = "OK" Then CType(c, Button).PerformClick()
-                           Next
-                           Return True
-                       End Function
-            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(4)
-            Key(f, Keys.Insert)
+            InsertEntry(f, 0, "Good night")
             Assert.Equal(4, f.DGV.Rows.Count)
             Assert.Contains(vbTab & "EN-US" & vbTab & "Good night" & vbTab & "FR-FR" & vbTab & "Target text here", File.ReadAllText(tm))
             ' Delete asks first: No keeps the line, Yes blanks it in place.
