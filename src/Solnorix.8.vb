@@ -94,7 +94,7 @@ Partial Public Class Solnorix
         ReplaceIfFound(dataBlock, vbLf & vbLf & vbLf, vbLf, CompareMethod.Binary)
         ReplaceIfFound(dataBlock, vbLf & vbLf, vbLf, CompareMethod.Binary)
         trimWhiteSpaces(dataBlock, "", 0)
-        zg = Split(dataBlock, vbLf)
+        zg = Split(dataBlock, fileEOL(fileChannel))
         For ptr = 0 To zg.Length - 1 ' find the flagged line
             If InStr(zg(ptr), tempMark) > 0 Then
                 Mid(zg(ptr), 1, 2) = tabCol
@@ -105,7 +105,8 @@ Partial Public Class Solnorix
             WfMessageBox("Line not found!", vbOKOnly, "+Tools")
             Exit Sub
         End If
-        If shiftOneCell = 1 Then len0 = zg.Length - 2 Else len0 = 1 ' last line is junk
+        ' The trim took the final line break: the last line is an entry too.
+        If shiftOneCell = 1 Then len0 = zg.Length - 2 Else len0 = 1
         ' Each row takes column v from its neighbour in the step direction, so the bound keeps k +
         ' shiftOneCell inside zg.
         For k = ptr To len0 Step shiftOneCell
@@ -117,9 +118,11 @@ Partial Public Class Solnorix
             End If
         Next
 
-        zg(k) = ""
+        ' The line past the loop gets an empty cell.
+        srcWords = Split(zg(k), vbTab)
+        If srcWords.Length > v Then srcWords(v) = "" : zg(k) = Join(srcWords, vbTab)
 
-        dataBlock = Join(zg, vbLf) & vbCrLf
+        dataBlock = Join(zg, fileEOL(fileChannel)) & fileEOL(fileChannel)
         writeStringIntoFile(fileName(fileChannel, 0), dataBlock)
 
         ' The cached blocks still hold the content from before the rewrite.

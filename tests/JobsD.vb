@@ -206,10 +206,13 @@ Public Class JobsD
         Try
             f.DGV.CurrentCell = f.DGV.Rows(0).Cells(6)
             Key(f, Keys.Delete Or Keys.Alt)
-            Dim lines() As String = File.ReadAllLines(tm)
+            Dim lines() As String = File.ReadAllText(tm).Split({vbCrLf}, StringSplitOptions.None)
             Assert.EndsWith("Hello world" & vbTab & "FR-FR" & vbTab & "Bonne journée", lines(1))
             Assert.EndsWith("Good day" & vbTab & "FR-FR" & vbTab & "Oui", lines(2))
-            Assert.Equal(2, f.DGV.Rows.Count)
+            ' the last entry stays, with an empty target; every line ends with CR LF
+            Assert.EndsWith("Yes" & vbTab & "FR-FR" & vbTab, lines(3))
+            Assert.Equal({""}, lines.Skip(4))
+            Assert.Equal(3, f.DGV.Rows.Count)
         Finally
             Quit(f, dir)
         End Try
