@@ -500,12 +500,12 @@ Partial Public Class Solnorix
             m = 0
             ' The new row's height is measured from the longer of source and target, at its column
             ' width minus 4, with a limit of 600.
-            If Len(tuFields(1)) > Len(tuFields(2)) Then
-                tu2 = convertHTML2Text(tuFields(1))
-                ctlHeight = getTestSize(tu2, DGV.Columns.Item(1).Width - 4, 600).Height
+            If Len(tuFields(tuSourceIdx)) > Len(tuFields(tuTargetIdx)) Then
+                tu2 = convertHTML2Text(tuFields(tuSourceIdx))
+                ctlHeight = getTestSize(tu2, DGV.Columns.Item(gridSourceIdx).Width - 4, 600).Height
             Else
-                tu2 = convertHTML2Text(tuFields(2))
-                ctlHeight = getTestSize(tu2, DGV.Columns.Item(2).Width - 4, 600).Height
+                tu2 = convertHTML2Text(tuFields(tuTargetIdx))
+                ctlHeight = getTestSize(tu2, DGV.Columns.Item(gridTargetIdx).Width - 4, 600).Height
             End If
             q = gridHeight + ctlHeight
             ' Top rows are removed until the new row fits. At least one row is kept, and no more
@@ -574,7 +574,6 @@ Partial Public Class Solnorix
         Else
             DGV.AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.None
         End If
-        DGV.AutoResizeRows()
         dgvRowCount = DGV.Rows.Count
         ' A single row leaves linePtr untouched.
         If dgvRowCount < 2 Then Exit Sub

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Linq
 Imports System.Text
 Imports System.Windows.Forms
 Imports Xunit
@@ -254,6 +255,16 @@ Public Class JobsC
             Key(f, Keys.Down)
             Assert.Equal(1, f.DGV.CurrentCell.RowIndex)
             Dim n As Integer = M1.dgvRowCount
+            ' Down, then the wheel, past the page's last row: one line each, every row as high as the page's
+            Dim h As Integer = f.DGV.Rows(0).Height
+            For i As Integer = 1 To n - 1
+                Key(f, Keys.Down)
+            Next
+            GetType(Solnorix).GetMethod("DGV_MouseWheel", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {f.DGV, New MouseEventArgs(MouseButtons.None, 0, 0, 0, -120)})
+            Assert.Equal("Source line 3 ap", FirstSource(f))
+            Assert.Equal(n, M1.dgvRowCount)
+            Assert.All(f.DGV.Rows.Cast(Of DataGridViewRow)(), Sub(r) Assert.Equal(h, r.Height))
+            Key(f, Keys.Control Or Keys.Home)
             Key(f, Keys.PageDown)
             Assert.Equal("Source line " & n & " ", FirstSource(f).Substring(0, 12 + CStr(n).Length + 1))
             ' the last line is in the second block of the file
