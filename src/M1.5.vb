@@ -368,6 +368,9 @@ Partial Public Module M1
         busFormDialogName = dialogName
         If busForm.IsHandleCreated Then busFormClose()
         busForm.ShowDialog()
+        ' Closed: busFormClose's flag is cleared now; the form itself is disposed at the next
+        ' showing, so a caller may still read its boxes.
+        busFormShown = False
         ' A job the dialog queued (create TM/GLO, -27) runs on the timer once it is closed.
         If timerFunctionNumber < 0 Then
             Solnorix.Timer1.Start()

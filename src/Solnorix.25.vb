@@ -666,9 +666,9 @@ Partial Public Class Solnorix
         busFormDialogName = ""
         showBusForm("find")
 
-        If busformReturn = MsgBoxResult.Ok Then
-            ' An empty find string or one equal to the replacement is rejected before any work
-            ' starts.
+        If busformReturn = MsgBoxResult.Ok Or busformReturn = MsgBoxResult.Ignore Then
+            ' An empty find string (the dialog answers Ignore) or one equal to the replacement is
+            ' rejected before any work starts.
             If Len(FR_FindText(fileChannel)) < 1 Then
                 WfMessageBox("Nothing to search!", MsgBoxStyle.OkOnly, "Find-replace")
                 Exit Sub

@@ -431,6 +431,23 @@ Public Class JobsC
             Assert.Contains(vbTab & "The dog sleeps." & vbTab, txt)
             Assert.Contains(vbTab & "The cat sleeps." & vbTab, txt)
             Assert.True(File.Exists(Path.ChangeExtension(p, ".bak")))
+            ' Cancel, then an empty Find (which says so): Ctrl+H opens its dialog each time
+            Dim shown As Integer = 0
+            OnDialog = Function(d As Form)
+                           If Not TypeOf d Is busForm Then Return False
+                           Dim b As busForm = CType(d, busForm)
+                           shown += 1
+                           b.TextBox1.Text = ""
+                           b.BeginInvoke(New MethodInvoker(AddressOf If(shown = 1, b.Button2, b.Button1).PerformClick))
+                           Return True
+                       End Function
+            Messages.Clear()
+            For i As Integer = 1 To 3
+                Key(f, Keys.Control Or Keys.H)
+                Pump(300)
+            Next
+            Assert.Equal(3, shown)
+            Assert.Equal({"Nothing to search!", "Nothing to search!"}, Messages)
         Finally
             Done(f, dir)
         End Try
