@@ -268,6 +268,8 @@ Partial Public Module M1
                 thisEntry = insertFieldIntoTU(fnPtr(fileChannel, 1))
             End If
         End If
+        ' A grid cell's or a freehand edit ends here; a CAT segment's editor is closed by catTool.
+        If fnPtr(fileChannel, 3) <> 5 Then suspendDisplay = False
         If thisEntry = thisEntryBeforeEdit Then Exit Sub
         ' The entry is written where it stood when the edit began.
         thisLinePtr = thisPointerBeforeEdit
@@ -366,6 +368,9 @@ Partial Public Module M1
         busFormDialogName = dialogName
         If busForm.IsHandleCreated Then busFormClose()
         busForm.ShowDialog()
+        ' Closed: busFormClose's flag is cleared now; the form itself is disposed at the next
+        ' showing, so a caller may still read its boxes.
+        busFormShown = False
         ' A job the dialog queued (create TM/GLO, -27) runs on the timer once it is closed.
         If timerFunctionNumber < 0 Then
             Solnorix.Timer1.Start()
