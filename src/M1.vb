@@ -142,7 +142,7 @@ Partial Public Module M1
     Public actingSourceAbbreviations As String
     Public actingTargetAbbreviations As String
     Public adminPassword As String
-    Public allCommands As String
+    Public allCommands As String = "Prompt=command|down=down|up=up|end=end|lock=lock|define=define|tags=tags|1=one|2=two|3=three|4=four|5=five|6=six|7=seven|8=eight|"
     Public allOpenXmlFormatsList As String
     Public alternateCharsColon As String
     Public alternateCharsComma As String

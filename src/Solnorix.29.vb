@@ -792,6 +792,35 @@ Partial Public Class Solnorix
         End If
     End Sub
 
+    ' The other toolbar buttons run what their keys run (tooltips in setToolStrip and Solnorix.6.vb).
+    Private Sub tButton_MouseUp(sender As Object, e As MouseEventArgs) Handles tButton0.MouseUp, tButton1.MouseUp, tButton2.MouseUp, tButton3.MouseUp,
+            tButton4.MouseUp, tButton5.MouseUp, tButton7.MouseUp, tButton8.MouseUp, tButton9.MouseUp, tButton10.MouseUp, tButton11.MouseUp,
+            tButton12.MouseUp, tButton13.MouseUp, tButton14.MouseUp
+        Dim buttonNo As Integer = CInt(Mid(CType(sender, Label).Name, 8))
+        Select Case buttonNo
+            Case 0
+                ' In the grid tButton0 starts the translation as Alt+Down there does.
+                If WebBrowserTarget.Visible Then processSpecialKeys(40, True, False, False) Else DGV_KeyDown(DGV, New KeyEventArgs(Keys.Down Or Keys.Alt))
+            Case 1 : processSpecialKeys(38, True, False, False) ' Alt+Up
+            Case 2 : processSpecialKeys(83, True, False, False) ' Alt+S
+            Case 3 : processSpecialKeys(33, True, False, False) ' Alt+PgUp
+            Case 4 : processSpecialKeys(88, True, True, False) ' Ctrl+Alt+X
+            Case 5 : processSpecialKeys(35, True, False, False) ' Alt+End
+            Case 7 : processSpecialKeys(117, False, False, False) ' F6
+            Case 8 : processSpecialKeys(71, False, True, False) ' Ctrl+G
+            Case 9 To 13
+                ' An engine button asks for its model only (tButton9 = [id=.1] ... tButton13 = [id=.5]).
+                catModels = buttonNo - 8
+                processSpecialKeys(117, False, False, False)
+            Case 14
+                ' "All" parks the shown answers and asks again as F6 does; "X" then brings them back.
+                catModels = 0
+                mtTUs(22) = tButton14.Text
+                tButton14.Text = "X"
+                processSpecialKeys(117, False, False, False)
+        End Select
+    End Sub
+
     Private Sub LabelQAtape_MouseUp(sender As Object, e As MouseEventArgs) Handles LabelQAtape.MouseUp
         If e.Button = Windows.Forms.MouseButtons.Right Then
             ' Only right-clicks more than 20 px from the left edge change the QA display.

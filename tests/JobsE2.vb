@@ -86,6 +86,35 @@ Partial Public Class JobsE2
     End Sub
 
     <Fact>
+    Public Sub E2_E7_E9_ToolbarButtonsRunTheirKeys()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir)
+        Dim click = Sub(n As Integer)
+                        GetType(Control).GetMethod("OnMouseUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f.Panel1.Controls("tButton" & n), {New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)})
+                        Pump(400)
+                    End Sub
+        Try
+            ' in the grid tButton0 starts the translation of the current row, in the editor it goes next
+            f.DGV.CurrentCell = f.DGV.Rows(1).Cells(1)
+            click(0)
+            Assert.True(f.WebBrowserTarget.Visible)
+            Assert.Equal("The cat is big.", M1.docSourceXLIFF)
+            click(0)
+            Assert.Equal("The dog is small.", M1.docSourceXLIFF)
+            click(1)
+            Assert.Equal("The cat is big.", M1.docSourceXLIFF)
+            click(2)
+            Assert.Equal("The cat is big.", M1.targetAsSeenInBrowser)
+            click(8)
+            Assert.Contains(Messages, Function(m) m.Contains("This feature uses the internet"))
+            click(5)
+            Assert.False(f.WebBrowserTarget.Visible)
+        Finally
+            CloseDoc(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub E6_PrefillWithBestTMMatch()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
@@ -198,15 +227,14 @@ Partial Public Class JobsE2
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
         Try
-            ' the command table as the settings write it; the timer reads the target for the trigger
-            M1.allCommands = "Prompt=computer|next=next segment|back=previous segment|"
-            M1.dicCommands(0, 0) = ""
+            ' the shipped command table; the timer reads the target for the trigger
             M1.dictationMode = True
             OpenRow(f, 0)
             Pump(400)
-            Assert.Equal("computer", M1.dicCommands(0, 1))
-            Assert.Equal("next segment", M1.dicCommands(1, 1))
-            ' the page holds no "computer next segment" here (no engine): the segment stays
+            Assert.Equal("command", M1.dicCommands(0, 1))
+            Assert.Equal("down", M1.dicCommands(1, 1))
+            Assert.Equal("1", M1.dicCommands(7, 0))
+            ' the page holds no "command down" here (no engine): the segment stays
             Assert.Equal("The house is red.", M1.docSourceXLIFF)
             ' command 1 (next) as dictationProcess runs it once found in the target
             catTool.dictateRunCommand(1)

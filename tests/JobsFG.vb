@@ -294,10 +294,12 @@ Public Class JobsFG
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
         Try
-            M1.allCommands = "Prompt=computer|next=go on|previous=go back|"
+            Dim listed As String = ""
             Settings(f, GetType(busForm), Act(Sub(d)
                                                   Dim b = CType(d, busForm)
                                                   GoToTab(b, "Dictation")
+                                                  listed = b.TextBox1.Text & ":" & String.Join(",", b.ListView1.Items.Cast(Of ListViewItem)().Select(Function(i) i.Text & "=" & i.SubItems(1).Text))
+                                                  If b.ListView1.Items.Count < 2 Then b.Button2.PerformClick() : Return
                                                   b.CheckBox1.Checked = True
                                                   b.ListView1.Items(1).Selected = True
                                                   Dim edit = GetType(busForm).GetMethod("ListView1_KeyDown", BindingFlags.NonPublic Or BindingFlags.Instance)
@@ -307,7 +309,7 @@ Public Class JobsFG
                                               End Sub),
                      GetType(WfDialog), Act(Sub(d)
                                                 Dim w = CType(d, WfDialog)
-                                                Assert.Equal("go back", w.TextBox1.Text)
+                                                Assert.Equal("up", w.TextBox1.Text)
                                                 w.TextBox1.Text = "step back"
                                                 w.ButtonOK.PerformClick()
                                             End Sub),
@@ -316,10 +318,15 @@ Public Class JobsFG
                                                 w.TextBox1.Text = ""           ' an empty call word keeps the old one
                                                 w.ButtonOK.PerformClick()
                                             End Sub))
+            ' the shipped table: the trigger, the six commands, the digits
+            Assert.Equal("command:down=down,up=up,end=end,lock=lock,define=define,tags=tags,1=one,2=two,3=three,4=four,5=five,6=six,7=seven,8=eight", listed)
             Assert.Equal(2, Messages.Where(Function(m) m = "Call word:").Count())
             f = Restart(f, dir)
             Assert.True(M1.dictationMode)
-            Assert.Equal("Prompt=computer|next=go on|previous=step back|", M1.allCommands)
+            Assert.Equal("Prompt=command|down=down|up=step back|end=end|lock=lock|define=define|tags=tags|1=one|2=two|3=three|4=four|5=five|6=six|7=seven|8=eight|", M1.allCommands)
+            ' the timer's dictation step takes the kept call word into its table
+            catTool.dictationProcess()
+            Assert.Equal("step back", M1.dicCommands(2, 1))
         Finally
             QuitApp(f)
             Directory.Delete(dir, True)
