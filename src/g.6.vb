@@ -147,10 +147,10 @@ Partial Public Module g
         ' Headers shorter than 20 characters are never rewritten.
         If lineStart < 20 Then Exit Sub
         listReplaceChars(vPref, "%!", "")
-        zh = Split(Mid$(vPref + " ", pointTmp), Chr(9))
-        ' ReDim Preserve to 6 keeps at least fields 0 to 6. It also cuts off any extra fields,
-        ' which the classic branch then extends to 12 (0 to 11).
-        ReDim Preserve zh(6)
+        zh = Split(vPref, Chr(9))
+        ' ReDim Preserve to 7 keeps at least fields 0 to 7 (the title last). It also cuts off any
+        ' extra fields, which the classic branch then extends to 12 (0 to 11).
+        ReDim Preserve zh(7)
         If fnPtr(fileChannel, 6) = 0 Then  '  classic 
             keyWord = "%"
             If UBound(zh) < 11 Then ReDim Preserve zh(11)
@@ -165,7 +165,7 @@ Partial Public Module g
             zh(7) = "Solnorix Classic TM"
         Else    '  DEV12  glossary
             keyWord = "!"
-            zh(0) = keyWord & "Solnorix Glossary"
+            zh(7) = "Solnorix Glossary"
         End If
         zh(0) = keyWord & zh(0)  '  add !/% to first entries when present originally
         zh(1) = keyWord & zh(1)
@@ -182,21 +182,22 @@ Partial Public Module g
         zh(6) = keyWord & "M=" & CStr(fnPtr(fileChannel, 8)).PadLeft(10, "0")
         '  If the header info is bigger than the tu's pointTmp will be negative
         line1 = Join(zh, vbTab)
-        ' The slack left after the new header. At zero or below, the next steps shorten the header
+        trimTU(line1)
+        ' The slack left after the new header. Below zero, the next steps shorten the header
         ' until it fits the old space.
         pointTmp = lineStart - line1.Length
-        If pointTmp < 1 Then
+        If pointTmp < 0 Then
             listReplaceSpecial(line1, "^009 ^009, ^009:^009," & StrDup(3, Chr(9)) & ":^009,Solnorix:,Classic:,Glossary:,=0000:=,=000:=,=00:=,=0:=,,", CompareMethod.Text)
             zh = Split(line1, vbTab)
             pointTmp = lineStart - line1.Length
         End If
-        If pointTmp < 1 Then '  remove leading zeroes on Len= and Mem=
+        If pointTmp < 0 Then '  remove leading zeroes on Len= and Mem=
             ' Shortens every zero-padded count by three characters, for example "S=0000001234" to
             ' "S=0001234".
             line1 = Replace(line1, "=000", "=")
             pointTmp = lineStart - line1.Length
         End If
-        If pointTmp < 1 Then '  remove leading zeroes on Len= and Mem=
+        If pointTmp < 0 Then '  remove leading zeroes on Len= and Mem=
             ' Second pass on the same fields: "S=0001234" becomes "S=01234".
             line1 = Replace(line1, "=00", "=")
             pointTmp = lineStart - line1.Length
@@ -204,7 +205,7 @@ Partial Public Module g
 
         ' Last resort when even short counts do not fit. Type 2 keeps only the S= and L= fields.
         ' Other types drop everything from field 7 on and reduce the user field to its marker.
-        If pointTmp < 1 Then
+        If pointTmp < 0 Then
             If fnPtr(fileChannel, 3) = 2 Then
                 zh(0) = "!W"
                 zh(1) = "!X"
@@ -227,20 +228,15 @@ Partial Public Module g
         trimTU(line1)  '  make sure we save $ after source document name
         '	 if no padding spaces were specified, add as many tabs as needed (cr/lf are already removed, but vbTab separates header from first entry!
         pointTmp = lineStart - line1.Length
-        ' Write only when there is slack beyond one end-of-line, or when the old first line lacks
-        ' the current L= count.
-        If (pointTmp > fileEOL(fileChannel).Length) Or (InStr(vPref,
+        ' Write when the header fits the room it had, or when the old first line lacks the current
+        ' L= count.
+        If (pointTmp >= 0) Or (InStr(vPref,
              CStr(fnPtr(fileChannel, 7)), CompareMethod.Binary) = 0) Then  ' always need to write the first line if the document is CSV else  recover LenChars from first header
             If (pointTmp < 0) Then pointTmp = 0  ' if the document is CSV we need to write the first line, but the header may be shorter than before
-            ' When the slack is larger than a CRLF, pad with an end-of-line plus tabs so the total
-            ' equals lineStart. For lineStart 120, a 100-character line1 and CRLF, this appends
-            ' CRLF and 18 tabs.
-            If pointTmp - vbCrLf.Length > 0 Then
-                line1 = line1 & fileEOL(fileChannel) & StrDup(pointTmp - fileEOL(fileChannel).Length, vbTab)
-            Else
-                If pointTmp > 0 Then
-                    line1 = line1 & StrDup(pointTmp, vbTab)
-                End If
+            ' The slack is padded with tabs on the header line, so the total equals lineStart.
+            ' For lineStart 120 and a 100-character line1, this appends 20 tabs.
+            If pointTmp > 0 Then
+                line1 = line1 & StrDup(pointTmp, vbTab)
             End If
 
             startAt = 0

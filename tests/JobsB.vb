@@ -227,6 +227,34 @@ Public Class JobsB
         End Try
     End Sub
 
+    ' The TM and glossary headers keep their fields (only the S= count changes), on their own line.
+    <Fact>
+    Public Sub B5_TxtHeadersStayAfterTabSwitchesAndAQuit()
+        Dim dir As String = NewDataDir()
+        Dim files() As String = {TxtTm(dir), TxtGlo(dir)}
+        Dim before() As String = files.Select(Function(p) File.ReadAllText(p)).ToArray()
+        Dim f As Solnorix = Start(dir)
+        Try
+            Drop(f, files(0))
+            Drop(f, files(1))
+            For i As Integer = 1 To 2
+                TabMouseUp(f, 0, MouseButtons.Left)
+                TabMouseUp(f, 1, MouseButtons.Left)
+            Next
+            TabMouseUp(f, 0, MouseButtons.Left)
+            QuitApp(f)
+            For i As Integer = 0 To 1
+                Assert.Equal(Text.RegularExpressions.Regex.Replace(before(i), "S=0+", "S=" & New FileInfo(files(i)).Length.ToString("D10")), File.ReadAllText(files(i)))
+            Next
+            M1.dgvRowCount = 0
+            f = Start(dir)
+            Assert.Equal("Hello world", Row(f, 0)("Source"))
+            Assert.Equal(2, f.DGV.Rows.Count)
+        Finally
+            Quit(f, dir)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub B3_B4_B8_DocxBecomesAPtxlfInCatModeAndXliffOpensWithItsLanguages()
         Dim dir As String = NewDataDir()
