@@ -327,7 +327,14 @@ Partial Public Module M1
         Dim newText As String = tuFields(fieldIdx)
         If newText Is Nothing Then newText = ""
         If fieldIdx <= UBound(ioFieldPos) AndAlso ioFieldPos(fieldIdx) >= 0 AndAlso ioFieldPos(fieldIdx) + ioFieldLen(fieldIdx) <= thisEntry.Length Then
-            Return Mid(thisEntry, 1, ioFieldPos(fieldIdx)) & newText & Mid(thisEntry, ioFieldPos(fieldIdx) + ioFieldLen(fieldIdx) + 1)
+            Dim p As Integer = ioFieldPos(fieldIdx)
+            Dim oldLen As Integer = ioFieldLen(fieldIdx)
+            ' The fields after this one move with it, so a second field can be put back too.
+            For i As Integer = 0 To UBound(ioFieldPos)
+                If ioFieldPos(i) > p Then ioFieldPos(i) += newText.Length - oldLen
+            Next
+            ioFieldLen(fieldIdx) = newText.Length
+            Return Mid(thisEntry, 1, p) & newText & Mid(thisEntry, p + oldLen + 1)
         End If
         If fnPtr(fileChannel, 5) = 0 And fnPtr(fileChannel, 3) <> 5 Then
             ' A text line without that field yet: the line is joined again with its line end.
@@ -688,7 +695,9 @@ Partial Public Module M1
         ' Channel 9 takes the output file; its type flags follow the output extension.
         fileChannel = 9
         closeBinaryFile()
-        If fileExists(target, True) Then
+        ' An earlier output is deleted; only one that could not be deleted refuses the job.
+        fileExists(target, True)
+        If fileExists(target, False) Then
             fileChannel = keepChannel
             WfMessageBox("Cannot write~~" & target, MsgBoxStyle.OkOnly, "+Tools")
             Return False

@@ -681,20 +681,19 @@ skipMeterByTime:
                         addToAnalysis(tuFields(tuSourceIdx))
 
                     Case 3
-                        If fnPtr(fileChannel, 5) = 0 Then
-                            StripMultipleSpaces(thisEntry)
-                        ElseIf askFixUnescaped Then
-                            checkUnescaped(tuFields(4))
-                            checkUnescaped(tuFields(6))
-                        End If
-                        If reorganizeRemoveTags Then
-                            If fnPtr(fileChannel, 5) <> 0 Then
-                                convertXml2Text(tuFields(4), True)
-                                convertXml2Text(tuFields(6), True)
-                            Else
-                                DeleteTagsFromString(tuFields(4), "tf")
-                                DeleteTagsFromString(tuFields(6), "tf")
-                            End If
+                        If fnPtr(fileChannel, 5) <> 0 And (askFixUnescaped Or reorganizeRemoveTags) Then
+                            ' The cleaned fields go back, escaped, into the unit's own markup; tags
+                            ' that stay are set aside meanwhile.
+                            For Each idx As Integer In {tuSourceIdx, tuTargetIdx}
+                                If Not reorganizeRemoveTags Then escapeTagsInString(tuFields(idx))
+                                convertXml2Text(tuFields(idx), True)
+                                checkUnescaped(tuFields(idx))
+                                restoreTagsInString(tuFields(idx))
+                                thisEntry = insertFieldIntoTU(idx)
+                            Next
+                        ElseIf reorganizeRemoveTags Then
+                            DeleteTagsFromString(tuFields(4), "tf")
+                            DeleteTagsFromString(tuFields(6), "tf")
                             thisEntry = Join(tuFields, vbTab)
                         End If
                         trimTU(thisEntry)
@@ -720,6 +719,7 @@ skipMeterByTime:
                             End If
                             thisEntry = Join(tuFields, vbTab)
                         End If
+                        If fnPtr(fileChannel, 5) = 0 Then StripMultipleSpaces(thisEntry)
                         If anonymizeFile Then
                             conversionId = tuFields(4)
                             anonymize(conversionId)
@@ -742,13 +742,7 @@ skipMeterByTime:
                             foundPos = InStrRev(thisEntry, vbCr)
                         End If
                         If foundPos = 0 Or foundPos < Len(thisEntry) - 4 Then
-                            If fnPtr(fileChannel, 5) = 0 Then
-                                thisEntry &= fileEOL(fileChannel)
-                            Else
-                                ' Entries in XML files get three tabs before the line end, which
-                                ' fills the empty tab-separated fields.
-                                thisEntry = thisEntry & vbTab & vbTab & vbTab & fileEOL(fileChannel)
-                            End If
+                            thisEntry &= fileEOL(fileChannel)
                         End If
                         If Len(xmlOutsideUnitElements) > 0 Then
                             thisEntry = xmlOutsideUnitElements & thisEntry
@@ -924,28 +918,29 @@ skipMeterByTime:
                     Case 12
                         If exportRemoveTags Then
                             If fnPtr(fileChannel, 5) > 0 Then
-                                convertXml2Text(tuFields(4), True)
-                                convertXml2Text(tuFields(6), True)
+                                convertXml2Text(tuFields(tuSourceIdx), True)
+                                convertXml2Text(tuFields(tuTargetIdx), True)
                             Else
-                                DeleteTagsFromString(tuFields(4), "tf")
-                                DeleteTagsFromString(tuFields(6), "tf")
+                                DeleteTagsFromString(tuFields(tuSourceIdx), "tf")
+                                DeleteTagsFromString(tuFields(tuTargetIdx), "tf")
                             End If
                         End If
                         If exportSource And Not exportTarget Then
-                            thisEntry = tuFields(4)
+                            thisEntry = tuFields(tuSourceIdx)
                         End If
                         If Not exportSource And exportTarget Then
-                            thisEntry = tuFields(6)
+                            thisEntry = tuFields(tuTargetIdx)
                         End If
                         If exportSource And exportTarget Then
                             If exportCSV Then
-                                csvConvert(tuFields(4))
-                                csvConvert(tuFields(6))
-                                thisEntry = tuFields(4) & "," & tuFields(6)
+                                csvConvert(tuFields(tuSourceIdx))
+                                csvConvert(tuFields(tuTargetIdx))
+                                thisEntry = tuFields(tuSourceIdx) & "," & tuFields(tuTargetIdx)
                             Else
-                                thisEntry = tuFields(4) & vbTab & tuFields(6)
+                                thisEntry = tuFields(tuSourceIdx) & vbTab & tuFields(tuTargetIdx)
                             End If
                         End If
+                        If Not exportSource And Not exportTarget Then trimTU(thisEntry)
                         strBuild1.Append(thisEntry & vbCrLf)
                         needToWrite9 = True
                         processedLineCnt += 1

@@ -63,6 +63,13 @@ Public Class JobsD
                    End Function
     End Sub
 
+    ' "Open it in a new tab?" answered No.
+    Private Shared Function NoNewTab(ByVal d As Form) As Boolean
+        If Not TypeOf d Is WfDialog OrElse InStr(M1.msgBoxText, "new tab") = 0 Then Return False
+        CType(d, WfDialog).ButtonNO.PerformClick()
+        Return True
+    End Function
+
     <Fact>
     Public Sub EnterEditsOneCellAndEscapeCancels()
         Dim dir As String = NewDataDir()
@@ -173,27 +180,62 @@ Public Class JobsD
     Public Sub ReorganizeReversesTheFileThenCustomExportWritesCsv()
         Dim dir As String = NewDataDir()
         Dim tm As String = Path.Combine(dir, "tm.txt")
-        Dim f As Solnorix = OpenTm(dir, tm)
+        Dim f As Solnorix = OpenTm(dir, tm, Tu("Hello  world", "Bonjour   le monde") & Tu("Good day", "Bonne journée") & Tu("Yes", "Oui"))
         Try
+            ' with the tags removed too: the double spaces go all the same
             AnswerBusForm(Sub(b)
                               b.CheckBox1.Checked = False
+                              b.CheckBox2.Checked = True
                               b.CheckBox3.Checked = True
                           End Sub)
             Menu(f, "Reorganize file")
             Assert.True(File.Exists(Path.Combine(dir, "tm.bak")))
             Dim lines() As String = File.ReadAllLines(tm)
             Assert.Contains(vbTab & "%FR-FR" & vbTab & "%L=0000000003" & vbTab & "%EN-US" & vbTab, lines(0))
+            Assert.StartsWith("2024", lines(1))
             Assert.Contains(vbTab & "FR-FR" & vbTab & "Bonne journée" & vbTab & "EN-US" & vbTab & "Good day" & vbTab, File.ReadAllText(tm))
+            Assert.DoesNotContain("  ", File.ReadAllText(tm))
             Assert.Equal(3, f.DGV.Rows.Count)
 
+            ' three runs, each replacing the export
+            For i As Integer = 1 To 3
+                AnswerBusForm(Sub(b)
+                                  b.CheckBox1.Checked = True
+                                  b.CheckBox2.Checked = True
+                                  b.RadioButton2.Checked = True
+                              End Sub)
+                Menu(f, "Custom export")
+                Assert.Equal({"Bonjour le monde,Hello world", "Bonne journée,Good day", "Oui,Yes"}, File.ReadAllLines(Path.Combine(dir, "tm_export.csv")))
+                Assert.Contains("3 lines were exported", Messages(Messages.Count - 1))
+            Next
+
+            ' a TMX: the cleaned fields stay in their units
+            Dim tmx As String = Path.Combine(dir, "tags.tmx")
+            File.WriteAllText(tmx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<tmx version=""1.4""><header srclang=""EN-US"" /><body>" & vbCrLf &
+                "<tu><tuv xml:lang=""EN-US""><seg>The <bpt i=""1"">&lt;b&gt;</bpt>cat<ept i=""1"">&lt;/b&gt;</ept> sleeps</seg></tuv><tuv xml:lang=""FR-FR""><seg>Le <bpt i=""1"">&lt;b&gt;</bpt>chat<ept i=""1"">&lt;/b&gt;</ept> dort</seg></tuv></tu>" & vbCrLf &
+                "<tu><tuv xml:lang=""EN-US""><seg>Salt & pepper</seg></tuv><tuv xml:lang=""FR-FR""><seg>Sel &amp; poivre</seg></tuv></tu>" & vbCrLf &
+                "<tu><tuv xml:lang=""FR-FR""><seg>Au revoir<ph x=""1""/></seg></tuv><tuv xml:lang=""EN-US""><seg>Goodbye<ph x=""1""/> now</seg></tuv></tu>" & vbCrLf & "</body></tmx>" & vbCrLf, New UTF8Encoding(True))
             AnswerBusForm(Sub(b)
-                              b.CheckBox1.Checked = True
-                              b.CheckBox2.Checked = True
-                              b.RadioButton2.Checked = True
+                              b.ComboBox1.Text = "EN-US" : b.ComboBox2.Text = "FR-FR"
+                              b.CheckBox1.Checked = False : b.CheckBox2.Checked = False : b.CheckBox3.Checked = False : b.CheckBox4.Checked = True
                           End Sub)
-            Menu(f, "Custom export")
-            Assert.Equal({"Bonjour le monde,Hello world", "Bonne journée,Good day", "Oui,Yes"}, File.ReadAllLines(Path.Combine(dir, "tm_export.csv")))
-            Assert.Contains("3 lines were exported", Messages(Messages.Count - 1))
+            BrowseOpen(f, tmx)
+            Menu(f, "Reorganize file")
+            Dim x As New Xml.XmlDocument
+            x.LoadXml(File.ReadAllText(tmx))
+            Assert.Equal(3, x.GetElementsByTagName("tu").Count)
+            Assert.Equal(2, x.GetElementsByTagName("ph").Count)
+            Assert.Contains("<seg>Salt &amp; pepper</seg></tuv><tuv xml:lang=""FR-FR""><seg>Sel &amp; poivre</seg>", File.ReadAllText(tmx))
+            Assert.Contains("<seg>Le <bpt i=""1"">&lt;b&gt;</bpt>chat<ept i=""1"">&lt;/b&gt;</ept> dort</seg>", File.ReadAllText(tmx))
+            Assert.Equal(3, f.DGV.Rows.Count)
+            AnswerBusForm(Sub(b)
+                              b.CheckBox2.Checked = True : b.CheckBox4.Checked = False
+                          End Sub)
+            Menu(f, "Reorganize file")
+            x.LoadXml(File.ReadAllText(tmx))
+            Assert.Equal(3, x.GetElementsByTagName("tu").Count)
+            Assert.Equal({"The cat sleeps", "Le chat dort", "Salt & pepper", "Sel & poivre", "Au revoir", "Goodbye now"}, x.GetElementsByTagName("seg").Cast(Of Xml.XmlNode)().Select(Function(n) n.InnerXml.Replace("&amp;", "&")))
+            Assert.Equal(3, f.DGV.Rows.Count)
         Finally
             Quit(f, dir)
         End Try
@@ -205,6 +247,12 @@ Public Class JobsD
         Dim tm As String = Path.Combine(dir, "tm.txt")
         Dim f As Solnorix = OpenTm(dir, tm)
         Try
+            ' twice without opening the output: the second run replaces the first one's
+            OnDialog = Function(d As Form) TypeOf d Is progressBar OrElse NoNewTab(d)
+            Key(f, Keys.T Or Keys.Alt Or Keys.Control)
+            File.AppendAllText(Path.Combine(dir, "tm.tmx"), "old")
+            Key(f, Keys.T Or Keys.Alt Or Keys.Control)
+            Assert.EndsWith("</tmx>", File.ReadAllText(Path.Combine(dir, "tm.tmx")).Trim())
             OnDialog = Function(d As Form) TypeOf d Is progressBar
             Key(f, Keys.T Or Keys.Alt Or Keys.Control)
             Dim tmx As String = File.ReadAllText(Path.Combine(dir, "tm.tmx"))
@@ -232,6 +280,17 @@ Public Class JobsD
         Dim f As Solnorix = OpenTm(dir, glo, "house" & vbTab & "maison" & vbCrLf & "dog" & vbTab & "chien" & vbCrLf,
             "!20240101~101010" & vbTab & "!TU" & vbTab & "!S=0000000000" & vbTab & "!en" & vbTab & "!L=0000000002" & vbTab & "!fr" & vbTab & "!M=0000000000" & vbTab & "Solnorix Glossary" & vbCrLf)
         Try
+            ' Custom export of its terms: tab-separated, CSV, and the whole lines (nothing ticked), replacing the first
+            For Each run As String In {"txt", "csv", "whole"}
+                AnswerBusForm(Sub(b)
+                                  b.CheckBox1.Checked = run <> "whole" : b.CheckBox2.Checked = run <> "whole"
+                                  b.RadioButton1.Checked = run <> "csv" : b.RadioButton2.Checked = run = "csv"
+                              End Sub)
+                Menu(f, "Custom export")
+                Dim sep As String = If(run = "csv", ",", vbTab)
+                Assert.Equal({"house" & sep & "maison", "dog" & sep & "chien"}, File.ReadAllLines(Path.Combine(dir, "glo_export." & If(run = "csv", "csv", "txt"))))
+            Next
+            OnDialog = Nothing
             ' the input boxes closed: no language, nothing written
             Key(f, Keys.T Or Keys.Alt Or Keys.Control)
             Assert.False(File.Exists(Path.Combine(dir, "glo.tbx")))
@@ -277,13 +336,10 @@ Public Class JobsD
                        End Function
             Key(f, Keys.L Or Keys.Control)
             ' the clipboard file is not opened in a new tab
-            OnDialog = Function(d As Form)
-                           If Not TypeOf d Is WfDialog OrElse InStr(M1.msgBoxText, "new tab") = 0 Then Return False
-                           CType(d, WfDialog).ButtonNO.PerformClick()
-                           Return True
-                       End Function
+            OnDialog = AddressOf NoNewTab
             Assert.Equal(1, M1.FilterIsApplied(0))
             Key(f, Keys.C Or Keys.Control)
+            Key(f, Keys.C Or Keys.Control)   ' again: the clipboard file is replaced
             Dim clip As String = File.ReadAllText(M1.applicationDir & "Clipboard.tmp")
             Assert.EndsWith(vbLf & Tu("Good day", "Bonne journée"), clip.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf))
             Assert.DoesNotContain("Hello", clip)
