@@ -69,6 +69,8 @@ Partial Public Class Solnorix
                 WfMessageBox("Sorry, a file cannot be appended to itself.", vbOKOnly + vbOKOnly, "Appending a file") : Exit Sub
             End If
         Next
+        ' A file too small is refused before it is opened, as opening pads a tiny file.
+        If fileExists(whichFileToAdd, False) AndAlso FileLen(whichFileToAdd) < 30 Then WfMessageBox("File too small.", vbOKOnly, msgCaption) : Exit Sub
         closeBinaryFile()
         typeToAdd = fnPtr(fileChannel, 6)
         JDPositionFileToAdd = fnPtr(fileChannel, 5)
