@@ -184,9 +184,7 @@ Public Class JobsD
         Try
             ' with the tags removed too: the double spaces go all the same
             AnswerBusForm(Sub(b)
-                              b.CheckBox1.Checked = False
-                              b.CheckBox2.Checked = True
-                              b.CheckBox3.Checked = True
+                              b.CheckBox1.Checked = False : b.CheckBox2.Checked = True : b.CheckBox3.Checked = True
                           End Sub)
             Menu(f, "Reorganize file")
             Assert.True(File.Exists(Path.Combine(dir, "tm.bak")))
@@ -200,9 +198,7 @@ Public Class JobsD
             ' three runs, each replacing the export
             For i As Integer = 1 To 3
                 AnswerBusForm(Sub(b)
-                                  b.CheckBox1.Checked = True
-                                  b.CheckBox2.Checked = True
-                                  b.RadioButton2.Checked = True
+                                  b.CheckBox1.Checked = True : b.CheckBox2.Checked = True : b.RadioButton2.Checked = True
                               End Sub)
                 Menu(f, "Custom export")
                 Assert.Equal({"Bonjour le monde,Hello world", "Bonne journée,Good day", "Oui,Yes"}, File.ReadAllLines(Path.Combine(dir, "tm_export.csv")))
