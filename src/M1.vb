@@ -618,7 +618,7 @@ Partial Public Module M1
     Public replacementsMade As Integer
     Public savedEOF As Long
     Public savedGridCntLines As Integer
-    Public savedSegment As Integer
+    Public savedSegment As Integer = -1   ' no segment pushed
     Public scanTMidx As Integer
     Public sCaret As Integer
     Public screenMaxHeight As Integer
