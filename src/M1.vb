@@ -73,7 +73,7 @@ Partial Public Module M1
     Public conc() As String
     Public concordanceIndex(22) As Integer
     Public dataBlockCache(22) As String
-    Public descSel(20) As String
+    Public descSel() As String = Split(Space(20), " ")   ' 21 empty: a start whose TBX is gone draws its columns unread
     Public descSelected(22) As String
     Public dgvColumnCount(22) As Integer
     Public dicCommands(50, 1) As String
@@ -110,7 +110,7 @@ Partial Public Module M1
     Public pairedTagsArray(2) As String
     Public prevFormats(20, 2) As String
     Public propList(257) As String
-    Public propSel(20) As String
+    Public propSel() As String = Split(Space(20), " ")   ' 21 empty: a start whose TMX is gone draws its columns unread
     Public propSelected(22) As String
     Public QAreturns(5000) As String
     Public recentFiles(20) As String
@@ -126,7 +126,7 @@ Partial Public Module M1
     Public thisTMindex(1) As String
     Public timeNow As System.Diagnostics.Stopwatch = System.Diagnostics.Stopwatch.StartNew()
     Public tmTUs(50) As String
-    Public tuFields(50) As String
+    Public tuFields() As String = Split(Space(50), " ")   ' 51 empty fields: a start reads the header fields before any entry is split
     Public typeOfFilter(22) As Integer
     Public userEducation(50) As Integer
     Public writeBuilder(22) As Boolean

@@ -264,9 +264,8 @@ Partial Public Class Solnorix
                 End If
             Next
 
-            ' Back to 13 elements after the three-column rows; ReDim without Preserve drops the
-            ' contents.
-            ReDim tuFields(12)
+            ' Back to 13 empty elements after the three-column rows.
+            resetStringArray(tuFields, 12, False)
 
             x2 = iconFileProperties.Top - 16
 
