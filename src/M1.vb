@@ -174,7 +174,7 @@ Partial Public Module M1
     Public currentFormFocus As String
     Public currentMTid As String
     Public currentSegmentID As String
-    Public dataBlock As String
+    Public dataBlock As String = ""
     Public dataBlockSaved As String = ""
     Public deletedCopyTarget As String
     Public deletedTarget As String
