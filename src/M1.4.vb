@@ -171,6 +171,8 @@ Partial Public Module M1
         End If
 
         For i = 0 To 19
+            ' A channel starts blank, as resetMT leaves it; getMTparameters parses its fields from mtDef.
+            mtProperties(i).mtDef = "" : mtProperties(i).mtName = "" : mtProperties(i).mtUrl = "" : mtProperties(i).mtSession = ""
             If cfgHas(ini, "MT_Web" & i + 1 & "=") Then
                 mtProperties(i).mtDef = cfgValue(ini, "MT_Web" & i + 1 & "=")
                 mtFound = True

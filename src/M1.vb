@@ -167,7 +167,7 @@ Partial Public Module M1
     Public catTestConcordance As String
     Public catTestMtSentence As String
     Public catTMfile As String
-    Public claudeKey As String
+    Public claudeKey As String = ""
     Public cmdStatus As String
     Public concordanceChoice As String
     Public ctrlKey As String
@@ -209,7 +209,7 @@ Partial Public Module M1
     Public foundReplacedText As String
     Public freeMTid As String
     Public freeMTkey As String
-    Public freeMTname As String
+    Public freeMTname As String = ""
     Public gloArrow As String
     Public gridFontName As String
     Public headRep As String = "\r:\n,\n\n:\n"
@@ -295,7 +295,7 @@ Partial Public Module M1
     Public oldParagraphHeader As String
     Public oldQAtarget As String
     Public oldTargetAsSeenInBrowser As String
-    Public openAIkey As String
+    Public openAIkey As String = ""
     Public originalDocPtTags As String
     Public originalDocToMT As String
     Public originalSourceRepairSegment As String
