@@ -78,6 +78,9 @@ Partial Public Class Solnorix
             busformReturn = MsgBoxResult.Ok
             blockEvents = False
             fileName(12, 0) = theFileName
+            ' Until its extraction below the document stays in slot 12 only: a quit meanwhile (an
+            ' error ends the program through the form's closing) would flush this channel into it.
+            fileName(fileChannel, 0) = ""
             showBusForm("preTranslate")
             preTranslationRunning = 0
             ' The dialog has three outcomes. Cancel aborts, Ignore edits settings and re-enters
