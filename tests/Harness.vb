@@ -72,8 +72,10 @@ Public Module Harness
         Return d
     End Function
 
-    Public Function StartApp(ByVal dataDir As String) As PlusTools.Solnorix
+    ''' <summary>Starts the program in dataDir; with newProcess, from the globals of a new process, as a restart of the program has them.</summary>
+    Public Function StartApp(ByVal dataDir As String, Optional ByVal newProcess As Boolean = False) As PlusTools.Solnorix
         TakeFreshGlobals()
+        If newProcess Then ResetGlobals()
         Messages.Clear()
         OnDialog = Nothing
         answerer.Start()
@@ -152,6 +154,27 @@ Public Module Harness
         PlusTools.M1.zh = {doc}
         f.processDragDrop()
         Pump(500)
+    End Sub
+
+    ''' <summary>Answers the languages dialog of a TMX/TBX as a user: picks the codes and ticks the types found.</summary>
+    Public Function PickLanguages(ByVal src As String, ByVal trg As String) As Func(Of Form, Boolean)
+        Return Function(d As Form)
+                   Dim b As PlusTools.busForm = TryCast(d, PlusTools.busForm)
+                   If b Is Nothing OrElse b.Text <> "File languages and columns" Then Return False
+                   b.ComboBox1.Text = src
+                   b.ComboBox2.Text = trg
+                   For Each it As ListViewItem In b.ListView1.Items
+                       it.Checked = True
+                   Next
+                   b.Button1.PerformClick()
+                   Return True
+               End Function
+    End Function
+
+    ''' <summary>A mouse button released on the i-th tab.</summary>
+    Public Sub TabMouseUp(ByVal f As PlusTools.Solnorix, ByVal i As Integer, ByVal b As MouseButtons)
+        GetType(PlusTools.Solnorix).GetMethod("tabLabel_MouseUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, New Object() {f.Controls("tabLabel" & i), New MouseEventArgs(b, 1, 2, 2, 0)})
+        Pump(300)
     End Sub
 
     ''' <summary>Opens a row's segment in the editor, as Alt+Down in the grid does.</summary>

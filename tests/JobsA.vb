@@ -19,10 +19,14 @@ Public Class JobsA
         Return p
     End Function
 
-    ' A new process starts with the grid empty (the harness keeps the globals of the last run).
+    ' A start of the program: a new process, with its globals as they are before any start.
     Private Function Restart(ByVal dir As String) As Solnorix
-        M1.dgvRowCount = 0
-        Return StartApp(dir)
+        Return StartApp(dir, True)
+    End Function
+
+    ' The tab lines of the ini: the current tab and each tab's File# lines.
+    Private Function TabLines(ByVal dir As String) As String
+        Return String.Join(vbLf, File.ReadAllLines(Path.Combine(dir, "PlusTools.ini")).Where(Function(l) l.StartsWith("File#") Or l.StartsWith("CurrentTab=")))
     End Function
 
     ' The form's own private handlers (icon clicks, mouse events).
@@ -47,17 +51,50 @@ Public Class JobsA
         QuitApp(f)
         Assert.Contains("File#1PathName=" & tm, File.ReadAllText(Path.Combine(dir, "PlusTools.ini")))
 
+        ' The next two starts bring the session back: its tabs, the current tab's rows, no cell
+        ' editor open, and the same tab lines at quit.
+        Dim twoStarts = Sub(files() As String, rows As Integer)
+                            Dim lines As String = TabLines(dir)
+                            For n As Integer = 1 To 2
+                                f = Restart(dir)
+                                Assert.Equal(files.Length, M1.nbrTabs)
+                                Assert.Equal(files, Enumerable.Range(0, files.Length).Select(Function(t) M1.fileName(t, 0)))
+                                Assert.True(f.DGV.Visible)
+                                Assert.Equal(rows, f.DGV.Rows.Count)
+                                Assert.False(f.gridEditBox.Visible)
+                                Assert.True(f.addressBox.Visible)
+                                QuitApp(f)
+                                Assert.Equal(lines, TabLines(dir))
+                            Next
+                        End Sub
+        twoStarts({tm}, 6)
         f = Restart(dir)
-        Assert.Equal(1, M1.nbrTabs)
-        Assert.Equal(tm, M1.fileName(0, 0))
-        Assert.True(f.DGV.Visible)
-        Assert.Equal(6, f.DGV.Rows.Count)
         Assert.Equal("Bonjour numero 6", f.DGV.Rows(5).Cells(6).Value)
         Assert.Contains("EN-US > FR-FR", f.addressBox.Text)
+
+        ' Two tabs: a TMX with its languages and property chosen, and a document's .ptxlf.
+        Dim tmx As String = Path.Combine(dir, "mem.tmx")
+        File.WriteAllText(tmx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<tmx version=""1.4""><header srclang=""en-US"" datatype=""plaintext""/>" & vbCrLf & "<body>" & vbCrLf &
+            "<tu creationid=""TU""><prop type=""x-note"">n1</prop><tuv xml:lang=""en-US""><seg>Open</seg></tuv><tuv xml:lang=""fr-FR""><seg>Ouvrir</seg></tuv></tu>" & vbCrLf & "</body>" & vbCrLf & "</tmx>" & vbCrLf)
+        OnDialog = PickLanguages("en-US", "fr-FR")
+        BrowseOpen(f, tmx)
+        Assert.Equal("n1", f.DGV.Rows(0).Cells(7).Value)
+        Dim docx As String = Path.Combine(dir, "a.docx")
+        MakeDocx(docx, "<?xml version=""1.0"" encoding=""UTF-8""?><w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body><w:p><w:r><w:t>One.</w:t></w:r></w:p><w:p><w:r><w:t>Two.</w:t></w:r></w:p></w:body></w:document>")
+        DropDocument(f, docx)
+        Dim ptxlf As String = Path.Combine(dir, "a.docx.ptxlf")
+        QuitApp(f)
+        twoStarts({tmx, ptxlf}, 2)
+        f = Restart(dir)
+        TabMouseUp(f, 0, MouseButtons.Left)
+        QuitApp(f)
+        twoStarts({tmx, ptxlf}, 1)
+        f = Restart(dir)
+        Assert.Equal("n1", f.DGV.Rows(0).Cells(7).Value)
         QuitApp(f)
 
         ' The file of the last session is gone: the next start shows the welcome screen.
-        File.Delete(tm)
+        File.Delete(tmx) : File.Delete(ptxlf)
         f = Restart(dir)
         Assert.True(f.gridLabelTestSize.Visible)
         Assert.False(f.DGV.Visible)

@@ -57,21 +57,6 @@ Public Class JobsB
         Return d
     End Function
 
-    ' Answers the languages dialog of a TMX/TBX as a user: picks the codes and ticks the types found.
-    Private Shared Function PickLanguages(ByVal src As String, ByVal trg As String) As Func(Of Form, Boolean)
-        Return Function(d As Form)
-                   Dim b As busForm = TryCast(d, busForm)
-                   If b Is Nothing OrElse b.Text <> "File languages and columns" Then Return False
-                   b.ComboBox1.Text = src
-                   b.ComboBox2.Text = trg
-                   For Each it As ListViewItem In b.ListView1.Items
-                       it.Checked = True
-                   Next
-                   b.Button1.PerformClick()
-                   Return True
-               End Function
-    End Function
-
     <Fact>
     Public Sub B1_BrowsedTxtTmGlossaryTmxTbxOpenWithTheirFields()
         Dim dir As String = NewDataDir()
@@ -134,11 +119,6 @@ Public Class JobsB
         Dim e As New DragEventArgs(New DataObject(DataFormats.FileDrop, New String() {p}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy)
         GetType(Solnorix).GetMethod("File_DragDrop", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, New Object() {f, e})
         Pump(800)
-    End Sub
-
-    Private Shared Sub TabMouseUp(ByVal f As Solnorix, ByVal i As Integer, ByVal b As MouseButtons)
-        GetType(Solnorix).GetMethod("tabLabel_MouseUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, New Object() {f.Controls("tabLabel" & i), New MouseEventArgs(b, 1, 2, 2, 0)})
-        Pump(300)
     End Sub
 
     ' The system's opener as the Windows branch of openProcess calls it ("explorer.exe" "file"),
@@ -248,6 +228,12 @@ Public Class JobsB
             Assert.True(f.DataGridView2.Visible)
             f.showHideFileProperties(False)
             Assert.False(f.DataGridView2.Visible)
+            ' A TMX opened after the panel.
+            Dim tmx As String = Path.Combine(dir, "m.tmx")
+            File.WriteAllText(tmx, "<?xml version=""1.0""?><tmx version=""1.4""><body><tu><tuv xml:lang=""en""><seg>Hi</seg></tuv><tuv xml:lang=""fr""><seg>Salut</seg></tuv></tu></body></tmx>")
+            OnDialog = PickLanguages("en", "fr")
+            BrowseOpen(f, tmx)
+            Assert.Equal("Salut", Row(f, 0)("Target"))
 
             ' B4: a third-party XLIFF opens in the CAT grid with the languages of its <file>.
             BrowseOpen(f, xlf)
@@ -256,7 +242,8 @@ Public Class JobsB
             Assert.Equal("Hello|Hallo", Row(f, 0)("Source segment") & "|" & Row(f, 0)("Target segment"))
             Assert.Equal("World", Row(f, 1)("Source segment"))
 
-            ' B3: the pretranslate dialog comes first.
+            ' B3: the pretranslate dialog comes first; the original document is never written.
+            Dim original() As Byte = File.ReadAllBytes(docx)
             Dim asked As Integer = 0
             OnDialog = Function(d As Form)
                            Dim b As busForm = TryCast(d, busForm)
@@ -282,20 +269,39 @@ Public Class JobsB
             Assert.Equal(5, M1.fnPtr(0, 3))
             Assert.Equal(2, f.DGV.Rows.Count)
             Assert.Equal("‹1›Press the ‹2›red button‹3› now.‹4›", Row(f, 0)("Source segment"))
+            Assert.Equal(original, File.ReadAllBytes(docx))
 
             ' Opening the DOCX again offers to resume: the same .ptxlf opens, not rebuilt.
             File.AppendAllText(ptxlf, "<!--resumed-->")
             Messages.Clear()
-            OnDialog = Function(d As Form)
-                           If TypeOf d Is busForm Then CType(d, busForm).Button1.PerformClick() : Return True
-                           If TypeOf d Is WfDialog AndAlso InStr(M1.msgBoxText, "already exists") > 0 Then CType(d, WfDialog).ButtonNO.PerformClick() : Return True
-                           Return False
-                       End Function
+            Dim resumeIt As Func(Of Form, Boolean) = Function(d As Form)
+                                                         If TypeOf d Is busForm Then CType(d, busForm).Button1.PerformClick() : Return True
+                                                         If TypeOf d Is WfDialog AndAlso InStr(M1.msgBoxText, "already exists") > 0 Then CType(d, WfDialog).ButtonNO.PerformClick() : Return True
+                                                         Return False
+                                                     End Function
+            OnDialog = resumeIt
             BrowseOpen(f, docx)
             Assert.Contains("A .ptxlf (XLIFF) file already exists", String.Join("|", Messages))
             Assert.EndsWith("<!--resumed-->", File.ReadAllText(ptxlf))
             Assert.Equal(ptxlf, M1.fileName(0, 0))
             Assert.Equal(5, M1.fnPtr(0, 3))
+
+            ' The next start (no MT channel active) opens the document the same way.
+            QuitApp(f)
+            f = StartApp(dir, True)
+            OnDialog = resumeIt
+            BrowseOpen(f, docx)
+            Assert.Equal(ptxlf, M1.fileName(0, 0))
+            Assert.Equal(2, f.DGV.Rows.Count)
+            Assert.Equal(original, File.ReadAllBytes(docx))
+            ' A quit while the import dialog is up, as an error ends the program, writes nothing into it.
+            OnDialog = Function(d As Form)
+                           If TypeOf d IsNot busForm Then Return False
+                           f.closeAll() : CType(d, busForm).Button2.PerformClick()
+                           Return True
+                       End Function
+            BrowseOpen(f, docx)
+            Assert.Equal(original, File.ReadAllBytes(docx))
         Finally
             Quit(f, dir)
         End Try

@@ -258,13 +258,16 @@ Public Class JobsE1
     End Sub
     ' E5 (issue 9): opening the tagged "The cat is small." asks the stand-in through channel 0;
     ' the answer, whose segment id matches, is the GT suggestion with its tags, read by the timer
-    ' or by F6. The same answer for another segment id is dropped.
+    ' or by F6. The same answer for another segment id is dropped. The channel is the one each
+    ' next start reads back; Ctrl+F5 and another import run with it and write no document.
     <Fact>
     Public Sub E5_MachineTranslationThroughTheStandIn()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenCat(dir)
         Dim stub As Process = StartMT("google", 0, "https://www.googleapis.com")
         Try
+            QuitApp(f)
+            f = StartApp(dir, True)
             OpenRow(f, 1)
             ' the answer arrives after the segment opened: the timer reads it once, without F6
             PumpUntil(Function() Len(M1.mtTUs(0)) > 0, 40)
@@ -280,6 +283,21 @@ Public Class JobsE1
             M1.mtChannel = 0 : M1.flObject(0).bDataReturn = Replace(answer, "(Z02Y)", "(Z09Y)")
             g.getMachineTranslate()
             Assert.Equal("", M1.mtTUs(0))
+
+            QuitApp(f)
+            f = StartApp(dir, True)
+            AnswerThreshold("80")
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(1)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F5 Or Keys.Control))
+            Pump(300)
+            Assert.Contains("""Pretranslation"" has been completed", Messages)
+            Dim docx As String = Path.Combine(dir, "doc.docx"), other As String = Path.Combine(dir, "other.docx")
+            Dim original() As Byte = File.ReadAllBytes(docx)
+            File.Copy(docx, other)
+            DropDocument(f, other)
+            Assert.Equal(Path.Combine(dir, "other.docx.ptxlf"), M1.fileName(M1.fileChannel, 0))
+            Assert.Equal(original, File.ReadAllBytes(docx))
+            Assert.Equal(original, File.ReadAllBytes(other))
         Finally
             Quit(f)
             StopStandIn(stub)

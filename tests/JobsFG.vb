@@ -419,16 +419,9 @@ Public Class JobsFG
         Try
             OpenTM(f, dir)   ' a file is open while the settings are used
             Dim b As busForm = Nothing
+            Dim languages As Func(Of Form, Boolean) = PickLanguages("en", "fr")
             OnDialog = Function(d As Form) As Boolean
-                           If TypeOf d Is busForm AndAlso d.Text = "File languages and columns" Then
-                               Dim l = CType(d, busForm)
-                               l.ComboBox1.Text = "en" : l.ComboBox2.Text = "fr"
-                               For Each it As ListViewItem In l.ListView1.Items
-                                   it.Checked = True
-                               Next
-                               l.Button1.PerformClick()
-                               Return True
-                           End If
+                           If languages(d) Then Return True
                            If TypeOf d Is busForm Then
                                If b IsNot Nothing Then Return True
                                b = CType(d, busForm)
