@@ -73,7 +73,7 @@ Partial Public Module M1
     Public conc() As String
     Public concordanceIndex(22) As Integer
     Public dataBlockCache(22) As String
-    Public descSel(20) As String
+    Public descSel() As String = Split(Space(20), " ")   ' 21 empty: a start whose TBX is gone draws its columns unread
     Public descSelected(22) As String
     Public dgvColumnCount(22) As Integer
     Public dicCommands(50, 1) As String
@@ -110,7 +110,7 @@ Partial Public Module M1
     Public pairedTagsArray(2) As String
     Public prevFormats(20, 2) As String
     Public propList(257) As String
-    Public propSel(20) As String
+    Public propSel() As String = Split(Space(20), " ")   ' 21 empty: a start whose TMX is gone draws its columns unread
     Public propSelected(22) As String
     Public QAreturns(5000) As String
     Public recentFiles(20) As String
@@ -126,7 +126,7 @@ Partial Public Module M1
     Public thisTMindex(1) As String
     Public timeNow As System.Diagnostics.Stopwatch = System.Diagnostics.Stopwatch.StartNew()
     Public tmTUs(50) As String
-    Public tuFields(50) As String
+    Public tuFields() As String = Split(Space(50), " ")   ' 51 empty fields: a start reads the header fields before any entry is split
     Public typeOfFilter(22) As Integer
     Public userEducation(50) As Integer
     Public writeBuilder(22) As Boolean
@@ -167,14 +167,14 @@ Partial Public Module M1
     Public catTestConcordance As String
     Public catTestMtSentence As String
     Public catTMfile As String
-    Public claudeKey As String
+    Public claudeKey As String = ""
     Public cmdStatus As String
     Public concordanceChoice As String
     Public ctrlKey As String
     Public currentFormFocus As String
     Public currentMTid As String
     Public currentSegmentID As String
-    Public dataBlock As String
+    Public dataBlock As String = ""
     Public dataBlockSaved As String = ""
     Public deletedCopyTarget As String
     Public deletedTarget As String
@@ -209,7 +209,7 @@ Partial Public Module M1
     Public foundReplacedText As String
     Public freeMTid As String
     Public freeMTkey As String
-    Public freeMTname As String
+    Public freeMTname As String = ""
     Public gloArrow As String
     Public gridFontName As String
     Public headRep As String = "\r:\n,\n\n:\n"
@@ -295,7 +295,7 @@ Partial Public Module M1
     Public oldParagraphHeader As String
     Public oldQAtarget As String
     Public oldTargetAsSeenInBrowser As String
-    Public openAIkey As String
+    Public openAIkey As String = ""
     Public originalDocPtTags As String
     Public originalDocToMT As String
     Public originalSourceRepairSegment As String
@@ -618,7 +618,7 @@ Partial Public Module M1
     Public replacementsMade As Integer
     Public savedEOF As Long
     Public savedGridCntLines As Integer
-    Public savedSegment As Integer
+    Public savedSegment As Integer = -1   ' no segment pushed
     Public scanTMidx As Integer
     Public sCaret As Integer
     Public screenMaxHeight As Integer
