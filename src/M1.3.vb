@@ -932,14 +932,14 @@ Partial Public Module M1
         Next
     End Sub
 
-    ''' <summary>Same for 2-D arrays: a new first-dimension bound (second kept), all elements "".</summary>
-    Sub resetTwoDimStringArray(ByRef theArray(,) As String, ByVal newUpperBound As Integer)
-        Dim i, j, second As Integer
-        second = 1
-        If theArray IsNot Nothing Then second = UBound(theArray, 2)
-        ReDim theArray(newUpperBound, second)
-        For i = 0 To newUpperBound
-            For j = 0 To second
+    ''' <summary>
+    ''' Empties the 100 rows of a 2-D array from firstRow on (tagList keeps the source's tags from
+    ''' row 0, the target's from row 100); the array keeps its size.
+    ''' </summary>
+    Sub resetTwoDimStringArray(ByRef theArray(,) As String, ByVal firstRow As Integer)
+        Dim i, j As Integer
+        For i = firstRow To Math.Min(firstRow + 99, UBound(theArray, 1))
+            For j = 0 To UBound(theArray, 2)
                 theArray(i, j) = ""
             Next
         Next
