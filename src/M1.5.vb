@@ -243,11 +243,19 @@ Partial Public Module M1
     Public Sub afterEditEntry(ByVal commit As Boolean)
         If commit Then
             If fnPtr(fileChannel, 3) = 5 Then
-                If autoMode = 2 Then
-                    ' Pretranslation writes no page: the best TM unit at or above the threshold, else the source when asked.
+                If autoMode = 3 Then
+                    ' Commit all edits nothing: the target the document holds goes to the TM.
+                    commitSegmentToTM()
+                    Exit Sub
+                ElseIf autoMode = 2 Then
+                    ' Pretranslation writes no page: the best TM unit at or above the threshold, else the
+                    ' first MT answer when asked (leverageUnit waited for it), with the source's tags in
+                    ' place of the visible ones, else the source when asked.
                     newTargetAsSeenInBrowser = ""
                     If safeIntVal(Mid(tmTUs(0), 4, 3)) >= mtThreshold Then
-                        newTargetAsSeenInBrowser = Solnorix.makeTargetSegment(tmTUs(0))
+                        newTargetAsSeenInBrowser = untagHTMLtoXLIFF(Solnorix.makeTargetSegment(tmTUs(0)), 0)
+                    ElseIf catPretranslateToolWithMT And Len(mtTUs(firstMTindex)) > 0 And InStr(mtTUs(firstMTindex), ChrW(&H2006) & " " & ChrW(160)) = 0 Then
+                        newTargetAsSeenInBrowser = untagHTMLtoXLIFF(Solnorix.makeTargetSegment(mtTUs(firstMTindex)), 0)
                     ElseIf catCopySource Then
                         newTargetAsSeenInBrowser = docSourceXLIFF
                     End If

@@ -750,6 +750,24 @@ Partial Public Module M1
         catTool.saveTMindexIfChanged()
     End Sub
 
+    ''' <summary>
+    ''' Commit all (autoMode 3): the segment with the target the document holds is added at the end
+    ''' of the TM on mtFnnb, when the TM was queried for it and none of its matches holds that pair.
+    ''' </summary>
+    Sub commitSegmentToTM()
+        Dim target As String = removePlusToolsTags(oldTargetAsSeenInBrowser, False)
+        If target.Length < 1 Or Not tmWasQueried Or flObject(mtFnnb).bStatus < 1 Then Exit Sub
+        For Each t As String In tmTUs
+            Dim f() As String = Split(Mid(t, InStr(t, ChrW(3)) + 1), vbTab)
+            If Mid(t, 1, 3) = "TM " AndAlso f.Length > 6 AndAlso f(4) = docSourceRaw AndAlso f(6).TrimEnd(allWhite) = target Then Exit Sub
+        Next
+        Dim unit As String = catTool.makeGenericTu(target) & fileEOL(mtFnnb)
+        Dim ch As Integer = fileChannel
+        fileChannel = mtFnnb
+        writeBinaryText(flObject(mtFnnb).bFileLenChars - flObject(mtFnnb).bBomSize / (2 - flObject(mtFnnb).bUnicode Mod 2), unit, False)
+        fileChannel = ch
+    End Sub
+
 #End Region
 
 #Region "export builders"

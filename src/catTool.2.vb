@@ -411,8 +411,8 @@ Partial Public Module catTool
                 mtSourcePreppedForMT = prepareTagsForMT(sourceAsSeenInBrowser.Trim)
                 MTstatus(mtChannel) = 1
                 sendMachineTranslate(mtSourcePreppedForMT)
-                ' Manual requests wait for each engine in turn, up to 60 seconds each.
-                If manualMTquery Then waitForMTgetResult(mtChannel)
+                ' Manual requests and pretranslation wait for each engine in turn, up to 60 seconds each.
+                If manualMTquery Or autoMode = 2 Then waitForMTgetResult(mtChannel)
                 ctrExh = ctrExh + 1
             Loop
         End If
@@ -456,8 +456,8 @@ Partial Public Module catTool
             counter = counter + 1
         Loop
 
-        If progressBarShown Then closeForm(progressBar)
-        progressBarShown = False
+        ' The bar of a pretranslation stays up for its next segments.
+        If progressBarShown And autoMode <> 2 Then closeForm(progressBar) : progressBarShown = False
         MTstatus(mtChannel) = 1
 
     End Sub

@@ -125,8 +125,8 @@ Partial Public Module g
         If InStr(1, fPath, "\u", vbTextCompare) > 0 Then catTool.decodeU_encoded(fPath)
 
         ' The segment-ID check runs only when the tag placeholder starts with one of < ( { [ and
-        ' autoMode is 0.
-        If InStr("<({[", Mid(mtProperties(mtChannel).mtTagPlaceHolder, 1, 1)) > 0 And autoMode = 0 Then
+        ' autoMode is 0, or 2 (pretranslation waits for the answer of its segment).
+        If InStr("<({[", Mid(mtProperties(mtChannel).mtTagPlaceHolder, 1, 1)) > 0 And (autoMode = 0 Or autoMode = 2) Then
 
             If InStr(fPath, " = ") > 0 Then ListReplace(fPath, "ml id = :ml id=,dy id = :dy id=,", vbBinaryCompare)
 
