@@ -177,7 +177,9 @@ Partial Public Class Solnorix
                 ' The next line is chosen before scrolling, so pressing ESC leaves the pointer on
                 ' a line not yet checked.
                 fnPtr(fileChannel, 9) = linePtr(fnPtr(fileChannel, 0), 1) ' we're set up to test the next line and scroll down in case the user presses ESC
-                scrollSmallDown()
+                ' Not past the last segment: that step pages forward, and a page that would start within
+                ' 100 characters of the block's end starts at the top again (displayEditorPage).
+                If Not weHitTheLastLine() Then scrollSmallDown()
             End If
 
             If autoMode = 4 Or autoMode = 2 Or autoMode = 3 Then
