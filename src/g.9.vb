@@ -143,8 +143,9 @@ exitConnect:
         If Not flObject(mtChannel).bHttpClient Is Nothing Then
             If flObject(mtChannel).bStatus = -1 Then postCommandWFR(25, "")
             httpClientDispose(mtChannel)
-            flObject(mtChannel).bStatus = 0
         End If
+        ' Also after a failure that dropped the client (-2, -3): the next login's own replies decide.
+        flObject(mtChannel).bStatus = 0
         isQuit = savedQuit : isEscape = savedEscape
     End Sub
 

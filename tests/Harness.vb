@@ -104,10 +104,10 @@ Public Module Harness
         Return Path.Combine(d, "stubs", exe)
     End Function
 
-    ''' <summary>Starts a stand-in on a free local port (its first argument) and returns once it listens.</summary>
+    ''' <summary>Starts a stand-in on port, a free local one when 0 (its first argument), and returns once it listens.</summary>
     Public Function StartStandIn(ByVal exePath As String, ByVal args As String, ByRef port As Integer) As Process
         Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start() : port = CType(l.LocalEndpoint, Net.IPEndPoint).Port : l.Stop()
+        If port = 0 Then l.Start() : port = CType(l.LocalEndpoint, Net.IPEndPoint).Port : l.Stop()
         Dim p As Process = Process.Start(New ProcessStartInfo("mono", """" & exePath & """ " & port & " " & args) With {.UseShellExecute = False, .WorkingDirectory = Path.GetTempPath()})
         For i As Integer = 1 To 100
             Try

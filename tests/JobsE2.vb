@@ -233,7 +233,15 @@ Partial Public Class JobsE2
         Try
             M1.catRemoteTMactive = True
             M1.catRemoteTM = "wf://me:pw@127.0.0.1:" & port
+            ' a login while the server is down fails with its message; once it is up again, a new login holds
+            StopStandIn(srv)
+            OpenRow(f, 0)
+            Assert.Contains("/?cmd=22&para=me%3Apw~~returned an error.", String.Join("|", Messages))
+            EditorKey(f, Keys.Escape)
+            srv = StartStandIn(Path.Combine(srvDir, "WfsStub.exe"), srvDir, port)
+            Messages.Clear()
             OpenRow(f, 1)
+            Assert.Empty(Messages)
             ' the server's unit comes back as "RT 100" and its glossary term is highlighted in the source
             Assert.Contains(M1.tmTUs, Function(t) t IsNot Nothing AndAlso t.StartsWith("RT 100Le chat est grand." & vbEtx))
             Assert.Contains(">cat</span> is big.", M1.sourceInBrowserHighlighted)
