@@ -8,13 +8,13 @@ Imports PlusTools
 Public Class JobsE1
     Private Shared ReadOnly U8 As New UTF8Encoding(False)
 
-    ' A DOCX of three paragraphs with bold and italic runs.
-    Private Shared Sub MakeDocx(ByVal file As String)
+    ' A DOCX of four paragraphs with bold and italic runs, and the paragraphs morePara after them.
+    Private Shared Sub MakeDocx(ByVal file As String, ByVal morePara As String)
         Harness.MakeDocx(file, "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body>" &
             "<w:p><w:r><w:t xml:space=""preserve"">The </w:t></w:r><w:r><w:rPr><w:b/></w:rPr><w:t>red</w:t></w:r><w:r><w:t xml:space=""preserve""> house is big.</w:t></w:r></w:p>" &
             "<w:p><w:r><w:t xml:space=""preserve"">The cat is </w:t></w:r><w:r><w:rPr><w:i/></w:rPr><w:t>small</w:t></w:r><w:r><w:t>.</w:t></w:r></w:p>" &
             "<w:p><w:r><w:t>The dog is black and the cat is white.</w:t></w:r></w:p>" &
-            "<w:p><w:r><w:t>Paris is a big city.</w:t></w:r></w:p>" &
+            "<w:p><w:r><w:t>Paris is a big city.</w:t></w:r></w:p>" & morePara &
             "</w:body></w:document>")
     End Sub
 
@@ -24,7 +24,7 @@ Public Class JobsE1
 
     ' with preMT, the MT stand-in is started first (mtStub) and "Pretranslate" is ticked
     Private Shared mtStub As Process
-    Private Shared Function OpenDoc(ByVal dir As String, Optional ByVal moreTM As String = "", Optional ByVal preMT As Boolean = False) As Solnorix
+    Private Shared Function OpenDoc(ByVal dir As String, Optional ByVal moreTM As String = "", Optional ByVal preMT As Boolean = False, Optional ByVal morePara As String = "") As Solnorix
         Dim f As Solnorix = StartApp(dir)
         If preMT Then mtStub = StartMT("google", 0, "https://www.googleapis.com")
         M1.catTMfile = Path.Combine(dir, "tm.txt")
@@ -33,7 +33,7 @@ Public Class JobsE1
         M1.catGlossaryFile(0) = Path.Combine(dir, "glo.txt")
         File.WriteAllText(M1.catGlossaryFile(0), "house" & vbTab & "maison" & vbCrLf & "dog" & vbTab & "chien" & vbCrLf, U8)
         Dim docx As String = Path.Combine(dir, "doc.docx")
-        MakeDocx(docx)
+        MakeDocx(docx, morePara)
         DropDocument(f, docx, preMT)
         Return f
     End Function
@@ -61,7 +61,8 @@ Public Class JobsE1
 
     ' B3 + issue 3: the bold run becomes tags of the XLIFF. E12, E14, E21 run their loop through
     ' the progress bar and end (the threshold is checked first). E23: Ctrl+S writes the runs back
-    ' into doc_fr.docx, a valid DOCX with the same XML (no target yet, so the source stands).
+    ' into doc_fr.docx, a valid DOCX with the same XML (no target yet, so the source stands), and
+    ' checks the tags of a plain XLIFF up to its last unit.
     <Fact>
     Public Sub DocxToXliffLongJobsAndSaveBackToTheSameXml()
         Dim dir As String = NewDataDir()
@@ -111,14 +112,32 @@ Public Class JobsE1
             ' only a line break after the XML declaration differs
             Dim body = Function(x As String) Mid(x, InStr(x, "<w:document"))
             Assert.Equal(body(DocXml(Path.Combine(dir, "doc.docx"))), body(DocXml(Path.Combine(dir, "doc_fr.docx"))))
+
+            ' Ctrl+S on an XLIFF of three units (not from a DOCX): the tag check stops after the last one
+            ' (a check still running after 5 s is cancelled)
+            Dim b As String = Path.Combine(dir, "b.xlf")
+            File.WriteAllText(b, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<xliff version=""1.2"" xmlns=""urn:oasis:names:tc:xliff:document:1.2"">" & vbCrLf &
+                "<file original=""b.txt"" source-language=""en-US"" target-language=""fr-FR"" datatype=""plaintext"">" & vbCrLf & "<body>" & vbCrLf &
+                "<trans-unit id=""1""><source>Hello</source></trans-unit>" & vbCrLf & "<trans-unit id=""2""><source>World</source></trans-unit>" & vbCrLf &
+                "<trans-unit id=""3""><source>Good day</source></trans-unit>" & vbCrLf & "</body>" & vbCrLf & "</file>" & vbCrLf & "</xliff>" & vbCrLf)
+            BrowseOpen(f, b)
+            Messages.Clear()
+            Dim stopper As New Timer With {.Interval = 5000, .Enabled = True}
+            AddHandler stopper.Tick, Sub() M1.busformReturn = MsgBoxResult.Cancel
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(1)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.S Or Keys.Control))
+            stopper.Dispose()
+            Pump(300)
+            Assert.DoesNotContain("The operation was cancelled, but changes made before cancellation remain.", Messages)
+            Assert.Contains("There were no QA errors.~~The document will be saved as translated.", Messages)
         Finally
             Quit(f)
             Directory.Delete(dir, True)
         End Try
     End Sub
     ' E2's setup for TM lookups: the TM and the glossary are on
-    Private Shared Function OpenCat(ByVal dir As String, Optional ByVal moreTM As String = "", Optional ByVal preMT As Boolean = False) As Solnorix
-        Dim f As Solnorix = OpenDoc(dir, moreTM, preMT)
+    Private Shared Function OpenCat(ByVal dir As String, Optional ByVal moreTM As String = "", Optional ByVal preMT As Boolean = False, Optional ByVal morePara As String = "") As Solnorix
+        Dim f As Solnorix = OpenDoc(dir, moreTM, preMT, morePara)
         M1.userUsesTM = True : M1.catMinimalSetup = False : M1.userUsesGlo1 = True
         If M1.mtTUs.Length < 51 Then ReDim Preserve M1.mtTUs(50)
         If M1.zg Is Nothing Then ReDim M1.zg(10)
@@ -147,12 +166,12 @@ Public Class JobsE1
             Directory.Delete(dir, True)
         End Try
     End Sub
-    ' Answers the threshold dialog (Ctrl+F5) with t, MT off, source not copied
-    Private Shared Sub AnswerThreshold(ByVal t As String)
+    ' Answers the threshold dialog (Ctrl+F5) with t, MT as asked, source not copied
+    Private Shared Sub AnswerThreshold(ByVal t As String, Optional ByVal withMT As Boolean = False)
         OnDialog = Function(d As Form)
                        If TypeOf d Is busForm AndAlso M1.busFormDialogName = "getFuzzyThreshold" Then
                            Dim b As busForm = CType(d, busForm)
-                           b.TextBox1.Text = t : b.CheckBox2.Checked = False
+                           b.TextBox1.Text = t : b.CheckBox2.Checked = withMT
                            b.BeginInvoke(New MethodInvoker(Sub() b.Button1.PerformClick()))
                            Return True
                        End If
@@ -160,13 +179,21 @@ Public Class JobsE1
                    End Function
     End Sub
 
-    ' E12: Ctrl+F5 at 80 fills the 100 and the 83 units from the TM, not the others; E23 writes them in the runs
+    ' E12: Ctrl+F5 at 80 with MT fills the 100 and the 83 units from the TM, the others from the MT
+    ' stand-in (with their tags; the one with numbers opens too). E14: Ctrl+F3 adds the pairs the TM
+    ' lacks and the document keeps its targets. E23 writes them in the runs.
     <Fact>
-    Public Sub E12_E23_PretranslateFromTMAndSave()
+    Public Sub E12_E14_E23_PretranslateCommitAndSave()
         Dim dir As String = NewDataDir()
-        Dim f As Solnorix = OpenCat(dir)
+        Dim f As Solnorix = OpenCat(dir, "", False, "<w:p><w:r><w:t>Chapter 12 has 3 pages.</w:t></w:r></w:p>")
+        Dim stub As Process = StartMT("google", 0, "https://www.googleapis.com")
         Try
-            AnswerThreshold("80")
+            f.redrawEditor()
+            OpenRow(f, 4)
+            Assert.Equal("Chapter 12 has 3 pages.", M1.docSourceXLIFF)
+            f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.Escape))
+            Pump(300)
+            AnswerThreshold("80", True)
             f.DGV.CurrentCell = f.DGV.Rows(0).Cells(1)
             f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F5 Or Keys.Control))
             Pump(300)
@@ -174,15 +201,26 @@ Public Class JobsE1
             Dim xlf As String = File.ReadAllText(M1.fileName(M1.fileChannel, 0))
             Assert.Contains("<target>Le chien est noir et le chat est blanc.</target>", xlf)
             Assert.Contains("<target>Paris est une grande ville.</target>", xlf)
-            Assert.Equal("", CStr(f.DGV.Rows(1).Cells(2).Value))
+            Assert.Contains("</ph>Le chat est <ph id=""1"">", xlf)
+            Assert.Contains("<target>Chapter 12 has 3 pages.</target>", xlf)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F3 Or Keys.Control))
+            Pump(300)
+            Assert.Contains("""Commit all"" has been completed", Messages)
+            Dim tm As String = File.ReadAllText(M1.catTMfile)
+            Assert.Contains(vbTab & "The red house is big." & vbTab & "fr-FR" & vbTab & "Le rouge maison est grand." & vbTab, tm)
+            Assert.Contains(vbTab & "Paris is a big city." & vbTab & "fr-FR" & vbTab & "Paris est une grande ville." & vbTab, tm)
+            Assert.Contains(vbTab & "Chapter 12 has 3 pages." & vbTab, tm)
+            Assert.Equal(1, Split(tm, "The dog is black").Length - 1)
+            Assert.Equal(xlf, File.ReadAllText(M1.fileName(M1.fileChannel, 0)))
             f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.S Or Keys.Control))
             Pump(300)
             Dim x As String = DocXml(Path.Combine(dir, "doc_fr.docx"))
             Assert.Contains("<w:r><w:t>Le chien est noir et le chat est blanc.</w:t></w:r>", x)
             Assert.Contains("<w:t>Paris est une grande ville.</w:t>", x)
-            Assert.Contains("<w:t xml:space=""preserve"">The cat is </w:t>", x)
+            Assert.Contains("<w:t xml:space=""preserve"">Le chat est </w:t></w:r><w:r><w:rPr><w:i/></w:rPr><w:t>petit</w:t>", x)
         Finally
             Quit(f)
+            StopStandIn(stub)
             Directory.Delete(dir, True)
         End Try
     End Sub
