@@ -116,7 +116,7 @@ Partial Public Module M1
     Public recentFiles(20) As String
     Public redStart(22) As Long
     Public regExp(2) As String
-    Public regularTags(100, 1) As String
+    Public regularTags(100, 3) As String
     Public replaceRegex(22) As Boolean
     Public searchWords() As String
     Public sourcePlaceables(299, 2) As String

@@ -126,7 +126,8 @@ Partial Public Class Solnorix
                     If MTstatus(ch) = 2 And Not isDoingEvents Then
                         mtChannel = ch
                         getMachineTranslate()
-                        If Len(mtTUs(ch)) > 0 Then catTool.showTUsinPopup(True)
+                        ' the list's rows set blockEvents, which would drop every key of the editor afterwards
+                        If Len(mtTUs(ch)) > 0 Then catTool.showTUsinPopup(True) : blockEvents = False
                     End If
                 Next
                 mtChannel = mtSaved

@@ -126,7 +126,8 @@ Partial Public Module catTool
                 f = Split(line, vbTab)
                 If f.Length > 6 AndAlso f(4).Length > 0 Then
                     source = f(4)
-                    If myRegexQAD IsNot Nothing AndAlso myRegexQAD.Match(source).Success Then SimpleQuotesDashesApostrophes(source)
+                    ' the same form as the segment's (docSourceRawNoTags): no tags, numbers as placeholders
+                    stripDownSegmentNoTagsNoNumbers(source)
                     SegmentSignatureTM(source.ToLower(), offset)
                     If strBuild3.Length > 0 Then index.Append(Chr(2) & strBuild3.ToString())
                 End If

@@ -144,12 +144,17 @@ Public Class JobsE1
         Return f
     End Function
 
-    ' E3: opening a segment scores the TM's units: the same sentence at 100, "town" for "city" below it
+    ' E3: opening a segment scores the TM's units: the same sentence at 100, "town" for "city" below it,
+    ' and a sentence with numbers at 100
     <Fact>
     Public Sub E3_LocalTMExactAndFuzzy()
         Dim dir As String = NewDataDir()
-        Dim f As Solnorix = OpenCat(dir)
+        Dim f As Solnorix = OpenCat(dir, TU("Chapter 12 has 3 pages.", "Le chapitre 12 a 3 pages."), False, "<w:p><w:r><w:t>Chapter 12 has 3 pages.</w:t></w:r></w:p>")
         Try
+            OpenRow(f, 4)
+            Assert.StartsWith("TM 100Le chapitre 12 a 3 pages." & vbEtx, M1.tmTUs(0))
+            f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.Escape))
+            Pump(300)
             OpenRow(f, 2)
             Assert.StartsWith("TM 100Le chien est noir et le chat est blanc." & vbEtx, M1.tmTUs(0))
             f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.Escape))
@@ -179,13 +184,13 @@ Public Class JobsE1
                    End Function
     End Sub
 
-    ' E12: Ctrl+F5 at 80 with MT fills the 100 and the 83 units from the TM, the others from the MT
-    ' stand-in (with their tags; the one with numbers opens too). E14: Ctrl+F3 adds the pairs the TM
-    ' lacks and the document keeps its targets. E23 writes them in the runs.
+    ' E12: Ctrl+F5 at 80 with MT fills the 100 units (one with numbers) and the 83 unit from the TM,
+    ' the others from the MT stand-in (with their tags). E14: Ctrl+F3 adds the pairs the TM lacks,
+    ' once, and the document keeps its targets. E23 writes them in the runs.
     <Fact>
     Public Sub E12_E14_E23_PretranslateCommitAndSave()
         Dim dir As String = NewDataDir()
-        Dim f As Solnorix = OpenCat(dir, "", False, "<w:p><w:r><w:t>Chapter 12 has 3 pages.</w:t></w:r></w:p>")
+        Dim f As Solnorix = OpenCat(dir, TU("Chapter 12 has 3 pages.", "Le chapitre 12 a 3 pages."), False, "<w:p><w:r><w:t>Chapter 12 has 3 pages.</w:t></w:r></w:p>")
         Dim stub As Process = StartMT("google", 0, "https://www.googleapis.com")
         Try
             f.redrawEditor()
@@ -202,15 +207,18 @@ Public Class JobsE1
             Assert.Contains("<target>Le chien est noir et le chat est blanc.</target>", xlf)
             Assert.Contains("<target>Paris est une grande ville.</target>", xlf)
             Assert.Contains("</ph>Le chat est <ph id=""1"">", xlf)
-            Assert.Contains("<target>Chapter 12 has 3 pages.</target>", xlf)
+            Assert.Contains("<target>Le chapitre 12 a 3 pages.</target>", xlf)
             f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F3 Or Keys.Control))
             Pump(300)
             Assert.Contains("""Commit all"" has been completed", Messages)
             Dim tm As String = File.ReadAllText(M1.catTMfile)
             Assert.Contains(vbTab & "The red house is big." & vbTab & "fr-FR" & vbTab & "Le rouge maison est grand." & vbTab, tm)
             Assert.Contains(vbTab & "Paris is a big city." & vbTab & "fr-FR" & vbTab & "Paris est une grande ville." & vbTab, tm)
-            Assert.Contains(vbTab & "Chapter 12 has 3 pages." & vbTab, tm)
+            Assert.Equal(1, Split(tm, "Chapter 12 has 3 pages.").Length - 1)
             Assert.Equal(1, Split(tm, "The dog is black").Length - 1)
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F3 Or Keys.Control))
+            Pump(300)
+            Assert.Equal(tm, File.ReadAllText(M1.catTMfile))
             Assert.Equal(xlf, File.ReadAllText(M1.fileName(M1.fileChannel, 0)))
             f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.S Or Keys.Control))
             Pump(300)
