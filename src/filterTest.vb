@@ -344,6 +344,8 @@ Public Class filterTest
                 buildAgent()
             Case "setupMT"
                 buildMT()
+                ' parsed again from the new definition by the next request, as after the MT Test
+                mtProperties(mtChannel).mtUrl = "" : mtProperties(mtChannel).mtName = ""
             Case "inputbox"
                 ' Each CR becomes CRLF and then every LF is removed, so line breaks end as a bare
                 ' CR: "a CRLF b" becomes "a CR b".

@@ -272,6 +272,43 @@ Public Module Harness
         Assert.False(f.DataGridView2.Visible)
     End Sub
 
+    ' Answers the program's dialogs in turn: each step acts on a dialog of its type once it is on
+    ' top, after the tick that found it (so a dialog it opens is answered too). Other dialogs are
+    ' left alone, but message boxes no step waits for get OK.
+    Public Sub Answer(ParamArray steps() As Object)
+        Dim n As Integer = 0
+        OnDialog = Function(d As Form) As Boolean
+                       If n >= steps.Length Then Return False
+                       Dim t As Type = CType(steps(n), Type)
+                       If Not t.IsInstanceOfType(d) Then Return Not TypeOf d Is PlusTools.WfDialog
+                       Dim act As Action(Of Form) = CType(steps(n + 1), Action(Of Form))
+                       n += 2
+                       If act Is Nothing Then Return False
+                       d.BeginInvoke(New MethodInvoker(Sub() act(d)))
+                       Return True
+                   End Function
+    End Sub
+
+    Public Function Act(a As Action(Of Form)) As Action(Of Form)
+        Return a
+    End Function
+
+    ' Opens the settings dialog (F4) and answers it with the steps.
+    Public Sub Settings(f As PlusTools.Solnorix, ParamArray steps() As Object)
+        Answer(steps)
+        f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F4))
+        Pump(300)
+    End Sub
+
+    ' A mouse click on a control (the settings tabs are labels).
+    Public Sub Click(c As Control)
+        GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
+    End Sub
+
+    Public Sub GoToTab(b As PlusTools.busForm, caption As String)
+        Click(b.Controls.OfType(Of Label)().First(Function(l) l.Visible AndAlso TypeOf l.Tag Is Integer AndAlso l.Text = caption))
+    End Sub
+
     ''' <summary>Pumps 100 ms at a time until done, at most that many times.</summary>
     Public Sub PumpUntil(ByVal done As Func(Of Boolean), ByVal times As Integer)
         For i As Integer = 1 To times

@@ -304,8 +304,9 @@ Public Class JobsE1
     End Sub
     ' E5 (issue 9): opening the tagged "The cat is small." asks the stand-in through channel 0;
     ' the answer, whose segment id matches, is the GT suggestion with its tags, read by the timer
-    ' or by F6. The same answer for another segment id is dropped. The channel is the one each
-    ' next start reads back; Ctrl+F5 and another import run with it and write no document.
+    ' or by F6. The same answer for another segment id is dropped. The channel, moved in its editor
+    ' to another stand-in, is used at once and is the one each next start reads back; Ctrl+F5 and
+    ' another import run with it and write no document.
     <Fact>
     Public Sub E5_MachineTranslationThroughTheStandIn()
         Dim dir As String = NewDataDir()
@@ -329,6 +330,26 @@ Public Class JobsE1
             M1.mtChannel = 0 : M1.flObject(0).bDataReturn = Replace(answer, "(Z02Y)", "(Z09Y)")
             g.getMachineTranslate()
             Assert.Equal("", M1.mtTUs(0))
+            ' the channel moved in its editor (F4, OK) to another stand-in is used at once
+            Pump(300)
+            f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.Escape))
+            Pump(300)
+            Dim port As Integer
+            Dim moved As Process = StartStandIn(StandIn("mt/bin/Debug/net48/MtStub.exe"), "", port)
+            StopStandIn(stub) : stub = moved
+            Settings(f, GetType(busForm), Act(Sub(d)
+                                                  GoToTab(CType(d, busForm), "MT")
+                                                  CType(d, busForm).ListView1.Items(0).Selected = True
+                                                  CType(d, busForm).Button5.PerformClick()
+                                              End Sub),
+                     GetType(filterTest), Act(Sub(d)
+                                                  CType(d, filterTest).TextBox3.Text = "http://127.0.0.1:" & port & "/language/translate/v2?key={apiKey}"
+                                                  CType(d, filterTest).Button1.PerformClick()
+                                              End Sub),
+                     GetType(busForm), Act(Sub(d) CType(d, busForm).Button1.PerformClick()))
+            OpenRow(f, 1)
+            PumpUntil(Function() Len(M1.mtTUs(0)) > 0, 40)
+            Assert.StartsWith("MT GT ‹1›Le chat est ‹2›petit‹3›.‹4›", M1.mtTUs(0))
 
             QuitApp(f)
             f = StartApp(dir, True)

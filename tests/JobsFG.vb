@@ -7,43 +7,6 @@ Imports PlusTools
 
 ' Jobs F (settings dialogs) and G (aligner): set as a user sets them, read back after a restart.
 Public Class JobsFG
-    ' Answers the program's dialogs in turn: each step acts on a dialog of its type once it is on
-    ' top, after the tick that found it (so a dialog it opens is answered too). Other dialogs are
-    ' left alone, but message boxes no step waits for get OK.
-    Private Shared Sub Answer(ParamArray steps() As Object)
-        Dim n As Integer = 0
-        OnDialog = Function(d As Form) As Boolean
-                       If n >= steps.Length Then Return False
-                       Dim t As Type = CType(steps(n), Type)
-                       If Not t.IsInstanceOfType(d) Then Return Not TypeOf d Is WfDialog
-                       Dim act As Action(Of Form) = CType(steps(n + 1), Action(Of Form))
-                       n += 2
-                       If act Is Nothing Then Return False
-                       d.BeginInvoke(New MethodInvoker(Sub() act(d)))
-                       Return True
-                   End Function
-    End Sub
-
-    Private Shared Function Act(a As Action(Of Form)) As Action(Of Form)
-        Return a
-    End Function
-
-    ' Opens the settings dialog (F4) and answers it with the steps.
-    Private Shared Sub Settings(f As Solnorix, ParamArray steps() As Object)
-        Answer(steps)
-        f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F4))
-        Pump(300)
-    End Sub
-
-    ' A mouse click on a control (the settings tabs are labels).
-    Private Shared Sub Click(c As Control)
-        GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
-    End Sub
-
-    Private Shared Sub GoToTab(b As busForm, caption As String)
-        Click(b.Controls.OfType(Of Label)().First(Function(l) l.Visible AndAlso TypeOf l.Tag Is Integer AndAlso l.Text = caption))
-    End Sub
-
     Private Shared Function Restart(f As Solnorix, dir As String) As Solnorix
         QuitApp(f)
         M1.dgvRowCount = 0     ' a new process starts with the grid empty
