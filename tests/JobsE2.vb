@@ -258,17 +258,18 @@ Partial Public Class JobsE2
         Dim port As Integer
         Dim srv As Process = StartStandIn(Path.Combine(srvDir, "WfsStub.exe"), srvDir, port)
         Dim f As Solnorix = OpenDoc(dir)
+        Dim mt As Process = StartMT("google", 0, "https://www.googleapis.com")
         Try
             M1.catRemoteTMactive = True
             M1.catRemoteTM = "wf://me:pw@127.0.0.1:" & port
-            ' a login while the server is down fails with its message; once it is up again, a new login holds
+            ' a login while the server is down fails with its message; once it is up again, the next
+            ' segment (Alt+Down, the MT engine's client still on its channel) logs in again
             StopStandIn(srv)
             OpenRow(f, 0)
             Assert.Contains("/?cmd=22&para=me%3Apw~~returned an error.", String.Join("|", Messages))
-            EditorKey(f, Keys.Escape)
             srv = StartStandIn(Path.Combine(srvDir, "WfsStub.exe"), srvDir, port)
             Messages.Clear()
-            OpenRow(f, 1)
+            EditorKey(f, Keys.Down Or Keys.Alt)
             Assert.Empty(Messages)
             ' the server's unit comes back as "RT 100" and its glossary term is highlighted in the source
             Assert.Contains(M1.tmTUs, Function(t) t IsNot Nothing AndAlso t.StartsWith("RT 100Le chat est grand." & vbEtx))
@@ -276,6 +277,7 @@ Partial Public Class JobsE2
         Finally
             M1.catRemoteTMactive = False : M1.catRemoteTM = ""
             StopStandIn(srv)
+            StopStandIn(mt)
             CloseDoc(f, dir)
         End Try
     End Sub
