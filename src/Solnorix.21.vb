@@ -470,6 +470,7 @@ Partial Public Class Solnorix
 											ElseIf i = 67 And FilterIsApplied(fileChannel) = 1 Then
 												theJob = 5
 												processEntireFile("Copying to clipboard")
+												dataBlock = singleBlock	' the job emptied it: the select keys work on it
 
 												e.SuppressKeyPress = True
 												GoTo gotovege

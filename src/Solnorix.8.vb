@@ -48,10 +48,10 @@ Partial Public Class Solnorix
 
         If (ptr < 1 Or ptr >= zg.Length) Then
             WfMessageBox("Line not found!", vbOKOnly, "+Tools")
-            Exit Sub
+            GoTo reopen
         End If
 
-        If Len(zg(ptr)) < 3 Then Exit Sub ' null source or target line
+        If Len(zg(ptr)) < 3 Then GoTo reopen ' null source or target line
 
         ' flag it so we can find it after reorg
         tabCol = Mid(zg(ptr), 1, 2)
@@ -68,7 +68,8 @@ Partial Public Class Solnorix
         dataBlock = Join(zg, vbLf)
         If InStr(dataBlock, "  ") > 0 Then StripMultipleSpaces(dataBlock)
         listReplaceSpecial(dataBlock, " ^009:^009,^009 :^009,^011 :^011, ^011:^011,^013 :^013, ^013:^013,^009^009^009:^009", CompareMethod.Text)
-        trimWhiteSpaces(dataBlock, "", 0)
+        ' Only line breaks go at the end: the Tab of an empty last cell stays.
+        dataBlock = dataBlock.TrimStart(allWhite).TrimEnd(vbCrLf.ToCharArray)
         zg = Split(dataBlock, vbLf)
         ' This is the minimum trimmed length of a row that is kept. For example, v = 4 keeps only
         ' rows of at least 10 characters.
@@ -93,7 +94,7 @@ Partial Public Class Solnorix
         ReplaceIfFound(dataBlock, vbCrLf & vbCrLf, vbCrLf, CompareMethod.Binary)
         ReplaceIfFound(dataBlock, vbLf & vbLf & vbLf, vbLf, CompareMethod.Binary)
         ReplaceIfFound(dataBlock, vbLf & vbLf, vbLf, CompareMethod.Binary)
-        trimWhiteSpaces(dataBlock, "", 0)
+        dataBlock = dataBlock.TrimStart(allWhite).TrimEnd(vbCrLf.ToCharArray)
         zg = Split(dataBlock, fileEOL(fileChannel))
         For ptr = 0 To zg.Length - 1 ' find the flagged line
             If InStr(zg(ptr), tempMark) > 0 Then
@@ -103,7 +104,7 @@ Partial Public Class Solnorix
         Next
         If (ptr < 1 Or ptr >= zg.Length) Then
             WfMessageBox("Line not found!", vbOKOnly, "+Tools")
-            Exit Sub
+            GoTo reopen
         End If
         ' The trim took the final line break: the last line is an entry too.
         If shiftOneCell = 1 Then len0 = zg.Length - 2 Else len0 = 1
@@ -125,6 +126,8 @@ Partial Public Class Solnorix
         dataBlock = Join(zg, fileEOL(fileChannel)) & fileEOL(fileChannel)
         writeStringIntoFile(fileName(fileChannel, 0), dataBlock)
 
+        ' A refused shift comes here too: the file closed above is reopened.
+reopen:
         ' The cached blocks still hold the content from before the rewrite.
         For k = 0 To 5
             dataBlockCache(k) = ""

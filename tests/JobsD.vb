@@ -220,6 +220,33 @@ Public Class JobsD
             Assert.EndsWith("Yes" & vbTab & "FR-FR" & vbTab, lines(3))
             Assert.Equal({""}, lines.Skip(4))
             Assert.Equal(3, f.DGV.Rows.Count)
+            ' again, with the last target empty: every cell moves up, every line keeps its fields
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(6)
+            Key(f, Keys.Delete Or Keys.Alt)
+            lines = File.ReadAllText(tm).Split({vbCrLf}, StringSplitOptions.None)
+            Assert.EndsWith("Hello world" & vbTab & "FR-FR" & vbTab & "Oui", lines(1))
+            Assert.EndsWith("Good day" & vbTab & "FR-FR" & vbTab, lines(2))
+            Assert.EndsWith("Yes" & vbTab & "FR-FR" & vbTab, lines(3))
+            ' a TMX is refused, and Enter, Delete and Insert still work on it
+            Dim tmx As String = Path.Combine(dir, "tm.tmx")
+            File.WriteAllText(tmx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<tmx version=""1.4""><header srclang=""EN-US"" />" & vbCrLf & "<body>" & vbCrLf &
+                String.Concat({"Open it|Ouvrez-le", "Close it|Fermez-le", "Stop|Arrêtez", "Go|Allez"}.Select(Function(p) "<tu><tuv xml:lang=""EN-US""><seg>" & p.Replace("|", "</seg></tuv><tuv xml:lang=""FR-FR""><seg>") & "</seg></tuv></tu>" & vbCrLf)) &
+                "</body>" & vbCrLf & "</tmx>" & vbCrLf, New UTF8Encoding(True))
+            AnswerBusForm(Sub(b)
+                              b.ComboBox1.Text = "EN-US" : b.ComboBox2.Text = "FR-FR"
+                          End Sub)
+            BrowseOpen(f, tmx)
+            OnDialog = Nothing
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(6)
+            Key(f, Keys.Delete Or Keys.Alt)
+            Assert.Equal("Fermez-le", EditCell(f, GridRow(f, "Close it"), 6, "Fermez-la"))
+            InsertEntry(f, 0, "Good night")
+            f.DGV.CurrentCell = f.DGV.Rows(GridRow(f, "Stop")).Cells(4)
+            Key(f, Keys.Delete)
+            Dim x As New Xml.XmlDocument
+            x.Load(tmx)
+            Assert.Equal({"Close it", "Go", "Good night", "Open it"}, x.SelectNodes("//tu/tuv[1]/seg").Cast(Of Xml.XmlNode)().Select(Function(n) n.InnerText).OrderBy(Function(t) t))
+            Assert.Equal("Fermez-la", x.SelectSingleNode("//tu[tuv/seg='Close it']/tuv[2]/seg").InnerText)
         Finally
             Quit(f, dir)
         End Try
@@ -389,6 +416,12 @@ Public Class JobsD
             Assert.EndsWith(vbLf & Tu("Good day", "Bonne journée"), clip.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf))
             Assert.DoesNotContain("Hello", clip)
             Assert.Contains("1 lines were copied to the clipboard.", Messages(Messages.Count - 1))
+            ' then Space unselects the filtered line and Ctrl+A selects it again
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(4)
+            Key(f, Keys.Space)
+            Assert.Equal(M1.gridBackColor, f.DGV.Rows(0).DefaultCellStyle.BackColor)
+            Key(f, Keys.A Or Keys.Control)
+            Assert.Equal({"Good day"}, f.DGV.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(4).Value)))
             Key(f, Keys.Delete Or Keys.Control)
             Assert.Contains("1 lines were deleted.~~2 lines remaining.", Messages(Messages.Count - 1))
             Assert.DoesNotContain("Good day", File.ReadAllText(tm))
