@@ -1,4 +1,6 @@
 Partial Public Class Concordance
+    ' The page shown, kept here as Shown may come after the caller gave thisEntry back.
+    Public pageHTML As String
 
     Public Sub New()
         InitializeComponent()
@@ -16,7 +18,7 @@ Partial Public Class Concordance
 
     Public Sub formRefresh()
         If blockEvents Then Exit Sub
-        writeIntoWebBrowser(thisEntry, WebBrowserConcordance)
+        writeIntoWebBrowser(pageHTML, WebBrowserConcordance)
         With WebBrowserConcordance
             .IsWebBrowserContextMenuEnabled = False
             .WebBrowserShortcutsEnabled = True
@@ -27,7 +29,7 @@ Partial Public Class Concordance
             .BringToFront()
         End With
         ' Text containing this band is an analysis report and gets a fixed size.
-        If InStr(thisEntry, ">50%-74%") > 0 Then
+        If InStr(pageHTML, ">50%-74%") > 0 Then
             Text = "Analysis"
             Width = 550
             Height = 750

@@ -682,7 +682,8 @@ Partial Public Module M1
     End Function
 
     ' The page shown in the source/target browser: the visible tags become non-editable tag buttons
-    ' (as convertXLIFFtagsToInputs makes them) inside the "segment" div.
+    ' (as convertXLIFFtagsToInputs makes them) inside the "segment" div, whose spellcheck attribute
+    ' turns the browser engine's own spell-check on or off (QA setting catSpellcheck).
     Public Function tagXLIFFSegment_To_HTML(ByVal theSeg As String, ByVal tagNumberBase As Integer, ByVal foreColorHtml As String, ByVal backColorHtml As String, ByVal isSource As Boolean) As String
         If theSeg Is Nothing Then theSeg = ""
         ReplaceIfFound(theSeg, "{hColor}", webSourceTerminology1 & "; color:" & foreColorHtml, CompareMethod.Binary)
@@ -700,7 +701,7 @@ Partial Public Module M1
             End If
         Loop
         Return htmlHeader & "</head>" & bodyHTML & "<table id=""docTable"" style=""width:100%;""><tr><td>" &
-            "<div id=""segment"" contenteditable=""" & (Not isSource).ToString.ToLower & """ style=""color:" & foreColorHtml &
+            "<div id=""segment"" contenteditable=""" & (Not isSource).ToString.ToLower & """ spellcheck=""" & catSpellcheck.ToString.ToLower & """ style=""color:" & foreColorHtml &
             "; background-color:" & backColorHtml & "; min-height:1em;"">" & theSeg & "</div></td></tr></table></body></html>"
     End Function
 

@@ -629,6 +629,7 @@ Partial Public Class Solnorix
 
         Dim oldMTchannel As Integer = mtChannel
         Dim originalPrompt As String
+        Dim saveEntry As String = thisEntry 'the open unit; the answer passes through thisEntry
 
         catClipText = grabSelectedTerm()
         If Len(catClipText) < 1 Then
@@ -711,6 +712,7 @@ Partial Public Class Solnorix
         mtProperties(mtChannel).mtUrl = ""
         Call getMTparameters()
         mtChannel = oldMTchannel
+        thisEntry = saveEntry
         catClipText = ""
 
     End Sub

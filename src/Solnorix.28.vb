@@ -19,6 +19,7 @@ Partial Public Class Solnorix
         Dim saveSingleBlock As String = ""
         Dim saveSingleBlockPtr As String = ""
         Dim thisData As String = ""
+        Dim saveEntry As String = thisEntry 'the open unit; the page is built in thisEntry
 
         ' These are overwritten with the TM record field positions (source 4, target 6) and put
         ' back at the end. The entry tags, startOfSeg, fileBlockSize and dgvColumnCount are
@@ -154,6 +155,7 @@ Partial Public Class Solnorix
                 thisEntry = convertXLIFFtagsToInputs(thisEntry)
             End If
             blockEvents = False
+            Concordance.pageHTML = thisEntry
             If Concordance.IsHandleCreated Then
                 Concordance.formRefresh()
                 Concordance.BringToFront()
@@ -181,6 +183,7 @@ Partial Public Class Solnorix
         endEntryTag = "</trans-unit>"
         startOfSeg = "<source"
         fileBlockSize = 20000000
+        thisEntry = saveEntry
     End Sub
 
     Sub highlightTerm(ByRef theSeg As String, theTerm As String)

@@ -326,7 +326,6 @@ Partial Public Class Solnorix
         dgvCellEditing = 0
 
         catShowHideUI()
-        catSourceChars = 0
 
         If autoMode = 1 Then ' There are no pre-established conditions in this case, but we always want to do it
             autoMode = 0
@@ -345,6 +344,9 @@ Partial Public Class Solnorix
         End If
 
         autoMode = 0
+        ' The bar hidden for the loop shows the counters again: the timer's refresh after the last
+        ' segment may have come while autoMode held (a message above was open).
+        If catProgress Then refreshTranslationProgress()
 
         ' A dirty level of 20 forces saveBlockIfneeded to write the block. The flag is cleared
         ' only after the binary file has been rewritten.

@@ -62,7 +62,7 @@ Partial Public Class Solnorix
         ' Expands the shorthand used above: § and * open a right-aligned cell, ] ends a row, [
         ' starts one.
         ListReplace(thisEntry, "§:</td><td align=right>,*:</td><td align=right>,]:</td></tr>,[:<tr><td>", CompareMethod.Text)
-        Concordance.Show() : DGV.Refresh()
+        Concordance.pageHTML = thisEntry : Concordance.Show() : DGV.Refresh()
     End Sub
 
     Public Sub getTextLeftOfCaret()

@@ -365,8 +365,8 @@ Public Class JobsE1
         End Try
     End Sub
     ' E16: Ctrl+F5 at 80 gives targets to the dog (38 characters) and Paris (20) units: 58 of
-    ' the 96 source characters, 60% on the bar and its label, 2 of 4 units left. The loop's end
-    ' zeroes the totals, so the 60% is read back from the counters written into <!--WFCN-->.
+    ' the 96 source characters, 60% on the bar and its label, 2 of 4 units left, written into
+    ' <!--WFCN-->. The user reads each run's message a while, the timer ticking meanwhile.
     <Fact>
     Public Sub E16_TranslationProgress()
         Dim dir As String = NewDataDir()
@@ -374,6 +374,12 @@ Public Class JobsE1
         Try
             Assert.Equal("0%", f.LabelProgress.Text)
             AnswerThreshold("80")
+            Dim answer As Func(Of Form, Boolean) = OnDialog, ticks As Integer = 0
+            OnDialog = Function(d As Form)
+                           If answer(d) Then Return True
+                           ticks += 1
+                           Return TypeOf d Is WfDialog AndAlso ticks Mod 4 <> 0
+                       End Function
             f.DGV.CurrentCell = f.DGV.Rows(0).Cells(1)
             f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F5 Or Keys.Control))
             Pump(300)
@@ -388,6 +394,19 @@ Public Class JobsE1
             Pump(300)
             Assert.Equal("60%", f.LabelProgress.Text)
             Assert.Equal(2, M1.catEmptyTargets)
+            ' two runs in a row, the first with the bar hidden (settings) and nothing new at 80, the
+            ' second copying the source into the two others: counted, also once reopened
+            M1.catProgress = False
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F5 Or Keys.Control))
+            Pump(300)
+            M1.catProgress = True : M1.catCopySource = True
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F5 Or Keys.Control))
+            Pump(300)
+            Assert.Equal("100%", f.LabelProgress.Text)
+            Assert.Contains("<!--WFCN00000096A-00000096B-00000000C-00000004D-NCFW-->", File.ReadAllText(xlf))
+            QuitApp(f)
+            f = StartApp(dir, True)
+            Assert.Equal("100%", f.LabelProgress.Text)
         Finally
             Quit(f)
             Directory.Delete(dir, True)
@@ -395,7 +414,8 @@ Public Class JobsE1
     End Sub
     ' E20: Ctrl+Alt+C in the CAT grid searches the TM for the keywords: "cat white" finds the dog
     ' unit, both words highlighted in its source, and not the Paris one; empty keywords are refused
-    ' first (the dialog stays). The document's channel is back after the search.
+    ' first (the dialog stays). The document's channel is back after the search, and an open
+    ' segment's unit after it.
     <Fact>
     Public Sub E20_ConcordanceOverTheTM()
         Dim dir As String = NewDataDir()
@@ -423,11 +443,28 @@ Public Class JobsE1
             Pump(300)
             Assert.Contains("No concordance keywords!", Messages)
             Assert.True(Global.PlusTools.My.MyProject.Forms.Concordance.Visible)
-            Assert.Contains("The dog is black and the <span class=hl>cat</span> is <span class=hl>white</span>.</div>", M1.thisEntry)
-            Assert.Contains("Le chien est noir et le chat est blanc.", M1.thisEntry)
-            Assert.DoesNotContain("Paris", M1.thisEntry)
+            Dim page As String = Global.PlusTools.My.MyProject.Forms.Concordance.pageHTML
+            Assert.Contains("The dog is black and the <span class=hl>cat</span> is <span class=hl>white</span>.</div>", page)
+            Assert.Contains("Le chien est noir et le chat est blanc.", page)
+            Assert.DoesNotContain("Paris", page)
             Assert.Equal(ch, M1.fileChannel)
             Assert.Equal(4, f.DGV.RowCount)
+            ' the same from an open segment: closed (Alt+End), its unit is as it was, and Ctrl+S saves the document's text
+            Global.PlusTools.My.MyProject.Forms.Concordance.Close()
+            asked = False
+            OpenRow(f, 0)
+            Dim xlf As String = File.ReadAllText(M1.fileName(M1.fileChannel, 0))
+            f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.C Or Keys.Control Or Keys.Alt))
+            Pump(300)
+            Assert.Contains("<span class=hl>cat</span>", Global.PlusTools.My.MyProject.Forms.Concordance.pageHTML)
+            Global.PlusTools.My.MyProject.Forms.Concordance.Close()
+            f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.End Or Keys.Alt))
+            Pump(300)
+            Assert.Equal(xlf, File.ReadAllText(M1.fileName(M1.fileChannel, 0)))
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.S Or Keys.Control))
+            Pump(300)
+            Dim body = Function(x As String) Mid(x, InStr(x, "<w:document"))
+            Assert.Equal(body(DocXml(Path.Combine(dir, "doc.docx"))), body(DocXml(Path.Combine(dir, "doc_fr.docx"))))
         Finally
             Global.PlusTools.My.MyProject.Forms.Concordance.Close()
             Quit(f)

@@ -212,13 +212,15 @@ Partial Public Class JobsE2
         M1.catSpellcheck = False
         QuitApp(f)
         M1.catSpellcheck = True
-        f = StartApp(dir)
+        f = OpenDoc(dir)
         Try
             Assert.False(M1.catSpellcheck)
+            ' the segment page hands it to the browser engine
+            OpenRow(f, 0)
+            Assert.Contains("<div id=""segment"" contenteditable=""true"" spellcheck=""false""", M1.webBrowserTargetHTML)
         Finally
             M1.catSpellcheck = True
-            QuitApp(f)
-            Directory.Delete(dir, True)
+            CloseDoc(f, dir)
         End Try
     End Sub
 
