@@ -177,14 +177,11 @@ Partial Public Module M1
                     tuFields(5) = ioAttribute(ioOpenTag(theEntry, trg, "<tuv"), "lang")
                     ioXmlFieldFrom(theEntry, trg, "<seg", 6)
                 End If
-                ' Properties go to the fields after the target.
-                i = InStr(1, theEntry, "<prop", CompareMethod.Text)
-                Dim n As Integer = 7
-                Do While i > 0 And n <= 10
-                    ioXmlFieldFrom(theEntry, i, "<prop", n)
-                    n += 1
-                    i = InStr(i + 5, theEntry, "<prop", CompareMethod.Text)
-                Loop
+                ' The chosen properties go to the fields after the target, each to its column (nCol).
+                For n As Integer = 7 To 10
+                    i = InStr(1, theEntry, nCol(fileChannel, n), CompareMethod.Text)
+                    If Len(nCol(fileChannel, n)) > 0 And i > 0 Then ioXmlFieldFrom(theEntry, i, "<prop", n)
+                Next
             End If
             If trg = 0 Then status = 0
             Return status
@@ -200,11 +197,14 @@ Partial Public Module M1
             If splitFields Then
                 ioXmlFieldFrom(theEntry, src, "<term", 0)
                 If trg > 0 Then ioXmlFieldFrom(theEntry, trg, "<term", 1)
-                i = InStr(1, theEntry, "<descrip", CompareMethod.Text)
-                If i > 0 Then ioXmlFieldFrom(theEntry, i, "<descrip", 2)
                 tuFields(3) = ioAttribute(ioOpenTag(theEntry, 1, "<termEntry") & ioOpenTag(theEntry, 1, "<conceptEntry"), "id")
                 tuFields(4) = ioAttribute(ioOpenTag(theEntry, src, langTag), "lang")
                 If trg > 0 Then tuFields(5) = ioAttribute(ioOpenTag(theEntry, trg, langTag), "lang")
+                ' The chosen descriptions go to their columns (nCol), from 2 on.
+                For n As Integer = 2 To 5
+                    i = InStr(1, theEntry, nCol(fileChannel, n), CompareMethod.Text)
+                    If Len(nCol(fileChannel, n)) > 0 And i > 0 Then ioXmlFieldFrom(theEntry, i, "<descrip", n)
+                Next
             End If
             If trg = 0 Then status = 0
             Return status

@@ -260,9 +260,9 @@ Partial Public Module M1
         If cfgHas(ini, "AIsearchPrompt=") Then theGeneralPrompt = cfgValue(ini, "AIsearchPrompt=")
         theContext = cfgValue(ini, "AIsearchContext=")
 
-        ' Language resources are loaded again for the files opened next.
-        iniSourceStopWords = "" : iniTargetStopWords = ""
-        iniSourceAbbreviations = "" : iniTargetAbbreviations = ""
+        ' Language resources are loaded with the files opened next; a reload keeps those in use.
+        If firstStart Then iniSourceStopWords = "" : iniTargetStopWords = ""
+        If firstStart Then iniSourceAbbreviations = "" : iniTargetAbbreviations = ""
         If userSourceLang Is Nothing Then userSourceLang = ""
         If userTargetLang Is Nothing Then userTargetLang = ""
 

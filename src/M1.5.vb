@@ -290,7 +290,8 @@ Partial Public Module M1
     ''' </summary>
     Public Function WfMessageBox(ByVal theText As String, Optional ByVal buttons As MsgBoxStyle = MsgBoxStyle.OkOnly, Optional ByVal title As String = "+Tools") As MsgBoxResult
         msgBoxText = theText
-        msgBoxButtons = buttons
+        ' WfDialog reads the button part (the low three bits), not an icon such as Critical.
+        msgBoxButtons = buttons And 7
         msgBoxTitle = title
         ' A fresh dialog, since the shared one may be open as QAform's tip.
         Using dialog As New WfDialog

@@ -696,7 +696,6 @@ skipMeterByTime:
                             DeleteTagsFromString(tuFields(6), "tf")
                             thisEntry = Join(tuFields, vbTab)
                         End If
-                        trimTU(thisEntry)
                         If reorganizeReverseFile And fnPtr(fileChannel, 5) = 0 Then
                             ' ReDim grows the array to seven elements (indices 0 to 6), so the
                             ' swaps below have their indices.
@@ -719,7 +718,8 @@ skipMeterByTime:
                             End If
                             thisEntry = Join(tuFields, vbTab)
                         End If
-                        If fnPtr(fileChannel, 5) = 0 Then StripMultipleSpaces(thisEntry)
+                        ' The trim also drops the empty slots that Join gives after the line's own fields.
+                        trimTU(thisEntry)
                         If anonymizeFile Then
                             conversionId = tuFields(4)
                             anonymize(conversionId)
@@ -734,6 +734,8 @@ skipMeterByTime:
                                 thisEntry = Replace(thisEntry, tuFields(6), conversionId)
                             End If
                         End If
+                        ' After the anonymizing, which looks for the fields as they were split.
+                        If fnPtr(fileChannel, 5) = 0 Then StripMultipleSpaces(thisEntry)
                         ' An end-of-line is appended only when no LF or CR falls within the last 4
                         ' characters. For example, a 20-character entry that ends in CRLF has its
                         ' LF at 20, which is at least 16, so nothing is added.

@@ -128,6 +128,17 @@ Public Class JobsB
             Assert.Contains("a device", r.Values)
             Assert.Equal("Tastatur", Row(f, 1)("Target term"))
 
+            ' The file of a tab dropped again: its message has an OK (else it is closed), and the program goes on.
+            Dim shown As String = ""
+            OnDialog = Function(d As Form)
+                           If Not TypeOf d Is WfDialog Then Return False
+                           Dim ok As Button = CType(d, WfDialog).ButtonOK
+                           If ok.Visible Then shown = M1.msgBoxText : ok.PerformClick() Else d.Close()
+                           Return True
+                       End Function
+            Drop(f, tbx)
+            Assert.EndsWith("is already used or opened!", shown)
+
             ' Mistakes: a type the program does not read, browsed: the tab keeps its file and languages;
             ' a name without an extension.
             Dim pdf As String = Path.Combine(dir, "doc.pdf"), before As String = Tabs(f)

@@ -240,7 +240,7 @@ Public Class JobsD
             Dim lines() As String = File.ReadAllLines(tm)
             Assert.Contains(vbTab & "%FR-FR" & vbTab & "%L=0000000003" & vbTab & "%EN-US" & vbTab, lines(0))
             Assert.StartsWith("2024", lines(1))
-            Assert.Contains(vbTab & "FR-FR" & vbTab & "Bonne journée" & vbTab & "EN-US" & vbTab & "Good day" & vbTab, File.ReadAllText(tm))
+            Assert.Contains(vbTab & "FR-FR" & vbTab & "Bonne journée" & vbTab & "EN-US" & vbTab & "Good day" & vbCrLf, File.ReadAllText(tm))
             Assert.DoesNotContain("  ", File.ReadAllText(tm))
             Assert.Equal(3, f.DGV.Rows.Count)
 
@@ -479,7 +479,7 @@ Public Class JobsD
     Public Sub AnonymizeSettingsAreSavedAndReorganizeMasksTheEntries()
         Dim dir As String = NewDataDir()
         Dim tm As String = Path.Combine(dir, "tm.txt")
-        Dim f As Solnorix = OpenTm(dir, tm, Tu("Alice paid 42 euros", "Alice a payé 42 euros") & Tu("Write to bob.smith@example.com", "Écrivez à bob.smith@example.com") & Tu("Ask Bob", "Demandez à Bob"))
+        Dim f As Solnorix = OpenTm(dir, tm, Tu("Alice paid 42 euros", "Alice a payé 42 euros") & Tu("Write to bob.smith@example.com", "Écrivez à bob.smith@example.com") & Tu("Ask  Bob", "Demandez à Bob"))
         Try
             ' a blank line in the list makes no empty name
             AnswerBusForm(Sub(b)
@@ -525,20 +525,23 @@ Public Class JobsD
                                shown.Add(it.Text)
                            Next
                            b.ComboBox1.Text = "en-GB" : b.ComboBox2.Text = "de-DE"
-                           b.ListView1.Items(0).Checked = True
+                           b.ListView1.Items(1).Checked = True
                            b.Button1.PerformClick()
                            Return True
                        End Function
+            Dim pick As Func(Of Form, Boolean) = OnDialog
             BrowseOpen(f, tmx)
             Assert.Equal({"File languages and columns", "client", "project"}, shown)
             Assert.Equal("en-GB", M1.flObject(0).bSourceLang)
             Assert.Equal("de-DE", M1.flObject(0).bTargetLang)
-            Assert.Equal("client", f.DGV.Columns(7).HeaderText)
-            Assert.Equal("ACME", f.DGV.Rows(0).Cells(7).Value)
+            ' the second prop chosen: its own values, none where a unit lacks it
+            Assert.Equal("project", f.DGV.Columns(7).HeaderText)
+            Assert.Equal("P1", f.DGV.Rows(0).Cells(7).Value)
+            Assert.Equal("", f.DGV.Rows(1).Cells(7).Value)
             Assert.False(f.DGV.Columns(8).Visible)
             QuitApp(f)
             Assert.Contains("File#1Languages=en-GB,de-DE" & vbCrLf, File.ReadAllText(M1.iniPathFile))
-            Assert.Contains("File#1SelectedProps=client" & vbTab & vbCrLf, File.ReadAllText(M1.iniPathFile))
+            Assert.Contains("File#1SelectedProps=project" & vbTab & vbCrLf, File.ReadAllText(M1.iniPathFile))
             ' the restart opens the file with them, and asks nothing
             shown.Clear()
             AsANewProcess()
@@ -546,8 +549,15 @@ Public Class JobsD
             f = StartApp(dir)
             Assert.Empty(shown)
             Assert.Equal("de-DE", M1.flObject(0).bTargetLang)
-            Assert.Equal("client", f.DGV.Columns(7).HeaderText)
-            Assert.Equal("Initech", f.DGV.Rows(1).Cells(7).Value)
+            Assert.Equal("project", f.DGV.Columns(7).HeaderText)
+            Assert.Equal("", f.DGV.Rows(1).Cells(7).Value)
+            ' a TBX: the second descrip chosen shows its values
+            Dim tbx As String = Path.Combine(dir, "terms.tbx")
+            File.WriteAllText(tbx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<martif type=""TBX""><text><body>" & vbCrLf &
+                "<termEntry id=""1""><descrip type=""definition"">a device</descrip><descrip type=""subject"">IT</descrip><langSet xml:lang=""en-GB""><tig><term>mouse</term></tig></langSet><langSet xml:lang=""de-DE""><tig><term>Maus</term></tig></langSet></termEntry>" & vbCrLf & "</body></text></martif>" & vbCrLf)
+            OnDialog = pick
+            BrowseOpen(f, tbx)
+            Assert.Equal("IT", f.DGV.Rows(0).Cells(2).Value)
         Finally
             Quit(f, dir)
         End Try
@@ -571,6 +581,17 @@ Public Class JobsD
             Menu(f, "Settings")
             Assert.StartsWith("Mr.,Mrs.,", shown)
             Assert.Equal("Mr.,approx.", File.ReadAllText(Path.Combine(dir, "Abbreviations_en.txt")).Trim())
+            Assert.Equal("le,la,les", File.ReadAllText(Path.Combine(dir, "StopWords_fr.txt")).Trim())
+            ' Cancel leaves the lists in use; OK on the Stop words page then keeps the saved ones
+            OnDialog = Function(d As Form)
+                           If TypeOf d Is busForm Then CType(d, busForm).Button2.PerformClick()
+                           Return TypeOf d Is busForm
+                       End Function
+            Menu(f, "Settings")
+            Assert.Equal("le,la,les", M1.iniTargetStopWords)
+            Assert.Equal("Mr.,approx.", M1.iniSourceAbbreviations)
+            AnswerBusForm(Sub(b) SettingsTab(b, "Stop words"))
+            Menu(f, "Settings")
             Assert.Equal("le,la,les", File.ReadAllText(Path.Combine(dir, "StopWords_fr.txt")).Trim())
             ' the next start loads them with the file, for segmentation and the suspicious filter
             QuitApp(f)
