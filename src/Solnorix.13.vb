@@ -192,7 +192,7 @@ Partial Public Class Solnorix
         blockEvents = True
         ' The height is saved only in the normal state, so a maximized or minimized size does not
         ' replace it.
-        If WindowState = FormWindowState.Normal Then
+        If WindowState = FormWindowState.Normal And Not windowIsMaximized Then
             formHeight = Me.Height
         End If
         blockEvents = True

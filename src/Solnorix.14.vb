@@ -175,10 +175,14 @@ Partial Public Class Solnorix
 					End If
 				End If
 				' flObject(fileChannel).bTargetLang as per TMX header has been handled above.
+				' The header's date and creator, from the part before <body> (a TMX's <header>); with
+				' none, a TMX keeps the initials typed in its languages dialog.
+				tuFields(0) = findIniParam(Mid(dataBlock, 1, InStr(dataBlock, "<body")), "creationdate=", Chr(34))
+				tuFields(1) = findIniParam(Mid(dataBlock, 1, InStr(dataBlock, "<body")), "creationid=", Chr(34))
 				fileDetails(2) = tuFields(0)
 				If tuFields(1).Trim.Length > 0 Then
 					fileName(fileChannel, 5) = tuFields(1)
-				Else
+				ElseIf fnPtr(fileChannel, 3) = 4 Or Len(fileName(fileChannel, 5)) < 1 Then
 					fileName(fileChannel, 5) = fileUserInitials
 				End If
 		End Select

@@ -414,14 +414,14 @@ jump05:
         ' blockEvents keeps the size changes made here from re-entering this handler.
         If blockEvents Then Exit Sub
         blockEvents = True : zResize = False
-        If Me.WindowState <> FormWindowState.Maximized Then
+        ' A window manager's maximize, which Mono reports as Normal, covers the working area
+        If Me.WindowState <> FormWindowState.Maximized And Not (Width >= Screen.FromControl(Me).WorkingArea.Width And Height >= Screen.FromControl(Me).WorkingArea.Height) Then
             formWidth = Me.Width : formHeight = Me.Height
             sanityMainWidthHeight() : Me.Width = formWidth : Me.Height = formHeight : zResize = True : windowIsMaximized = False
         Else
-            windowIsMaximized = True
+            windowIsMaximized = True : zResize = True
         End If
         blockEvents = False
-        ' Tabs and editor are redrawn only after a non-maximized resize.
         If zResize Then drawTabs() : redrawEditor()
         blockEvents = False
     End Sub

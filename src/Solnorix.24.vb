@@ -738,6 +738,10 @@
                 fileName(fileChannel, 0) = makeFileName(oldFile)
                 nbrTabs = oldTabs
                 OpenAnyFile()
+            Else
+                ' an empty tab (new, "+") stays
+                nbrTabs = oldTabs
+                drawTabs()
             End If
         End If
     End Sub

@@ -255,6 +255,8 @@ Partial Public Class Solnorix
             setActiveControl(False)
             busFormShown = False
         End If
+        ' a maximized start keeps the saved size for the restore
+        If windowIsMaximized Then Width = formWidth : Height = formHeight
     End Sub
 
     Private Sub gridEditBox_KeyDown(sender As Object, e As KeyEventArgs) Handles gridEditBox.KeyDown

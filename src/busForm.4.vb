@@ -1057,7 +1057,7 @@ Partial Public Class busForm
         End Select
     End Sub
 
-    Private Sub LanguageCombo_TextChanged(sender As Object, e As EventArgs) Handles ComboBox1.TextChanged, ComboBox2.TextChanged
+    Private Sub LanguageCombo_TextUpdate(sender As Object, e As EventArgs) Handles ComboBox1.TextUpdate, ComboBox2.TextUpdate
         ' the language lists narrow down to the entries that hold what is typed
         If CType(sender, ComboBox).DropDownStyle = ComboBoxStyle.DropDown Then fuzzyMatchComboBox(CType(sender, ComboBox))
     End Sub

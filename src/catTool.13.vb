@@ -76,9 +76,10 @@ Partial Public Module catTool
         Return catTMfile & ".idx"
     End Function
 
-    ' opens catTMfile on mtFnnb as a WFC TM, leaving fileChannel and savedEOF as they were
+    ' opens catTMfile on mtFnnb as a WFC TM, leaving fileChannel and savedEOF as they were; not
+    ' while a new file waits to be made (-27) with the choices of its dialog on that slot
     Private Sub openTMonChannel()
-        If fileName(mtFnnb, 0) = catTMfile And flObject(mtFnnb).bStatus > 0 Then Exit Sub
+        If (fileName(mtFnnb, 0) = catTMfile And flObject(mtFnnb).bStatus > 0) Or timerFunctionNumber = -27 Then Exit Sub
         Dim ch As Integer = fileChannel
         Dim eof As Long = savedEOF
         fileChannel = mtFnnb

@@ -169,7 +169,7 @@ Public Class JobsA
     Public Sub A4_MaximiseRestoreMinimiseAndDragTheWindow()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = Restart(dir)
-        Dim w As Integer = f.Width
+        Dim w As Integer = f.Width, h As Integer = f.Height
         Handler(f, "iconMax_Click", EventArgs.Empty)
         ' Without a window manager (Xvfb) the state stays Normal; the program's own record
         ' and the size kept for the restore are what it saves.
@@ -179,6 +179,15 @@ Public Class JobsA
             Handler(f, "iconMax_Click", EventArgs.Empty)
             Assert.Equal(w, f.Width)
         End If
+        M1.windowIsMaximized = False
+        ' Maximized by a window manager: Mono reports Normal and raises ResizeEnd with the window
+        ' over the working area: it counts as maximized, and the old size comes back at the next start.
+        f.Bounds = Screen.FromControl(f).WorkingArea
+        Handler(f, "Solnorix_ResizeEnd", EventArgs.Empty)
+        Assert.True(M1.windowIsMaximized)
+        QuitApp(f)
+        f = Restart(dir)
+        Assert.Equal(New Drawing.Size(w, h), f.Size)
         M1.windowIsMaximized = False
         ' Drag on the tab strip.
         Cursor.Position = New Drawing.Point(f.Left + 100, f.Top + 10)

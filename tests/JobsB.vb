@@ -84,6 +84,23 @@ Public Class JobsB
         Return Tabs(f) & ", " & others & " dialogs"
     End Function
 
+    ' A language picked with the mouse from the drop-down list: Mono selects the clicked item.
+    Private Shared Sub Pick(ByVal c As ComboBox, ByVal code As String)
+        c.DroppedDown = True
+        c.SelectedIndex = c.FindString(code & " ")
+        c.DroppedDown = False
+    End Sub
+
+    ' The file properties panel (¦¦¦), opened: label and value of its rows.
+    Private Shared Function Panel(ByVal f As Solnorix) As Dictionary(Of String, String)
+        f.showHideFileProperties(True)
+        Dim d As New Dictionary(Of String, String)
+        For Each r As DataGridViewRow In f.DataGridView2.Rows
+            d(CStr(r.Cells(1).Value).Trim()) = CStr(r.Cells(2).Value)
+        Next
+        Return d
+    End Function
+
     <Fact>
     Public Sub B1_BrowsedTxtTmGlossaryTmxTbxOpenWithTheirFields()
         Dim dir As String = NewDataDir()
@@ -111,10 +128,20 @@ Public Class JobsB
             Assert.Equal("printer|imprimante|noun", String.Join("|", r("Source term"), r("Target term"), r("Note")))
             Assert.Equal("écran", Row(f, 1)("Target term"))
 
-            OnDialog = PickLanguages("en-US", "fr-FR")
+            ' its languages picked from the lists with the mouse, the user's initials typed
+            OnDialog = Function(d As Form)
+                           Dim b As busForm = TryCast(d, busForm)
+                           If b Is Nothing OrElse b.Text <> "File languages and columns" Then Return False
+                           Pick(b.ComboBox1, "en-US") : Pick(b.ComboBox2, "fr-FR") : b.TextBox1.Text = "QZ"
+                           b.ListView1.Items(0).Checked = True
+                           b.Button1.PerformClick()
+                           Return True
+                       End Function
             BrowseOpen(f, tmx)
             Assert.Equal(3, M1.fnPtr(0, 3))
             Assert.Equal("en-US", M1.flObject(0).bSourceLang)
+            Assert.Equal("QZ", Panel(f)("Created by"))
+            f.showHideFileProperties(False)
             r = Row(f, 0)
             Assert.Equal("20240101~101010|TU|2|en-US|Open the file|fr-FR|Ouvrez le fichier", String.Join("|", r("Date"), r("User"), r("Cnt"), r("SL"), r("Source"), r("TL"), r("Target")))
             Assert.Contains("n1", r.Values)
@@ -255,21 +282,20 @@ Public Class JobsB
         Try
             ' B8 on a TM first: the panel shows the file's details, a second click closes it.
             BrowseOpen(f, TxtTm(dir))
-            f.showHideFileProperties(True)
-            Dim props As New Dictionary(Of String, String)
-            For Each r As DataGridViewRow In f.DataGridView2.Rows
-                props(CStr(r.Cells(1).Value).Trim()) = CStr(r.Cells(2).Value)
-            Next
+            Dim props As Dictionary(Of String, String) = Panel(f)
             Assert.Equal("en|fr|WFC TM|TU", props("Source lang.") & "|" & props("Target lang.") & "|" & props("Format") & "|" & props("Created by"))
             Assert.True(f.DataGridView2.Visible)
             f.showHideFileProperties(False)
             Assert.False(f.DataGridView2.Visible)
-            ' A TMX opened after the panel.
+            ' A TMX opened after the panel; the panel shows its header's date and creator.
             Dim tmx As String = Path.Combine(dir, "m.tmx")
-            File.WriteAllText(tmx, "<?xml version=""1.0""?><tmx version=""1.4""><body><tu><tuv xml:lang=""en""><seg>Hi</seg></tuv><tuv xml:lang=""fr""><seg>Salut</seg></tuv></tu></body></tmx>")
+            File.WriteAllText(tmx, "<?xml version=""1.0""?><tmx version=""1.4""><header creationdate=""20240301T090000Z"" creationid=""HD""/><body><tu><tuv xml:lang=""en""><seg>Hi</seg></tuv><tuv xml:lang=""fr""><seg>Salut</seg></tuv></tu></body></tmx>")
             OnDialog = PickLanguages("en", "fr")
             BrowseOpen(f, tmx)
             Assert.Equal("Salut", Row(f, 0)("Target"))
+            props = Panel(f)
+            Assert.Equal("20240301T090000Z|HD", props("Date created") & "|" & props("Created by"))
+            f.showHideFileProperties(False)
 
             ' B4: a third-party XLIFF opens in the CAT grid with the languages of its <file>.
             BrowseOpen(f, xlf)
@@ -285,8 +311,7 @@ Public Class JobsB
                            Dim b As busForm = TryCast(d, busForm)
                            If b Is Nothing OrElse b.Text <> "Open a document" Then Return False
                            asked += 1
-                           b.ComboBox1.Text = "en"
-                           b.ComboBox2.Text = "fr"
+                           Pick(b.ComboBox1, "en") : Pick(b.ComboBox2, "fr")
                            b.CheckBox2.Checked = False
                            b.Button1.PerformClick()
                            Return True
@@ -322,9 +347,30 @@ Public Class JobsB
             Assert.Equal(ptxlf, M1.fileName(0, 0))
             Assert.Equal(5, M1.fnPtr(0, 3))
 
+            ' Cancel in the import dialog of a new tab ("+"): the tab stays, and the next import gets a drawn
+            ' tab that comes back at the next start.
+            f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Control Or Keys.T))
+            Dim doc2 As String = Path.Combine(dir, "c.docx")
+            MakeDocx(doc2)
+            Dim browse As Action = Sub() GetType(Solnorix).GetMethod("iconBrowse_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {f, EventArgs.Empty})
+            f.OpenFileDialog1.InitialDirectory = dir   ' the dialog's own start (Desktop) is missing here
+            Refused(f, doc2, browse)
+            Assert.True(f.Controls("tabLabel1").Visible)
+            OnDialog = Function(d As Form)
+                           If TypeOf d Is WfDialog Then Return False
+                           If TypeOf d Is busForm Then CType(d, busForm).Button1.PerformClick() Else TypeInFileDialog(d, doc2, "Open")
+                           Return True
+                       End Function
+            browse()
+            PumpUntil(Function() M1.fnPtr(1, 3) = 5, 30)
+            Assert.StartsWith("2 tabs, on 1|a.docx.ptxlf en>fr|c.docx.ptxlf en>fr", Tabs(f))
+            Assert.True(f.Controls("tabLabel1").Visible)
+
             ' The next start (no MT channel active) opens the document the same way.
             QuitApp(f)
             f = StartApp(dir, True)
+            Assert.Equal(Path.Combine(dir, "c.docx.ptxlf"), M1.fileName(1, 0))
+            TabMouseUp(f, 0, MouseButtons.Left)
             OnDialog = resumeIt
             BrowseOpen(f, docx)
             Assert.Equal(ptxlf, M1.fileName(0, 0))
@@ -425,6 +471,17 @@ Public Class JobsB
             OnDialog = Nothing
             Assert.False(f.createNewFile())
             Assert.Equal(2, Directory.GetFiles(dir, "*.txt").Length - 1)
+
+            ' a document open and a TXT TM made active: a new TMX is a TMX and a new TBX a TBX, with the
+            ' dialog's languages
+            Dim xlf As String = Path.Combine(dir, "d.xlf")
+            File.WriteAllText(xlf, "<?xml version=""1.0""?><xliff version=""1.2""><file source-language=""en"" target-language=""fr""><body><trans-unit id=""1""><source>Hi</source></trans-unit></body></file></xliff>")
+            BrowseOpen(f, xlf)
+            M1.catTMfile = Path.Combine(dir, "tm.txt")
+            CreateFromSettings(f, "TM", True, Path.Combine(dir, "cat.tmx"))
+            CreateFromSettings(f, "Glossaries", True, Path.Combine(dir, "cat.tbx"))
+            Assert.Contains("<tuv xml:lang=""de-DE""><seg>", File.ReadAllText(Path.Combine(dir, "cat.tmx")))
+            Assert.Contains("<langSet xml:lang=""de-DE""><tig>", File.ReadAllText(Path.Combine(dir, "cat.tbx")))
         Finally
             Quit(f, dir)
         End Try
