@@ -741,14 +741,14 @@
             Else
                 ' an empty tab (new, "+") stays
                 nbrTabs = oldTabs
-                drawTabs()
+                OpenAnyFile()
             End If
         End If
     End Sub
 
     Sub doNotOpenFile()
         ' The refused file's tab is cleared, then the tabs are counted up to the first one
-        ' without a file name.
+        ' without a file name. The caller draws them once the tab has its own file back.
         fileName(fileChannel, 0) = ""
         fnPtr(fileChannel, 3) = 0
         fnPtr(fileChannel, 5) = 0
@@ -757,8 +757,6 @@
             If Len(fileName(nbrTabs, 0)) < 1 Then Exit Do
             nbrTabs += 1
         Loop Until nbrTabs > 4
-        drawTabs()
-        redrawEditor()
     End Sub
 
 End Class

@@ -389,7 +389,7 @@ Partial Public Class Solnorix
 
         Dim projFile As String
         Dim fn2 As String
-        Dim oldChannel As Integer = fileChannel
+        Dim oldChannel As Integer = fileChannel, oldTabs As Integer = nbrTabs
 
         If WebBrowserTarget.Visible Then Return
         ' zh must hold the dropped paths when this runs; only the first is opened because of Exit
@@ -429,6 +429,10 @@ Partial Public Class Solnorix
                 reallyOpenFile()
             ElseIf Len(fileName(oldChannel, 0)) > 0 Then
                 fileChannel = oldChannel
+                OpenAnyFile()
+            Else
+                ' an empty tab (new, "+") stays
+                nbrTabs = oldTabs
                 OpenAnyFile()
             End If
             Exit For

@@ -166,12 +166,23 @@ Public Class JobsB
             Drop(f, tbx)
             Assert.EndsWith("is already used or opened!", shown)
 
-            ' Mistakes: a type the program does not read, browsed: the tab keeps its file and languages;
+            ' Mistakes, browsed on the middle one of three tabs: a file open in another tab, a type the program
+            ' does not read: the tab keeps its file and languages, and every tab stays, also at the next start;
             ' a name without an extension.
-            Dim pdf As String = Path.Combine(dir, "doc.pdf"), before As String = Tabs(f)
+            Dim tm2 As String = Path.Combine(dir, "tm2.txt"), pdf As String = Path.Combine(dir, "doc.pdf")
+            File.Copy(Path.Combine(dir, "tm.txt"), tm2)
             File.WriteAllText(pdf, "x")
-            Assert.Equal(before & ", 0 dialogs", Refused(f, pdf, Sub() GetType(Solnorix).GetMethod("iconBrowse_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {f, EventArgs.Empty})))
+            Drop(f, TxtGlo(dir))
+            Drop(f, tm2)
+            TabMouseUp(f, 1, MouseButtons.Left)
+            Dim before As String = Tabs(f), browse As Action = Sub() GetType(Solnorix).GetMethod("iconBrowse_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {f, EventArgs.Empty})
+            Assert.Equal(before & ", 0 dialogs", Refused(f, tm2, browse))
+            Assert.EndsWith("is already used or opened!", Messages.Single())
+            Assert.Equal(before & ", 0 dialogs", Refused(f, pdf, browse))
             Assert.StartsWith("Supported file types are:", Messages.Single())
+            QuitApp(f)
+            f = StartApp(dir, True)
+            Assert.Equal(before, Tabs(f))
             Messages.Clear()
             f.userOpensFile(Path.Combine(dir, "README"))
             Pump(200)
@@ -239,6 +250,17 @@ Public Class JobsB
             Assert.StartsWith("Supported file types are:", Messages.Single())
             Assert.Equal(before & ", 0 dialogs", Refused(f, docx, Sub() Drop(f, docx)))
             Assert.Empty(Messages)
+            ' The same Cancel on a new tab ("+"): the next drop gets a drawn tab that comes back at the next start.
+            Dim tm2 As String = Path.Combine(dir, "tm2.txt")
+            File.Copy(tm, tm2)
+            f.closeTab(2, "+")
+            Refused(f, docx, Sub() Drop(f, docx))
+            Drop(f, tm2)
+            Assert.StartsWith("3 tabs, on 2|tm.txt en>fr|glo.txt en>fr|tm2.txt en>fr", Tabs(f))
+            Assert.True(f.Controls("tabLabel2").Visible)
+            QuitApp(f)
+            f = StartApp(dir, True)
+            Assert.Equal(tm2, M1.fileName(2, 0))
 
             ' Five tabs at most: a sixth drop gets the code's message.
             For i As Integer = 3 To 6
