@@ -258,8 +258,8 @@ Partial Public Class Solnorix
             setActiveControl(False)
             busFormShown = False
         End If
-        ' a maximized start keeps the saved size for the restore
-        If windowIsMaximized Then Width = formWidth : Height = formHeight
+        ' a maximized start that Mono left normal takes the saved size and is laid out for it
+        If windowIsMaximized And (Width < Screen.FromControl(Me).WorkingArea.Width Or Height < Screen.FromControl(Me).WorkingArea.Height) Then Width = formWidth : Height = formHeight : windowIsMaximized = False : drawTabs() : redrawEditor() : updateStatusBar()
     End Sub
 
     Private Sub gridEditBox_KeyDown(sender As Object, e As KeyEventArgs) Handles gridEditBox.KeyDown

@@ -116,7 +116,8 @@ Partial Public Class Solnorix
         WebBrowserTarget.Visible = False
         blockEvents = True
         If windowIsMaximized Then
-            WindowState = FormWindowState.Maximized
+            ' a window over the working area is maximized already (a window manager's, which Mono reports as Normal)
+            If Width < Screen.FromControl(Me).WorkingArea.Width Or Height < Screen.FromControl(Me).WorkingArea.Height Then WindowState = FormWindowState.Maximized
         Else
             WindowState = FormWindowState.Normal
             Width = formWidth

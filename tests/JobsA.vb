@@ -182,13 +182,21 @@ Public Class JobsA
         M1.windowIsMaximized = False
         ' Maximized by a window manager: Mono reports Normal and raises ResizeEnd with the window
         ' over the working area: it counts as maximized, and the old size comes back at the next start.
+        ' It is never answered with a maximize of the program's own (here none carries it out; Mono's event counts it).
+        Dim asked As Integer = 0
+        GetType(Form).GetEvent("UIAWindowStateChanged", BindingFlags.NonPublic Or BindingFlags.Instance).GetAddMethod(True).Invoke(f, New Object() {New EventHandler(Sub() asked += 1)})
         f.Bounds = Screen.FromControl(f).WorkingArea
         Handler(f, "Solnorix_ResizeEnd", EventArgs.Empty)
         Assert.True(M1.windowIsMaximized)
+        ' A restore's first ResizeEnd still finds the window over the working area.
+        Handler(f, "Solnorix_ResizeEnd", EventArgs.Empty)
+        Assert.Equal(0, asked)
         QuitApp(f)
         f = Restart(dir)
         Assert.Equal(New Drawing.Size(w, h), f.Size)
-        M1.windowIsMaximized = False
+        ' Mono leaves that start normal: it is laid out for its window and counts as not maximized.
+        Assert.True(f.DGV.Right <= f.ClientSize.Width, f.DGV.Right & " > " & f.ClientSize.Width)
+        Assert.False(M1.windowIsMaximized)
         ' Drag on the tab strip.
         Cursor.Position = New Drawing.Point(f.Left + 100, f.Top + 10)
         Pump(50)
