@@ -488,6 +488,7 @@ Partial Public Module M1
             Dim ch As Integer = fileChannel
             fileChannel = mtFnnb
             docSourceRawNoTags = plain
+            stripDownSegmentNoTagsNoNumbers(docSourceRawNoTags)
             cacheTUs = vbTab
             catListOfTMmatches = ""
             scanTMcache = Space(10000) : scanTMidx = 2

@@ -559,7 +559,6 @@ scoreDone:
 		Dim pa As Integer
 		Dim ix As Integer
 		Dim allMatches As String = ""
-		If flObject(mtChannel).bStatus < -1 Then Exit Sub
 		' the server's slot, as openWFSconnection and postCommandWFR take it, not the last MT engine's
 		mtChannel = getFileNumberToDisk()
 		If flObject(mtChannel).bHttpClient Is Nothing Then

@@ -16,6 +16,7 @@ Partial Public Class Solnorix
         ' singleBlock matches it.
         Dim theText As String = dataBlock
         theJob = 2   'analysis
+        resetTwoDimStringArray(regularTags, 0)
         ProcessEntireFile("Analysing")
         theJob = 0
         dataBlock = theText : singleBlock = dataBlock

@@ -275,14 +275,19 @@ Public Class JobsE1
     Private Shared Sub ClickBar(ByVal f As Solnorix)
         GetType(Solnorix).GetMethod("ProgressBar1_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {f.ProgressBar1, EventArgs.Empty})
     End Sub
-    ' E15: the progress bar's click analyses the document against the TM: one 100%, one 75-84%
-    ' (83), two without match; refused while a segment is open
+    ' E15: the progress bar's click analyses the document against the TM: three 100% (one with
+    ' numbers, also as the first job after the start), one 75-84% (83), one without match;
+    ' refused while a segment is open
     <Fact>
     Public Sub E15_AnalyzeDocument()
         Dim dir As String = NewDataDir()
         ' the tagged "The cat is small." is in the TM as plain text
-        Dim f As Solnorix = OpenCat(dir, TU("The cat is small.", "Le chat est petit."))
+        Dim f As Solnorix = OpenCat(dir, TU("The cat is small.", "Le chat est petit.") & TU("Chapter 12 has 3 pages.", "Le chapitre 12 a 3 pages."), False, "<w:p><w:r><w:t>Chapter 12 has 3 pages.</w:t></w:r></w:p>")
         Try
+            ' issue 41: as the first job after the start, the numbered segment is at 100 too
+            ClickBar(f)
+            Pump(200)
+            Assert.Equal(3, M1.analysisCounters(5, 6))
             OpenRow(f, 1)
             ClickBar(f)
             Assert.Contains("Close the opened segment to analyze a file.", Messages)
@@ -290,12 +295,12 @@ Public Class JobsE1
             Pump(300)
             ClickBar(f)
             Pump(200)
-            ' 100%: the dog sentence and the tagged cat sentence (4 tags), 83: Paris, none: the red house
-            Assert.Contains("100%&nbsp;</td><td align=right>2</td><td align=right>13</td><td align=right>55</td><td align=right>57</td><td align=right>4</td>", M1.thisEntry)
+            ' 100%: the dog sentence, the tagged cat sentence (4 tags) and the chapter one, 83: Paris, none: the red house
+            Assert.Contains("100%&nbsp;</td><td align=right>3</td><td align=right>18</td><td align=right>78</td><td align=right>66</td><td align=right>4</td>", M1.thisEntry)
             Assert.Equal(1, M1.analysisCounters(3, 6))
             Assert.Equal(1, M1.analysisCounters(0, 6))
-            Assert.Equal(4, M1.analysisCounters(10, 6))
-            ' 96 characters in 23 words, rounded to whole characters
+            Assert.Equal(5, M1.analysisCounters(10, 6))
+            ' 119 characters in 28 words, rounded to whole characters
             Assert.Contains("<td>Chars/Word</td><td align=right>4.00</td>", M1.thisEntry)
         Finally
             Quit(f)

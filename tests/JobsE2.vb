@@ -276,6 +276,12 @@ Partial Public Class JobsE2
             ' the server's unit comes back as "RT 100" and its glossary term is highlighted in the source
             Assert.Contains(M1.tmTUs, Function(t) t IsNot Nothing AndAlso t.StartsWith("RT 100Le chat est grand." & vbEtx))
             Assert.Contains(">cat</span> is big.", M1.sourceInBrowserHighlighted)
+            ' issue 41: the MT engine's port dead (its slot at -2), the next segments still ask the server
+            StopStandIn(mt)
+            EditorKey(f, Keys.Down Or Keys.Alt)
+            PumpUntil(Function() M1.flObject(0).bStatus = -2, 30)
+            EditorKey(f, Keys.Up Or Keys.Alt)
+            Assert.Contains(M1.tmTUs, Function(t) t IsNot Nothing AndAlso t.StartsWith("RT 100Le chat est grand." & vbEtx))
         Finally
             M1.catRemoteTMactive = False : M1.catRemoteTM = ""
             StopStandIn(srv)
