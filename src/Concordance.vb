@@ -61,4 +61,8 @@ Partial Public Class Concordance
         currentFormFocus = "Concordance"
     End Sub
 
+    Private Sub Concordance_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
+        currentFormFocus = ""
+    End Sub
+
 End Class

@@ -494,6 +494,8 @@ Public Class JobsE1
             Global.PlusTools.My.MyProject.Forms.Concordance.Close()
             f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.End Or Keys.Alt))
             Pump(300)
+            ' the closed window no longer holds the focus: the grid takes the keys
+            Assert.Same(f.DGV, f.ActiveControl)
             Assert.Equal(xlf, File.ReadAllText(M1.fileName(M1.fileChannel, 0)))
             f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.S Or Keys.Control))
             Pump(300)
