@@ -177,8 +177,9 @@ Partial Public Class Solnorix
 				' flObject(fileChannel).bTargetLang as per TMX header has been handled above.
 				' The header's date and creator, from the part before <body> (a TMX's <header>); with
 				' none, a TMX keeps the initials typed in its languages dialog.
-				tuFields(0) = findIniParam(Mid(dataBlock, 1, InStr(dataBlock, "<body")), "creationdate=", Chr(34))
-				tuFields(1) = findIniParam(Mid(dataBlock, 1, InStr(dataBlock, "<body")), "creationid=", Chr(34))
+				Dim header As String = Mid(dataBlock, 1, InStr(dataBlock, "<body"))
+				tuFields(0) = findIniParam(header, "creationdate=", Chr(34))
+				tuFields(1) = findIniParam(header, "creationid=", Chr(34))
 				fileDetails(2) = tuFields(0)
 				If tuFields(1).Trim.Length > 0 Then
 					fileName(fileChannel, 5) = tuFields(1)

@@ -20,7 +20,7 @@ Partial Public Class Solnorix
 
         formLeft = Left
         formTop = Top
-        windowIsMaximized = WindowState = FormWindowState.Maximized Or (Width >= Screen.FromControl(Me).WorkingArea.Width And Height >= Screen.FromControl(Me).WorkingArea.Height)
+        windowIsMaximized = WindowState = FormWindowState.Maximized Or coversWorkingArea()
 
         If Not windowIsMaximized Then
 

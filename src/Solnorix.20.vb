@@ -410,21 +410,24 @@ jump05:
     End Sub
 
     Private Sub Solnorix_ResizeEnd(sender As Object, e As EventArgs) Handles Me.ResizeEnd
-        Dim zResize As Boolean
         ' blockEvents keeps the size changes made here from re-entering this handler.
         If blockEvents Then Exit Sub
-        blockEvents = True : zResize = False
-        ' A window manager's maximize, which Mono reports as Normal, covers the working area
-        If Me.WindowState <> FormWindowState.Maximized And Not (Width >= Screen.FromControl(Me).WorkingArea.Width And Height >= Screen.FromControl(Me).WorkingArea.Height) Then
+        blockEvents = True
+        If Me.WindowState <> FormWindowState.Maximized And Not coversWorkingArea() Then
             formWidth = Me.Width : formHeight = Me.Height
-            sanityMainWidthHeight() : Me.Width = formWidth : Me.Height = formHeight : zResize = True : windowIsMaximized = False
+            sanityMainWidthHeight() : Me.Width = formWidth : Me.Height = formHeight : windowIsMaximized = False
         Else
-            windowIsMaximized = True : zResize = True
+            windowIsMaximized = True
         End If
         blockEvents = False
-        If zResize Then drawTabs() : redrawEditor()
+        drawTabs() : redrawEditor()
         blockEvents = False
     End Sub
+
+    ' A window manager's maximize, which Mono reports as Normal, leaves the window over the working area.
+    Function coversWorkingArea() As Boolean
+        Return Width >= Screen.FromControl(Me).WorkingArea.Width And Height >= Screen.FromControl(Me).WorkingArea.Height
+    End Function
 
     Private Sub DGV_Click(sender As Object, e As EventArgs) Handles DGV.Click
         If dgvVerifySelectedLineColumn(True) Then

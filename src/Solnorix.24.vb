@@ -732,14 +732,11 @@
             fileName(fileChannel, 0) = question                    ' opened file name
             userOpensFile(question)
             ' A refused file's tab was cleared (doNotOpenFile): the tab's own file is shown again.
+            ' An empty tab (new, "+") stays empty.
             If Len(fileName(fileChannel, 0)) > 0 Then
                 reallyOpenFile()
-            ElseIf Len(oldFile) > 0 Then
-                fileName(fileChannel, 0) = makeFileName(oldFile)
-                nbrTabs = oldTabs
-                OpenAnyFile()
             Else
-                ' an empty tab (new, "+") stays
+                If Len(oldFile) > 0 Then fileName(fileChannel, 0) = makeFileName(oldFile)
                 nbrTabs = oldTabs
                 OpenAnyFile()
             End If

@@ -259,7 +259,7 @@ Partial Public Class Solnorix
             busFormShown = False
         End If
         ' a maximized start that Mono left normal takes the saved size and is laid out for it
-        If windowIsMaximized And (Width < Screen.FromControl(Me).WorkingArea.Width Or Height < Screen.FromControl(Me).WorkingArea.Height) Then Width = formWidth : Height = formHeight : windowIsMaximized = False : drawTabs() : redrawEditor() : updateStatusBar()
+        If windowIsMaximized And Not coversWorkingArea() Then Width = formWidth : Height = formHeight : windowIsMaximized = False : drawTabs() : redrawEditor() : updateStatusBar()
     End Sub
 
     Private Sub gridEditBox_KeyDown(sender As Object, e As KeyEventArgs) Handles gridEditBox.KeyDown

@@ -117,7 +117,7 @@ Partial Public Class Solnorix
         blockEvents = True
         If windowIsMaximized Then
             ' a window over the working area is maximized already (a window manager's, which Mono reports as Normal)
-            If Width < Screen.FromControl(Me).WorkingArea.Width Or Height < Screen.FromControl(Me).WorkingArea.Height Then WindowState = FormWindowState.Maximized
+            If Not coversWorkingArea() Then WindowState = FormWindowState.Maximized
         Else
             WindowState = FormWindowState.Normal
             Width = formWidth

@@ -91,6 +91,11 @@ Public Class JobsB
         c.DroppedDown = False
     End Sub
 
+    ' The browse icon's click.
+    Private Shared Sub ClickBrowse(ByVal f As Solnorix)
+        GetType(Solnorix).GetMethod("iconBrowse_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {f, EventArgs.Empty})
+    End Sub
+
     ' The file properties panel (¦¦¦), opened: label and value of its rows.
     Private Shared Function Panel(ByVal f As Solnorix) As Dictionary(Of String, String)
         f.showHideFileProperties(True)
@@ -175,7 +180,7 @@ Public Class JobsB
             Drop(f, TxtGlo(dir))
             Drop(f, tm2)
             TabMouseUp(f, 1, MouseButtons.Left)
-            Dim before As String = Tabs(f), browse As Action = Sub() GetType(Solnorix).GetMethod("iconBrowse_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {f, EventArgs.Empty})
+            Dim before As String = Tabs(f), browse As Action = Sub() ClickBrowse(f)
             Assert.Equal(before & ", 0 dialogs", Refused(f, tm2, browse))
             Assert.EndsWith("is already used or opened!", Messages.Single())
             Assert.Equal(before & ", 0 dialogs", Refused(f, pdf, browse))
@@ -385,7 +390,7 @@ Public Class JobsB
             f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.Control Or Keys.T))
             Dim doc2 As String = Path.Combine(dir, "c.docx")
             MakeDocx(doc2)
-            Dim browse As Action = Sub() GetType(Solnorix).GetMethod("iconBrowse_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {f, EventArgs.Empty})
+            Dim browse As Action = Sub() ClickBrowse(f)
             f.OpenFileDialog1.InitialDirectory = dir   ' the dialog's own start (Desktop) is missing here
             Refused(f, doc2, browse)
             Assert.True(f.Controls("tabLabel1").Visible)
