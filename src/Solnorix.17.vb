@@ -220,6 +220,8 @@ Partial Public Class Solnorix
                         getTUfieldsReadyForDisplay()
                         ' No more than 14 fields (indices 0 to 13) go into a row.
                         If tuFields.Length > 13 Then ReDim Preserve tuFields(13)
+                        ' Wrapped rows are sized as they are added: Mono re-measures rows already in the grid too low for their text.
+                        If dgvRowCount = 0 And fnPtr(fileChannel, 4) = 1 Then DGV.AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.AllCells
                         DGV.Rows.Add(tuFields) ' this adds the row
                         If fnPtr(fileChannel, 3) = 5 And catShowNumbers And autoMode = 0 Then colorNumberInDgv(dgvRowCount)
                         If thisLineIsSelected Then

@@ -365,8 +365,8 @@ Partial Public Class Solnorix
                 Return
             End If
         End If
-        ' The tab index comes from the control name: "tabX3" gives Mid(name, 5) = "3".
-        a = safeIntVal(Mid(aLabelo.Name, 5))
+        ' The tab index is the last character of the control name: "tabX3" and "tabLabel3" give "3".
+        a = safeIntVal(Mid(aLabelo.Name, Len(aLabelo.Name)))
         closeTab(a, aLabelo.Text)
         Call closeForm(tmCompanion)
         Call closeForm(gloCompanion)

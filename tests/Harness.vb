@@ -172,8 +172,8 @@ Public Module Harness
     End Function
 
     ''' <summary>A mouse button released on the i-th tab.</summary>
-    Public Sub TabMouseUp(ByVal f As PlusTools.Solnorix, ByVal i As Integer, ByVal b As MouseButtons)
-        GetType(PlusTools.Solnorix).GetMethod("tabLabel_MouseUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, New Object() {f.Controls("tabLabel" & i), New MouseEventArgs(b, 1, 2, 2, 0)})
+    Public Sub TabMouseUp(ByVal f As PlusTools.Solnorix, ByVal i As Integer, ByVal b As MouseButtons, Optional ByVal x As Integer = 2)
+        GetType(PlusTools.Solnorix).GetMethod("tabLabel_MouseUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, New Object() {f.Controls("tabLabel" & i), New MouseEventArgs(b, 1, x, 2, 0)})
         Pump(300)
     End Sub
 

@@ -271,6 +271,12 @@ Public Class JobsA
         OnDialog = Nothing
         Handler(f, "DGV_ColumnHeaderMouseClick", right)
         Assert.Equal(def, f.DGV.Columns(4).Width)
+        ' The two-column view after a restart: the first row is as high as the next, so its text is drawn.
+        Key(f, Keys.F2)
+        QuitApp(f)
+        f = Restart(dir)
+        Assert.Equal(two, VisibleColumns(f))
+        Assert.Equal(f.DGV.Rows(1).Height, f.DGV.Rows(0).Height)
         QuitApp(f)
         Directory.Delete(dir, True)
     End Sub

@@ -266,6 +266,12 @@ Public Class JobsB
             QuitApp(f)
             f = StartApp(dir, True)
             Assert.Equal(tm2, M1.fileName(2, 0))
+            ' A click on the close band at a label's right edge closes that tab, as its x does; the rest come back.
+            TabMouseUp(f, 1, MouseButtons.Left, f.Controls("tabLabel1").Width - 2)
+            Assert.StartsWith("2 tabs, on 0|tm.txt en>fr|tm2.txt en>fr", Tabs(f))
+            QuitApp(f)
+            f = StartApp(dir, True)
+            Assert.StartsWith("2 tabs, on 0|tm.txt en>fr|tm2.txt en>fr", Tabs(f))
 
             ' Five tabs at most: a sixth drop gets the code's message.
             For i As Integer = 3 To 6
