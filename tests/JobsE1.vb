@@ -302,6 +302,12 @@ Public Class JobsE1
             Assert.Equal(5, M1.analysisCounters(10, 6))
             ' 119 characters in 28 words, rounded to whole characters
             Assert.Contains("<td>Chars/Word</td><td align=right>4.00</td>", M1.thisEntry)
+            ' issue 46: closing the Analysis window gives the keys back to the grid
+            Dim report As Form = Application.OpenForms.OfType(Of Concordance)().Single()
+            Assert.Equal("Analysis", report.Text)
+            report.Close()
+            Pump(300)
+            Assert.True(f.DGV.Focused)
         Finally
             Quit(f)
             Directory.Delete(dir, True)
