@@ -64,7 +64,7 @@ Partial Public Class Concordance
     Private Sub Concordance_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
         currentFormFocus = ""
         ' Mono may still count the main window active, and then leaves the focus with this closed window.
-        If Solnorix.ActiveControl IsNot Nothing And Not applicationIsClosing Then Solnorix.ActiveControl.Focus()
+        If Not applicationIsClosing AndAlso Solnorix.ActiveControl IsNot Nothing Then Solnorix.ActiveControl.Focus()
     End Sub
 
 End Class
