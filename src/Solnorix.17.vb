@@ -234,7 +234,6 @@ Partial Public Class Solnorix
                         If dgvRowCount = 1 Then ' the first time
                             If fnPtr(fileChannel, 4) = 1 Then
                                 DGV.RowsDefaultCellStyle.WrapMode = DataGridViewTriState.True
-                                DGV.AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.AllCells
                             Else
                                 DGV.RowsDefaultCellStyle.WrapMode = DataGridViewTriState.False
                                 DGV.AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.None
