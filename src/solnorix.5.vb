@@ -22,12 +22,12 @@ Partial Public Class Solnorix
         dataBlock = theText : singleBlock = dataBlock
         ' Row 10 accumulates each column over rows 0 to 9. A zero total is held at 1 so the
         ' percentage divisions below never divide by zero.
-        For i As Integer = 0 To 9
+        For j = 0 To 9
             analysisCounters(10, j) = 0
-            For j = 0 To 9
+            For i As Integer = 0 To 9
                 analysisCounters(10, j) += analysisCounters(i, j)
-                If analysisCounters(10, j) = 0 Then analysisCounters(10, j) = 1
             Next
+            If analysisCounters(10, j) = 0 Then analysisCounters(10, j) = 1
         Next
         ' Row opener for the indented TM match rows. The leading ] closes the row before it.
         theText = "]<tr><td style=""padding-left:40px;"">"
@@ -58,7 +58,7 @@ Partial Public Class Solnorix
         j = analysisCounters(0, 0) / analysisCounters(10, 0) * 100
         thisEntry &= theText & "No match&nbsp;§" & analysisCounters(0, 6) & "*" & analysisCounters(0, 1) & "*" & analysisCounters(0, 0) & "*" & j & "*" & analysisCounters(0, 2)
         thisEntry &= "][Total§" & analysisCounters(10, 6) & "*" & analysisCounters(10, 1) & "*" & analysisCounters(10, 0) & "*100*" & analysisCounters(10, 2)
-        If analysisCounters(0, 1) > 0 Then charsPerWord = CInt(analysisCounters(10, 0) / analysisCounters(10, 1)) Else charsPerWord = 1.0!
+        If analysisCounters(10, 1) > 0 Then charsPerWord = CInt(analysisCounters(10, 0) / analysisCounters(10, 1)) Else charsPerWord = 1.0!
         thisEntry &= "][Chars/Word§" & Format(charsPerWord, "##.00") & "</td><td colspan=4>]</table></body></html>"
         ' Expands the shorthand used above: § and * open a right-aligned cell, ] ends a row, [
         ' starts one.

@@ -308,6 +308,15 @@ Public Class JobsE1
             report.Close()
             Pump(300)
             Assert.True(f.DGV.Focused)
+            ' issue 49: a document whose segments all match at 100: the Total is the sum of the rows
+            Dim all As String = Path.Combine(dir, "all.docx")
+            Harness.MakeDocx(all, "<?xml version=""1.0"" encoding=""UTF-8""?><w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body><w:p><w:r><w:t>The dog is black and the cat is white.</w:t></w:r></w:p><w:p><w:r><w:t>Chapter 12 has 3 pages.</w:t></w:r></w:p></w:body></w:document>")
+            DropDocument(f, all)
+            ClickBar(f)
+            Pump(200)
+            Assert.Contains("100%&nbsp;</td><td align=right>2</td><td align=right>14</td><td align=right>61</td><td align=right>100</td>", M1.thisEntry)
+            Assert.Contains("<td>Total</td><td align=right>2</td><td align=right>14</td><td align=right>61</td>", M1.thisEntry)
+            Assert.Contains("<td>Chars/Word</td><td align=right>4.00</td>", M1.thisEntry)
         Finally
             Quit(f)
             Directory.Delete(dir, True)
