@@ -54,8 +54,7 @@ Partial Public Module catTool
                   ' types that letter. Any other name runs command number idx.
                   If dicCall.Length > 0 And Len(dicCommands(idx, 0)) = 1 Then
                      If InStr("0123456789", dicCommands(idx, 0)) > 0 Then
-                        dicCall = dicCommands(idx, 0)
-                        dictateRunAutoSuggest(CInt(dicCall))
+                        dictateRunAutoSuggest(CInt(dicCommands(idx, 0)))
                         ' The suggestion has just changed the target. The HTML is read again so
                         ' the deletion works on the current text.
                         webBrowserTargetSegmentHTML = getBrowserSegmentInnerHTML(Solnorix.WebBrowserTarget)
