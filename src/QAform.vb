@@ -102,9 +102,9 @@ Public Class QAform
             ' The minimum is applied after the screen cap, so 400 wins even when screenMaxHeight
             ' is smaller.
             If addedHeight < 400 Then addedHeight = 400
-            ' The frame height is already in addedHeight and is added again. For example, a frame
-            ' of 39 with ten 22-px rows gives 259, raised to 400, so the grid is 441 tall.
-            .Height = addedHeight + (Me.Height - Me.ClientSize.Height) + 2
+            ' The frame height is already in addedHeight. For example, a frame
+            ' of 39 with ten 22-px rows gives 259, raised to 400, so the grid is 402 tall.
+            .Height = addedHeight + 2
 
 
 
