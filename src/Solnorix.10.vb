@@ -185,7 +185,6 @@ Partial Public Class Solnorix
             ' from being matched again. Example: in "abcabc" with "b" to "xy", the first hit at 2
             ' gives "axycabc", the search resumes at 4 and finds the next "b" at 6.
             cPtr += FR_ReplaceText(fileChannel).Length
-            If FR_ReplaceText(fileChannel).Length < 1 Then cPtr += 1
             iCnt += 1
             cPtr = FoundText(theText, cPtr, False)
         Loop
