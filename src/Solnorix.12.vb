@@ -266,6 +266,7 @@ Partial Public Class Solnorix
                 If Mid(theText, theText.Length, 1) = " " Then Mid(theText, theText.Length, 1) = "."
                 .Text = theText  ' THIS LINE CAN BE VERY SLOW!
                 .Visible = False
+                stringSize = gridLabelTestSize.Size
 
                 If InStr(theText, vbNewLine) > 0 Then    ' need extra width space:
                     If InStrRev(theText, vbNewLine) > theText.Length - 3 Then
@@ -273,8 +274,6 @@ Partial Public Class Solnorix
                     End If
                 End If
             End If
-
-            stringSize = gridLabelTestSize.Size
 
         End With
         Return stringSize
@@ -340,6 +339,9 @@ Partial Public Class Solnorix
         ' toolStripStatus was indexed by datagrid for source (row) and target (row + 1) & (row + 2)
         Dim rowNo As Integer, topNo As Integer = 1, rowIndex As Integer
         Dim listTag As String
+        ' Clamps the current row into 0..dgvRowCount-1 before it is read below.
+        If fnPtr(fileChannel, 0) >= dgvRowCount - 1 Then fnPtr(fileChannel, 0) = dgvRowCount - 1
+        If fnPtr(fileChannel, 0) < 0 Then fnPtr(fileChannel, 0) = 0
         If Not WebBrowserTarget.Visible Then
             rowNo = DGV.Top + 1
             For count As Integer = 0 To fnPtr(fileChannel, 0) - 1
@@ -361,9 +363,6 @@ Partial Public Class Solnorix
         If toolStripStatus = rowNo Then Exit Sub
         toolStripStatus = rowNo
         Dim toolStripCount As Integer = 0, buttonCount As Integer = 0, buttonText As String = ""
-        ' Clamps the current row into 0..dgvRowCount-1 before it is read below.
-        If fnPtr(fileChannel, 0) >= dgvRowCount - 1 Then fnPtr(fileChannel, 0) = dgvRowCount - 1
-        If fnPtr(fileChannel, 0) < 0 Then fnPtr(fileChannel, 0) = 0
 
         If Not WebBrowserTarget.Visible Then
             If Len(DGV.Rows(fnPtr(fileChannel, 0)).Cells(0).Value) > 2 Then rowNo = 1 Else rowNo = 0
