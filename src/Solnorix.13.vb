@@ -587,6 +587,7 @@ Partial Public Class Solnorix
                 pos = ClientSize.Height - reZoom(29)
                 ' Setting Checked raises CheckedChanged whenever the value differs. The flag is
                 ' raised before the three assignments below for that reason.
+                Dim wasBlocked As Boolean = blockEvents
                 blockEvents = True
                 ' The companion toggles are laid out only when the window is not maximized, and
                 ' they are shown only when WebBrowserTarget is visible.
@@ -606,6 +607,7 @@ Partial Public Class Solnorix
                     CheckBox2.Checked = catShowGlossaryCompanion
                     CheckBox2.BackColor = selectedTabBackColor
                 End If
+                blockEvents = wasBlocked
             Else
                 dist = ClientSize.Width - reZoom(22) - ToolStripStatusLabel1.Left - ToolStripStatusLabel1.Width
                 pos = ToolStripStatusLabel1.Left + ToolStripStatusLabel1.Width
