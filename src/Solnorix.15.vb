@@ -269,7 +269,7 @@ Partial Public Class Solnorix
             Exit Sub
         End If
 
-        ReplaceIfFound(thisEntry, fileEOL(fileChannel) & fileEOL(fileChannel), fileEOL(fileChannel), CompareMethod.Binary)
+        ReplaceIfFound(newEntry, fileEOL(fileChannel) & fileEOL(fileChannel), fileEOL(fileChannel), CompareMethod.Binary)
         ' Files over 20,000,000 characters, or a pointer below 10, get the entry appended at the
         ' end, and thePtr returns that position.
         If flObject(fileChannel).bFileLenChars > 20000000 Or thePtr < 10 Then
@@ -417,7 +417,7 @@ Partial Public Class Solnorix
         If Len(fileUserInitials) < 1 Then fileUserInitials = "XX"
 
         If fnPtr(fileChannel, 6) = 0 Then
-            createNewEntry = Format(Now(), "yyyyMMdd~hhmmss") & vbTab & fileUserInitials & vbTab & "0" & vbTab
+            createNewEntry = Format(Now(), "yyyyMMdd~HHmmss") & vbTab & fileUserInitials & vbTab & "0" & vbTab
             createNewEntry &= flObject(fileChannel).bSourceLang & vbTab & srcTxt & vbTab
             createNewEntry &= flObject(fileChannel).bTargetLang & vbTab & trgTxt & vbTab & vbTab & vbTab & vbTab & vbTab & fileEOL(fileChannel)
             If fnPtr(fileChannel, 3) = 0 Then fnPtr(fileChannel, 3) = 1
@@ -562,6 +562,7 @@ Partial Public Class Solnorix
         Loop
         linePtr(i, 2) = linePtr(i + 1, 2) - m
         fnPtr(fileChannel, 2) = linePtr(0, 1)
+        dgvRowCount = DGV.Rows.Count
     End Sub
 
     Sub addOneRowToDGV()
