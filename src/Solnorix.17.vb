@@ -81,9 +81,9 @@ Partial Public Class Solnorix
                     If singleBlock.Length > 10 Then singleBlock = prependToSingleBlock & singleBlock
                     strBuild1 = New StringBuilder("")
                     If singleBlock.Length > 10 Then
-                        flObject(fileChannel).bFileLenChars = dataBlock.Length
                         singleBlock = singleBlock & vbCrLf & "§END!OF!FLT§" & vbCrLf & singleBlockPtr & vbCrLf
                         dataBlock = singleBlock
+                        flObject(fileChannel).bFileLenChars = dataBlock.Length
                         filtVal = makeFltFileName(fileName(fileChannel, 0))
                         If Len(filtVal) > 2 Then
                             writeStringIntoFile(filtVal, dataBlock)
@@ -301,11 +301,11 @@ Partial Public Class Solnorix
                     If passCounter < 2 Then
                         ' The new pointer is always counted from loopCtr9, the pointer at entry,
                         ' not from the previous pass. With fileBlockSize 65536 and loopCtr9
-                        ' 200000, the first two passes start at 167232 and later passes start at
-                        ' 135488.
+                        ' 200000, the first two passes start at 167232 and each later pass starts
+                        ' a further 64512 back (135488, 70976, ...).
                         flObject(fileChannel).bBlockPointer = loopCtr9 - CInt(fileBlockSize / 2)
                     Else
-                        flObject(fileChannel).bBlockPointer = loopCtr9 - (fileBlockSize - 1024)
+                        flObject(fileChannel).bBlockPointer = loopCtr9 - (passCounter - 1) * (fileBlockSize - 1024)
                     End If
                     fnPtr(fileChannel, 2) = 0
                     fnPtr(fileChannel, 9) = 1
