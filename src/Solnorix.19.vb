@@ -31,10 +31,9 @@ Partial Public Class Solnorix
     Sub addToRecentFiles(ByVal flPath As String)
         ' check not already entered...
         Dim i As Integer = 0
-        For i = 0 To 9
-            ' A text-compare InStr is a case-insensitive containment test, so a path contained in
-            ' an existing entry also counts as present. Only the first ten entries are checked.
-            If InStr(1, recentFiles(i), flPath, CompareMethod.Text) > 0 Then Exit Sub
+        For i = 0 To 20
+            ' A case-insensitive equality test against every entry; an empty path is never added.
+            If Len(flPath) < 1 OrElse String.Compare(recentFiles(i), flPath, True) = 0 Then Exit Sub
         Next
         ' empty last item in the list - start at bottom of list:
         For i = 20 To 1 Step -1
@@ -57,9 +56,9 @@ Partial Public Class Solnorix
             nbrTabs += 1
         Loop While nbrTabs <= 4
 
-        nbrTabs = 0
+        nbrTabs = 4
         Dim i As Integer
-        Do While nbrTabs <= 4
+        Do While nbrTabs >= 0
             If Len(fileName(nbrTabs, 0)) < 2 Then
                 ' shift everyone from nbrTabs+1 to 4, down one slot:
                 For i = nbrTabs To 4
@@ -68,7 +67,7 @@ Partial Public Class Solnorix
                     If Len(fileName(i + 1, 0)) < 1 Then Exit For
                 Next
             End If
-            nbrTabs += 1
+            nbrTabs -= 1
         Loop
 
         nbrTabs = 0
@@ -153,6 +152,10 @@ Partial Public Class Solnorix
             ' 1000.
             DGV.Columns(gridSourceIdx).Width = wx * 0.499
             DGV.Columns(gridTargetIdx).Width = wx * 0.5
+            If addedRow Then ' we had added a blank row...
+                DGV.Rows.Clear()
+                dgvRowCount = 0
+            End If
             blockEvents = sw
             isGridBusy = gridBusy
             Exit Sub
@@ -292,7 +295,7 @@ Partial Public Class Solnorix
             Next
             ' In auto mode the selection is matched within the first five rows, and with no match
             ' it falls back to row 0.
-            If i < 5 Then
+            If i < 5 And i < dgvRowCount Then
                 fnPtr(fileChannel, 0) = i
             Else
                 If isDebugger Then WfMessageBox("Sync problem after a ScrollLargeDown", MsgBoxStyle.OkOnly, "+Tools")
@@ -604,7 +607,7 @@ Partial Public Class Solnorix
         Dim posUnt As Integer
         While posBeg > 0
             posUnt = InStr(posBeg, dataBlock, "untranslatable", CompareMethod.Binary)
-            If posUnt = 0 Or posUnt > posBeg Then
+            If posUnt = 0 Or posUnt > InStr(posBeg, dataBlock, ">", CompareMethod.Binary) Then
                 Return posBeg
             End If
             posBeg = InStrRev(dataBlock, "<trans-unit", posBeg - 2, CompareMethod.Binary)
