@@ -95,7 +95,7 @@ Partial Public Class Solnorix
         End If
 
 
-        If eControl And Not eAlt Then
+        If eKeyboardCode = 67 And eControl And Not eAlt Then
             Dim sel As String = Me.myInvokeScript("getSelSrc", True, "")
             If sel IsNot Nothing AndAlso Len(sel) > 0 Then My.Computer.Clipboard.SetText(sel)
             If e.Control And e.Alt Then
@@ -568,7 +568,7 @@ finish:
 
                     t = dgv2Column - 1
                     itemPos = t * 10 + dgv2RowIdx
-                    If itemPos > dgv2ItemCount Then
+                    If itemPos >= dgv2ItemCount Then
                         dgv2RowIdx = dgv2ItemCount Mod 10 - 1
                         If dgv2RowIdx < 0 Then dgv2RowIdx = 0
                     End If
