@@ -719,7 +719,7 @@ gotovege:
 			zh(6) = getTargetFromMtedTU(theSeg)
 		End If
 
-		If zh.Length < 6 Then
+		If zh.Length < 7 Then
 			makeTargetSegment = ""
 
 		Else
@@ -741,7 +741,7 @@ gotovege:
 					' Chr(3) at 20, that is 13 characters.
 					makeTargetSegment = convertWFCtagsToXLIFF(Mid(theSeg, 7, j - 7))	'XLIFF
 				Else
-					makeTargetSegment = zg(6)									' NULL
+					makeTargetSegment = zh(6)									' NULL
 				End If
 			End If
 		End If
@@ -758,8 +758,8 @@ gotovege:
 		If j > 0 And j < k Or k = 0 Then k = j
 
 		If k > 0 Then
-			' Starting at k + 4 skips the four characters " id=".
-			Dim sTem As String = Mid(theEntry, k + 4)
+			' Starting at k + 4, or k + 5 for " id =", skips the whole " id=" or " id =".
+			Dim sTem As String = Mid(theEntry, k + If(k = j, 5, 4))
 
 			If InStr(sTem, ">") > 0 Then truncateStr(sTem, ">", CompareMethod.Binary, 0)                                 ' Searching for xmlns thwarts
 			truncateStr(sTem, " ", CompareMethod.Binary, 0)
