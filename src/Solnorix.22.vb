@@ -197,13 +197,17 @@ Partial Public Class Solnorix
             WfMessageBox("The document associated with the XLIFF file cannot be found!", MsgBoxStyle.OkOnly, "Operation cannot be completed")
             Exit Sub
         End If
-        ' File variables pushed here are popped on the cancel path and at the end.
+        ' File variables pushed here are popped on every exit below.
         pushFileVariables(5, False)
         If WebBrowserTarget.Visible Then catTool.endTranslation()
         thisMotherXLIFFsegment = getCurrentParagraph(1, -1)
         docSourceRawNoTags = thisMotherXLIFFsegment
         removeSourcesOrTargetsFromXLF(docSourceRawNoTags, "<target")
-        If Len(docSourceRawNoTags) < 1 Then Exit Sub
+        If Len(docSourceRawNoTags) < 1 Then
+            popFileVariables(5, False)
+            displayEditorPage(True, False)
+            Exit Sub
+        End If
         Timer1.Stop()
         timerIsStarted = False
 
@@ -275,13 +279,13 @@ Partial Public Class Solnorix
         ' Drops a trailing </P> only when it ends the text. For a length of 20 it must start at
         ' 17; at 16 or earlier the loop stops.
         Do While breakPtr > 0 And docSourceRawNoTags.Length > 4
-            If breakPtr <= docSourceRawNoTags.Length - 5 Then Exit Do
+            If breakPtr <= docSourceRawNoTags.Length - 4 Then Exit Do
             docSourceRawNoTags = Mid(docSourceRawNoTags, 1, breakPtr - 1)
             breakPtr = InStrRev(docSourceRawNoTags, "</P>", -1, CompareMethod.Text)
         Loop
         ' Order matters: comment markers go first, then <br> and </p> become <p>, then <p> becomes
         ' {pAr}, then duplicates collapse.
-        ListReplace(docSourceRawNoTags, "<!--:,-->:,<br>:<p>,<br/>:<p>,</p>:<p>,<p><p>:<p>,<p>:{pAr}," & "{pAr}{pAr}:{pAr}," & "{pAr}</source>:</source>,<source>{pAr}:</source>", CompareMethod.Text)
+        ListReplace(docSourceRawNoTags, "<!--:,-->:,<br>:<p>,<br/>:<p>,</p>:<p>,<p><p>:<p>,<p>:{pAr}," & "{pAr}{pAr}:{pAr}," & "{pAr}</source>:</source>,<source>{pAr}:<source>", CompareMethod.Text)
         docSourceRawNoTags = Replace(docSourceRawNoTags, "</source>", "{pAr}</source>")
         docSourceRawNoTags = Replace(docSourceRawNoTags, "{pAr}{pAr}", "{pAr}")
         docSourceRawNoTags = Replace(docSourceRawNoTags, "{pAr}", userSegmentBreak)   '20131212
@@ -403,10 +407,10 @@ Partial Public Class Solnorix
                 s = Mid(dataBlock, idPtr + 5, 3)
                 If safeIntVal(s) = segID Then
                     ' now, go to this line
-                    fnPtr(fileChannel, 9) = numPtr
+                    fnPtr(fileChannel, 9) = oneTUseg
                     ' The display starts 100 positions before the match and then moves back 4
                     ' lines, so the unit is not at the top edge.
-                    fnPtr(fileChannel, 2) = numPtr - 100
+                    fnPtr(fileChannel, 2) = oneTUseg - 100
                     moveBackInFileNbrOfLines(4)
                     fnPtr(fileChannel, 9) = fnPtr(fileChannel, 2)
                     displayEditorPage(False, True)
