@@ -193,10 +193,10 @@
                 If iOffset > 0 And fnPtr(fileChannel, 5) > 0 Then
                     If Not lineAtPointerIsValid(theText, iOffset) Then
                         If iOffset > 4 Then
-                            ' When the enclosing entry is invalid, the search jumps back to an
-                            ' occurrence at least four characters earlier; InStrRev returning 0
-                            ' ends the search as not found.
-                            iOffset = InStrRev(theText, findText(fileChannel), iOffset - 4, findCase(fileChannel)) * -1
+                            ' When the enclosing entry is invalid, the search resumes at least
+                            ' four characters earlier; InStrRev returning 0 there ends the search
+                            ' as not found.
+                            iOffset = (iOffset - 3) * -1
                         Else
                             iOffset = 0
                         End If
@@ -268,18 +268,18 @@
                 End If
             End If
 
-            ' If the entry holding the match fails lineAtPointerIsValid, the next occurrence at
-            ' least two characters further on is taken and negated, so the loop checks it rather
+            ' If the entry holding the match fails lineAtPointerIsValid, the search resumes at
+            ' least two characters further on, so the loop checks the next occurrence rather
             ' than returning it.
             If iOffset > 0 And fnPtr(fileChannel, 5) > 0 Then
                 If Not lineAtPointerIsValid(theText, iOffset) Then
-                    iOffset = InStr(iOffset + 2, theText, findText(fileChannel), findCase(fileChannel)) * -1
+                    iOffset = (iOffset + 1) * -1
                 End If
             End If
 
             If iOffset > 0 Then
                 If flObject(fileChannel).bUnicode = 3 And adjustUTF8 Then
-                    FoundText = iOffset + diffUTF16toUTF8(Mid(dataBlock, 1, iOffset))
+                    FoundText = iOffset + diffUTF16toUTF8(Mid(theText, 1, iOffset))
                     Exit Function
                 Else
                     FoundText = iOffset
