@@ -24,12 +24,12 @@ Partial Public Class Solnorix
         timerIsStarted = False
 
         filenameIdx = InStrRev(theFileName, ".")
-        ' Needs at least two characters after the last dot: "a.tx" passes, "a.t" is rejected.
+        ' Needs at least two characters after the last dot: "a.tx" passes this length check, "a.t" is rejected.
         If filenameIdx > 0 And filenameIdx < theFileName.Length - 1 Then
             ' The extension is searched, case-insensitively, inside a comma-separated list. ".tmp"
             ' is in both lists, so it never takes the DOCX path.
-            ntn = InStr(1, ",.txlf,.xlf,.xliff,.sdlxliff,.ptxlf,.tmp,", Strings.Mid(theFileName, filenameIdx), CompareMethod.Text)
-            n = InStr(1, ",.docx,.txt,.tmx,.tbx,.tmp,", Strings.Mid(theFileName, filenameIdx), CompareMethod.Text)
+            ntn = InStr(1, ",.txlf,.xlf,.xliff,.sdlxliff,.ptxlf,.tmp,", "," & Strings.Mid(theFileName, filenameIdx) & ",", CompareMethod.Text)
+            n = InStr(1, ",.docx,.txt,.tmx,.tbx,.tmp,", "," & Strings.Mid(theFileName, filenameIdx) & ",", CompareMethod.Text)
             If n = 0 And ntn = 0 Then
                 WfMessageBox("Supported file types are:~~DOCX, TXT, TMX, TBX, TXLF, XLF, XLIFF, PXLF, TMP.", MsgBoxStyle.OkOnly, "Unsupported file type!")
                 doNotOpenFile()
@@ -67,7 +67,7 @@ Partial Public Class Solnorix
 
         ' Only when the extension is not in the bilingual list, so "a.docx.tmp" is not treated as
         ' DOCX.
-        If InStr(1, theFileName, ".docx", CompareMethod.Text) > 0 And ntn = 0 Then
+        If theFileName.EndsWith(".docx", StringComparison.OrdinalIgnoreCase) And ntn = 0 Then
 
             busformReturn = MsgBoxResult.Cancel
             ' Slot 3 = 5 is what the menu, the status hints and emptyWindow test to offer document
@@ -547,9 +547,9 @@ Partial Public Class Solnorix
                                 statusText = "Saves the translated document. If you preview it, close it after preview to free the DOCX file for further use."
 
                             Case "F9"
-                                statusText = statusText & "Starts auto 'translation' at the current segment, using TM matches. Stops at the first TM match under the threshold (" & 1 & ")."
+                                statusText = "Starts auto 'translation' at the current segment, using TM matches. Stops at the first TM match under the threshold (" & 1 & ")."
 
-                            Case ctrlKey + altKey + "+Q"
+                            Case ctrlKey + "+Q"
                                 statusText = "Checks the entire document and produces a detailed QA report. QA options are set up under Settings > QA."
 
                             Case ctrlKey + "+" + altKey + "+Q"
@@ -690,7 +690,7 @@ Partial Public Class Solnorix
                 savedFindText = findText(fileChannel)
                 Dim FindReplaceText As String = FR_FindText(fileChannel)
 
-                If findText(fileChannel).Length > 0 Then wfsSearchReplace()
+                If FR_FindText(fileChannel).Length > 0 Then wfsSearchReplace()
 
                 findText(fileChannel) = savedFindText
                 FR_FindText(fileChannel) = FindReplaceText
