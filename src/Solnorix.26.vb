@@ -169,7 +169,10 @@ Partial Public Class Solnorix
 
             HideModeless() ' make closeable all modeless windows
 
-            If flObject(fileChannel).bStatus = 0 Then Return
+            If flObject(fileChannel).bStatus = 0 Then
+                isGridKeyDown = oldIsGridKeyDown
+                Return
+            End If
 
 #End Region
 
@@ -844,7 +847,7 @@ Partial Public Class Solnorix
                     catTMfile = fileName(22, 0)
                 End If
             ElseIf WfMessageBox(question & "~~the current file?", MsgBoxStyle.YesNo, "+Tools") = MsgBoxResult.Yes Then
-                If nbrTabs < 11 Then nbrTabs += 1
+                If nbrTabs < 5 Then nbrTabs += 1
                 newChannel = nbrTabs - 1
                 If newChannel < 0 Then newChannel = 0
                 fileChannel = newChannel
@@ -852,12 +855,11 @@ Partial Public Class Solnorix
                 userUsesTM = True
             End If
 
+            fileChannel = 22
             fileName(22, 0) = newName
-            fnPtr(22, 6) = 1
-            fnPtr(22, 5) = 0
-            fnPtr(22, 3) = 2
             If fnPtr(22, 5) = 1 Then
                 flObject(22).bUnicode = 3
+                flObject(22).bBomSize = 3
             Else
                 flObject(22).bUnicode = -2
             End If
@@ -867,6 +869,9 @@ Partial Public Class Solnorix
             ' whole file.
             writeBinaryText(0, header, False)
             closeBinaryFile()
+            fnPtr(22, 6) = 1
+            fnPtr(22, 5) = 0
+            fnPtr(22, 3) = 2
 
             ' fileChannel is still 22 here, so either the new tab is opened or the old channel is
             ' put back.
