@@ -26,11 +26,11 @@ Partial Public Class Solnorix
         webSourceBackHTMLColor = ""
         webTargetBackHTMLcolor = ""
         ' This walks slots 4 down to 1 and pulls an entry into an empty slot just below it, so one
-        ' entry can slide several places in a single pass. Only columns 0 to 3 move with it.
+        ' entry can slide several places in a single pass. Only columns 0 to 4 move with it.
         lazyInt = 4
         Do
             If Len(fileName(lazyInt, 0)) > 0 And Len(fileName(lazyInt - 1, 0)) < 1 Then
-                For ltmp = 0 To 3
+                For ltmp = 0 To 4
                     fileName(lazyInt - 1, ltmp) = fileName(lazyInt, ltmp)
                     fileName(lazyInt, ltmp) = ""
                 Next
@@ -184,11 +184,11 @@ Partial Public Class Solnorix
         ' 10.
         If zh.Length < 10 Then ReDim zh(10)
         If nbrTabs < 1 Then nbrTabs = 1
-        ' fileChannel is clamped again here, this time against the tab count.
-        If fileChannel > nbrTabs Then fileChannel = 1
         If nbrTabs > 5 Then
             nbrTabs = 5
         End If
+        ' fileChannel is clamped again here, this time against the tab count.
+        If fileChannel >= nbrTabs Then fileChannel = nbrTabs - 1
         For i = 0 To DGV.Columns.Count - 1
             DGV.Columns(i).HeaderText = " "
         Next
@@ -243,7 +243,7 @@ Partial Public Class Solnorix
                 lazyInt = 0
                 ' The extension must have at least two characters after the dot. Mid keeps the
                 ' dot, so ".xlf" is looked up with its commas around it.
-                If icnt > 0 And icnt < (fileName(i, 0).Length - 1) Then lazyInt = InStr(1, ",.txlf,.xlf,.xliff,.sdlxliff,", Mid(fileName(i, 0), icnt), CompareMethod.Text)
+                If icnt > 0 And icnt < (fileName(i, 0).Length - 1) Then lazyInt = InStr(1, ",.txlf,.xlf,.xliff,.sdlxliff,", "," & Mid(fileName(i, 0), icnt) & ",", CompareMethod.Text)
                 ' With no dot, icnt = 1 makes Mid return the whole name, and the icnt > 1 test
                 ' below keeps such names out of the Ms-Word case.
                 If icnt = 0 Then icnt = 1
