@@ -390,8 +390,7 @@ Partial Public Class Solnorix
             If rebuildHeader Or InStr(1, hdr, "<body", CompareMethod.Text) = 0 Or InStr(1, hdr, "<tmx", CompareMethod.Text) = 0 Or InStr(1, hdr, "<header", CompareMethod.Text) = 0 Then
                 rebuildHeader = True
                 If theJob <> 5 And theJob <> 13 Then
-                    hdr = "Invalid header!.~~The header can be rebuilt if you provide language codes.~~""OK"" to proceed, ""Cancel"" to cancel."
-                    If WfMessageBox(hdr, vbOKCancel, "+Tools") <> vbOK Then Return False
+                    If WfMessageBox("Invalid header!.~~The header can be rebuilt if you provide language codes.~~""OK"" to proceed, ""Cancel"" to cancel.", vbOKCancel, "+Tools") <> vbOK Then Return False
                     getLanguages()
                 End If
             End If
