@@ -638,7 +638,11 @@ skipMeterByTime:
                                 foundPos = fnPtr(fileChannel, 9)
                                 ' The start of the current line is found by searching back for a
                                 ' line feed from 4 characters before the entry cursor.
-                                foundPos = InStrRev(dataBlock, vbLf, foundPos - 4)
+                                If foundPos > 4 Then
+                                    foundPos = InStrRev(dataBlock, vbLf, foundPos - 4)
+                                Else
+                                    foundPos = 0
+                                End If
                                 tempInt = 1
                                 ' When a selection list exists, only selected lines are shown for
                                 ' confirmation. Unselected lines go on without a prompt.
@@ -1264,6 +1268,7 @@ skipMeterByTime:
                         msgResult = WfMessageBox(conversionId,
                     MsgBoxStyle.OkOnly,
                     jobDescription)
+                        msgResult = vbIgnore
                     End If
                 End If
 
