@@ -69,17 +69,18 @@ Partial Public Class Solnorix
     End Sub
 
     ''' <summary>
-    ''' The handler is attached only while isCellEditing is False, and each call flips the flag, so
-    ''' successive editing-control shows alternate between attaching and detaching it. The cast
-    ''' assumes every column edits through a text box.
+    ''' Each call flips isCellEditing and leaves the handler attached exactly once to the editing
+    ''' control. The cast assumes every column edits through a text box.
     ''' </summary>
     Private Sub dgv_EditingControlShowing(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewEditingControlShowingEventArgs) Handles DGV.EditingControlShowing
         Dim tb As System.Windows.Forms.DataGridViewTextBoxEditingControl = CType(e.Control, System.Windows.Forms.DataGridViewTextBoxEditingControl)
         If Not isCellEditing Then
+            RemoveHandler tb.KeyPress, AddressOf cellKeyPress_keypress
             AddHandler tb.KeyPress, AddressOf cellKeyPress_keypress
             isCellEditing = True
         Else
             RemoveHandler tb.KeyPress, AddressOf cellKeyPress_keypress
+            AddHandler tb.KeyPress, AddressOf cellKeyPress_keypress
             isCellEditing = False
         End If
     End Sub
@@ -89,7 +90,7 @@ Partial Public Class Solnorix
         ' arrows, still reach the grid.
         If e.KeyChar() <> ChrW(3) Then
             ToolStripStatusLabel1.Text = "This text is read-only. You can only use " & ctrlKey & "+C (Copy)."
-            ToolStripStatusLabel1.Font = New Font(uiFont.Name, uiFont.Size, FontStyle.Bold)
+            If Not (ToolStripStatusLabel1.Font.Bold AndAlso ToolStripStatusLabel1.Font.Name = uiFont.Name AndAlso ToolStripStatusLabel1.Font.Size = uiFont.Size) Then ToolStripStatusLabel1.Font = New Font(uiFont.Name, uiFont.Size, FontStyle.Bold)
             ' Theme 1 gets red warning text, every other theme yellow.
             If currentTheme = 1 Then
                 ToolStripStatusLabel1.ForeColor = Color.Red
@@ -105,9 +106,9 @@ Partial Public Class Solnorix
     Public Sub createWebBrowserHandlers(whichOne As String)
         Try
             ' isHandleTarget stops a second attach, since AddHandler run twice would make each
-            ' handler fire twice. Any substring of "ATS" passes the test, but only the Target
-            ' document and its body are checked for Nothing.
-            If InStr("ATS", whichOne) > 0 AndAlso Not WebBrowserTarget.Document Is Nothing AndAlso Not WebBrowserTarget.Document.Body Is Nothing AndAlso isHandleTarget = False Then
+            ' handler fire twice. Any substring of "ATS" passes the test, and both documents and
+            ' their bodies are checked for Nothing.
+            If InStr("ATS", whichOne) > 0 AndAlso Not WebBrowserTarget.Document Is Nothing AndAlso Not WebBrowserTarget.Document.Body Is Nothing AndAlso Not WebBrowserSource.Document Is Nothing AndAlso Not WebBrowserSource.Document.Body Is Nothing AndAlso isHandleTarget = False Then
 
                 AddHandler WebBrowserTarget.Document.Body.KeyUp, AddressOf WebBrowserTarget_KeyUp
                 AddHandler WebBrowserSource.Document.Body.KeyUp, AddressOf WebBrowserSource_KeyUp
