@@ -84,7 +84,7 @@ Public Class WfDialog
             ' used by myMessageBox above, so this must stay after that call.
             noButtonText = "<body style=""zoom: 100%; background-color:" & htmlColor(dialogSecondBackColor) & "; color:" & htmlColor(UItextColor)
             ' Pixel size is 1.25 times the point size, so 10 pt gives 12.5px.
-            noButtonText &= "; font-size:" & uiFont.Size * 1.25 & "px; font-family:'Segoe UI','Geneva','Arial','Helvetica','Tahoma','Verdana','sans-serif';"">"
+            noButtonText &= "; font-size:" & (uiFont.Size * 1.25).ToString(System.Globalization.CultureInfo.InvariantCulture) & "px; font-family:'Segoe UI','Geneva','Arial','Helvetica','Tahoma','Verdana','sans-serif';"">"
             listReplaceSpecial(msgBoxText, "~:<br>,§:<span style=""font-familyï'Courier New'µ'Monaco';font-weightïbold;color:darkblue;""><big>,£:</big></span>,ù:&nbsp;,  :&nbsp;", CompareMethod.Binary)
             If currentTheme = 1 Then msgBoxText = Replace(msgBoxText, "darkblue", "azure")
 
@@ -196,7 +196,6 @@ Public Class WfDialog
             mouseOffset.Y = Windows.Forms.Cursor.Position.Y - Me.Location.Y
             isMouseDown = True
         End If
-        isMouseDown = True
 
 
     End Sub
