@@ -55,6 +55,7 @@ Partial Public Class busForm
                 ' dialog open.
                 verifyNames()
                 If doNotCloseForm Then
+                    blockEvents = False
                     Exit Sub
                 End If
             Case Else
@@ -158,10 +159,10 @@ Partial Public Class busForm
                 End If
             End If
         Next
-        If iSrcIdx > -1 And iSrcIdx < ComboBox1.Items.Count - 1 Then
+        If iSrcIdx > -1 And iSrcIdx < ComboBox1.Items.Count Then
             ComboBox1.SelectedIndex = iSrcIdx
         End If
-        If iTrgIdx > -1 And iTrgIdx < ComboBox2.Items.Count - 1 Then
+        If iTrgIdx > -1 And iTrgIdx < ComboBox2.Items.Count Then
             ComboBox2.SelectedIndex = iTrgIdx
         End If
     End Sub
