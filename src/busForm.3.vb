@@ -487,6 +487,7 @@ Partial Public Class busForm
                             fileChannel = m
                         End If
                         catGlossaryFile(whichGlo) = gloFile
+                        busformReturn = MsgBoxResult.Ok
                     ElseIf fileExists(catGlossaryFile(whichGlo), False) Then
                         If WfMessageBox("Disable this glossary?", MsgBoxStyle.YesNo, "+Tools") = MsgBoxResult.Yes Then
                             catGlossaryFile(whichGlo) = ""
