@@ -219,7 +219,7 @@ Partial Public Class busForm
 
                 Case "filter"
                     buildFilterSetup()
-                    If (CheckBox1.Checked Or CheckBox1.Checked) And InStr(1, Button1.Text, "test", vbTextCompare) > 0 Then
+                    If (CheckBox1.Checked Or CheckBox2.Checked) And InStr(1, Button1.Text, "test", vbTextCompare) > 0 Then
                         testFilter()
                         doNotCloseForm = True
                         Return
@@ -345,6 +345,8 @@ Partial Public Class busForm
             ' open either do that or Return before reaching here.
             If busformReturn <> MsgBoxResult.Cancel Then Me.Close()
         Catch ex As Exception
+            blockEvents = False
+            WfMessageBox("An error occurred: " & ex.Message, MsgBoxStyle.OkOnly, "+Tools")
         End Try
     End Sub
 
@@ -361,7 +363,7 @@ Partial Public Class busForm
         ' Cleared before passFilter, so only an error from this test is reported.
         filterError = False
         Dim thisResult As Boolean
-        If filterOffset = 0 Then
+        If CheckBox1.Checked Then
             thisResult = passFilter(TextBox3.Text, 0, 0, filterIsList1, 1)
         Else
             thisResult = passFilter(TextBox3.Text, 10, 100, filterIsList2, 1)
