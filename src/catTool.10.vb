@@ -31,7 +31,7 @@ Partial Public Module catTool
 
         ' This removes the leading tag from strT by its length.
         If firstTag.Length > 0 Then strT = Mid(strT, firstTag.Length + 1)
-        If lastTag.Length > 0 Then strT = Mid(strT, segEndpos - 1)
+        If lastTag.Length > 0 Then strT = Mid(strT, 1, strT.Length - lastTag.Length)
     End Sub
 
     Public Sub preserveSpacesInRuns(ByRef thePar As String)
@@ -168,16 +168,16 @@ Partial Public Module catTool
                             fromPos = fromPos - 1
                         Else
                             sourceAbbreviationFound = Mid(parCopy, fromPos, 1) = " "
-                        End If
-                        ' For all other languages this needs a space after the break, followed by
-                        ' a character that equals its own upper case. Digits and punctuation pass
-                        ' that test too.
-                        If languageRuleNoCaps(0) Then
-                            sourceAbbreviationFound = True
-                            fromPos -= 1
-                        Else
-                            sourceAbbreviationFound = Mid(parCopy, fromPos, 1) = " " And
-                                Mid(parCopy, fromPos + 1, 1).ToUpper = Mid(parCopy, fromPos + 1, 1)
+                            ' For all other languages this needs a space after the break, followed by
+                            ' a character that equals its own upper case. Digits and punctuation pass
+                            ' that test too.
+                            If languageRuleNoCaps(0) Then
+                                sourceAbbreviationFound = True
+                                fromPos -= 1
+                            Else
+                                sourceAbbreviationFound = Mid(parCopy, fromPos, 1) = " " And
+                                    Mid(parCopy, fromPos + 1, 1).ToUpper = Mid(parCopy, fromPos + 1, 1)
+                            End If
                         End If
                     End If
                 End If
