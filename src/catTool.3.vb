@@ -277,7 +277,7 @@ Partial Public Module catTool
     ''' <param name="theCase"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function InstrWholeTerm(theSegment As String, oneTerm As String, endOfTerm As Integer, theCase As CompareMethod) As Integer
+    Public Function InstrWholeTerm(theSegment As String, oneTerm As String, ByRef endOfTerm As Integer, theCase As CompareMethod) As Integer
         Dim charsAfterTerm As String = ""
         Dim charsBeforeTerm As String = ""
         Dim tempTerm As String = ""
