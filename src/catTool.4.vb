@@ -138,10 +138,9 @@ Partial Public Module catTool
         ' gets a trailing "*". theReport receives the plain words, each followed by a space.
         If Len(thisFuzziedTerm) < 1 Then
             zg = Split(thisTerm, " ")
-            ' The flag is taken from the shared zh array, not from zg. When called from
-            ' verifyTerminology, zh holds the glossary entries, so the flag is True when there are
-            ' more than two entries.
-            Dim TermWordsCount As Boolean = zh.Length > 2
+            ' The flag is taken from the words of the term in zg, so it is True when the term has
+            ' more than two words.
+            Dim TermWordsCount As Boolean = zg.Length > 2
             For j = 0 To zg.Length - 1
                 theReport = theReport & zg(j) & " "
                 thisFuzziedTerm = thisFuzziedTerm & fuzzyUpTerm(zg(j), TermWordsCount) & "* "
@@ -172,8 +171,8 @@ Partial Public Module catTool
         Dim j, i As Integer
         Dim tempString As String
         For h As Integer = 1 To 2
-            ' First time source is target for targett segment
-            If h = 1 Then
+            ' First time source is target for targett segment, second time they are swapped back
+            If h <= 2 Then
                 tempString = targetSeg
                 targetSeg = sourceSeg
                 sourceSeg = tempString
