@@ -115,16 +115,16 @@ Partial Public Module catTool
 
     Public Function getTUparams(ByVal theTU As String, ByVal withHeader As Boolean) As String
 
-        If InStr(theTU, vbTab) = 0 Then
-            getTUparams = ""
-            Exit Function
-        End If
         Dim p3 As Integer = InStr(1, theTU, "<ph ", vbTextCompare)
         If InStr(theTU, vbTab) = 0 And p3 > 0 And p3 < 10 Then
             theTU = grabPairedTag(theTU, "<ph", 1, 1, True)
             ListReplace(theTU, "&lt;:<,&gt;:>,&quot;:""", vbTextCompare)
 
             getTUparams = theTU
+            Exit Function
+        End If
+        If InStr(theTU, vbTab) = 0 Then
+            getTUparams = ""
             Exit Function
         End If
 
