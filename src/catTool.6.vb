@@ -29,7 +29,8 @@ Partial Public Module catTool
             For k = 0 To aTrans.Length - 1
                 restTagsAfterMT(aTrans(k))
                 ' Pieces are rejoined with " <wbr", so a space ends up before each tag.
-                strBuild3.Append(aTrans(k) & " <wbr")
+                strBuild3.Append(aTrans(k))
+                If k < aTrans.Length - 1 Then strBuild3.Append(" <wbr")
             Next
             theSeg = Replace(strBuild3.ToString, "<wbrhr>", "<hr>")
         Else
@@ -162,7 +163,7 @@ Partial Public Module catTool
         blockEvents = True
         ' The duplicate check ignores case and runs before the dictation line number is added. A
         ' duplicate still raises dgv2ItemCount.
-        If ACcache.IndexOf(" " & strU, 0, StringComparison.OrdinalIgnoreCase) > -1 Then 'Ignore item already added.
+        If ACcache.IndexOf(vbTab & " " & strU & vbTab, 0, StringComparison.OrdinalIgnoreCase) > -1 Then 'Ignore item already added.
             dgv2ItemCount += 1
             Exit Sub
         End If
@@ -176,7 +177,7 @@ Partial Public Module catTool
         If strU.IndexOf("<") = 0 Then
             ' The leading tab leaves column 0 empty, so the text lands in column 1 and any
             ' tab-separated parts fill the later columns.
-            Solnorix.DataGridView2.Rows.Add(Split(vbTab & strU, vbTab))
+            tRow = Solnorix.DataGridView2.Rows.Add(Split(vbTab & strU, vbTab))
         Else
             tPos = strU.IndexOf(gloArrow) 'usually arrow as in glossary items.
             If tPos > -1 Then
@@ -185,7 +186,7 @@ Partial Public Module catTool
                 If InStr(strU, Mid(strU, tPos + 4), vbBinaryCompare) = 1 Then 'end of source and beginning of target are same
                     strU = Mid(strU, 1, tPos)
                 End If
-                Solnorix.DataGridView2.Rows.Add(Split(vbTab & strU, vbTab))
+                tRow = Solnorix.DataGridView2.Rows.Add(Split(vbTab & strU, vbTab))
             Else
                 If acDoubleHeight = 3 And acListType = 1 Then
                     ' Cuts the text to two lines' worth of chars plus an ellipsis.
@@ -202,7 +203,7 @@ Partial Public Module catTool
                     End If
                     Solnorix.DataGridView2.Rows(tRow).Cells(dgv2ColIdx).Value = strU
                 Else
-                    Solnorix.DataGridView2.Rows.Add(Split(vbTab & strU, vbTab))
+                    tRow = Solnorix.DataGridView2.Rows.Add(Split(vbTab & strU, vbTab))
                 End If
             End If
         End If
@@ -306,7 +307,7 @@ Partial Public Module catTool
                     If k > 1 Then
                         If k < 40 Then k = 40
                         thisW = k * pixelsPerCharInPopup
-                        If thisW > k Then
+                        If thisW > testwidth Then
                             testwidth = thisW
                         End If
                     End If
@@ -469,8 +470,8 @@ Partial Public Module catTool
                 End If
             End If
         Else
-            ' colorHasChanged stays False here, so the QA tape and panel keep their previous
-            ' color.
+            ' colorHasChanged is set only when the color differs from the previous one.
+            If webTargetBackHTMLcolor <> htmlColor(editorTarget0ColorBack) Then colorHasChanged = True
             webTargetBackHTMLcolor = htmlColor(editorTarget0ColorBack)
             webEditorTargetBackColor = editorTarget0ColorBack
         End If
