@@ -175,6 +175,7 @@ scoreDone:
 					If InStr(1, docSourceToScore, Mid(tmSource, pa * 2, pa), vbTextCompare) > 0 Then
 						itemScore += 1
 					End If
+					catScore = itemScore
 				End If
 			End If
 		End If
@@ -212,7 +213,7 @@ scoreDone:
 		foundSeparators = False
 
 		mp = 1
-		For Each TarSegFrac As Char In segNumberFound
+		For Each TarSegFrac As Char In listOfSeparators
 			mpp = 0
 			While InStr(MemTarget, TarSegFrac) > 0 And mpp < 16
 				Mid$(MemTarget, InStr(MemTarget, TarSegFrac), 1) = " "
@@ -417,7 +418,7 @@ scoreDone:
 					' The unit ends at the first CR or LF after position 24.
 					thisSig = InStr(24, readText, vbLf)
 					ix = InStr(24, readText, vbCr)
-					If (ix > 0 And ix < thisSig) Or ix = 0 Then thisSig = ix
+					If ix > 0 And (ix < thisSig Or thisSig = 0) Then thisSig = ix
 					If thisSig > 1 Then
 						If InStr(readText, "2") = 1 Or InStr(readText, "1") = 1 Then
 							wrapWeHaveAHit(Mid(readText, 1, thisSig - 1), dbScanResult)

@@ -160,7 +160,7 @@ Public Class JobsE1
             f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.Escape))
             Pump(300)
             OpenRow(f, 3)
-            Assert.StartsWith("TM  83Paris est une grande ville." & vbEtx, M1.tmTUs(0))
+            Assert.StartsWith("TM  85Paris est une grande ville." & vbEtx, M1.tmTUs(0))
             f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.Escape))
             Pump(300)
             ' nothing like "The cat is small." in the TM
@@ -184,7 +184,7 @@ Public Class JobsE1
                    End Function
     End Sub
 
-    ' E12: Ctrl+F5 at 80 with MT fills the 100 units (one with numbers) and the 83 unit from the TM,
+    ' E12: Ctrl+F5 at 80 with MT fills the 100 units (one with numbers) and the 85 unit from the TM,
     ' the others from the MT stand-in (with their tags). E14: Ctrl+F3 adds the pairs the TM lacks,
     ' once, and the document keeps its targets. E23 writes them in the runs.
     <Fact>
@@ -232,7 +232,7 @@ Public Class JobsE1
             Directory.Delete(dir, True)
         End Try
     End Sub
-    ' E13: F9 from the 100 segment pastes its TM target and stops, opened, on the 83 segment (threshold 90)
+    ' E13: F9 from the 100 segment pastes its TM target and stops, opened, on the 85 segment (threshold 90)
     <Fact>
     Public Sub E13_F9TranslatesUntilFuzzy()
         Dim dir As String = NewDataDir()
@@ -276,7 +276,7 @@ Public Class JobsE1
         GetType(Solnorix).GetMethod("ProgressBar1_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {f.ProgressBar1, EventArgs.Empty})
     End Sub
     ' E15: the progress bar's click analyses the document against the TM: three 100% (one with
-    ' numbers, also as the first job after the start), one 75-84% (83), one without match;
+    ' numbers, also as the first job after the start), one 85-94% (85), one without match;
     ' refused while a segment is open
     <Fact>
     Public Sub E15_AnalyzeDocument()
@@ -295,9 +295,9 @@ Public Class JobsE1
             Pump(300)
             ClickBar(f)
             Pump(200)
-            ' 100%: the dog sentence, the tagged cat sentence (4 tags) and the chapter one, 83: Paris, none: the red house
+            ' 100%: the dog sentence, the tagged cat sentence (4 tags) and the chapter one, 85: Paris, none: the red house
             Assert.Contains("100%&nbsp;</td><td align=right>3</td><td align=right>18</td><td align=right>78</td><td align=right>66</td><td align=right>4</td>", M1.thisEntry)
-            Assert.Equal(1, M1.analysisCounters(3, 6))
+            Assert.Equal(1, M1.analysisCounters(2, 6))
             Assert.Equal(1, M1.analysisCounters(0, 6))
             Assert.Equal(5, M1.analysisCounters(10, 6))
             ' 119 characters in 28 words, rounded to whole characters
