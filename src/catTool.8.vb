@@ -495,8 +495,10 @@ dontExtract:
 
         If theParagraph.Length >= 2 Then
             ' A paragraph already present, followed by a space, is not added again.
-            If InStr(originalDocToMT, theParagraph & " ") = 0 Then originalDocToMT &= theParagraph & " "
-            addParagraphsMarksToMT(originalDocToMT)
+            If InStr(originalDocToMT, theParagraph & " ") = 0 Then
+                originalDocToMT &= theParagraph & " "
+                addParagraphsMarksToMT(originalDocToMT)
+            End If
         End If
 
     End Sub
@@ -542,7 +544,10 @@ dontExtract:
                 If mtTUs(20).Length > 0 Then
                     newT = getTargetFromMtedTU(mtTUs(20))
                     If InStr(targetDocAfterMT, newT & " ") = 0 Then targetDocAfterMT &= newT & " "
-                    If autoMode = 7 Then Exit Sub
+                    If autoMode = 7 Then
+                        If catMinimalSetup Then catMinimalUsesMT = SaveUserUseMT Else catUsesMT = SaveUserUseMT
+                        Exit Sub
+                    End If
                     newT = Solnorix.ToolStripStatusLabel1.Text
                     ' The label is cut at the ChrW(&H2008) marker so the new percentage replaces
                     ' the earlier one instead of stacking on it.
