@@ -85,7 +85,7 @@ Partial Public Module catTool
     Public Function makeGenericTu(ByVal theTarget As String) As String
         '\t\t0\t<srcLang>\t<srcSeg>\t<trgtLang>\t<Trgtseg>\t
 
-        makeGenericTu = Now.ToString("yyyyMMdd~hhmmss") & vbTab & fileUserInitials & vbTab & "0" & vbTab & flObject(fileChannel).bSourceLang & vbTab & docSourceRaw & vbTab & flObject(fileChannel).bTargetLang & vbTab & theTarget & vbTab
+        makeGenericTu = Now.ToString("yyyyMMdd~HHmmss") & vbTab & fileUserInitials & vbTab & "0" & vbTab & flObject(fileChannel).bSourceLang & vbTab & docSourceRaw & vbTab & flObject(fileChannel).bTargetLang & vbTab & theTarget & vbTab
     End Function
     Public Sub singleParagraphs(ByRef strT As String, Optional ByVal noParagraphs As Boolean = False, Optional ByVal reduceToJustCR As Boolean = False)
         ' noRet1 is built once and then reused. After § becomes CR, it lists CR LF, LF, CR space
@@ -155,6 +155,7 @@ Partial Public Module catTool
         Dim cont As Integer = 0
         Dim retRead1 As String = ""
         Dim aliText As String = ""
+        strBuildAlign.Clear()
         If InStr(strTarget, "MT ") = 1 Then strTarget = getTargetFromMtedTU(strTarget)
         removeMTParagraphs(strSource)
         convertJsonHTML(strSource)
@@ -256,7 +257,9 @@ Partial Public Module catTool
                 If a = 0 Then cont = cont + 1
                 If cont > 25 Then Exit While
                 a = InStr(strSource, "{" & docParId + 1000 & "}")
+                If a > 0 Then a = a + 8
                 numero0000 = InStr(strTarget, "{" & docParId + 1000 & "}")
+                If numero0000 > 0 Then numero0000 = numero0000 + 8
                 docParId += 1
             End If
 
@@ -281,8 +284,8 @@ Partial Public Module catTool
         writeStringIntoFile(retRead1, aliText)
         ' The new text goes into both channel caches as well as the file, so later lookups see it
         ' without rereading.
-        cacheAliMT(mtChannel) &= aliText
-        cacheAliMT(oMtChannel) &= aliText
+        cacheAliMT(mtChannel) &= vbCrLf & strBuildAlign.ToString
+        cacheAliMT(oMtChannel) &= vbCrLf & strBuildAlign.ToString
 
     End Sub
     Public Sub blankOutPairedTags(ByRef parCopy As String, ByVal blankCar As Char)
@@ -504,7 +507,7 @@ Partial Public Module catTool
 
                         End If
                         If catSourceTailTag.Length > 0 Then
-                            tailTag = vbCrLf & catSourceTailTag
+                            tailTag = tailTag & vbCrLf & catSourceTailTag
                         End If
 
                     Else
