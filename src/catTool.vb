@@ -118,9 +118,9 @@ Partial Public Module catTool
                         caseEntry = Mid(caseEntry, 1, tabStop)
                     End If
                     ' The prefix 103 minus the entry length makes longer entries sort first:
-                    ' "voltage" (7 chars) becomes "96voltage". Entries of 4 to 93 characters get a
-                    ' two-digit prefix, which Substring(2) strips later.
-                    zh(candidateIdx) = CStr(103 - theEntry.Length) & theEntry & ChrW(7) & caseEntry
+                    ' "voltage" (7 chars) becomes "096voltage". Entries of up to 103 characters get a
+                    ' three-digit prefix, which Substring(3) strips later.
+                    zh(candidateIdx) = CStr(103 - theEntry.Length).PadLeft(3, "0"c) & theEntry & ChrW(7) & caseEntry
                     If InStr(zh(candidateIdx), " " & vbTab) > 0 Then ReplaceIfFound(zh(candidateIdx), " " & vbTab, vbTab, vbBinaryCompare)
                     If InStr(zh(candidateIdx), vbTab & " ") > 0 Then ReplaceIfFound(zh(candidateIdx), vbTab & " ", vbTab, vbBinaryCompare)
 
@@ -147,7 +147,7 @@ Partial Public Module catTool
         If candidateIdx < 0 Then GoTo gCplaceablesOnly
 
         Dim i As Integer
-        If candidateIdx > 0 Then Array.Sort(zh, 0, candidateIdx)
+        If candidateIdx > 0 Then Array.Sort(zh, 0, candidateIdx + 1)
         'rank the terms
         'now zh has the selected candidates pointing to the shortest equivalents. 
         'zg will hold the weight and the original noncase sensitive term pointing to a string with all source-target pairs for the selected expression
@@ -161,7 +161,7 @@ Partial Public Module catTool
             If zh(i) Is Nothing OrElse zh(i).Length < 2 Then Exit Do
             tabStop = zh(i).IndexOf(ChrW(7))
             If tabStop = 0 Then tabStop = zh(i).Length - 1
-            theEntry = rankCandidate(totalWordsx, zh(i).Substring(2)) 'selected candidates are ranked and sorted according to a new weight
+            theEntry = rankCandidate(totalWordsx, zh(i).Substring(3)) 'selected candidates are ranked and sorted according to a new weight
             If Len(theEntry) > 0 Then zg(candidateIdx) = theEntry : candidateIdx = candidateIdx + 1
             i = i + 1
         Loop Until i > 998
@@ -210,7 +210,7 @@ Partial Public Module catTool
         Next
 
         candidateIdx = candidateIdx - 1
-        If candidateIdx > 0 Then Array.Sort(zg, 0, candidateIdx)
+        If candidateIdx > 0 Then Array.Sort(zg, 0, candidateIdx + 1)
 
         'produce the glosary entries
         tabStart = 0
@@ -396,7 +396,7 @@ gCplaceablesOnly:
                     foundEntries(stopTerm) = ChrW(4) & "3" & zg(0) & ChrW(3) & zg(0)
                     gloCandidates(whichGlo) = gloCandidates(whichGlo) & zg(0) & ChrW(3) & zg(1) & ChrW(7) & zh(numericValue) & ChrW(5) & ChrW(4)
                     startTerm = InStr(1, sourceInBrowserHighlighted, zg(0), vbTextCompare)
-                    For stopTerm = startTerm + zg(0).Length - 1 To sourceInBrowserHighlighted.Length - 1
+                    For stopTerm = startTerm + zg(0).Length - 1 To sourceInBrowserHighlighted.Length
                         If InStr(LeftWordBorder, Mid(sourceInBrowserHighlighted, stopTerm, 1)) > 0 Then Exit For
                     Next
                 End If
