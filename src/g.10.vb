@@ -4,6 +4,7 @@ Partial Public Module g
 
         Dim ii As Integer, jj As Integer
         Dim theContent As Net.Http.StringContent
+        Dim oldValues As System.Collections.Generic.IEnumerable(Of String) = Nothing
 
         If flObject(mtChannel).bHttpClient Is Nothing Then openHttpClient()
         If Not IsURL(theUrl) Then WfMessageBox("Error in URL: " & theUrl, vbOKOnly, "+Tools")
@@ -23,6 +24,7 @@ Partial Public Module g
                 If ii > 0 Then
 
                     Try
+                        If flObject(mtChannel).bHttpClient.DefaultRequestHeaders.TryGetValues(Trim(Mid(zh(jj), 1, ii - 1)), oldValues) Then flObject(mtChannel).bHttpClient.DefaultRequestHeaders.Remove(Trim(Mid(zh(jj), 1, ii - 1)))
                         flObject(mtChannel).bHttpClient.DefaultRequestHeaders.TryAddWithoutValidation(Trim(Mid(zh(jj), 1, ii - 1)), Trim(Mid(zh(jj), ii + 1)))
                         If isDebugger Then debugReport("Sending header: " & zh(jj), "")
 
@@ -64,8 +66,8 @@ Partial Public Module g
         End If
 
         '' Synchronous end
-        Using theRequest As New Net.Http.HttpRequestMessage(Net.Http.HttpMethod.Post, theUrl)
-            Try
+        Try
+            Using theRequest As New Net.Http.HttpRequestMessage(Net.Http.HttpMethod.Post, theUrl)
                 If thisPostData.Length > 2 Then
                     theRequest.Content = theContent
                     Using result As Net.Http.HttpResponseMessage = flObject(mtChannel).bHttpClient.PostAsync(theUrl, theContent).Result
@@ -80,18 +82,18 @@ Partial Public Module g
                 End If
 
                 If isDebugger Then debugReport("Synchronous HTTP response: " & flObject(mtChannel).bDataReturn, "")
+            End Using
 
-            Catch ex As Exception
-                httpClientDispose(mtChannel)
-                debugReport("Error in synchronous HTTP request: " & theUrl, "")
-                ' Cleared so callers do not read the previous response. Status -2 marks a
-                ' synchronous failure.
-                flObject(mtChannel).bDataReturn = ""
-                flObject(mtChannel).bStatus = -2
-                Exit Sub
+        Catch ex As Exception
+            httpClientDispose(mtChannel)
+            debugReport("Error in synchronous HTTP request: " & theUrl, "")
+            ' Cleared so callers do not read the previous response. Status -2 marks a
+            ' synchronous failure.
+            flObject(mtChannel).bDataReturn = ""
+            flObject(mtChannel).bStatus = -2
+            Exit Sub
 
-            End Try
-        End Using
+        End Try
 
 
     End Sub
@@ -104,10 +106,10 @@ Partial Public Module g
 
         j = InStr(i + 1, theURL, "&")
         If i > 2 And j > i Then theURL = Mid(theURL, 1, i - 2) & "?" & Mid(theURL, j + 1)
-        theURL = Mid(theURL, 1, 60) & "~~returned an error."
 
         ' Errors for cmd=43 and cmd=25 are neither shown nor cause the client to be disposed.
         If InStr(theURL, "cmd=43") + InStr(theURL, "cmd=25") = 0 Then
+            theURL = Mid(theURL, 1, 60) & "~~returned an error."
             ' Status -3 means the error was already shown, so repeated failures show one message.
             If flObject(theChannel).bStatus > -3 Then
                 i = showHelp(-1, "HTTP error on URL", theURL, vbOKOnly, homeDocUrl & "#WFStm")
@@ -145,10 +147,9 @@ Partial Public Module g
         dcPK = isProcessCmdKey
         dcpV = isPreviewKeyDown
 
-        ' 864000000000 ticks is one day, so this is milliseconds after midnight. At 10:00 with
-        ' mSecs=500 the target is 36000500. Near midnight the target can be past the day's end,
-        ' and then only the 100000-pass limit ends the loop.
-        nowMsecsDecimal = (Now.Ticks Mod 864000000000L) / 10000 + mSecs       ' milliseconds after midnight plus the wait
+        ' 10000 ticks is one millisecond, so this is the current time in milliseconds plus the
+        ' wait. The count does not restart at midnight.
+        nowMsecsDecimal = Now.Ticks / 10000 + mSecs       ' milliseconds now plus the wait
         Do
             If noBlock Then
                 isPcom = False : blockEvents = False : isGridKeyDown = False : isGridBusy = False
@@ -164,7 +165,7 @@ Partial Public Module g
             ' After 12 passes, sleep 1 ms on every tenth pass (21, 31, ...) so a long wait does
             ' not spin the CPU.
             If i > 12 Then If i Mod 10 = 1 Then System.Threading.Thread.Sleep(1)
-        Loop Until (Now.Ticks Mod 864000000000L) / 10000 > nowMsecsDecimal OrElse i > 100000 Or mSecs = 1
+        Loop Until Now.Ticks / 10000 > nowMsecsDecimal OrElse i > 100000 Or mSecs = 1
         isPcom = dcPcom : blockEvents = dcBlock : isGridKeyDown = dcgK : vbBusy = dcvb : isGridBusy = dcGridBusy
         isProcessCmdKey = dcPK : isPreviewKeyDown = dcpV
         fileChannel = savedFileChannel : mtChannel = thechannel
@@ -417,6 +418,9 @@ Partial Public Module g
                         If ii > 0 Then
                             kk = InStr(ii, firstRPr, ";")
                             firstRPr = Mid(firstRPr, 1, ii - 1) & zg(0) & ":" & zg(1) & Mid(firstRPr, kk)
+                        Else
+                            If Len(firstRPr) > 0 AndAlso Not firstRPr.TrimEnd.EndsWith(";") Then firstRPr &= ";"
+                            firstRPr &= zg(0) & ":" & zg(1) & ";"
                         End If
                     End If
                 Next jj
