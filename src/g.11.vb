@@ -159,8 +159,8 @@ Partial Public Module g
             previewHTML = previewHTML + "<table id=""docTable"" style=""" + paragraphStyle + " width:100%; "">"
             ' The source row exists only if catShowPreviewCompanion was 2 when the page was built.
             ' Otherwise the source lookup below finds nothing and the source is not shown.
-            If catShowPreviewCompanion = 2 Then previewHTML = previewHTML + "<tr><td style=""" + thisTag + "; width:100%; padding: 8px,15px,0px,8px;"" id=sEgSoUrCe><HR></td></tr>"
-            previewHTML = previewHTML + "<tr><td style=""" + thisTag + "width:100%; padding:0px,8px,8px,8px;"" id=sEgTaRgET>&nbsp;</td></tr></table></body></html>"
+            If catShowPreviewCompanion = 2 Then previewHTML = previewHTML + "<tr><td style=""" + thisTag + "; width:100%; padding: 8px 15px 0px 8px;"" id=sEgSoUrCe><HR></td></tr>"
+            previewHTML = previewHTML + "<tr><td style=""" + thisTag + "width:100%; padding:0px 8px 8px 8px;"" id=sEgTaRgET>&nbsp;</td></tr></table></body></html>"
             ' Only CSS values written as " black;" are swapped, including any in docCSS or
             ' paragraphStyle.
             If currentTheme = 1 Then previewHTML = Replace(previewHTML, " black;", " white;")
@@ -228,7 +228,7 @@ Partial Public Module g
         Next
 
         'Check for character formatting (spans)
-        For i = endOfHTMLtags To 20
+        For i = endOfHTMLtags + 1 To 20
             ' process only if we are handling tags and they are not just default values
             '(when a tag is not specified, we use a space as a delimiter)
             If Len(prevFormats(i, 0)) <= 2 Then Exit For
@@ -645,6 +645,13 @@ Partial Public Module g
         ' for "openai" this is channel 9. If no name matched, tempChannel is still 0 and channel 0
         ' is reloaded.
         mtProperties(tempChannel).mtUrl = ""
+
+        If InStr("openai", whichOne) > 0 Then
+            For mtChannel = 7 To 8
+                mtProperties(mtChannel).mtUrl = ""
+                getMTparameters()
+            Next mtChannel
+        End If
 
         mtChannel = tempChannel
         getMTparameters()
