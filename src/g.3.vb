@@ -57,7 +57,7 @@ Partial Public Module g
                     flObject(fileChannel).bUnicode = 2
                     flObject(fileChannel).bBomSize = 2
                 End If
-                If byteData(0) = 254 And byteData(1) = 254 Then
+                If byteData(0) = 254 And byteData(1) = 255 Then
                     flObject(fileChannel).bUnicode = -2
                     flObject(fileChannel).bBomSize = 2
                 End If
@@ -254,11 +254,11 @@ Partial Public Module g
         readBinaryTextRaw(startPoint, howManyCharacters, rawText)
 
         ' Only full 16-character rows are shown; a shorter remainder at the end is dropped.
-        For i = 1 To rawText.Length - 16 Step 16
+        For i = 1 To rawText.Length - 15 Step 16
             For j = 0 To 15
                 lByte = AscW(Mid(rawText, i + j, 1)) Mod 256
                 hByte = AscW(Mid(rawText, i + j, 1)) \ 256
-                str2 &= Hex(lByte).PadRight(2, "0"c) & "0" & Hex(hByte).PadRight(2, "0"c) & " "
+                str2 &= Hex(lByte).PadLeft(2, "0"c) & "0" & Hex(hByte).PadLeft(2, "0"c) & " "
                 hexa &= Mid(rawText, i + j, 1) & "    "
                 str3 &= Mid(rawText, i + j, 1)
             Next
