@@ -34,8 +34,8 @@ Partial Public Module g
 
         isAgglutinative = False
         ' German or Finnish on either side switches on compound-word handling.
-        If InStr(",de,fi,", flObject(fileChannel).b2SrcLng) > 0 Or
-           InStr(",de,fi,", flObject(fileChannel).b2TrgLng) > 0 Then isAgglutinative = True
+        If InStr(1, ",de,fi,", "," & flObject(fileChannel).b2SrcLng & ",", vbTextCompare) > 0 Or
+           InStr(1, ",de,fi,", "," & flObject(fileChannel).b2TrgLng & ",", vbTextCompare) > 0 Then isAgglutinative = True
 
         ' A file name containing "://" is a URL and gets the 64000 block size.
         If InStr(fileName(fileChannel, 0), "://") > 0 Then
