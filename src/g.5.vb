@@ -233,7 +233,7 @@ Partial Public Module g
             If p = 0 Then Exit Do
             ' A backslash before a quote or another backslash is dropped, so already escaped text
             ' is escaped only once. For example, a\"b becomes a"b and then a\"b again.
-            If InStr("""\", Mid(theText, p + 1, 1)) Then Mid(theText, p, 1) = ChrW(5)
+            If p < Len(theText) AndAlso InStr("""\", Mid(theText, p + 1, 1)) > 0 Then Mid(theText, p, 1) = ChrW(5)
         Loop
 
         If InStr(theText, ChrW(5)) > 0 Then theText = Replace(theText, ChrW(5), "")
@@ -289,7 +289,7 @@ Partial Public Module g
                 If catTagSetup = 3 Then If InStr(1, "<img,<wbr,", Mid(mtProperties(mtChannel).mtTagPlaceHolder, 1, 4)) > 0 Then j = 0 Else j = 1
                 ListReplace(preppedForMT, Chr(160) & ":&nbsp;,"":&quot;,&:&amp;,<:&lt;,>:&gt;,"":\"",&amp;amp;:&amp;")
                 If catTagSetup = 0 Or j = 0 Then preppedForMT = "<html" & mtOpt & "<body" & mtOpt & preppedForMT & "</body></html>" _
-                Else preppedForMT = "<?xml version='1.0'><body" & mtOpt & preppedForMT & "</body></xml>"
+                Else preppedForMT = "<?xml version='1.0'?><body" & mtOpt & preppedForMT & "</body>"
             Else : preppedForMT = preppedForMT & "(Z0" & fileNameId & "Y)"
             End If
             ' Only the URL receives the URL-encoded text. The post body gets the JSON-escaped text
