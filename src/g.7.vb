@@ -38,11 +38,11 @@ Partial Public Module g
                     Mid(strT, j, 1) = Chr(34)
                     i = j + 1
                 Else
-                    i = j + 1
+                    i = i + 1
                 End If
-                ' The search for the next opening mark starts at the old closing position, and k
-                ' caps the loop at 1000 pairs.
-                i = InStr(j, strT, Chr(145))
+                ' The search for the next opening mark starts after the current one or after the
+                ' converted pair, and k caps the loop at 1000 passes.
+                i = InStr(i, strT, Chr(145))
                 k = k + 1
                 If k > 999 Then Exit Do
             Loop
@@ -377,7 +377,7 @@ Partial Public Module g
                 ' the text.
                 If pos2 = 0 Then pos2 = InStr(pos1, theText, vbCr)
                 If pos2 = 0 Then pos2 = InStr(pos1, theText, vbLf)
-                If pos2 < pos1 Then pos2 = VB.Len(theText)
+                If pos2 < pos1 Then pos2 = VB.Len(theText) + 1
 
                 If pos2 > VB.Len(theParam) Then
                     ' Up to two leading characters from "=" plus closingChars are stripped.
