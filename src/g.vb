@@ -46,6 +46,7 @@ Partial Public Module g
         xmlContent = ""
 
         Dim timer1 As Integer
+        Dim startChannel As Integer = fileChannel
         Dim theZip As ZipArchiveEntry
 
         docBlock = dataBlock.Replace(vbCrLf, "")                                '--flatten file for easy parsing
@@ -166,6 +167,10 @@ Partial Public Module g
             End Using
 
         Catch ex As Exception
+            processFailedOrCancelled = True
+
+            fileChannel = startChannel
+
             WfMessageBox("There was an error accessing " & pathFile, MsgBoxStyle.OkOnly, "+Tools")
         End Try
 
@@ -480,6 +485,8 @@ Partial Public Module g
             End If
 
         Catch ex As Exception
+            fileContent = ""
+
             debugReport("Error in accessing ZIP file " & theArchive, "")
         End Try
 
@@ -505,7 +512,7 @@ Partial Public Module g
             End If
         End If
 
-        If InStr(docCSS, "font-size") = -1 Then '--font-size
+        If InStr(docCSS, "font-size") = 0 Then '--font-size
 
             tagStr = "<w:docDefaults"
 
@@ -529,11 +536,11 @@ Partial Public Module g
 
             tagNdx = 0
 
-            tempDocBlock = grabTag(tempString, tagStr, tagNdx, 0, CompareMethod.Binary)
+            tempDocBlock = grabTagIfHasAttribute(tempString, tagStr, " w:hAnsi=""", True, CompareMethod.Binary)
 
             tempDocBlock = fontFamilyCSS(tempDocBlock)
 
-            If InStr(tempDocBlock, "w:hAnsi") > 0 Then
+            If Len(tempDocBlock) > 0 Then
                 docCSS = "font-family: " & tempDocBlock & "; "
             End If
 
@@ -775,6 +782,8 @@ Partial Public Module g
                         thisStream.Dispose()
                     End Using
                 Catch ex As Exception
+                    theString = ""
+
                     debugReport("closeBinaryFile", ex.ToString)
                 End Try
 
