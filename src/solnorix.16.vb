@@ -393,7 +393,7 @@ Partial Public Class Solnorix
             If InStr(tuFields(tuSourceIdx), ChrW(160)) > 0 Then tuFields(tuSourceIdx) = Replace(tuFields(tuSourceIdx), ChrW(160), "⚬")
             If InStr(tuFields(tuTargetIdx), ChrW(160)) > 0 Then tuFields(tuTargetIdx) = Replace(tuFields(tuTargetIdx), ChrW(160), "⚬")
 
-            If InStr(tuFields(tuSourceIdx), "&") > 0 Then
+            If InStr(tuFields(tuSourceIdx), "&") > 0 Or InStr(tuFields(tuTargetIdx), "&") > 0 Then
                 ' if the display mode is XLIFF, we map any &...; by the characters.
                 ListReplace(tuFields(tuSourceIdx), "&nbsp;: ,&lt;:<,&gt;:>,&amp;:&", CompareMethod.Binary)
                 ListReplace(tuFields(tuTargetIdx), "&nbsp;: ,&lt;:<,&gt;:>,&amp;:&", CompareMethod.Binary)
@@ -571,7 +571,7 @@ Partial Public Class Solnorix
                 ' Keeps the last three characters of each entry longer than 4 characters. For
                 ' "abcdef", Mid(…, 4, 3) gives "def".
                 If entryLen > 4 Then strBuildFilter.Append(Mid(zh(k), entryLen - 2, 3))
-                If n > 1010 Then strBuildFilter.Append(vbCrLf)
+                If n > 1010 Then strBuildFilter.Append(vbCrLf) : n = 0
                 n += 3
 
             Next
