@@ -356,14 +356,16 @@ Public Class tmCompanion
                     End If
                 End If
 
-                ' Two-digit tag numbers are one character longer, so the end offset moves one
-                ' further than for single-digit ones.
+                ' Each further digit of the tag number moves the end offset one further.
                 If ix < 10 Then
                     jx = jx + 3
                     kx = kx + 3
-                Else
+                ElseIf ix < 100 Then
                     jx = jx + 4
                     kx = kx + 4
+                Else
+                    jx = jx + 5
+                    kx = kx + 5
                 End If
 
                 ' The kx bound keeps the lookahead read inside the separated string.
