@@ -521,7 +521,7 @@ Partial Public Module M1
             If tuFields(i) Is Nothing Then tuFields(i) = ""
         Next
         ' A text line starts with its date: a <tu> without one gets the time of the conversion.
-        If tuFields(0).Length < 1 Then tuFields(0) = Format(Now(), "yyyyMMdd~hhmmss")
+        If tuFields(0).Length < 1 Then tuFields(0) = Format(Now(), "yyyyMMdd~HHmmss")
         ignoreLastCol = 1
         Dim s As String = tuFields(0)
         For i = 1 To 10

@@ -527,7 +527,7 @@ Partial Public Module M1
         Dim out As New System.Text.StringBuilder
         Dim i, j, pairs As Integer
         Dim eol As String = vbCrLf
-        Dim fileDate As String = Format(Now(), "yyyyMMdd~hhmmss")
+        Dim fileDate As String = Format(Now(), "yyyyMMdd~HHmmss")
         If Len(fileUserInitials) < 1 Then fileUserInitials = "XX"
         fnPtr(fileChannel, 3) = 1 : fnPtr(fileChannel, 5) = 0 : fnPtr(fileChannel, 6) = 0
         out.Append(makeTXTheader() & StrDup(8, vbTab) & eol)
@@ -590,7 +590,7 @@ Partial Public Module M1
         Return Regex.Split(theText, "(?<=[.!?。！？])\s+(?=\S)")
     End Function
 
-    ''' <summary>True when a header date reads yyyyMMdd~hhmmss (digits around the separator).</summary>
+    ''' <summary>True when a header date reads yyyyMMdd~HHmmss (digits around the separator).</summary>
     Function dateHasNumbers(ByVal theDate As String) As Boolean
         If theDate Is Nothing Then Return False
         theDate = theDate.Trim("%!".ToCharArray)
@@ -895,7 +895,7 @@ Partial Public Module M1
         If Len(user) < 1 Then user = fileName(fileChannel, 5)
         If Len(user) < 1 Then user = "X"
         If fnPtr(fileChannel, 6) = 1 Or fnPtr(fileChannel, 3) = 2 Then k = "!" : title = "Solnorix Glossary"
-        Return k & Format(Now(), "yyyyMMdd~hhmmss") & vbTab & k & user & vbTab & k & "S=0000000000" & vbTab & k & src & vbTab &
+        Return k & Format(Now(), "yyyyMMdd~HHmmss") & vbTab & k & user & vbTab & k & "S=0000000000" & vbTab & k & src & vbTab &
             k & "L=" & CStr(fnPtr(fileChannel, 7)).PadLeft(10, "0"c) & vbTab & k & trg & vbTab & k & "M=0000000000" & vbTab & title
     End Function
 

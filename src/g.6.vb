@@ -155,8 +155,8 @@ Partial Public Module g
             keyWord = "%"
             If UBound(zh) < 11 Then ReDim Preserve zh(11)
             ' A date field outside 13 to 18 characters, or one failing dateHasNumbers, is replaced
-            ' by the current time in the 15-character yyyyMMdd~hhmmss form.
-            If Len(zh(0)) < 13 Or Len(zh(0)) > 18 Or Not dateHasNumbers(zh(0)) Then zh(0) = Date.Now.ToString("yyyyMMdd~hhmmss")
+            ' by the current time in the 15-character yyyyMMdd~HHmmss form.
+            If Len(zh(0)) < 13 Or Len(zh(0)) > 18 Or Not dateHasNumbers(zh(0)) Then zh(0) = Date.Now.ToString("yyyyMMdd~HHmmss")
             If Len(zh(1)) < 1 Then zh(1) = fileName(fileChannel, 5)
             If Len(zh(1)) < 1 Then zh(1) = fileUserInitials
             If Len(zh(1)) < 1 Then zh(1) = "X"
