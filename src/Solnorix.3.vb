@@ -213,7 +213,7 @@ Partial Public Class Solnorix
                     isScrolling = 1
                 End If
                 zh = Split(Mid(tmTUs(0), isScrolling + 1), vbTab)
-                If zh.Length < 6 Or thisEntry Is Nothing Then thisEntry = ""
+                If zh.Length < 7 Or thisEntry Is Nothing Then thisEntry = ""
                 ' An entry shorter than 2 characters gives nothing to insert, so this segment is
                 ' skipped.
                 If thisEntry.Length < 2 Then isScrolling = 0
