@@ -807,7 +807,7 @@ Partial Public Class Solnorix
             slashPos = InStrRev(newName, folderSeparator)
             ' pos > slashPos keeps a dot in a folder name from counting; another extension is
             ' replaced with the format's own, e.g. "terms.csv" becomes "terms.txt" for TXT.
-            If pos > 0 And pos > slashPos AndAlso InStr(1, ",.txt,.tmx,.tbx", Mid(newName, pos), CompareMethod.Text) = 0 Then
+            If pos > 0 And pos > slashPos AndAlso InStr(1, ",.txt,.tmx,.tbx,", "," & Mid(newName, pos) & ",", CompareMethod.Text) = 0 Then
                 newName = Mid(newName, 1, pos - 1)
                 If fnPtr(22, 5) = 0 Then
                     newName &= ".txt"

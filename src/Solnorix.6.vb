@@ -251,7 +251,7 @@ Partial Public Class Solnorix
                     tuFields(30 + i) = "Oasis XLIFF"
                     ndx = 5
                 End If
-                If InStr(1, ".ptxlf,", Mid(fileName(i, 0), icnt), CompareMethod.Text) > 0 And icnt > 1 Then
+                If InStr(1, ",.ptxlf,", "," & Mid(fileName(i, 0), icnt) & ",", CompareMethod.Text) > 0 And icnt > 1 Then
                     tuFields(30 + i) = "Ms-Word"
                     lazyInt = 0
                     ndx = 5
