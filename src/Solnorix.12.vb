@@ -215,7 +215,7 @@ Partial Public Class Solnorix
         bodyHTML = "<body style=""padding: 8px; margin:0px; height:100%; zoom: 100%" & _
                     "; background-color:" & htmlColor(idleTabBackColor) & "; color:" & htmlColor(gridTextColor)
         ' Example: gridFontSize 10 gives a 12 px body font.
-        Dim tString As String = gridFontSize * 1.2
+        Dim tString As String = (gridFontSize * 1.2).ToString(System.Globalization.CultureInfo.InvariantCulture)
         bodyHTML = bodyHTML & "; font-size:" & tString & "px" & _
                     "; font-family:'Segoe UI','Geneva','Arial','Helvetica','Tahoma','Verdana','sans-serif';"">"
         'fix webbrowser context menu for decoy app:
