@@ -159,7 +159,7 @@ Partial Public Class Solnorix
 
         If Len(flObject(fileChannel).b2SrcLng) = 2 And Len(flObject(fileChannel).b2TrgLng) = 2 Then
             ' Each language code is two letters without commas, so only the listed codes match.
-            If InStr(",de,lb,et,fi,lt,lv,", flObject(fileChannel).b2TrgLng) + InStr(",de,lb,et,fi,lt,lv,", flObject(fileChannel).b2SrcLng) > 0 Then qaVerifyProperNames = False
+            If InStr(1, ",de,lb,et,fi,lt,lv,", flObject(fileChannel).b2TrgLng, vbTextCompare) + InStr(1, ",de,lb,et,fi,lt,lv,", flObject(fileChannel).b2SrcLng, vbTextCompare) > 0 Then qaVerifyProperNames = False
             If languageFamily(0) > 1 Or languageFamily(1) > 1 Then qaVerifyProperNames = False
         End If
 

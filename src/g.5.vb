@@ -116,9 +116,9 @@ Partial Public Module g
             ' body carrying {ss} allows 4800.
             If InStr(1, mtProperties(mtChannel).mtPost & mtProperties(mtChannel).mtHeader, "{ss}", CompareMethod.Text) = 0 Then
                 mtProperties(mtChannel).mtMaxLength = 600
-                If InStr(1, ",fr,de,pt,es,nl,da,no,ro,tu,se,fi,lt,lv,ee,", "," & flObject(fileChannel).b2SrcLng, CompareMethod.Text) > 0 Then _
+                If InStr(1, ",fr,de,pt,es,nl,da,no,ro,tu,se,fi,lt,lv,ee,", "," & flObject(fileChannel).b2SrcLng & ",", CompareMethod.Text) > 0 Then _
                     mtProperties(mtChannel).mtMaxLength = 1200
-                If InStr(1, ",en,ga,eu,it,id,cy", "," & flObject(fileChannel).b2SrcLng, CompareMethod.Text) > 0 Then _
+                If InStr(1, ",en,ga,eu,it,id,cy,", "," & flObject(fileChannel).b2SrcLng & ",", CompareMethod.Text) > 0 Then _
                     mtProperties(mtChannel).mtMaxLength = 1800
             Else
                 mtProperties(mtChannel).mtMaxLength = 4800
