@@ -126,6 +126,12 @@ Public Class JobsB
             Assert.Equal("20240101~101010|TU|0|en|Hello world|fr|Bonjour le monde|note1", String.Join("|", r("Date"), r("User"), r("Cnt"), r("SL"), r("Source"), r("TL"), r("Target"), r("A2")))
             Assert.Equal("Bonne nuit", Row(f, 1)("Target"))
             Assert.EndsWith("en > fr", f.addressBox.Text)
+            ' a TXT TM whose name holds ".docx" before its extension opens as a TM, not as a document
+            Dim dtxt As String = Path.Combine(dir, "notes.docx.txt")
+            File.Copy(TxtTm(dir), dtxt)
+            BrowseOpen(f, dtxt)
+            Assert.Equal(1, M1.fnPtr(0, 3))
+            Assert.Equal(2, f.DGV.Rows.Count)
 
             BrowseOpen(f, TxtGlo(dir))
             Assert.Equal(2, M1.fnPtr(0, 3))
@@ -209,6 +215,7 @@ Public Class JobsB
         Dim tm As String = TxtTm(dir), glo As String = TxtGlo(dir)
         Dim f As Solnorix = Start(dir)
         Try
+            M1.recentFiles(0) = tm & ".bak"
             Drop(f, tm)
             Assert.Equal(1, M1.nbrTabs)
             Assert.Equal(1, M1.fnPtr(0, 3))
@@ -232,6 +239,8 @@ Public Class JobsB
             Pump(300)
             Assert.Equal(1, M1.fileChannel)
             Assert.Equal("", M1.fileName(2, 0))
+            ' the TM is in the recent files, though its backup (tm.txt.bak) was listed first
+            Assert.Contains(tm, M1.recentFiles)
 
             ' A right click opens the tab's file with the system's opener; Ctrl+E asks first.
             Assert.Equal(glo, Opened(dir, Sub() TabMouseUp(f, 1, MouseButtons.Right)))
@@ -281,6 +290,11 @@ Public Class JobsB
             Next
             Assert.Equal(5, M1.nbrTabs)
             Assert.StartsWith("All 5 tabs are used.", Messages(0))
+            ' two adjacent tabs emptied: the tabs right of them move left and are still counted
+            M1.fileName(1, 0) = "" : M1.fileName(2, 0) = ""
+            f.countReorganizeTabs()
+            Assert.Equal(3, M1.nbrTabs)
+            Assert.Equal(Path.Combine(dir, "tm4.txt"), M1.fileName(1, 0))
         Finally
             Quit(f, dir)
         End Try
@@ -507,6 +521,8 @@ Public Class JobsB
             Assert.Matches("srclang=""de-DE""[^>]* creationid=""QZ""", x)
             Assert.Matches("<tu [^>]*creationid=""QZ""", x)
             Assert.Contains("<tuv xml:lang=""de-DE""><seg>Edit source text (press Enter)</seg></tuv>" & vbCrLf & "<tuv xml:lang=""es-ES""><seg>", x)
+            ' the new TMX is UTF-8, as its declaration says
+            Assert.Equal(New Byte() {&HEF, &HBB, &HBF, &H3C}, File.ReadAllBytes(Path.Combine(dir, "new.tmx")).Take(4).ToArray())
             CreateFromSettings(f, "Glossaries", True, Path.Combine(dir, "new.tbx"))
             x = File.ReadAllText(Path.Combine(dir, "new.tbx"))
             Assert.Contains("<martif type=""TBX"" xml:lang=""de-DE"">", x)

@@ -281,6 +281,28 @@ Public Class JobsC
     End Sub
 
     <Fact>
+    Public Sub DownOntoAnEntryTallerThanTheGrid()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = StartApp(dir)
+        Try
+            Dim p As String = MakeTm(dir, 60)
+            ' Down onto entry 30, made 40 lines high, in a window so short that the entry is taller than the grid
+            File.WriteAllText(p, File.ReadAllText(p).Replace("Source line 30 apple", "Source line 30 apple" & String.Concat(Enumerable.Repeat("&#10;more", 40))))
+            BrowseOpen(f, p)
+            f.Height = 500
+            GetType(Solnorix).GetMethod("Solnorix_ResizeEnd", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {f, EventArgs.Empty})
+            Pump(300)
+            For i As Integer = 1 To 29
+                Key(f, Keys.Down)
+            Next
+            Assert.StartsWith("Source line 30 ", CStr(f.DGV.Rows(M1.fnPtr(0, 0)).Cells(4).Value))
+            Assert.Equal(f.DGV.Rows.Count, M1.dgvRowCount)
+        Finally
+            Done(f, dir)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub F5CountsTheLinesOrTheFilteredOnes()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
@@ -448,6 +470,20 @@ Public Class JobsC
             Next
             Assert.Equal(3, shown)
             Assert.Equal({"Nothing to search!", "Nothing to search!"}, Messages)
+            ' "#" replaced by nothing in the targets: none of the three adjacent ones is left
+            OnDialog = Function(d As Form)
+                           If MessageOpen() Then Return False
+                           If TypeOf d Is filterTest Then d.BeginInvoke(New MethodInvoker(AddressOf CType(d, filterTest).Button1.PerformClick)) : Return True
+                           If Not TypeOf d Is busForm OrElse shown > 3 Then Return False
+                           Dim b As busForm = CType(d, busForm)
+                           shown += 1
+                           b.TextBox1.Text = "#" : b.TextBox2.Text = "" : b.ComboBox1.SelectedIndex = 6
+                           b.BeginInvoke(New MethodInvoker(AddressOf b.Button1.PerformClick))
+                           Return True
+                       End Function
+            Key(f, Keys.Control Or Keys.H)
+            Pump(300)
+            Assert.Contains(vbTab & "%%%  $$$ !!" & vbCrLf, File.ReadAllText(p))
         Finally
             Done(f, dir)
         End Try

@@ -340,6 +340,8 @@ Public Class JobsE1
             PumpUntil(Function() Len(M1.mtTUs(0)) > 0, 40)
             Assert.StartsWith("MT GT ‹1›Le chat est ‹2›petit‹3›.‹4›", M1.mtTUs(0))
             Assert.Equal(3, M1.MTstatus(0))
+            ' the tags put back into an MT text add nothing after its last piece
+            Assert.Equal("Bonjour. <wbr>Salut.", catTool.restoreTagsAfterMT("Bonjour.<wbr>Salut."))
             ' F6 asks again and waits for the answer
             M1.mtTUs(0) = ""
             f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.F6))

@@ -6,13 +6,13 @@ Imports Xunit
 Imports PlusTools
 
 Partial Public Class JobsE2
-    Private Shared Function OpenDoc(ByVal dir As String) As Solnorix
+    Private Shared Function OpenDoc(ByVal dir As String, Optional ByVal eol As String = vbCrLf) As Solnorix
         Dim f As Solnorix = StartApp(dir)
         ' a TM as the program writes it: its header line first (a unit at offset 0 would get no index pointer)
         M1.userUsesTM = True : M1.catMinimalSetup = False : M1.userUsesGlo1 = True
         M1.catTMfile = Path.Combine(dir, "tm.txt")
-        File.WriteAllText(M1.catTMfile, "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000001" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf &
-            "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "The house is red." & vbTab & "FR-FR" & vbTab & "La maison est rouge." & vbCrLf, New UTF8Encoding(False))
+        File.WriteAllText(M1.catTMfile, ("%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000001" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf &
+            "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "The house is red." & vbTab & "FR-FR" & vbTab & "La maison est rouge." & vbCrLf).Replace(vbCrLf, eol), New UTF8Encoding(False))
         M1.catGlossaryFile(0) = Path.Combine(dir, "glo.txt")
         File.WriteAllText(M1.catGlossaryFile(0), "house" & vbTab & "maison" & vbCrLf & "dog" & vbTab & "chien" & vbCrLf, New UTF8Encoding(False))
         Dim docx As String = Path.Combine(dir, "doc.docx")
@@ -49,6 +49,9 @@ Partial Public Class JobsE2
         Dim doc As String = M1.fileName(M1.fileChannel, 0)
         Try
             Assert.Equal(5, M1.fnPtr(M1.fileChannel, 3))
+            ' a redraw of the document leaves the grid's and check boxes' events on
+            f.redrawEditor()
+            Assert.False(M1.blockEvents)
             OpenRow(f, 0)
             Assert.True(f.WebBrowserTarget.Visible)
             Assert.Equal("The house is red.", M1.docSourceXLIFF)
@@ -114,6 +117,19 @@ Partial Public Class JobsE2
         End Try
     End Sub
 
+    ' a TM whose lines end in LF only gives its match as well
+    <Fact>
+    Public Sub TmWithLineFeedsOnlyGivesItsMatch()
+        Dim dir As String = NewDataDir()
+        Dim f As Solnorix = OpenDoc(dir, vbLf)
+        Try
+            OpenRow(f, 0)
+            Assert.StartsWith("TM 100La maison est rouge." & vbEtx, M1.tmTUs(0))
+        Finally
+            CloseDoc(f, dir)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub E6_PrefillWithBestTMMatch()
         Dim dir As String = NewDataDir()
@@ -129,6 +145,8 @@ Partial Public Class JobsE2
             OpenRow(f, 0)
             Assert.False(M1.catWasPrefilled)
             Assert.DoesNotContain("La maison", M1.webBrowserTargetHTML)
+            ' a TM unit without its target field gives no prefill
+            Assert.Equal("", f.makeTargetSegment("TM 100" & Chr(3) & "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "The house is red." & vbTab & "FR-FR"))
         Finally
             M1.catPrefill = True
             CloseDoc(f, dir)
@@ -197,6 +215,8 @@ Partial Public Class JobsE2
             catTool.runAllQA(False)
             catTool.QAformRefresh()
             Assert.True(f.LabelQAtape.Visible)
+            ' a number of the source missing from the target is reported
+            Assert.True(catTool.verifyPlaceables("Page 12 of 30.", "Page 12.", True))
             Assert.NotEqual("", f.LabelQAtape.Text)
             EditorKey(f, Keys.Q Or Keys.Alt Or Keys.Control)
             Assert.False(M1.qaFullInTape)
@@ -350,6 +370,9 @@ Partial Public Class JobsE2
             Assert.NotEqual(MsgBoxResult.Cancel, M1.busformReturn)
             setThisPrompt()
             Assert.EndsWith("Target language: fr-FR. Expression: ""dog""", M1.thisPrompt)
+            ' resetting the OpenAI service brings back the default address of all its channels
+            g.resetMT("openai")
+            Assert.Equal("https://api.openai.com/v1/chat/completions", M1.mtProperties(7).mtUrl)
         Finally
             busFormClose() : M1.catClipText = ""
             If stub IsNot Nothing Then StopStandIn(stub)
@@ -467,6 +490,13 @@ Partial Public Class JobsE2
             Assert.False(M1.isGlossaryPlaceable(w, 1))
             Assert.True(M1.isPlaceable("12", 0) And M1.isPlaceable("PlusTools", 0))
             Assert.False(M1.isPlaceable("house", 0))
+            ' a repeated item is listed once and the next ones still get a row; the start or the end of a listed item is a new one
+            f.DataGridView2.Rows.Clear()
+            M1.ACcache = vbTab : M1.dgv2ItemCount = 0 : M1.dgv2ColIdx = 1
+            For Each item As String In {"house" & M1.gloArrow & "maison", "house" & M1.gloArrow & "maison", "big dog" & M1.gloArrow & "gros chien", "big dog" & M1.gloArrow & "gros chie", "dog" & M1.gloArrow & "gros chien"}
+                catTool.addToAC(item)
+            Next
+            Assert.Equal(4, f.DataGridView2.Rows.Count)
         Finally
             CloseDoc(f, dir)
         End Try

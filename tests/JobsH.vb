@@ -92,6 +92,10 @@ Public Class JobsH
             Messages.Clear()
             Connect(f, "wf://nobody:pw@127.0.0.1:" & port & "/my.txt")
             Assert.Contains(Messages, Function(m) m.StartsWith("Account nobody does not exist."))
+            ' a space typed for the port's colon: the request fails with its message
+            Messages.Clear()
+            Connect(f, "wf://me:pw@127.0.0.1 " & port & "/my.txt")
+            Assert.Contains(Messages, Function(m) m.Contains("returned an error."))
         Finally
             QuitApp(f)
             StopServer()
