@@ -40,6 +40,8 @@ Public Class AppTests
         M1.mtProperties(3).mtDef = ""
         M1.suspiciousLengthRatioValue = ""
         M1.recentFiles(0) = ""
+        ' A configuration file with no line break after its last value: that value is read whole.
+        File.WriteAllText(Path.Combine(dir, "PlusTools.cfg"), "CurrentSetup=" & Path.Combine(dir, "PlusTools.ini") & vbCrLf & "Languages=de-DE,it-IT")
         f = StartApp(dir)
         Try
             Assert.Equal(77, M1.catFuzzyThreshold)
@@ -51,6 +53,7 @@ Public Class AppTests
             Assert.Equal("[id=T1:Test][url=http://127.0.0.1:1/x][json=translatedText]", M1.mtProperties(3).mtDef)
             Assert.Equal("2.5", M1.suspiciousLengthRatioValue)
             Assert.Equal(Path.Combine(dir, "tm.txt"), M1.recentFiles(0))
+            Assert.Equal("it-IT", M1.userTargetLang)
         Finally
             QuitApp(f)
             Directory.Delete(dir, True)

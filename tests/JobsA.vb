@@ -319,16 +319,16 @@ Public Class JobsA
     Public Sub SettingsDialogAndCountWithTheProgressBar()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = Restart(dir)
-        BrowseOpen(f, NewTM(dir, "one.txt"))
         Dim shown As String = "", clicks As Integer = 0
         OnDialog = Function(d As Form)
                        If TypeOf d Is busForm AndAlso Application.OpenForms.OfType(Of WfDialog)().Any() Then Return True
-                       If TypeOf d Is busForm AndAlso clicks < 2 Then
+                       If TypeOf d Is busForm AndAlso clicks < 3 Then
                            shown = M1.busFormDialogName
                            ' OK with no e-mail and no initials is refused; filled in, it closes.
-                           If clicks = 1 Then CType(d, busForm).TextBox4.Text = "tu@test.example" : CType(d, busForm).TextBox1.Text = "TU, Test User"
+                           If clicks = 2 Then CType(d, busForm).TextBox4.Text = "tu@test.example" : CType(d, busForm).TextBox1.Text = "TU, Test User"
                            clicks += 1
-                           d.BeginInvoke(New MethodInvoker(Sub() CType(d, busForm).Button1.PerformClick()))
+                           ' Cancel in between is refused too, and the OK after it is still taken.
+                           d.BeginInvoke(New MethodInvoker(AddressOf If(clicks = 2, CType(d, busForm).Button2, CType(d, busForm).Button1).PerformClick))
                            Return True
                        End If
                        ' The bar closes itself when the job is done (a short job may close before a look).
@@ -338,13 +338,16 @@ Public Class JobsA
         File.Delete(Path.Combine(dir, "PlusTools.ini"))
         Key(f, Keys.F4)
         Assert.Equal("settings", shown)
-        Assert.Equal(2, Messages.Count)
+        Assert.Equal(4, Messages.Count)
         Assert.StartsWith("Please enter an email address.", Messages(0))
         Assert.StartsWith("Please enter initials", Messages(1))
+        Assert.StartsWith("Please enter an email address.", Messages(2))
         Assert.False(Global.PlusTools.My.MyProject.Forms.busForm.Visible)
         Assert.Equal(MsgBoxResult.Ok, M1.busformReturn)
         Assert.Contains("UserInit=TU, Test User", File.ReadAllText(Path.Combine(dir, "PlusTools.ini")))
 
+        ' The TM only now: the names are asked on the welcome screen, as at a first start.
+        BrowseOpen(f, NewTM(dir, "one.txt"))
         Messages.Clear()
         Key(f, Keys.F5)
         Assert.False(M1.progressBarShown)
@@ -416,6 +419,10 @@ Public Class JobsA
         Assert.Contains(Messages, Function(m) m.Contains("lines were converted"))
         Assert.Equal(Path.ChangeExtension(tm, ".tmx"), M1.fileName(M1.fileChannel, 0))
         Assert.Equal(3, M1.fnPtr(M1.fileChannel, 3))
+        ' Converting again while the TMX is open in a tab: a message, and no second tab for it.
+        TabMouseUp(f, 0, MouseButtons.Left)
+        Choose(f, "Convert to TMX")
+        Assert.Equal(2, M1.nbrTabs)
         QuitApp(f)
         Directory.Delete(dir, True)
     End Sub

@@ -183,6 +183,25 @@ Public Class JobsC
             Assert.Equal(2, clicks)
             Assert.Equal(1, Messages.Count)
             Assert.Equal(0, M1.FilterIsApplied(0))
+            ' a Test of the second condition alone tries the sample on that condition; Cancel then applies nothing
+            Messages.Clear() : clicks = 0
+            OnDialog = Function(d As Form)
+                           If Not TypeOf d Is busForm Then Return False
+                           clicks += 1
+                           If clicks > 1 Then Return True
+                           Dim b As busForm = CType(d, busForm)
+                           b.ComboBox1.SelectedIndex = 4 : b.ComboBox2.SelectedIndex = 0 : b.TextBox1.Text = "cat"
+                           b.RadioButton2.Checked = True : b.ComboBox4.SelectedIndex = 6 : b.TextBox2.Text = "^Open"
+                           b.CheckBox2.Checked = True : b.TextBox3.Text = "Open file 12."
+                           b.BeginInvoke(New MethodInvoker(Sub()
+                                                               b.Button1.PerformClick()
+                                                               b.Button2.PerformClick()
+                                                           End Sub))
+                           Return True
+                       End Function
+            Key(f, Keys.Control Or Keys.L)
+            Assert.Equal({"Success!"}, Messages)
+            Assert.Equal(0, M1.FilterIsApplied(0))
             ' target contains "fichier" and not "13"
             RunFilter(f, 0, Sub(b)
                                 b.ComboBox1.SelectedIndex = 6 : b.ComboBox2.SelectedIndex = 0 : b.TextBox1.Text = "fichier"
@@ -424,9 +443,11 @@ Public Class JobsC
         Dim f As Solnorix = StartApp(dir)
         Try
             Dim p As String = MakeSmallTm(dir)
+            Dim txt As String = File.ReadAllText(p), noHeader As String = Path.Combine(dir, "noheader.txt")
+            File.WriteAllText(noHeader, Mid(txt, InStr(txt, vbLf) + 1))
             BrowseOpen(f, p)
             Dim clicks As Integer = 0, confirms As Integer = 0
-            OnDialog = Function(d As Form)
+            Dim answer As Func(Of Form, Boolean) = Function(d As Form)
                            If MessageOpen() Then Return False
                            If TypeOf d Is filterTest Then
                                ' Replace, Skip, Replace
@@ -443,16 +464,24 @@ Public Class JobsC
                            b.BeginInvoke(New MethodInvoker(AddressOf b.Button1.PerformClick))
                            Return True
                        End Function
+            OnDialog = answer
             Key(f, Keys.Control Or Keys.H)
             Pump(300)
             OnDialog = Nothing
             Assert.Equal(3, confirms)
             Assert.EndsWith("Replacements occurred in 2 lines.", Messages(Messages.Count - 1))
             Assert.StartsWith("The dog sleeps.|Le chat dort." & vbLf & "The cat sleeps.|Le chat dort." & vbLf & "the dog sleeps.|", Rows(f))
-            Dim txt As String = File.ReadAllText(p)
+            txt = File.ReadAllText(p)
             Assert.Contains(vbTab & "The dog sleeps." & vbTab, txt)
             Assert.Contains(vbTab & "The cat sleeps." & vbTab, txt)
             Assert.True(File.Exists(Path.ChangeExtension(p, ".bak")))
+            ' the same on a TM without the "%" header line, whose first entry starts the file
+            BrowseOpen(f, noHeader)
+            clicks = 0 : confirms = 0 : OnDialog = answer
+            Key(f, Keys.Control Or Keys.H)
+            Pump(300)
+            Assert.Equal(3, confirms)
+            Assert.StartsWith("The dog sleeps.|Le chat dort." & vbLf & "The cat sleeps.|Le chat dort." & vbLf & "the dog sleeps.|", Rows(f))
             ' Cancel, then an empty Find (which says so): Ctrl+H opens its dialog each time
             Dim shown As Integer = 0
             OnDialog = Function(d As Form)
@@ -483,7 +512,7 @@ Public Class JobsC
                        End Function
             Key(f, Keys.Control Or Keys.H)
             Pump(300)
-            Assert.Contains(vbTab & "%%%  $$$ !!" & vbCrLf, File.ReadAllText(p))
+            Assert.Contains(vbTab & "%%%  $$$ !!" & vbCrLf, File.ReadAllText(noHeader))
         Finally
             Done(f, dir)
         End Try

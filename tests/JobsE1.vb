@@ -112,6 +112,12 @@ Public Class JobsE1
             ' only a line break after the XML declaration differs
             Dim body = Function(x As String) Mid(x, InStr(x, "<w:document"))
             Assert.Equal(body(DocXml(Path.Combine(dir, "doc.docx"))), body(DocXml(Path.Combine(dir, "doc_fr.docx"))))
+            ' the original replaced by a file that is no DOCX: the menu's save reports the error and offers no translated file
+            File.WriteAllText(Path.Combine(dir, "doc.docx"), "not a document")
+            Messages.Clear()
+            Choose(f, "Save translated file")
+            Assert.Contains(Messages, Function(m) m.StartsWith("There was an error accessing"))
+            Assert.DoesNotContain(Messages, Function(m) m.Contains("is ready."))
 
             ' Ctrl+S on an XLIFF of three units (not from a DOCX): the tag check stops after the last one
             ' (a check still running after 5 s is cancelled)
@@ -342,6 +348,8 @@ Public Class JobsE1
             Assert.Equal(3, M1.MTstatus(0))
             ' the tags put back into an MT text add nothing after its last piece
             Assert.Equal("Bonjour. <wbr>Salut.", catTool.restoreTagsAfterMT("Bonjour.<wbr>Salut."))
+            ' a text sent to MT that ends with a backslash keeps it, escaped
+            Dim sent As String = "Save it in C:\Temp\" : g.jsonEncode(sent) : Assert.Equal("Save it in C:\\Temp\\", sent)
             ' F6 asks again and waits for the answer
             M1.mtTUs(0) = ""
             f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.F6))
