@@ -161,21 +161,21 @@ Partial Public Module catTool
    End Sub
 
    Public Sub dictateProcessAutoComplete(ByVal refSegment As String)
-      Dim trail As Integer
+      Dim tailStart As Integer
       Dim j As Integer
       ' This local variable hides the module-level dicTarget, so this sub never changes the
       ' module's copy.
       Dim dicTarget = getTargetFromMtedTU(refSegment)
       ' This tries tails that start at characters 32, 24, 16 and 8, shortest first. With a
       ' 40-character target, the first tail is 9 characters.
-      For trail = 32 To 8 Step -8
-         If trail < targetAsSeenInBrowser.Length - 4 Then
-            Dim sniffer = Mid(targetAsSeenInBrowser, trail)
-            j = InStr(1, dicTarget, sniffer, CompareMethod.Text)
+      For tailStart = 32 To 8 Step -8
+         If tailStart < targetAsSeenInBrowser.Length - 4 Then
+            Dim targetTail = Mid(targetAsSeenInBrowser, tailStart)
+            j = InStr(1, dicTarget, targetTail, CompareMethod.Text)
             If j > 0 Then
                ' j becomes the 1-based position of the match's last character. Used as a 0-based
                ' index, dicTarget(j) is the character just after the match.
-               j += sniffer.Length - 1
+               j += targetTail.Length - 1
                If j < dicTarget.Length - 4 Then
                   If dicTarget(j) = " " Then j += 1
                   If InStr(dicTarget(j), UCase(dicTarget(j))) > 0 Then

@@ -663,12 +663,12 @@ gotovege:
 		' PREFILLING TARGET SEGMENT (by translation of target language into source language)
 		If autoMode <> 0 Or catWasPrefilled Or Not catPrefill Or manualMTquery Then Exit Sub
 
-		Dim j As Integer, strgultimo As String
+		Dim j As Integer, tmScoreText As String
 		' Write source content into target cell
-		strgultimo = Mid(tmTUs(0), 4, 3)            ' 4 = after [50][codetu]
+		tmScoreText = Mid(tmTUs(0), 4, 3)            ' 4 = after [50][codetu]
 		' The fuzzy percentage is the three characters from position 4 of the first TM entry. The
 		' TM target is used when it reaches catFuzzyThreshold.
-		j = safeIntVal(strgultimo)
+		j = safeIntVal(tmScoreText)
 		If j >= catFuzzyThreshold Then              ' If fuzzy percentage exceeds current threshold
 			thisCurrentPasteTU = tmTUs(0)
 			' targetToFill in the following line subtypes a string (original string is not modified)

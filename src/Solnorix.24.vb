@@ -449,7 +449,7 @@
             Controls(visibleTabX).BringToFront()
         End If
     End Sub
-    Sub setFunkyIcon(ByVal myLabel As System.Windows.Forms.Label, localFileType As Integer)
+    Sub setTabIcon(ByVal myLabel As System.Windows.Forms.Label, localFileType As Integer)
         If noIconsOnTabs Then
             myLabel.Image = Nothing
             Exit Sub

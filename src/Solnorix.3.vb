@@ -332,8 +332,8 @@ Partial Public Class Solnorix
             If busformReturn <> MsgBoxResult.Cancel Then
                 ' A synthetic Back+Space+Alt key event is sent to the grid's KeyDown handler after
                 ' assist ends, unless it ended on Cancel.
-                Dim xnull As New System.Windows.Forms.KeyEventArgs(System.Windows.Forms.Keys.Back Or System.Windows.Forms.Keys.Space Or System.Windows.Forms.Keys.Alt)
-                DGV_KeyDown(DGV, xnull)
+                Dim assistEndKey As New System.Windows.Forms.KeyEventArgs(System.Windows.Forms.Keys.Back Or System.Windows.Forms.Keys.Space Or System.Windows.Forms.Keys.Alt)
+                DGV_KeyDown(DGV, assistEndKey)
             End If
             busformReturn = MsgBoxResult.Ok
         End If

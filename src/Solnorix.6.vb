@@ -504,15 +504,15 @@ Partial Public Class Solnorix
 
                 Select Case i
                     Case 0
-                        setFunkyIcon(tabLabel0, fnPtr(i, 3))
+                        setTabIcon(tabLabel0, fnPtr(i, 3))
                     Case 1
-                        setFunkyIcon(tabLabel1, fnPtr(i, 3))
+                        setTabIcon(tabLabel1, fnPtr(i, 3))
                     Case 2
-                        setFunkyIcon(tabLabel2, fnPtr(i, 3))
+                        setTabIcon(tabLabel2, fnPtr(i, 3))
                     Case 3
-                        setFunkyIcon(tabLabel3, fnPtr(i, 3))
+                        setTabIcon(tabLabel3, fnPtr(i, 3))
                     Case 4
-                        setFunkyIcon(tabLabel4, fnPtr(i, 3))
+                        setTabIcon(tabLabel4, fnPtr(i, 3))
                 End Select
                 If osType > 0 And InStr(tuFields(i), ".docx", CompareMethod.Text) > 0 Then
                     FQdisplayName = ""

@@ -9,7 +9,7 @@ Partial Public Module catTool
         If Len(sourceSeg) / Len(targetSeg) < 0.25 Then Return False
         If Len(qagloCandidates) < 2 Then Return False
         Dim thisFuzziedTerm As String = ""
-        Dim reportThemMoot As String = ""
+        Dim missingTerms As String = ""
         Dim sourceSegTemp As String = ControlChars.Tab & " "
         Dim collectingList As String = ""
         Dim highlightChanged As Boolean = False
@@ -24,25 +24,25 @@ Partial Public Module catTool
             If i > 0 Then j = InStr(i + 1, zh(T), ControlChars.Tab)
             If j = 0 Then j = Len(zh(T)) + 1
             If j > i And i > 0 Then thisFuzziedTerm = Mid(zh(T), i + 1, j - i - 1)
-            Dim reportThemMoo As String = gloArrow
+            Dim termReport As String = gloArrow
             ' Cleared for each entry so foundExpression builds a fresh pattern for this term; the
             ' second call below reuses it.
             collectingList = ""
             j = InStr(zh(T), Chr(3))
             If Len(thisFuzziedTerm) > 1 And j > 1 Then
                 Dim isMissing As Boolean = False
-                If foundExpression(targetSeg, thisFuzziedTerm, collectingList, reportThemMoo) = False Then
+                If foundExpression(targetSeg, thisFuzziedTerm, collectingList, termReport) = False Then
                     ' A term missing from the target still counts as present when it matches the
                     ' source text of an earlier entry that was found, which sourceSegTemp
                     ' collects.
                     If foundExpression(sourceSegTemp, thisFuzziedTerm, collectingList, "") = False Then
                         isMissing = True
-                        reportThemMoot = reportThemMoot & Mid(zh(T), 1, j - 1) & reportThemMoo & "~"
+                        missingTerms = missingTerms & Mid(zh(T), 1, j - 1) & termReport & "~"
                         If warnIfBad = True Then
                         Else
                             ' With warnIfBad each item ends in "~"; otherwise "§, " follows it. In
                             ' both cases the last two characters are dropped later.
-                            reportThemMoot = reportThemMoot & "§, "
+                            missingTerms = missingTerms & "§, "
                         End If
                     End If
                 End If
@@ -63,9 +63,9 @@ Partial Public Module catTool
             autoMode = T
         End If
         Dim reportThem As String = ""
-        If Len(reportThemMoot) > 3 Then
-            reportThemMoot = Mid(reportThemMoot, 1, reportThemMoot.Length - 2)
-            reportThem = "Terminology: " & reportThemMoot
+        If Len(missingTerms) > 3 Then
+            missingTerms = Mid(missingTerms, 1, missingTerms.Length - 2)
+            reportThem = "Terminology: " & missingTerms
             If warnIfBad = True Then
                 ' A warning already present is not added again.
                 If InStr(qaTotalWarnings, reportThem) = 0 Then qaTotalWarnings = qaTotalWarnings & reportThem & vbCrLf
@@ -73,7 +73,7 @@ Partial Public Module catTool
                 ' One tab-separated row per flagged segment: id, summary, full message, then
                 ' source and target as shown in the browser. qaID must stay within the bounds of
                 ' QAreturns.
-                QAreturns(qaID) = currentSegmentID & ControlChars.Tab & "Glo: " & reportThemMoot & ControlChars.Tab & reportThem _
+                QAreturns(qaID) = currentSegmentID & ControlChars.Tab & "Glo: " & missingTerms & ControlChars.Tab & reportThem _
                     & ControlChars.Tab & sourceAsSeenInBrowser & ControlChars.Tab & targetAsSeenInBrowser
                 qaID = qaID + 1
             End If
@@ -140,10 +140,10 @@ Partial Public Module catTool
             zg = Split(thisTerm, " ")
             ' The flag is taken from the words of the term in zg, so it is True when the term has
             ' more than two words.
-            Dim TermWordsCount As Boolean = zg.Length > 2
+            Dim strongFuzzy As Boolean = zg.Length > 2
             For j = 0 To zg.Length - 1
                 theReport = theReport & zg(j) & " "
-                thisFuzziedTerm = thisFuzziedTerm & fuzzyUpTerm(zg(j), TermWordsCount) & "* "
+                thisFuzziedTerm = thisFuzziedTerm & fuzzyUpTerm(zg(j), strongFuzzy) & "* "
             Next
         End If
         Dim foundTermAt As Integer = InstrWholeTerm(theSeg, thisFuzziedTerm.Trim, j, vbTextCompare)

@@ -531,7 +531,7 @@ Partial Public Module catTool
         If autoMode <> 0 Then Exit Sub
 
         Dim retval As String = ""
-        Dim lilDelay As Boolean = True
+        Dim rewriteWholePage As Boolean = True
 
         ' The non-breaking space is written as an entity so the HTML keeps it.
         If InStr(theText, ChrW(160)) > 0 Then theText = theText.Replace(Chr(160), "&nbsp;")
@@ -554,13 +554,13 @@ Partial Public Module catTool
                     ' whole document is rewritten.
                     If theBrowser.Document IsNot Nothing Then
                         If Not (theBrowser.Document.GetElementById("docTable") Is Nothing) Then
-                            lilDelay = False
+                            rewriteWholePage = False
                         End If
                     End If
                 Catch ex As Exception
                 End Try
 
-                If lilDelay = False Then
+                If rewriteWholePage = False Then
                     Try
                         '  see if changing the outer HTML responds any better
                         If InStr(theText, "docTable") > 0 Then
@@ -574,10 +574,10 @@ Partial Public Module catTool
 
                     Catch ex As Exception
                         ' Any failure of the in-place update falls back to the full rewrite.
-                        lilDelay = True
+                        rewriteWholePage = True
                     End Try
                 End If
-                If lilDelay Then
+                If rewriteWholePage Then
 
                     ' The document is blanked and waited on before OpenNew and Write, since Write
                     ' needs a loaded Document.

@@ -237,9 +237,9 @@ scoreDone:
 
 	Public Sub ScanTmIndex(ByVal segSignature As String)
 		On Error Resume Next
-		Dim ppp, ix, thisSig As Integer
+		Dim searchFrom, ix, thisSig As Integer
 		Dim foundInCache, foundInIndex As Integer
-		Dim giveMeUp As Integer = 0
+		Dim whichIndex As Integer = 0
 		Dim dbScanResult As Long
 		Dim dbScanScore As Int32
 		Dim tmDensity, tmSimilarity As Double
@@ -255,27 +255,27 @@ scoreDone:
 		If InStr(scanTMcache, " " & segSignature & " ") = 0 And scanTMidx < 9990 Then
 			Mid$(scanTMcache, scanTMidx) = segSignature
 			scanTMidx += segSignature.Length + 2
-			ppp = 1
+			searchFrom = 1
 			Do
 				' Index 0 is searched first, then index 1; a miss in index 1 ends the scan.
-				foundInCache = InStr(ppp, thisTMindex(giveMeUp), segSignature)
+				foundInCache = InStr(searchFrom, thisTMindex(whichIndex), segSignature)
 				If foundInCache = 0 Then
-					If giveMeUp = 1 Then
+					If whichIndex = 1 Then
 						Exit Sub
 					End If
-					ppp = 1
-					giveMeUp = 1
-					foundInCache = InStr(ppp, thisTMindex(1), segSignature)
+					searchFrom = 1
+					whichIndex = 1
+					foundInCache = InStr(searchFrom, thisTMindex(1), segSignature)
 				End If
 				If foundInCache < 1 Then Exit Sub
-				foundInIndex = InStr(foundInCache, thisTMindex(giveMeUp), Chr(1))
+				foundInIndex = InStr(foundInCache, thisTMindex(whichIndex), Chr(1))
 				dbScanResult = 0
-				ppp = foundInCache + segSignature.Length
+				searchFrom = foundInCache + segSignature.Length
 				If InStr(scanTMcache, " " & foundInIndex & " ") > 0 Then foundInIndex = 0
-				If foundInIndex > 1 And foundInIndex < Len(thisTMindex(giveMeUp)) - 2 Then
+				If foundInIndex > 1 And foundInIndex < Len(thisTMindex(whichIndex)) - 2 Then
 					' Of the two characters after the Chr(1) marker, the high byte is the stored
 					' signature length and the low byte the segment length.
-					ix = AscW(Mid(thisTMindex(giveMeUp), foundInIndex + 3, 2))
+					ix = AscW(Mid(thisTMindex(whichIndex), foundInIndex + 3, 2))
 					thisSig = ix \ 256
 					If catSignatureLength < 8 Then
 						' Short signatures allow a length difference of 2, longer ones 8.
@@ -317,9 +317,9 @@ scoreDone:
 					If foundInIndex < foundInCache + 33 Then
 						' The offset is two characters in base 65501, each shifted by 33. Example:
 						' codes 34 and 43 give 1*65501 + 9 = 65510.
-						dbScanResult = AscW(Mid(thisTMindex(giveMeUp), foundInIndex + 1, 1)) - 33
+						dbScanResult = AscW(Mid(thisTMindex(whichIndex), foundInIndex + 1, 1)) - 33
 						dbScanResult *= 65501
-						dbScanResult += AscW(Mid(thisTMindex(giveMeUp), foundInIndex + 2, 1)) - 33
+						dbScanResult += AscW(Mid(thisTMindex(whichIndex), foundInIndex + 2, 1)) - 33
 					End If
 				End If
 				tmSimilarity = 0
@@ -327,12 +327,12 @@ scoreDone:
 				If dbScanResult > 10 And dbScanResult < flObject(mtFnnb).bFileLenChars + 1000 Then
 					ix = foundInCache
 					If AscW(segSignature) = 2 Then
-						ix = InStrRev(thisTMindex(giveMeUp), Chr(2), foundInCache)
+						ix = InStrRev(thisTMindex(whichIndex), Chr(2), foundInCache)
 					End If
 					thisSig = foundInIndex - ix
 					If foundInCache > 0 And thisSig > 0 And thisSig < 40 Then
-						If AscW(Mid(thisTMindex(giveMeUp), foundInCache, 1)) = 2 Then foundInCache += 1
-						If AscW(Mid(thisTMindex(giveMeUp), foundInCache + thisSig - 1, 1)) = 1 Then thisSig -= 1
+						If AscW(Mid(thisTMindex(whichIndex), foundInCache, 1)) = 2 Then foundInCache += 1
+						If AscW(Mid(thisTMindex(whichIndex), foundInCache + thisSig - 1, 1)) = 1 Then thisSig -= 1
 						If thisSig > 0 Then
 							If thisSig <= catSignatureLength Then
 								tmSimilarity = thisSig / catSignatureLength
@@ -342,7 +342,7 @@ scoreDone:
 						End If
 					End If
 					If tmSimilarity > 0.6 Then
-						readText = Mid(thisTMindex(giveMeUp), foundInCache, thisSig)
+						readText = Mid(thisTMindex(whichIndex), foundInCache, thisSig)
 						tmSimilarity = 0
 						ix = 0
 						thisSig = 1

@@ -58,7 +58,7 @@ Partial Public Module catTool
         Next
     End Function
 
-    Public Sub findWordInGlossary(ByVal totalWordsx As Integer)
+    Public Sub findWordInGlossary(ByVal wordIdx As Integer)
         Dim indexPos As Integer
         Dim candidateIdx As Integer, tabStart As Integer, tabStop As Integer, candidateFound As Boolean
         Dim triggerTerm As String
@@ -73,7 +73,7 @@ Partial Public Module catTool
         If zh.Length < 999 Then
             ReDim zh(999)
         End If
-        triggerTerm = srcWords(totalWordsx).ToLower
+        triggerTerm = srcWords(wordIdx).ToLower
         If triggerTerm.Length < 5 Then
             shortWord = True
         End If
@@ -102,7 +102,7 @@ Partial Public Module catTool
                     'A. determine whether the term is found
                     candidateFound = triggerTerm.IndexOf(theEntry.Substring(0, tabStart - 1), StringComparison.OrdinalIgnoreCase) = 0
                 ElseIf InStr(theEntry, " ") > 0 Then
-                    candidateFound = evaluateExpression(totalWordsx + 1, theEntry & " ")
+                    candidateFound = evaluateExpression(wordIdx + 1, theEntry & " ")
                 Else
                     candidateFound = triggerTerm.IndexOf(fuzzyUpTerm(theEntry, False), StringComparison.OrdinalIgnoreCase) = 0
                 End If
@@ -161,7 +161,7 @@ Partial Public Module catTool
             If zh(i) Is Nothing OrElse zh(i).Length < 2 Then Exit Do
             tabStop = zh(i).IndexOf(ChrW(7))
             If tabStop = 0 Then tabStop = zh(i).Length - 1
-            theEntry = rankCandidate(totalWordsx, zh(i).Substring(3)) 'selected candidates are ranked and sorted according to a new weight
+            theEntry = rankCandidate(wordIdx, zh(i).Substring(3)) 'selected candidates are ranked and sorted according to a new weight
             If Len(theEntry) > 0 Then zg(candidateIdx) = theEntry : candidateIdx = candidateIdx + 1
             i = i + 1
         Loop Until i > 998
@@ -234,25 +234,25 @@ Partial Public Module catTool
 gCplaceablesOnly:
     End Sub
 
-    Public Function rankCandidate(ByVal totalWordsx As Integer, ByVal thisCandidate As String) As String
+    Public Function rankCandidate(ByVal wordIdx As Integer, ByVal thisCandidate As String) As String
         Dim docTermIdx As Int32, closeCount As Integer
         Dim candidateSearchExpression As String, glossaryRankResult As String, tmpSourceExpression As String
         docTermIdx = 1 : candidateSearchExpression = "" : tmpSourceExpression = "" : glossaryRankResult = ""
         simpleQuotesDashesApostrophes(thisCandidate)
         Do
-            If totalWordsx > srcWords.Length - 1 OrElse Len(srcWords(totalWordsx)) <= 0 Then Exit Do
+            If wordIdx > srcWords.Length - 1 OrElse Len(srcWords(wordIdx)) <= 0 Then Exit Do
             If catGloautoFuzzyThreshold Then
-                closeCount = srcWords(totalWordsx).Length
+                closeCount = srcWords(wordIdx).Length
                 ' Prefix length is 5 for words over 8 characters and 4 for 6 to 8; shorter words
                 ' are used whole. "transformer" becomes "trans*".
                 If closeCount > 8 Then closeCount = 5 Else If closeCount > 5 Then closeCount = 4
                 'fuzzy match ------------
-                candidateSearchExpression = candidateSearchExpression & Mid(srcWords(totalWordsx), 1, closeCount) & "* "
+                candidateSearchExpression = candidateSearchExpression & Mid(srcWords(wordIdx), 1, closeCount) & "* "
             Else
                 'bonus match --------
-                candidateSearchExpression = candidateSearchExpression & srcWords(totalWordsx) & " "
+                candidateSearchExpression = candidateSearchExpression & srcWords(wordIdx) & " "
             End If
-            tmpSourceExpression = tmpSourceExpression & srcWords(totalWordsx) & " "
+            tmpSourceExpression = tmpSourceExpression & srcWords(wordIdx) & " "
             simpleQuotesDashesApostrophes(tmpSourceExpression)
             ' The entry after ChrW(7) must begin with the prefixes of consecutive source words.
             ' Each extra word that still matches replaces the result, so the longest phrase is
@@ -262,7 +262,7 @@ gCplaceablesOnly:
                 If docTermIdx > 256 Then
                     Exit Do
                 Else
-                    totalWordsx = totalWordsx + 1
+                    wordIdx = wordIdx + 1
                     docTermIdx = docTermIdx + 1
                 End If
             Else

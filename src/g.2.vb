@@ -253,7 +253,7 @@ searchFurther:
 
     Public Sub isFileUTF8()
         Dim max_scan As Integer = 120000, str As String = "", ptr As Long, ptr2 As Integer, scanSize As Integer, scanCount As Integer
-        Dim silenceCompiler As Boolean
+        Dim lastChunk As Boolean
 
         ptr = flObject(fileChannel).bStream.Length
         fileDetails(1) = "ANSI"
@@ -270,7 +270,7 @@ searchFurther:
 
             ' The last chunk is cut to end 2 bytes before the stream end, and the loop stops after
             ' it.
-            If ptr + scanSize > flObject(fileChannel).bStream.Length Then scanSize = flObject(fileChannel).bStream.Length - ptr - 2 : silenceCompiler = True
+            If ptr + scanSize > flObject(fileChannel).bStream.Length Then scanSize = flObject(fileChannel).bStream.Length - ptr - 2 : lastChunk = True
             If scanSize < 1 Then scanSize = 1
 
             str = (System.Text.Encoding.Default.GetString(flObject(fileChannel).bRead.ReadBytes(scanSize)))
@@ -294,7 +294,7 @@ searchFurther:
 
             If isStringUTF8(str) Then flObject(fileChannel).bUnicode = 3 : fileDetails(1) = "UTF-8" : Exit Sub
 
-            If silenceCompiler Or ptr + scanSize > flObject(fileChannel).bStream.Length Then Exit While
+            If lastChunk Or ptr + scanSize > flObject(fileChannel).bStream.Length Then Exit While
             ptr += scanSize
 
             scanCount += 1

@@ -148,7 +148,7 @@ Partial Public Module g
     End Sub
 
     Public Sub writeTUsIntoWFS(theString As String)
-        Dim rbo As Integer = 10
+        Dim wfsCommand As Integer = 10
 
         If strBuild1 Is Nothing Then strBuild1 = New System.Text.StringBuilder("")
 
@@ -162,28 +162,28 @@ Partial Public Module g
         ' The route is picked from text still buffered by earlier calls, before that buffer is
         ' cleared.
         If theJob = 11 And strBuild1.Length > 10 And fnPtr(9, 3) >= 6 Then
-            If fnPtr(9, 3) = 7 Then rbo = 52 Else rbo = 10
+            If fnPtr(9, 3) = 7 Then wfsCommand = 52 Else wfsCommand = 10
         End If
 
         If writeBuilder(fileChannel) Then theString = strBuild1.ToString
         strBuild1.Length = 0
 
         catTool.singleParagraphs(theString, False, True)
-        For Each nugget As String In Split(theString, vbCr)
+        For Each tuLine As String In Split(theString, vbCr)
             ' Lines of three characters or fewer are dropped. Text is posted in batches of over
             ' 28000 characters, each followed by a 500 ms pause, and a remainder of ten characters
             ' or fewer is never posted.
-            If VB.Len(nugget) > 3 Then
-                strBuild1.Append(nugget & vbCr)
+            If VB.Len(tuLine) > 3 Then
+                strBuild1.Append(tuLine & vbCr)
                 If strBuild1.Length > 28000 Then
-                    postCommandWFR(rbo, strBuild1.ToString)
+                    postCommandWFR(wfsCommand, strBuild1.ToString)
                     waitMilliSeconds(500, False)
                     strBuild1.Length = 0
                 End If
             End If
         Next
         If strBuild1.Length > 10 Then
-            postCommandWFR(rbo, strBuild1.ToString)
+            postCommandWFR(wfsCommand, strBuild1.ToString)
             waitMilliSeconds(500, False)
             strBuild1.Length = 0
         End If

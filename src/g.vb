@@ -45,7 +45,6 @@ Partial Public Module g
 
         xmlContent = ""
 
-        Dim timer1 As Integer
         Dim startChannel As Integer = fileChannel
         Dim theZip As ZipArchiveEntry
 
@@ -107,7 +106,7 @@ Partial Public Module g
                         If Not justPreview Then
                             progressBarCaption = "Updating " & xmlChunks(k, 1) & " - "
 
-                            refreshProgressBar(timer1, progressBarCaption)
+                            refreshProgressBar(0, progressBarCaption)
                         End If
 
                         If processFailedOrCancelled Then Exit For
@@ -610,14 +609,14 @@ Partial Public Module g
 
     Public Sub updateXlfCounters(ByRef theBlock As String)
         Dim i As Integer
-        Dim timer1 As String
+        Dim countersText As String
 
         i = InStr(theBlock, "<!--WFCN", vbBinaryCompare)
 
         If Not (i = 0 Or catSourceChars = 0) Then
-            timer1 = Mid(theBlock, i, 100)
+            countersText = Mid(theBlock, i, 100)
 
-            If InStr(timer1, CStr(catTranslatedChars).PadLeft(8, "0"c) & "A", vbBinaryCompare) = 0 Then
+            If InStr(countersText, CStr(catTranslatedChars).PadLeft(8, "0"c) & "A", vbBinaryCompare) = 0 Then
 
                 Mid(theBlock, i + 8, 8) = CStr(catTranslatedChars).PadLeft(8, "0"c)
 
@@ -625,7 +624,7 @@ Partial Public Module g
 
             End If
 
-            If InStr(timer1, CStr(catSourceChars).PadLeft(8, "0"c) & "B", vbBinaryCompare) = 0 Then
+            If InStr(countersText, CStr(catSourceChars).PadLeft(8, "0"c) & "B", vbBinaryCompare) = 0 Then
 
                 Mid(theBlock, i + 18, 8) = CStr(catSourceChars).PadLeft(8, "0"c)
 
@@ -633,7 +632,7 @@ Partial Public Module g
 
             End If
 
-            If InStr(timer1, CStr(catEmptyTargets).PadLeft(8, "0"c) & "C", vbBinaryCompare) = 0 Then
+            If InStr(countersText, CStr(catEmptyTargets).PadLeft(8, "0"c) & "C", vbBinaryCompare) = 0 Then
 
                 Mid(theBlock, i + 28, 8) = CStr(catEmptyTargets).PadLeft(8, "0"c)
 
@@ -641,7 +640,7 @@ Partial Public Module g
 
             End If
 
-            If InStr(timer1, CStr(fnPtr(fileChannel, 7)).PadLeft(8, "0"c) & "D", vbBinaryCompare) = 0 Then
+            If InStr(countersText, CStr(fnPtr(fileChannel, 7)).PadLeft(8, "0"c) & "D", vbBinaryCompare) = 0 Then
 
                 Mid(theBlock, i + 38, 8) = CStr(fnPtr(fileChannel, 7)).PadLeft(8, "0"c)
 
