@@ -759,7 +759,7 @@ Partial Public Module M1
         Dim target As String = removePlusToolsTags(oldTargetAsSeenInBrowser, False)
         If target.Length < 1 Or Not tmWasQueried Or flObject(mtFnnb).bStatus < 1 Then Exit Sub
         For Each t As String In tmTUs
-            Dim f() As String = Split(Mid(t, InStr(t, ChrW(3)) + 1), vbTab)
+            Dim f() As String = Split(Mid(t, InStr(t, vbEtx) + 1), vbTab)
             If Mid(t, 1, 3) = "TM " AndAlso f.Length > 6 AndAlso f(4) = docSourceRaw AndAlso f(6).TrimEnd(allWhite) = target Then Exit Sub
         Next
         Dim unit As String = catTool.makeGenericTu(target) & fileEOL(mtFnnb)

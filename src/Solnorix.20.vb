@@ -190,9 +190,9 @@ Partial Public Class Solnorix
         If fnPtr(fileChannel, 3) <> 5 Then
             If linesInsingleBlock > 0 And FilterIsApplied(fileChannel) > 0 Then
                 ' Format with "#,##0" turns 12345 into "12,345".
-                newline = newline & "  ~  " & CStr(Format(linesInsingleBlock, "#,##0")) & " lines "
+                newline = newline & "  ~  " & Format(linesInsingleBlock, "#,##0") & " lines "
             ElseIf fnPtr(fileChannel, 7) > 0 Then
-                newline = newline & "  " & CStr(Format(fnPtr(fileChannel, 7), "#,##0")) & " lines "
+                newline = newline & "  " & Format(fnPtr(fileChannel, 7), "#,##0") & " lines "
             Else
                 If Len(newline) < 4 Then newline = newline & "    Enter: edit cell" & "  ~  Insert: add line" & "  ~  Del: delete line" & "  ~  " & "F5: count lines"
             End If
@@ -207,7 +207,7 @@ Partial Public Class Solnorix
             ' The four counters sit as 8-character fields at offsets 8, 18, 28 and 38 after the
             ' marker; with the marker at position 1 the first field is characters 9-16. Nothing is
             ' read when "-00000000B-" appears within 100 characters of the marker.
-            If InStr(CStr(Mid(dataBlock, fL, 100)), "-00000000B-") = 0 Then
+            If InStr(Mid(dataBlock, fL, 100), "-00000000B-") = 0 Then
                 catTranslatedChars = Mid(dataBlock, fL + 8, 8)
                 catSourceChars = Mid(dataBlock, fL + 18, 8)
                 catEmptyTargets = Mid(dataBlock, fL + 28, 8)

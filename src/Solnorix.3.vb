@@ -278,8 +278,7 @@ Partial Public Class Solnorix
                 Else
                     isScrolling = 0
                 End If
-                Dim isi As String = "Line " & looper & "      " & Str(isScrolling) & "%"
-                refreshProgressBar(isScrolling, isi)
+                refreshProgressBar(isScrolling, "Line " & looper & "      " & Str(isScrolling) & "%")
             End If
 
             g.waitMilliSeconds(1, True) ' provide a moment of breathing room for the keyboard input to register (also, response to "busy" screen)

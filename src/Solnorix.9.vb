@@ -523,11 +523,11 @@ skipMeterByTime:
                     ' produced for the previous block.
                     If writeBuilder(fileChannel) Then
                         If blocksLoaded > 0 Then
-                            targetPointer = targetPointer + CInt(strBuild1.Length())
+                            targetPointer = targetPointer + strBuild1.Length
                         End If
                     Else
                         If blocksLoaded > 0 Then
-                            targetPointer = targetPointer + CInt(dataBlock.Length)
+                            targetPointer = targetPointer + dataBlock.Length
                         End If
                     End If
                 End If

@@ -130,7 +130,7 @@ Partial Public Module catTool
                     ' the same form as the segment's (docSourceRawNoTags): no tags, numbers as placeholders
                     stripDownSegmentNoTagsNoNumbers(source)
                     SegmentSignatureTM(source.ToLower(), offset)
-                    If strBuild3.Length > 0 Then index.Append(Chr(2) & strBuild3.ToString())
+                    If strBuild3.Length > 0 Then index.Append(vbStx & strBuild3.ToString())
                 End If
             End If
             ' UTF-8 positions are in bytes, the others in characters

@@ -198,7 +198,7 @@ Partial Public Module catTool
             End If
         End If
 
-        If CInt(autoMode) Then
+        If autoMode Then
             openTranslationUnit()
             Exit Sub
         End If

@@ -327,7 +327,7 @@ Partial Public Module g
             Dif = fV.Length
             If Dif < 5 Then Dif = 5
             Dim lastDigits As String = Mid(fV, Dif - 4)
-            Dif = safeIntVal(lastDigits) - CInt(lastStop)
+            Dif = safeIntVal(lastDigits) - lastStop
             strT = CStr(mtChannel).PadLeft(2, "0"c) & " " & strT
             If Len(theURL) > 0 Then If InStr(1, strT, "http", vbTextCompare) = 0 Then theURL = " - " & theURL
             fV = Dif.ToString.PadRight(6, "0"c) & theURL & " - " & strT & vbCrLf
