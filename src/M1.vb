@@ -12,9 +12,6 @@ Partial Public Module M1
         Linux = 2
     End Enum
 
-    Public Class InputBoxResults
-    End Class
-
     Public Structure flObjectType
         Public bSourceLang As String
         Public bTargetLang As String
