@@ -1,5 +1,5 @@
 Partial Public Module M1
-    ' Configuration: reads back what saveConfig (Solnorix.18.vb) writes, key by key.
+    ' Configuration: reads back what saveConfig (Solnorix.SaveConfig.vb) writes, key by key.
 
     ''' <summary>
     ''' Start-up and reload of the settings: folders and PlusTools.cfg (getAppDirs), defaults, then

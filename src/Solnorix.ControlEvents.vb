@@ -792,7 +792,7 @@ Partial Public Class Solnorix
         End If
     End Sub
 
-    ' The other toolbar buttons run what their keys run (tooltips in setToolStrip and Solnorix.6.vb).
+    ' The other toolbar buttons run what their keys run (tooltips in setToolStrip and Solnorix.DrawTabs.vb).
     Private Sub tButton_MouseUp(sender As Object, e As MouseEventArgs) Handles tButton0.MouseUp, tButton1.MouseUp, tButton2.MouseUp, tButton3.MouseUp,
             tButton4.MouseUp, tButton5.MouseUp, tButton7.MouseUp, tButton8.MouseUp, tButton9.MouseUp, tButton10.MouseUp, tButton11.MouseUp,
             tButton12.MouseUp, tButton13.MouseUp, tButton14.MouseUp
