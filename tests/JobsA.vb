@@ -41,7 +41,7 @@ Public Class JobsA
     End Sub
 
     <Fact>
-    Public Sub A1_NextStartRestoresTheTabAndItsFile()
+    Public Sub NextStartRestoresTheTabAndItsFile()
         Dim dir As String = NewDataDir()
         Dim tm As String = NewTM(dir, "one.txt")
         Dim f As Solnorix = Restart(dir)
@@ -103,7 +103,7 @@ Public Class JobsA
     End Sub
 
     <Fact>
-    Public Sub A2_MonthlyRequestToAnUnreachableHostFailsQuietly()
+    Public Sub MonthlyRequestToAnUnreachableHostFailsQuietly()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = Restart(dir)
         M1.iniMonth = 0
@@ -132,11 +132,11 @@ Public Class JobsA
     End Sub
 
     <Fact>
-    Public Sub A3_QuitAsksAndTheCloseIconDoesNot()
+    Public Sub QuitAsksAndTheCloseIconDoesNot()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = Restart(dir)
         BrowseOpen(f, NewTM(dir, "one.txt"))
-        Dim quitKey As Keys = If(M1.osType = 1, Keys.Q, Keys.F4) Or Keys.Alt
+        Dim quitKey As Keys = If(M1.osType = M1.OStypes.Mac, Keys.Q, Keys.F4) Or Keys.Alt
         ' Cancel keeps the program open.
         OnDialog = Function(d As Form)
                        If TypeOf d Is WfDialog Then CType(d, WfDialog).ButtonCancel.PerformClick() : Return True
@@ -148,7 +148,7 @@ Public Class JobsA
         Assert.False(f.IsDisposed)
         ' The other quit key of the other system does nothing.
         Messages.Clear()
-        Key(f, If(M1.osType = 1, Keys.F4, Keys.Q) Or Keys.Alt)
+        Key(f, If(M1.osType = M1.OStypes.Mac, Keys.F4, Keys.Q) Or Keys.Alt)
         Assert.Empty(Messages)
         ' OK quits and saves.
         OnDialog = Nothing
@@ -166,7 +166,7 @@ Public Class JobsA
     End Sub
 
     <Fact>
-    Public Sub A4_MaximiseRestoreMinimiseAndDragTheWindow()
+    Public Sub MaximiseRestoreMinimiseAndDragTheWindow()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = Restart(dir)
         Dim w As Integer = f.Width, h As Integer = f.Height
@@ -215,7 +215,7 @@ Public Class JobsA
     End Sub
 
     <Fact>
-    Public Sub A5_TrackBarZoomsTheGridFont()
+    Public Sub TrackBarZoomsTheGridFont()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = Restart(dir)
         BrowseOpen(f, NewTM(dir, "one.txt"))
@@ -242,7 +242,7 @@ Public Class JobsA
     End Function
 
     <Fact>
-    Public Sub A6_F2AndHeaderClicksToggleColumnsAndResetWidths()
+    Public Sub F2AndHeaderClicksToggleColumnsAndResetWidths()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = Restart(dir)
         BrowseOpen(f, NewTM(dir, "one.txt"))
@@ -282,7 +282,7 @@ Public Class JobsA
     End Sub
 
     <Fact>
-    Public Sub A7_AboutShowsTheLicenceAndTheHelpLink()
+    Public Sub AboutShowsTheLicenceAndTheHelpLink()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = Restart(dir)
         Dim title As String = "", product As String = "", link As String = "", done As Boolean = False
@@ -314,7 +314,7 @@ Public Class JobsA
         Directory.Delete(dir, True)
     End Sub
 
-    ' Issue 5: a busForm dialog (Settings, F4) and a long job with the progress bar (F5 count).
+    ' A busForm dialog (Settings, F4) and a long job with the progress bar (F5 count).
     <Fact>
     Public Sub SettingsDialogAndCountWithTheProgressBar()
         Dim dir As String = NewDataDir()
@@ -361,7 +361,7 @@ Public Class JobsA
     End Function
 
     <Fact>
-    Public Sub A8_MenuRowsRunTheirCommandsOnATM()
+    Public Sub MenuRowsRunTheirCommandsOnATM()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = Restart(dir)
         Dim tm As String = NewTM(dir, "one.txt")
@@ -427,7 +427,7 @@ Public Class JobsA
         Directory.Delete(dir, True)
     End Sub
     <Fact>
-    Public Sub A8_MenuRowsInCatMode()
+    Public Sub MenuRowsInCatMode()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = Restart(dir)
         M1.catTMfile = NewTM(dir, "tm.txt")

@@ -107,7 +107,7 @@ Public Class JobsB
     End Function
 
     <Fact>
-    Public Sub B1_BrowsedTxtTmGlossaryTmxTbxOpenWithTheirFields()
+    Public Sub BrowsedTxtTmGlossaryTmxTbxOpenWithTheirFields()
         Dim dir As String = NewDataDir()
         Dim tmx As String = Path.Combine(dir, "mem.tmx")
         File.WriteAllText(tmx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<tmx version=""1.4""><header srclang=""en-US"" adminlang=""en"" datatype=""plaintext"" segtype=""sentence"" o-tmf=""x"" creationtool=""t"" creationtoolversion=""1""/>" & vbCrLf & "<body>" & vbCrLf &
@@ -210,7 +210,7 @@ Public Class JobsB
     End Sub
 
     <Fact>
-    Public Sub B2_B5_B6_DroppedFilesOpenInTabsThatSwitchCloseAndOpenOutside()
+    Public Sub DroppedFilesOpenInTabsThatSwitchCloseAndOpenOutside()
         Dim dir As String = NewDataDir()
         Dim tm As String = TxtTm(dir), glo As String = TxtGlo(dir)
         Dim f As Solnorix = Start(dir)
@@ -225,7 +225,7 @@ Public Class JobsB
             Assert.Equal(glo, M1.fileName(1, 0))
             Assert.Equal("printer", Row(f, 0)("Source term"))
 
-            ' B5: a click on the first tab goes back to the TM, Ctrl+T adds an empty tab next to
+            ' A click on the first tab goes back to the TM, Ctrl+T adds an empty tab next to
             ' the last one, and closing it goes back to the tab on its left.
             TabMouseUp(f, 0, MouseButtons.Left)
             Assert.Equal(0, M1.fileChannel)
@@ -302,7 +302,7 @@ Public Class JobsB
 
     ' The TM and glossary headers keep their fields (only the S= count changes), on their own line.
     <Fact>
-    Public Sub B5_TxtHeadersStayAfterTabSwitchesAndAQuit()
+    Public Sub TxtHeadersStayAfterTabSwitchesAndAQuit()
         Dim dir As String = NewDataDir()
         Dim files() As String = {TxtTm(dir), TxtGlo(dir)}
         Dim before() As String = files.Select(Function(p) File.ReadAllText(p)).ToArray()
@@ -329,7 +329,7 @@ Public Class JobsB
     End Sub
 
     <Fact>
-    Public Sub B3_B4_B8_DocxBecomesAPtxlfInCatModeAndXliffOpensWithItsLanguages()
+    Public Sub DocxBecomesAPtxlfInCatModeAndXliffOpensWithItsLanguages()
         Dim dir As String = NewDataDir()
         Dim docx As String = Path.Combine(dir, "a.docx")
         MakeDocx(docx)
@@ -338,7 +338,7 @@ Public Class JobsB
             "<trans-unit id=""1""><source>Hello</source><target>Hallo</target></trans-unit>" & vbLf & "<trans-unit id=""2""><source>World</source></trans-unit>" & vbLf & "</body></file></xliff>" & vbLf)
         Dim f As Solnorix = Start(dir)
         Try
-            ' B8 on a TM first: the panel shows the file's details, a second click closes it.
+            ' On a TM first: the panel shows the file's details, a second click closes it.
             BrowseOpen(f, TxtTm(dir))
             Dim props As Dictionary(Of String, String) = Panel(f)
             Assert.Equal("en|fr|WFC TM|TU", props("Source lang.") & "|" & props("Target lang.") & "|" & props("Format") & "|" & props("Created by"))
@@ -355,14 +355,14 @@ Public Class JobsB
             Assert.Equal("20240301T090000Z|HD", props("Date created") & "|" & props("Created by"))
             f.showHideFileProperties(False)
 
-            ' B4: a third-party XLIFF opens in the CAT grid with the languages of its <file>.
+            ' A third-party XLIFF opens in the CAT grid with the languages of its <file>.
             BrowseOpen(f, xlf)
             Assert.Equal(5, M1.fnPtr(0, 3))
             Assert.Equal("en-US de-DE", M1.flObject(0).bSourceLang & " " & M1.flObject(0).bTargetLang)
             Assert.Equal("Hello|Hallo", Row(f, 0)("Source segment") & "|" & Row(f, 0)("Target segment"))
             Assert.Equal("World", Row(f, 1)("Source segment"))
 
-            ' B3: the pretranslate dialog comes first; the original document is never written.
+            ' The pretranslate dialog comes first; the original document is never written.
             Dim original() As Byte = File.ReadAllBytes(docx)
             Dim asked As Integer = 0
             OnDialog = Function(d As Form)
@@ -491,7 +491,7 @@ Public Class JobsB
     End Sub
 
     <Fact>
-    Public Sub B7_NewTmGlossaryTmxTbxFromTheSettings()
+    Public Sub NewTmGlossaryTmxTbxFromTheSettings()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = Start(dir)
         Dim tm As String = Path.Combine(dir, "new.txt")

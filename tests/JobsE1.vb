@@ -59,8 +59,8 @@ Public Class JobsE1
         End Using
     End Function
 
-    ' B3 + issue 3: the bold run becomes tags of the XLIFF. E12, E14, E21 run their loop through
-    ' the progress bar and end (the threshold is checked first). E23: Ctrl+S writes the runs back
+    ' The bold run becomes tags of the XLIFF. Pretranslate, commit to the TM and the QA report run
+    ' their loop through the progress bar and end (the threshold is checked first). Ctrl+S writes the runs back
     ' into doc_fr.docx, a valid DOCX with the same XML (no target yet, so the source stands), and
     ' checks the tags of a plain XLIFF up to its last unit.
     <Fact>
@@ -141,7 +141,7 @@ Public Class JobsE1
             Directory.Delete(dir, True)
         End Try
     End Sub
-    ' E2's setup for TM lookups: the TM and the glossary are on
+    ' The CAT setup for TM lookups: the TM and the glossary are on
     Private Shared Function OpenCat(ByVal dir As String, Optional ByVal moreTM As String = "", Optional ByVal preMT As Boolean = False, Optional ByVal morePara As String = "") As Solnorix
         Dim f As Solnorix = OpenDoc(dir, moreTM, preMT, morePara)
         M1.userUsesTM = True : M1.catMinimalSetup = False : M1.userUsesGlo1 = True
@@ -150,10 +150,10 @@ Public Class JobsE1
         Return f
     End Function
 
-    ' E3: opening a segment scores the TM's units: the same sentence at 100, "town" for "city" below it,
+    ' Opening a segment scores the TM's units: the same sentence at 100, "town" for "city" below it,
     ' and a sentence with numbers at 100
     <Fact>
-    Public Sub E3_LocalTMExactAndFuzzy()
+    Public Sub LocalTMExactAndFuzzy()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenCat(dir, TU("Chapter 12 has 3 pages.", "Le chapitre 12 a 3 pages."), False, "<w:p><w:r><w:t>Chapter 12 has 3 pages.</w:t></w:r></w:p>")
         Try
@@ -190,11 +190,11 @@ Public Class JobsE1
                    End Function
     End Sub
 
-    ' E12: Ctrl+F5 at 80 with MT fills the 100 units (one with numbers) and the 85 unit from the TM,
-    ' the others from the MT stand-in (with their tags). E14: Ctrl+F3 adds the pairs the TM lacks,
-    ' once, and the document keeps its targets. E23 writes them in the runs.
+    ' Ctrl+F5 at 80 with MT fills the 100 units (one with numbers) and the 85 unit from the TM,
+    ' the others from the MT stand-in (with their tags). Ctrl+F3 adds the pairs the TM lacks,
+    ' once, and the document keeps its targets. Saving writes them in the runs.
     <Fact>
-    Public Sub E12_E14_E23_PretranslateCommitAndSave()
+    Public Sub PretranslateCommitAndSave()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenCat(dir, TU("Chapter 12 has 3 pages.", "Le chapitre 12 a 3 pages."), False, "<w:p><w:r><w:t>Chapter 12 has 3 pages.</w:t></w:r></w:p>")
         Dim stub As Process = StartMT("google", 0, "https://www.googleapis.com")
@@ -238,9 +238,9 @@ Public Class JobsE1
             Directory.Delete(dir, True)
         End Try
     End Sub
-    ' E13: F9 from the 100 segment pastes its TM target and stops, opened, on the 85 segment (threshold 90)
+    ' F9 from the 100 segment pastes its TM target and stops, opened, on the 85 segment (threshold 90)
     <Fact>
-    Public Sub E13_F9TranslatesUntilFuzzy()
+    Public Sub F9TranslatesUntilFuzzy()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenCat(dir)
         Try
@@ -259,9 +259,9 @@ Public Class JobsE1
             Directory.Delete(dir, True)
         End Try
     End Sub
-    ' E26: the QA report's segment number goes to that trans-unit's row; an unknown number leaves the row
+    ' The QA report's segment number goes to that trans-unit's row; an unknown number leaves the row
     <Fact>
-    Public Sub E26_GotoSegmentNumber()
+    Public Sub GotoSegmentNumber()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenCat(dir)
         Try
@@ -281,16 +281,16 @@ Public Class JobsE1
     Private Shared Sub ClickBar(ByVal f As Solnorix)
         GetType(Solnorix).GetMethod("ProgressBar1_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {f.ProgressBar1, EventArgs.Empty})
     End Sub
-    ' E15: the progress bar's click analyses the document against the TM: three 100% (one with
+    ' The progress bar's click analyses the document against the TM: three 100% (one with
     ' numbers, also as the first job after the start), one 85-94% (85), one without match;
     ' refused while a segment is open
     <Fact>
-    Public Sub E15_AnalyzeDocument()
+    Public Sub AnalyzeDocument()
         Dim dir As String = NewDataDir()
         ' the tagged "The cat is small." is in the TM as plain text
         Dim f As Solnorix = OpenCat(dir, TU("The cat is small.", "Le chat est petit.") & TU("Chapter 12 has 3 pages.", "Le chapitre 12 a 3 pages."), False, "<w:p><w:r><w:t>Chapter 12 has 3 pages.</w:t></w:r></w:p>")
         Try
-            ' issue 41: as the first job after the start, the numbered segment is at 100 too
+            ' as the first job after the start, the numbered segment is at 100 too
             ClickBar(f)
             Pump(200)
             Assert.Equal(3, M1.analysisCounters(5, 6))
@@ -308,13 +308,13 @@ Public Class JobsE1
             Assert.Equal(5, M1.analysisCounters(10, 6))
             ' 119 characters in 28 words, rounded to whole characters
             Assert.Contains("<td>Chars/Word</td><td align=right>4.00</td>", M1.thisEntry)
-            ' issue 46: closing the Analysis window gives the keys back to the grid
+            ' closing the Analysis window gives the keys back to the grid
             Dim report As Form = Application.OpenForms.OfType(Of Concordance)().Single()
             Assert.Equal("Analysis", report.Text)
             report.Close()
             Pump(300)
             Assert.True(f.DGV.Focused)
-            ' issue 49: a document whose segments all match at 100: the Total is the sum of the rows
+            ' a document whose segments all match at 100: the Total is the sum of the rows
             Dim all As String = Path.Combine(dir, "all.docx")
             Harness.MakeDocx(all, "<?xml version=""1.0"" encoding=""UTF-8""?><w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body><w:p><w:r><w:t>The dog is black and the cat is white.</w:t></w:r></w:p><w:p><w:r><w:t>Chapter 12 has 3 pages.</w:t></w:r></w:p></w:body></w:document>")
             DropDocument(f, all)
@@ -328,13 +328,13 @@ Public Class JobsE1
             Directory.Delete(dir, True)
         End Try
     End Sub
-    ' E5 (issue 9): opening the tagged "The cat is small." asks the stand-in through channel 0;
+    ' Opening the tagged "The cat is small." asks the stand-in through channel 0;
     ' the answer, whose segment id matches, is the GT suggestion with its tags, read by the timer
     ' or by F6. The same answer for another segment id is dropped. The channel, moved in its editor
     ' to another stand-in, is used at once and is the one each next start reads back; Ctrl+F5 and
     ' another import run with it and write no document.
     <Fact>
-    Public Sub E5_MachineTranslationThroughTheStandIn()
+    Public Sub MachineTranslationThroughTheStandIn()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenCat(dir)
         Dim stub As Process = StartMT("google", 0, "https://www.googleapis.com")
@@ -401,11 +401,11 @@ Public Class JobsE1
             Directory.Delete(dir, True)
         End Try
     End Sub
-    ' E11: a DOCX imported with "Pretranslate" and the MT stand-in active is sent whole on
+    ' A DOCX imported with "Pretranslate" and the MT stand-in active is sent whole on
     ' channel 20 by the timer; the answer is aligned into doc_GT.ali. Once the document is
     ' drawn again, opening a segment takes its MT from that cache (the stand-in is gone by then).
     <Fact>
-    Public Sub E11_PreMTOnImportWritesTheAliCache()
+    Public Sub PreMTOnImportWritesTheAliCache()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenCat(dir, "", True)
         Dim ali As String = Path.Combine(M1.applicationDir, "doc_GT.ali")
@@ -423,11 +423,11 @@ Public Class JobsE1
             Directory.Delete(dir, True)
         End Try
     End Sub
-    ' E16: Ctrl+F5 at 80 gives targets to the dog (38 characters) and Paris (20) units: 58 of
+    ' Ctrl+F5 at 80 gives targets to the dog (38 characters) and Paris (20) units: 58 of
     ' the 96 source characters, 60% on the bar and its label, 2 of 4 units left, written into
     ' <!--WFCN-->. The user reads each run's message a while, the timer ticking meanwhile.
     <Fact>
-    Public Sub E16_TranslationProgress()
+    Public Sub TranslationProgress()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenCat(dir)
         Try
@@ -471,12 +471,12 @@ Public Class JobsE1
             Directory.Delete(dir, True)
         End Try
     End Sub
-    ' E20: Ctrl+Alt+C in the CAT grid searches the TM for the keywords: "cat white" finds the dog
+    ' Ctrl+Alt+C in the CAT grid searches the TM for the keywords: "cat white" finds the dog
     ' unit, both words highlighted in its source, and not the Paris one; empty keywords are refused
     ' first (the dialog stays). The document's channel is back after the search, and an open
     ' segment's unit after it.
     <Fact>
-    Public Sub E20_ConcordanceOverTheTM()
+    Public Sub ConcordanceOverTheTM()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenCat(dir)
         Dim asked As Boolean = False

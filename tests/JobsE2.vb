@@ -43,7 +43,7 @@ Partial Public Class JobsE2
     End Sub
 
     <Fact>
-    Public Sub E1_E2_OpenCommitAndClose()
+    Public Sub OpenCommitAndClose()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
         Dim doc As String = M1.fileName(M1.fileChannel, 0)
@@ -89,7 +89,7 @@ Partial Public Class JobsE2
     End Sub
 
     <Fact>
-    Public Sub E2_E7_E9_ToolbarButtonsRunTheirKeys()
+    Public Sub ToolbarButtonsRunTheirKeys()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
         Dim click = Sub(n As Integer)
@@ -131,7 +131,7 @@ Partial Public Class JobsE2
     End Sub
 
     <Fact>
-    Public Sub E6_PrefillWithBestTMMatch()
+    Public Sub PrefillWithBestTMMatch()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
         Try
@@ -154,7 +154,7 @@ Partial Public Class JobsE2
     End Sub
 
     <Fact>
-    Public Sub E7_AltSCopiesTheSource()
+    Public Sub AltSCopiesTheSource()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
         Try
@@ -172,7 +172,7 @@ Partial Public Class JobsE2
     End Sub
 
     <Fact>
-    Public Sub E18_CtrlAltTAddsATerm()
+    Public Sub CtrlAltTAddsATerm()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
         Dim target As String = "chat"
@@ -201,7 +201,7 @@ Partial Public Class JobsE2
     End Sub
 
     <Fact>
-    Public Sub E22_LiveQAInTheTape()
+    Public Sub LiveQAInTheTape()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
         Try
@@ -226,7 +226,7 @@ Partial Public Class JobsE2
     End Sub
 
     <Fact>
-    Public Sub E25_SpellCheckSettingIsSaved()
+    Public Sub SpellCheckSettingIsSaved()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
         M1.catSpellcheck = False
@@ -245,7 +245,7 @@ Partial Public Class JobsE2
     End Sub
 
     <Fact>
-    Public Sub E24_DictationCommands()
+    Public Sub DictationCommands()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
         Try
@@ -268,7 +268,7 @@ Partial Public Class JobsE2
     End Sub
 
     <Fact>
-    Public Sub E4_RemoteTMAndGlossary()
+    Public Sub RemoteTMAndGlossary()
         Dim dir As String = NewDataDir()
         Dim srvDir As String = Path.Combine(dir, "srv")
         Directory.CreateDirectory(srvDir)
@@ -296,7 +296,7 @@ Partial Public Class JobsE2
             ' the server's unit comes back as "RT 100" and its glossary term is highlighted in the source
             Assert.Contains(M1.tmTUs, Function(t) t IsNot Nothing AndAlso t.StartsWith("RT 100Le chat est grand." & vbEtx))
             Assert.Contains(">cat</span> is big.", M1.sourceInBrowserHighlighted)
-            ' issue 41: the MT engine's port dead (its slot at -2), the next segments still ask the server
+            ' the MT engine's port dead (its slot at -2), the next segments still ask the server
             StopStandIn(mt)
             EditorKey(f, Keys.Down Or Keys.Alt)
             PumpUntil(Function() M1.flObject(0).bStatus = -2, 30)
@@ -311,7 +311,7 @@ Partial Public Class JobsE2
     End Sub
 
     <Fact>
-    Public Sub E17_CompanionWindows()
+    Public Sub CompanionWindows()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
         Try
@@ -332,7 +332,7 @@ Partial Public Class JobsE2
     End Sub
 
     <Fact>
-    Public Sub E19_AITerminologySelectionChannelAndDialog()
+    Public Sub AITerminologySelectionChannelAndDialog()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
         Dim stub As Process = Nothing
@@ -388,7 +388,7 @@ Partial Public Class JobsE2
     End Function
 
     <Fact>
-    Public Sub E10_AltPgUpSplitsAndJoinsSegments()
+    Public Sub AltPgUpSplitsAndJoinsSegments()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
         Dim doc As String = M1.fileName(M1.fileChannel, 0)
@@ -450,7 +450,7 @@ Partial Public Class JobsE2
         End Try
     End Sub
     <Fact>
-    Public Sub E9_CtrlGTagAssistance()
+    Public Sub CtrlGTagAssistance()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
         Try
@@ -471,7 +471,7 @@ Partial Public Class JobsE2
         End Try
     End Sub
     <Fact>
-    Public Sub E8_AltSpaceListsTheSuggestions()
+    Public Sub AltSpaceListsTheSuggestions()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = OpenDoc(dir)
         Try

@@ -22,7 +22,7 @@ Public Class JobsFG
     End Sub
 
     <Fact>
-    Public Sub F1_GeneralSettingsAreCheckedAndKeptAfterARestart()
+    Public Sub GeneralSettingsAreCheckedAndKeptAfterARestart()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
         Try
@@ -66,7 +66,7 @@ Public Class JobsFG
         End Try
     End Sub
     <Fact>
-    Public Sub F2_ViewSettingsThemeIconsGridFontAndColumns()
+    Public Sub ViewSettingsThemeIconsGridFontAndColumns()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
         Try
@@ -108,7 +108,7 @@ Public Class JobsFG
     End Sub
 
     <Fact>
-    Public Sub F3_MtEngineEditedTestedAgainstTheStandInAndReset()
+    Public Sub MtEngineEditedTestedAgainstTheStandInAndReset()
         Dim dir As String = NewDataDir()
         Dim port As Integer
         Dim stub As Process = StartStandIn(StandIn("mt/bin/Debug/net48/MtStub.exe"), "", port)
@@ -176,7 +176,7 @@ Public Class JobsFG
     End Sub
 
     <Fact>
-    Public Sub F4_AgentDefinedAndKeptAfterARestart()
+    Public Sub AgentDefinedAndKeptAfterARestart()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
         Dim agent = Act(Sub(d)
@@ -211,7 +211,7 @@ Public Class JobsFG
     End Sub
 
     <Fact>
-    Public Sub F5_TmSetupLocalAndRemote()
+    Public Sub TmSetupLocalAndRemote()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
         Dim page As String = ""
@@ -249,7 +249,7 @@ Public Class JobsFG
     End Sub
 
     <Fact>
-    Public Sub F7_QaOptionsKeptAfterARestart()
+    Public Sub QaOptionsKeptAfterARestart()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
         Try
@@ -273,7 +273,7 @@ Public Class JobsFG
     End Sub
 
     <Fact>
-    Public Sub F8_DictationCallWordEditedAndKept()
+    Public Sub DictationCallWordEditedAndKept()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
         Try
@@ -317,7 +317,7 @@ Public Class JobsFG
     End Sub
 
     <Fact>
-    Public Sub F9_MessagesQuestionsInputAndSkippedTips()
+    Public Sub MessagesQuestionsInputAndSkippedTips()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
         Try
@@ -352,7 +352,7 @@ Public Class JobsFG
         End Try
     End Sub
     <Fact>
-    Public Sub G1_AlignTwoDocumentsFromTheWelcomeScreen()
+    Public Sub AlignTwoDocumentsFromTheWelcomeScreen()
         Dim dir As String = NewDataDir()
         Dim f As Solnorix = StartApp(dir)
         Try
@@ -414,7 +414,7 @@ Public Class JobsFG
     End Function
 
     <Fact>
-    Public Sub F6_TbxGlossaryChosenAndPastedColumnsAdded()
+    Public Sub TbxGlossaryChosenAndPastedColumnsAdded()
         Dim dir As String = NewDataDir()
         Dim tbx As String = Path.Combine(dir, "terms.tbx")
         File.WriteAllText(tbx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<martif type=""TBX"" xml:lang=""en""><martifHeader><fileDesc><sourceDesc><p>x</p></sourceDesc></fileDesc></martifHeader>" & vbCrLf & "<text>" & vbCrLf & "<body>" & vbCrLf &

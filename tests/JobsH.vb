@@ -70,7 +70,7 @@ Public Class JobsH
     End Function
 
     <Fact>
-    Public Sub H1_H5_TypedAddressConnectsBrowsesAndLogsOutAtClose()
+    Public Sub TypedAddressConnectsBrowsesAndLogsOutAtClose()
         StartServer()
         Dim f As Solnorix = StartApp(dir)
         Try
@@ -103,7 +103,7 @@ Public Class JobsH
     End Sub
 
     <Fact>
-    Public Sub H2_EditAndDeleteAreWrittenOnTheServer()
+    Public Sub EditAndDeleteAreWrittenOnTheServer()
         StartServer()
         Dim f As Solnorix = StartApp(dir)
         Try
@@ -130,7 +130,7 @@ Public Class JobsH
     End Sub
 
     <Fact>
-    Public Sub H2_ConcordanceAsksTheServer()
+    Public Sub ConcordanceAsksTheServer()
         StartServer()
         Dim f As Solnorix = StartApp(dir)
         Try
@@ -147,7 +147,7 @@ Public Class JobsH
     End Sub
 
     <Fact>
-    Public Sub H3_H4_ServerDialogAndReorganize()
+    Public Sub ServerDialogAndReorganize()
         StartServer()
         File.AppendAllText(Path.Combine(srvDir, "my.txt"), "20240101~120000" & vbTab & "TU" & vbTab & "0" & vbTab & "EN-US" & vbTab & "A blue car" & vbTab & "FR-FR" & vbTab & "Une voiture bleue" & vbCrLf)
         Dim f As Solnorix = StartApp(dir)
@@ -179,7 +179,7 @@ Public Class JobsH
     End Function
 
     <Fact>
-    Public Sub H2_InsertTakesTheLanguagesOfTheRemoteFile()
+    Public Sub InsertTakesTheLanguagesOfTheRemoteFile()
         StartServer()
         Dim f As Solnorix = StartApp(dir)
         Try
@@ -209,7 +209,7 @@ Public Class JobsH
     End Sub
 
     <Fact>
-    Public Sub H2_SearchAsksTheServer()
+    Public Sub SearchAsksTheServer()
         StartServer()
         Dim sb As New Text.StringBuilder
         For i As Integer = 1 To 300
@@ -240,7 +240,7 @@ Public Class JobsH
     End Sub
 
     <Fact>
-    Public Sub H2_FilterAndAppendGoThroughTheServer()
+    Public Sub FilterAndAppendGoThroughTheServer()
         StartServer()
         File.WriteAllText(Path.Combine(dir, "Clipboard.tmp"),
             "%20240101~120000" & vbTab & "%TU" & vbTab & "%S=0000000000" & vbTab & "%EN-US" & vbTab & "%L=0000000002" & vbTab & "%FR-FR" & vbTab & "%M=0000000000" & vbTab & "Other TM" & vbCrLf &
@@ -283,7 +283,7 @@ Public Class JobsH
     End Sub
 
     <Fact>
-    Public Sub H1_PagingAndCtrlEndReachTheTailOfALongRemoteFile()
+    Public Sub PagingAndCtrlEndReachTheTailOfALongRemoteFile()
         StartServer()
         Dim sb As New Text.StringBuilder
         For i As Integer = 1 To 300
