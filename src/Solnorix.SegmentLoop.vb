@@ -291,7 +291,7 @@ Partial Public Class Solnorix
                 looper = -15
                 Exit While
             End If
-            ' step 2: if we reach the last line of the block the end of translation unit
+            ' if we reach the last line of the block the end of translation unit
             ' has been reached -> break out of the loop.
             If weHitTheLastLine() Then
                 catTool.endTranslation()

@@ -76,7 +76,7 @@ Partial Public Module g
 
         Return fileName
     End Function
-    '  BUG1   do not delete the file when reading the header - just adjust the pointer to read remainder from disk
+    '  do not delete the file when reading the header - just adjust the pointer to read remainder from disk
     Public Sub updateTxtHeader()  '  LIB2
         ' XLIFF cache data is flushed to disk first. The next line then exits for XLIFF, so the
         ' flush is all it gets here.
@@ -88,7 +88,6 @@ Partial Public Module g
         ' A filtered view writes its block to the filter file and leaves the original file's
         ' header untouched.
         If FilterIsApplied(fileChannel) > 0 Then
-            '  BUG3
             writeStringIntoFile(makeFltFileName(fileName(fileChannel, 0)), dataBlock)
             Exit Sub
         Else
@@ -119,7 +118,7 @@ Partial Public Module g
         ' disk. A 120-character first line gives lineStart = 120.
         lineStart = InStr(dataBlock, vPref) + vPref.Length - 1 '  failed to detect on al->es
 
-        '		BUG1  20070119  Remove the cr/lf if reading the header as lines  
+        '		Remove the cr/lf if reading the header as lines  
         If fnPtr(fileChannel, 3) = 1 Then
             pointTmp = InStr(dataBlock, Chr(10) & "20")
             charCount = 0
