@@ -57,7 +57,7 @@ Partial Public Class Solnorix
         If ptFontSize < 0 Or ptFontSize > 4 Then ptFontSize = 2
         setGridFontSize(False)
 
-        If osType = 1 Then
+        If osType = OStypes.Mac Then
             altKey = "command"
             ctrlKey = "control"
             If Len(gridFontName) < 2 Then
@@ -71,7 +71,7 @@ Partial Public Class Solnorix
             MaximizeBox = True
             Text = "Solnorix +Tools 0.9.6.7"
         End If
-        If osType = 2 Then
+        If osType = OStypes.Linux Then
             altKey = "Alt"
             ctrlKey = "Ctrl"
             If Len(gridFontName) < 2 Then
@@ -85,7 +85,7 @@ Partial Public Class Solnorix
             MaximizeBox = True
             Text = "Solnorix +Tools 0.9.6.7"
         End If
-        If osType = 0 Then
+        If osType = OStypes.Windows Then
             altKey = "Alt"
             ctrlKey = "Ctrl"
             If Len(gridFontName) < 2 Then
@@ -404,17 +404,17 @@ Partial Public Class Solnorix
 
         ''resize buttons that are overlapping the file name
 
-        If osType = 0 Then
+        If osType = OStypes.Windows Then
             maxWidth = reZoom(30)
             icnt = reZoom(24)
             lazyInt = Me.ClientSize.Width - maxWidth - 2
             setCtrl(iconClose, -2, lazyInt, maxWidth, icnt + 2, "✕", "", 0)
-            If osType = 2 Then iconClose.Text = "X"
+            If osType = OStypes.Linux Then iconClose.Text = "X"
             iconClose.BringToFront()
 
             lazyInt -= (iconClose.Width + 4)
             setCtrl(iconMax, -2, lazyInt, maxWidth, icnt + 2, "☐", "", 0)
-            If osType = 2 Then iconMax.Text = "[ ]"
+            If osType = OStypes.Linux Then iconMax.Text = "[ ]"
             lazyInt -= (iconMax.Width + 4)
             iconMax.BringToFront()
 
@@ -575,13 +575,13 @@ Partial Public Class Solnorix
             lx = fullWidth - CInt(uiFont.Size - 10)
         setCtrl(iconBrowse, lx, -16, -32, -21, "📁", "(" & ctrlKey & "+O) Browse your local disk to open a file", 0)
         iconBrowse.AutoSize = True
-            If osType = 0 Then iconBrowse.Font = New Font(gridFontName, uiFont.Size + 1, FontStyle.Regular)
-            If osType = 1 Then
+            If osType = OStypes.Windows Then iconBrowse.Font = New Font(gridFontName, uiFont.Size + 1, FontStyle.Regular)
+            If osType = OStypes.Mac Then
                 iconBrowse.Text = "0"
                 iconBrowse.Font = New Font("Wingdings", uiFont.Size + 2, FontStyle.Regular)
                 iconBrowse.Top += 2
             End If
-            If osType = 2 Then
+            If osType = OStypes.Linux Then
                 iconBrowse.Text = "[-]"
                 iconBrowse.Font = New Font(gridFontName, uiFont.Size + 1, FontStyle.Regular)
             End If

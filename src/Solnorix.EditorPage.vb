@@ -368,7 +368,7 @@ Partial Public Class Solnorix
                 DGV(0, gridRow).Style.BackColor = editorTargetFuzzyColorBack
             End If
         End If
-        If currentTheme = 1 Then
+        If currentTheme = Themes.dark Then
             DGV(0, gridRow).Style.ForeColor = System.Drawing.Color.Black
         End If
     End Sub

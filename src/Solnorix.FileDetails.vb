@@ -35,7 +35,7 @@ Partial Public Class Solnorix
 		yOffset2 = CInt(gridFontSize)
 		If yOffset2 < 10 Then yOffset2 += 2
 		gridLabelTestSize.Font = New Drawing.Font(gridFontName, yOffset2, Drawing.FontStyle.Bold)
-		If currentTheme = 1 Then
+		If currentTheme = Themes.dark Then
 			gridLabelTestSize.ForeColor = Drawing.Color.LightBlue
 		Else
 			gridLabelTestSize.ForeColor = Drawing.Color.DarkBlue

@@ -213,14 +213,14 @@ Partial Public Class Solnorix
 								End If
 							End If
 
-							' Alt+Q quits only when osType is 1, and Alt+F4 only otherwise, so
+							' Alt+Q quits only on a Mac, and Alt+F4 only otherwise, so
 							' each platform has one quit key.
 							If i = 81 And e.Alt And Not e.Control Then
-								If osType = 1 Then quitApplication()
+								If osType = OStypes.Mac Then quitApplication()
 							End If
 
 							If i = 115 And e.Alt And Not e.Control Then
-								If osType <> 1 Then quitApplication()
+								If osType <> OStypes.Mac Then quitApplication()
 							End If
 
 							' Pressed ctrl+O to open link
@@ -327,7 +327,7 @@ Partial Public Class Solnorix
 														modelessFormRunning = 1025
 														showProgressBar("Saving translated file")
 
-														If osType = 0 Then
+														If osType = OStypes.Windows Then
 															statusPrefix = "The document has been saved as translated file. Click here to open it in Ms-Word. "
 														End If
 
@@ -623,7 +623,7 @@ gotovege:
 		showSearchbutton = ((Not WebBrowserTarget.Visible And Not gridEditBox.Visible) Or fnPtr(fileChannel, 3) = 8)
 		TrackBar1.Visible = False
 
-		If osType = 0 Then
+		If osType = OStypes.Windows Then
 			iconMin.Visible = showSearchbutton
 			iconMax.Visible = showSearchbutton
 			iconClose.Visible = showSearchbutton

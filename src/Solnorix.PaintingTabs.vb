@@ -479,7 +479,7 @@ Partial Public Class Solnorix
                 textFragment2 = Replace(textFragment2, "\", "/")
             End If
 
-            If InStr(textFragment2, ".docx", CompareMethod.Text) > 0 And osType = 0 Then
+            If InStr(textFragment2, ".docx", CompareMethod.Text) > 0 And osType = OStypes.Windows Then
                 'if inside the Open original file we need the <!--wfn to open the translated file 
                 xStart = InStr(dataBlock, "<!--WFN")
                 If xStart > 0 Then

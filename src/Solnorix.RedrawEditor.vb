@@ -306,7 +306,7 @@ Partial Public Class Solnorix
                 txt = "Show unfiltered"
             End If
             setCtrl(Button1, idx, btnLeft, -140, -29, txt, "F8 toggles filtered/unfiltered", -1)
-            If osType = 0 Then
+            If osType = OStypes.Windows Then
                 Button1.BackColor = gridSelectedBackground
                 Button1.ForeColor = gridTextColor
             End If
@@ -518,7 +518,7 @@ Partial Public Class Solnorix
         Dim emptyForeColor As Color = ProgressBar1.ForeColor
         Dim filledForeColor As Color = ProgressBar1.BackColor
         ' On these osType values the bar colours are fixed instead of taken from the bar.
-        If osType = 1 Or osType = 2 Then
+        If osType = OStypes.Mac Or osType = OStypes.Linux Then
             emptyBackColor = Color.White
             filledBackColor = Color.FromArgb(33, 149, 255)
         End If

@@ -311,7 +311,7 @@ Partial Public Class Solnorix
         Dim auxVar As String = ""
         ptCopyright = "Copyright © Alex Sample, 1998-" & Date.Today.Year
         folderSeparator = "\"
-        If osType = 1 Or osType = 2 Then folderSeparator = "/"
+        If osType = OStypes.Mac Or osType = OStypes.Linux Then folderSeparator = "/"
         auxVar = CurDir()
         ' A working directory beginning with /home/ is used as is and skips the Documents lookup.
         If InStr(1, auxVar, "/home/", CompareMethod.Text) = 1 Then

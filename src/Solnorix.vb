@@ -92,7 +92,7 @@ Partial Public Class Solnorix
             ToolStripStatusLabel1.Text = "This text is read-only. You can only use " & ctrlKey & "+C (Copy)."
             If Not (ToolStripStatusLabel1.Font.Bold AndAlso ToolStripStatusLabel1.Font.Name = uiFont.Name AndAlso ToolStripStatusLabel1.Font.Size = uiFont.Size) Then ToolStripStatusLabel1.Font = New Font(uiFont.Name, uiFont.Size, FontStyle.Bold)
             ' Theme 1 gets red warning text, every other theme yellow.
-            If currentTheme = 1 Then
+            If currentTheme = Themes.dark Then
                 ToolStripStatusLabel1.ForeColor = Color.Red
             Else
                 ToolStripStatusLabel1.ForeColor = Color.Yellow

@@ -86,7 +86,7 @@ Public Class WfDialog
             ' Pixel size is 1.25 times the point size, so 10 pt gives 12.5px.
             noButtonText &= "; font-size:" & (uiFont.Size * 1.25).ToString(System.Globalization.CultureInfo.InvariantCulture) & "px; font-family:'Segoe UI','Geneva','Arial','Helvetica','Tahoma','Verdana','sans-serif';"">"
             listReplaceSpecial(msgBoxText, "~:<br>,§:<span style=""font-familyï'Courier New'µ'Monaco';font-weightïbold;color:darkblue;""><big>,£:</big></span>,ù:&nbsp;,  :&nbsp;", CompareMethod.Binary)
-            If currentTheme = 1 Then msgBoxText = Replace(msgBoxText, "darkblue", "azure")
+            If currentTheme = Themes.dark Then msgBoxText = Replace(msgBoxText, "darkblue", "azure")
 
             msgBoxText = htmlHeader & "</head>" & noButtonText & msgBoxText & "</body></html>"
             writeIntoWebBrowser(msgBoxText, WebBrowserRich)

@@ -977,7 +977,7 @@ Public Class filterTest
                 Label2.Font = New Font(gridFontName, x, FontStyle.Regular)
                 setCtrl(Label3, Label2.Top + Label2.Height, 0, Label2.Width, -23, "+Tools Documentation")
                 Label3.Font = New Font(gridFontName, uiFont.Size - 1, FontStyle.Underline)
-                If currentTheme = 1 Then
+                If currentTheme = Themes.dark Then
                     Label3.ForeColor = Color.LightBlue
                 Else
                     Label3.ForeColor = Color.DarkBlue

@@ -393,7 +393,7 @@ Clean:
     '*****
     Public Sub openProcess(theFile As String)
         Try
-            If osType = 0 Then
+            If osType = OStypes.Windows Then
                 Process.Start("explorer.exe", """" & theFile & """")
             ElseIf osType = OStypes.Linux Then
                 Process.Start("xdg-open", """" & theFile & """")

@@ -163,7 +163,7 @@ Partial Public Module g
             previewHTML = previewHTML + "<tr><td style=""" + thisTag + "width:100%; padding:0px 8px 8px 8px;"" id=sEgTaRgET>&nbsp;</td></tr></table></body></html>"
             ' Only CSS values written as " black;" are swapped, including any in docCSS or
             ' paragraphStyle.
-            If currentTheme = 1 Then previewHTML = Replace(previewHTML, " black;", " white;")
+            If currentTheme = Themes.dark Then previewHTML = Replace(previewHTML, " black;", " white;")
         End If
 
         'insert the new preview into the HTML preview page and be done
