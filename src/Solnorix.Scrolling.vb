@@ -31,9 +31,10 @@ Partial Public Class Solnorix
     Sub addToRecentFiles(ByVal flPath As String)
         ' check not already entered...
         Dim i As Integer = 0
+        ' An empty path is never added; otherwise a case-insensitive equality test against every entry.
+        If Len(flPath) < 1 Then Exit Sub
         For i = 0 To 20
-            ' A case-insensitive equality test against every entry; an empty path is never added.
-            If Len(flPath) < 1 OrElse String.Compare(recentFiles(i), flPath, True) = 0 Then Exit Sub
+            If String.Compare(recentFiles(i), flPath, True) = 0 Then Exit Sub
         Next
         ' empty last item in the list - start at bottom of list:
         For i = 20 To 1 Step -1

@@ -172,14 +172,12 @@ Partial Public Module catTool
         Dim tempString As String
         For h As Integer = 1 To 2
             ' First time source is target for targett segment, second time they are swapped back
-            If h <= 2 Then
-                tempString = targetSeg
-                targetSeg = sourceSeg
-                sourceSeg = tempString
-                ' The padding lets a token at the start or end of the segment match the " token "
-                ' lookup.
-                targetSeg = " " & targetSeg & " "
-            End If
+            tempString = targetSeg
+            targetSeg = sourceSeg
+            sourceSeg = tempString
+            ' The padding lets a token at the start or end of the segment match the " token "
+            ' lookup.
+            targetSeg = " " & targetSeg & " "
             zh = Split(sourceSeg, " ")
             'any number of the same placeable will do for QA, no need to check for extra glossary entries
             For j = 0 To zh.Length - 1
