@@ -268,8 +268,8 @@ Partial Public Module M1
                     newTargetAsSeenInBrowser = untagHTMLtoXLIFF(webBrowserTargetSegmentHTML, 0)
                 End If
                 insertTargetIntoThisEntry()
-                ' The target is the third grid column when segment numbers are shown.
-                Solnorix.setDGVcellValue(fnPtr(fileChannel, 0), If(catShowNumbers, 2, 1), removePlusToolsTags(newTargetAsSeenInBrowser, False))
+                ' The target is the third grid column, whether or not segment numbers are shown.
+                Solnorix.setDGVcellValue(fnPtr(fileChannel, 0), gridTargetIdx, removePlusToolsTags(newTargetAsSeenInBrowser, False))
             Else
                 lineStatusAndSplit(thisEntry, True)
                 tuFields(fnPtr(fileChannel, 1)) = editedCellText

@@ -373,7 +373,7 @@ stopIt:
             End If
             ' Element 0 carries the whole phrase: "red car" becomes "red car", "red", "car".
             w2 = fc.Replace(" ", Chr(6))
-            If InStr(fc, "-") > 0 Then w2 = w2.Replace("-", " ")
+            If InStr(fc, "-") > 0 Then fc = fc.Replace("-", " ")
             searchWords = Split(w2 & " " & fc)
             searchWords(0) = searchWords(0).Replace(Chr(6), " ")
         ElseIf Len(fc) > 0 Then

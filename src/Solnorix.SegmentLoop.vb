@@ -230,13 +230,9 @@ Partial Public Class Solnorix
                 If isScrolling > 0 Then
                     insertTargetIntoThisEntry()
                     newTargetAsSeenInBrowser = removePlusToolsTags(newTargetAsSeenInBrowser, False)
-                    If catShowNumbers Then
-                        ' isScrolling is reused again, as the target column: 2 when segment
-                        ' numbers are shown, otherwise 1.
-                        isScrolling = 2
-                    Else
-                        isScrolling = 1
-                    End If
+                    ' isScrolling is reused again, as the target column: hidden segment numbers
+                    ' only hide column 0, so it is the same column either way.
+                    isScrolling = gridTargetIdx
                     setDGVcellValue(fnPtr(fileChannel, 0), isScrolling, newTargetAsSeenInBrowser)
                     updateLineInBlockAndDisk()
                 End If

@@ -481,9 +481,13 @@ jump10:
         ' moving later entries.
         oldTranLen = Len(thisEntry) + diffUTF16toUTF8(thisEntry)
         If FilterIsApplied(fileChannel) > 0 Then
-            ReplaceIfFound(dataBlock, newline, thisEntry, CompareMethod.Binary)
+            ReplaceIfFound(dataBlock, thisEntry, StrDup(Len(thisEntry), " "), CompareMethod.Binary)
             singleBlock = dataBlock
             writeStringIntoFile(makeFltFileName(fileName(fileChannel, 0)), dataBlock)
+            ' The file holds the entry without what the filter added: a concordance's leading digit
+            ' and the marker (ChrW(3), the selection flag, two pointer characters).
+            If typeOfFilter(fileChannel) = 2 Then thisEntry = Mid(thisEntry, 2)
+            truncateStr(thisEntry, ChrW(3)) : oldTranLen = Len(thisEntry) + diffUTF16toUTF8(thisEntry)
         End If
         If InStr(fileName(fileChannel, 0), "://") = 0 Then
             ' Only local files are blanked in place; remote entries were removed by deleteWFSEntry
@@ -495,7 +499,9 @@ jump10:
         popFileVariables(5, False)
         ' Cached pages are cleared so the redraw reads the changed data.
         For oldTranLen = 0 To 5 : dataBlockCache(oldTranLen) = "" : Next oldTranLen
-        If FilterIsApplied(fileChannel) < 1 Then dataBlock = ""
+        ' A filtered view reads its block, not the file: the blanking above, written at a file offset
+        ' past the block's length, set the file's length in its place.
+        If FilterIsApplied(fileChannel) < 1 Then dataBlock = "" Else flObject(fileChannel).bFileLenChars = dataBlock.Length
         ' The line count shown in the status bar drops by one.
         vbBusy = False : blockEvents = False : fnPtr(fileChannel, 7) -= 1 : updateXlfCounters(dataBlock)
 jump15:

@@ -59,8 +59,11 @@ Partial Public Class Solnorix
                 ' Ctrl+G: tag assistance.
                 fixTags()
             Case -17
-                ' Welcome text "click here to align two documents".
+                ' Welcome text "click here to align two documents". The aligner works on the spare
+                ' channel 11, so the tab's channel comes back after it and 11 keeps no file name.
+                Dim tabChannel As Integer = fileChannel
                 showFilterTest("align")
+                fileChannel = tabChannel : fileName(11, 0) = ""
             Case -20
                 ' Click right of the text: the caret goes to the end of that line.
                 mySendKeys("{END}", True)

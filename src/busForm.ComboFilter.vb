@@ -115,8 +115,8 @@ Partial Public Class busForm
 
     Private Sub ComboBox_KeyDown(sender As Object, e As KeyEventArgs) Handles ComboBox1.KeyDown, ComboBox2.KeyDown
         ' Key codes 2 to 48 (Backspace, Enter, Escape, Space, arrows, Delete, D0) set 40, which
-        ' makes the filter stop and leave the items unchanged.
-        If e.KeyCode > 1 And e.KeyCode < 49 Then thisListLine = 40
+        ' makes the filter stop and leave the items unchanged. Shift, held for a capital, does not.
+        If e.KeyCode > 1 And e.KeyCode < 49 And e.KeyCode <> Keys.ShiftKey Then thisListLine = 40
     End Sub
 
     Private Sub ListView1_DoubleClick(sender As Object, e As EventArgs) Handles ListView1.DoubleClick

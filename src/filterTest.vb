@@ -86,7 +86,7 @@ Public Class filterTest
                         pos = InStr(zg(0), Mid(theSeps, n1, 1))
                         If pos > 0 Then
                             zg(0) = Mid(zg(0), 1, pos - 1)
-                            insertNewItemAt(j, pos)
+                            insertNewItemAt(i, pos)
                             Exit For
                         End If
                     Next n1
@@ -1128,17 +1128,17 @@ Public Class filterTest
     End Sub
     Private Sub TextBox_KeyUp(sender As System.Object, e As System.Windows.Forms.KeyEventArgs) Handles TextBox3.KeyUp, TextBox4.KeyUp
         If filterDialog = "align" Then
-            ' Language codes are read again from TextBox1 and TextBox2 only while the name still
-            ' starts with "ALIGNED_".
-            If InStr(TextBox6.Text, "ALIGNED_") = 1 Then   'the user did not change the TM file name, name follows language change.
+            ' Language codes are read again from TextBox1 and TextBox2 only while the name is still
+            ' one the program made: "ALIGN_" when the aligner opens, "ALIGNED_" after a key.
+            If InStr(TextBox6.Text, "ALIGN") = 1 Then   'the user did not change the TM file name, name follows language change.
                 flObject(fileChannel).bSourceLang = TextBox1.Text
                 flObject(fileChannel).b2SrcLng = Mid(flObject(fileChannel).bSourceLang, 1, 2)
                 flObject(fileChannel).bTargetLang = TextBox2.Text
                 flObject(fileChannel).b2TrgLng = Mid(flObject(fileChannel).bTargetLang, 1, 2)
+                ' Rewritten after every such key in either text box as "ALIGNED_", the two-letter
+                ' codes joined by "_", and a yyMMdd-hhmm stamp.
+                TextBox6.Text = "ALIGNED_" & flObject(fileChannel).b2SrcLng & "_" & flObject(fileChannel).b2TrgLng & Date.Now.ToString("_yyMMdd-hhmm") & ".txt"
             End If
-            ' Rewritten after every key in either text box as "ALIGNED_", the two-letter codes
-            ' joined by "_", and a yyMMdd-hhmm stamp.
-            TextBox6.Text = "ALIGNED_" & flObject(fileChannel).b2SrcLng & "_" & flObject(fileChannel).b2TrgLng & Date.Now.ToString("_yyMMdd-hhmm") & ".txt"
         End If
     End Sub
     Private Sub TextBox_KeyDown(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles TextBox2.KeyDown, TextBox1.KeyDown

@@ -40,7 +40,7 @@ Partial Public Module g
 
             sourceHitWord = InStr(wordOffsetTarget, trgSeg, " " & sourceWord(i) & " ")
 
-            htmlWord = ""
+            htmlWord = "" : at = ""
             If sourceHitWord = 0 Then
 
                 ' A word missing from the target that does not end in a non-letter gets no trimmed

@@ -61,11 +61,11 @@ Partial Public Module g
         listOfCurrencies = "$" & ChrW(128) & ChrW(163) & ChrW(165) 'Currencies
         listOfNumbers = "0123456789" & Space(50)    'Allow for persian, indopersian / punjab, hindu-arabic, and hindu numbers
         i = 11
-        For j = -231 To -239 Step -1 'fullwidth digits nine down to one
+        For j = -231 To -240 Step -1 'fullwidth digits nine down to zero
             Mid(listOfNumbers, i, 1) = ChrW(j)
             i += 1
         Next
-        For j = &H660 To &H668
+        For j = &H660 To &H669
             Mid(listOfNumbers, i, 2) = ChrW(j) & ChrW(j + &H90)
             i += 2
         Next
@@ -339,7 +339,7 @@ Partial Public Module g
                     TSW.Dispose()
                 End Using
             Catch ex As Exception
-                debugReport("debugReport()", ex.ToString)
+                ' A log that cannot be written is given up: reporting it here would fail the same way.
             End Try
         End If
     End Sub
@@ -371,9 +371,9 @@ CheckChar:
             If (cursorInBuilder < 1 Or cursorInBuilder >= strBuild0.Length) Then GoTo Clean
             GoTo CheckChar
         End If
+Clean:
         If cursorInBuilder < 1 Then cursorInBuilder = 1
         If cursorInBuilder > strBuild0.Length Then cursorInBuilder = strBuild0.Length
-Clean:
     End Sub
     '*****
     '*****

@@ -139,16 +139,23 @@ Public Class JobsB
             Assert.Equal("printer|imprimante|noun", String.Join("|", r("Source term"), r("Target term"), r("Note")))
             Assert.Equal("écran", Row(f, 1)("Target term"))
 
-            ' its languages picked from the lists with the mouse, the user's initials typed
+            ' its languages picked from the lists with the mouse, the user's initials typed; a code
+            ' typed with Shift held narrows the list first
+            Dim narrowed As Boolean = False
             OnDialog = Function(d As Form)
                            Dim b As busForm = TryCast(d, busForm)
                            If b Is Nothing OrElse b.Text <> "File languages and columns" Then Return False
+                           GetType(busForm).GetMethod("ComboBox_KeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(b, {b.ComboBox2, New KeyEventArgs(Keys.ShiftKey Or Keys.Shift)})
+                           b.ComboBox2.Text = "FR-F"
+                           GetType(busForm).GetMethod("LanguageCombo_TextUpdate", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(b, {b.ComboBox2, EventArgs.Empty})
+                           narrowed = b.ComboBox2.Items.Count > 0 AndAlso b.ComboBox2.Items.Cast(Of Object)().All(Function(o) o.ToString().IndexOf("fr-f", StringComparison.OrdinalIgnoreCase) >= 0)
                            Pick(b.ComboBox1, "en-US") : Pick(b.ComboBox2, "fr-FR") : b.TextBox1.Text = "QZ"
                            b.ListView1.Items(0).Checked = True
                            b.Button1.PerformClick()
                            Return True
                        End Function
             BrowseOpen(f, tmx)
+            Assert.True(narrowed)
             Assert.Equal(3, M1.fnPtr(0, 3))
             Assert.Equal("en-US", M1.flObject(0).bSourceLang)
             Assert.Equal("QZ", Panel(f)("Created by"))

@@ -219,6 +219,16 @@ Public Class JobsC
                                 b.RadioButton2.Checked = True : b.ComboBox4.SelectedIndex = 0 : b.TextBox2.Text = "Hello"
                             End Sub)
             Assert.Equal("*Hello world|Hello world" & vbLf & "*The dog runs.|Le chien court.", Rows(f))
+            ' Delete, answered Yes, takes the line out of the view and the filter file, and blanks it
+            ' in the file without touching the next entry
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(4)
+            Key(f, Keys.Delete)
+            Assert.Equal("*The dog runs.|Le chien court.", Rows(f))
+            Assert.DoesNotContain("Hello world", File.ReadAllText(flt))
+            Dim lines() As String = File.ReadAllLines(p).Where(Function(l) l.Trim().Length > 0).ToArray()
+            Assert.Equal(9, lines.Length)
+            Assert.All(lines.Skip(1), Sub(l) Assert.StartsWith("2024010", l))
+            Assert.DoesNotContain(lines, Function(l) l.Contains("Hello world"))
         Finally
             Done(f, dir)
         End Try
@@ -424,6 +434,11 @@ Public Class JobsC
             Concordance(f, "sleeps CAT", True, False)
             Assert.Equal(2, M1.typeOfFilter(0))
             Assert.Equal("*The cat sleeps.|Le chat dort." & vbLf & "*The cat sleeps.|Le chat dort." & vbLf & "*the cat sleeps.|Le chat dort!", Rows(f))
+            ' Delete blanks the entry in the file up to its line end, and not over it
+            f.DGV.CurrentCell = f.DGV.Rows(0).Cells(4)
+            Key(f, Keys.Delete)
+            Assert.Equal("*The cat sleeps.|Le chat dort." & vbLf & "*the cat sleeps.|Le chat dort!", Rows(f))
+            Assert.DoesNotContain(" " & vbLf, File.ReadAllText(M1.fileName(0, 0)))
             Key(f, Keys.F8)
             Concordance(f, "chien", False, True)
             Assert.Equal("*The dog runs.|Le chien court.", Rows(f))
@@ -432,7 +447,11 @@ Public Class JobsC
             Concordance(f, "chien", True, False)
             Assert.Contains("did not find any qualifying data", Messages(Messages.Count - 1))
             Assert.Equal(0, M1.FilterIsApplied(0))
-            Assert.Equal(9, M1.dgvRowCount)
+            Assert.Equal(8, M1.dgvRowCount)
+            ' a phrase with a hyphen: the first search word is the whole phrase, then its words
+            M1.findConc(0) = "cat-like sleeps"
+            f.createSearchWords()
+            Assert.Equal({"cat-like sleeps", "cat", "like", "sleeps"}, M1.searchWords)
         Finally
             Done(f, dir)
         End Try

@@ -245,12 +245,16 @@ Public Class JobsE1
         Dim f As Solnorix = OpenCat(dir)
         Try
             M1.autoFuzzyThreshold = 90
+            ' segment numbers hidden: the target still goes in the target column
+            M1.catShowNumbers = False
+            f.redrawEditor()
             ' F9 in the editor of the 100 segment closes it and runs the grid's F9 from there
             OpenRow(f, 2)
             f.WebBrowserTarget_PreviewKeyDown(f.WebBrowserTarget, New PreviewKeyDownEventArgs(Keys.F9))
             Pump(300)
             Assert.Contains("<target>Le chien est noir et le chat est blanc.</target>", File.ReadAllText(M1.fileName(M1.fileChannel, 0)))
             Assert.Equal("Le chien est noir et le chat est blanc.", CStr(f.DGV.Rows(2).Cells(2).Value))
+            Assert.Equal("The dog is black and the cat is white.", CStr(f.DGV.Rows(2).Cells(1).Value))
             Assert.Equal("Paris is a big city.", M1.docSourceXLIFF)
             Assert.DoesNotContain("Paris est", File.ReadAllText(M1.fileName(M1.fileChannel, 0)))
             Assert.Equal(0, M1.autoMode)
@@ -294,6 +298,9 @@ Public Class JobsE1
             ClickBar(f)
             Pump(200)
             Assert.Equal(3, M1.analysisCounters(5, 6))
+            ' an Arabic-Indic nine and a fullwidth zero are numbers like the other digits
+            Assert.Equal(catTool.makeSegRawNoNumbers("page " & ChrW(&H668), False, 0), catTool.makeSegRawNoNumbers("page " & ChrW(&H669), False, 0))
+            Assert.Equal(catTool.makeSegRawNoNumbers("page " & ChrW(&HFF11), False, 0), catTool.makeSegRawNoNumbers("page " & ChrW(&HFF10), False, 0))
             OpenRow(f, 1)
             ClickBar(f)
             Assert.Contains("Close the opened segment to analyze a file.", Messages)

@@ -326,6 +326,11 @@ Partial Public Class JobsE2
             f.CheckBox2.Checked = False : f.toggleCompanion("Glo")
             Pump(300)
             Assert.False(Application.OpenForms.OfType(Of gloCompanion).Any())
+            ' the TM companion marks the words of a fuzzy source that its TM unit lacks: "cat," only by
+            ' its comma, and "big" as a whole word
+            Dim doc As String = " The cat, sat on the big mat. "
+            g.htmlFuzzyMark(doc, " The cat sat on the mat. ")
+            Assert.Equal(" The cat" & ChrW(6) & "," & ChrW(7) & " sat on the " & ChrW(6) & "big" & ChrW(7) & " mat. ", doc)
         Finally
             CloseDoc(f, dir)
         End Try

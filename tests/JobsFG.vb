@@ -44,7 +44,10 @@ Public Class JobsFG
             Pump(300)
             Assert.Contains(Messages, Function(m) m.StartsWith("Please enter an email address"))
             Assert.False(b.Visible)
-            ' the admin password is asked when a remote file is opened (nothing here checks it)
+            ' the admin password is asked when a remote file is opened (nothing here checks it); in debug
+            ' mode a log that cannot be written (debug.txt is a folder) does not stop it
+            M1.isDebugger = True
+            Directory.CreateDirectory(Path.Combine(dir, "debug.txt"))
             Answer(GetType(busForm), Act(Sub(d)
                                              Dim p = CType(d, busForm)
                                              p.TextBox1.Text = "secret"
@@ -55,6 +58,7 @@ Public Class JobsFG
             Pump(300)
             Assert.Equal("secret", M1.adminPassword)
             Assert.Contains(Messages, Function(m) m.StartsWith("Sorry, no data to display."))   ' no server there
+            M1.isDebugger = False
             f = Restart(f, dir)
             Assert.Equal("JD, Jane Doe", M1.userInitialsCommaName)
             Assert.Equal("jane@example.org", M1.fileUserEmail)
@@ -361,12 +365,15 @@ Public Class JobsFG
                 src &= "The cat number " & i & " is on the table." & vbCrLf
                 trg &= "Le chat numéro " & i & " est sur la table." & vbCrLf
             Next
-            Dim kept As String = ""
+            Dim kept As String = "", named As String = ""
+            Dim keyUp = Sub(t As filterTest) GetType(filterTest).GetMethod("TextBox_KeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(t, {t.TextBox3, New KeyEventArgs(Keys.Space)})
             Answer(GetType(filterTest), Act(Sub(d)
                                                 Dim t = CType(d, filterTest)
                                                 t.TextBox1.Text = "fr" : t.TextBox2.Text = "en"
+                                                keyUp(t)                              ' the name the program made follows the languages
+                                                named = t.TextBox6.Text
                                                 t.TextBox3.Text = "Too short." : t.TextBox4.Text = "Trop court."
-                                                t.TextBox5.Text = "JD" : t.TextBox6.Text = "ALIGN_en2fr_test.txt"
+                                                t.TextBox5.Text = "JD" : t.TextBox6.Text = "TM_en2fr_test.txt"
                                                 t.Button1.PerformClick()              ' refused, stays open
                                             End Sub),
                    GetType(WfDialog), Nothing,
@@ -381,6 +388,7 @@ Public Class JobsFG
                    GetType(filterTest), Act(Sub(d)
                                                 Dim t = CType(d, filterTest)
                                                 kept = t.TextBox3.Text & t.TextBox4.Text
+                                                keyUp(t)                              ' the name the user typed stays
                                                 t.TextBox5.Text = "JD"
                                                 t.Button1.PerformClick()
                                             End Sub))
@@ -390,10 +398,18 @@ Public Class JobsFG
             Assert.True(Messages.Any(Function(m) m.StartsWith("One of the texts has less than 1,000")), String.Join("|", Messages))
             Assert.Contains("Please choose a user ID for the TM!", Messages)
             Assert.Equal(trg & src, kept)
+            Assert.StartsWith("ALIGNED_fr_en_", named)
             Assert.Contains(Messages, Function(m) m.StartsWith("40 translation units were aligned"))
-            Dim tm As String = File.ReadAllText(Path.Combine(dir, "ALIGN_en2fr_test.txt"))
+            Dim tm As String = File.ReadAllText(Path.Combine(dir, "TM_en2fr_test.txt"))
             ' the English text was swapped to the source side
             Assert.Contains(vbTab & "en" & vbTab & "The cat number 7 is on the table." & vbTab & "fr" & vbTab & "Le chat numéro 7 est sur la table.", tm)
+            ' the aligner gives the tab's channel back: a TM opened next is in the first tab, and a tab
+            ' change shows no message
+            OpenTM(f, dir)
+            Assert.Equal(Path.Combine(dir, "tm.txt"), M1.fileName(0, 0))
+            Messages.Clear()
+            f.tabIndexChange(0)
+            Assert.Empty(Messages)
         Finally
             QuitApp(f)
             Directory.Delete(dir, True)
@@ -454,7 +470,7 @@ Public Class JobsFG
                                                                    ' one line is not enough
                                                                    t.TextBox1.Text = "key" & vbTab & "touche"
                                                                    paste()
-                                                                   t.TextBox1.Text = "key, button" & vbTab & "touche" & vbCrLf & "screen" & vbTab & "écran" & vbTab & "noun" & vbCrLf
+                                                                   t.TextBox1.Text = "Terms" & vbCrLf & "key, button" & vbTab & "touche" & vbCrLf & "screen" & vbTab & "écran" & vbTab & "noun" & vbCrLf
                                                                    paste()
                                                                    steps.Add(CStr(t.ListViewGlo.Items.Count))
                                                                    t.Button1.PerformClick()
@@ -471,7 +487,7 @@ Public Class JobsFG
             f.DGV_KeyDown(f.DGV, New KeyEventArgs(Keys.F4))
             Pump(500)
             ' the TXT made of the chosen TBX is the critical glossary; the pasted lines are previewed as three rows
-            ' ("key, button" gives two) and saved into it, and its index is loaded
+            ' ("key, button" gives two, after a line without a tab) and saved into it, and its index is loaded
             Assert.Equal(tbx & ".txt", steps(0))
             Assert.Equal("3", steps(1))
             Assert.Contains(Messages, Function(m) m.Contains("Please paste at least two lines"))
