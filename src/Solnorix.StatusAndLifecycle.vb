@@ -495,13 +495,14 @@ jump10:
             thisEntry = StrDup(oldTranLen, " ")
             fileLocation = linePtr(fnPtr(fileChannel, 0), 0)
             writeBinaryText(fileLocation, thisEntry, False)
+            ' A filtered view reads its block, not the file: the write, at a file offset past the
+            ' block's length, set the file's length in its place.
+            If FilterIsApplied(fileChannel) > 0 Then flObject(fileChannel).bFileLenChars = dataBlock.Length
         End If
         popFileVariables(5, False)
         ' Cached pages are cleared so the redraw reads the changed data.
         For oldTranLen = 0 To 5 : dataBlockCache(oldTranLen) = "" : Next oldTranLen
-        ' A filtered view reads its block, not the file: the blanking above, written at a file offset
-        ' past the block's length, set the file's length in its place.
-        If FilterIsApplied(fileChannel) < 1 Then dataBlock = "" Else flObject(fileChannel).bFileLenChars = dataBlock.Length
+        If FilterIsApplied(fileChannel) < 1 Then dataBlock = ""
         ' The line count shown in the status bar drops by one.
         vbBusy = False : blockEvents = False : fnPtr(fileChannel, 7) -= 1 : updateXlfCounters(dataBlock)
 jump15:
