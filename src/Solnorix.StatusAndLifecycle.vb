@@ -476,10 +476,6 @@ jump10:
         End If
         vbBusy = True
         If InStr(fileName(fileChannel, 0), "://") Then deleteWFSEntry(thisEntry)
-        ' The blank run must cover the entry's stored length, so the UTF-8 difference is added to
-        ' the character count; writing it at the entry's offset blanks the line in place without
-        ' moving later entries.
-        oldTranLen = Len(thisEntry) + diffUTF16toUTF8(thisEntry)
         If FilterIsApplied(fileChannel) > 0 Then
             ReplaceIfFound(dataBlock, thisEntry, StrDup(Len(thisEntry), " "), CompareMethod.Binary)
             singleBlock = dataBlock
@@ -487,8 +483,12 @@ jump10:
             ' The file holds the entry without what the filter added: a concordance's leading digit
             ' and the marker (ChrW(3), the selection flag, two pointer characters).
             If typeOfFilter(fileChannel) = 2 Then thisEntry = Mid(thisEntry, 2)
-            truncateStr(thisEntry, ChrW(3)) : oldTranLen = Len(thisEntry) + diffUTF16toUTF8(thisEntry)
+            truncateStr(thisEntry, ChrW(3))
         End If
+        ' The blank run must cover the entry's stored length, so the UTF-8 difference is added to
+        ' the character count; writing it at the entry's offset blanks the line in place without
+        ' moving later entries.
+        oldTranLen = Len(thisEntry) + diffUTF16toUTF8(thisEntry)
         If InStr(fileName(fileChannel, 0), "://") = 0 Then
             ' Only local files are blanked in place; remote entries were removed by deleteWFSEntry
             ' above.
